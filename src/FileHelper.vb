@@ -1,0 +1,152 @@
+Imports System.IO
+Imports System.Text
+
+''' <summary>
+''' 追加をするとテキストファイルにエラーを流し込んでくれる
+''' </summary>
+''' <remarks></remarks>
+Public Class FileHelper
+    ''' <summary>
+    ''' エラーログに書き込む
+    ''' </summary>
+    ''' <param name="fname">ファイル名</param>
+    ''' <param name="errormsg"></param>
+    ''' <remarks>debug,release両対応</remarks>
+    Public Sub AppendLine(ByVal fname As String, ByVal errormsg As String)
+
+        ' Each entry is written after a CRLF, so entries are separated but the file never ends
+        ' with a line break; the first entry of a new file gets no leading CRLF.
+        If File.Exists(fname) Then
+            Dim sr As New System.IO.StreamWriter(fname, True, System.Text.Encoding.GetEncoding("shift_jis"))
+            sr.Write(vbCrLf & errormsg)
+            sr.Close()
+        Else
+            WriteText(fname, errormsg)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' 新規に起動した時に新しくテキストを建て直す
+    ''' </summary>
+    ''' <param name="fname"></param>
+    ''' <param name="errormsg"></param>
+    ''' <remarks></remarks>
+    Public Sub WriteText(ByVal fname As String, ByVal errormsg As String)
+
+        ' Overwrites any existing file, using Shift_JIS like AppendLine.
+        Dim sr As New System.IO.StreamWriter(fname, False, Encoding.GetEncoding("shift_jis"))
+        sr.Write(errormsg)
+        sr.Close()
+
+    End Sub
+
+    ''' <summary>
+    ''' ファイルの削除
+    ''' </summary>
+    ''' <param name="fname">ファイル名</param>
+    ''' <remarks></remarks>
+    Public Sub DeleteFile(ByVal fname As String)
+
+        IO.File.Delete(fname)
+
+    End Sub
+
+    ''' <summary>
+    ''' ファイルの有無を調べる
+    ''' </summary>
+    ''' <param name="fname">ファイル名</param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Function FileExists(ByVal fname As String) As Boolean
+
+        Dim info As Boolean = IO.File.Exists(fname)
+        Return info
+
+    End Function
+
+    Public Function DirectoryExists(ByVal fname As String) As Boolean
+
+        Return Directory.Exists(fname)
+
+    End Function
+
+    ''' <summary>
+    ''' ファイルの内容を読み込む
+    ''' </summary>
+    ''' <param name="fname">ファイル名</param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Function ReadBytesRange(ByVal fname As String, ByVal lenb As Long) As Byte()
+
+        Dim atasi As System.IO.FileStream
+        atasi = New IO.FileStream(fname, IO.FileMode.Open, IO.FileAccess.Read)
+        ' Returns the first lenb bytes; if the file is shorter, the rest of the array stays zero.
+        ' An lenb of 0 gives an empty array.
+        Dim dt() As Byte = New Byte(CInt(lenb - 1)) {}
+        atasi.Read(dt, 0, CInt(lenb))
+        atasi.Close()
+        Return dt
+
+    End Function
+
+    ''' <summary>
+    ''' ファイルの内容を読み込む
+    ''' </summary>
+    ''' <param name="fname">ファイル名</param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Function ReadAllBytes(ByVal fname As String) As Byte()
+
+        Dim atasi As System.IO.FileStream
+        atasi = New IO.FileStream(fname, IO.FileMode.Open, IO.FileAccess.Read)
+        ' The length is converted with CInt, so files of 2 GB or more overflow.
+        Dim dt() As Byte = New Byte(CInt(atasi.Length - 1)) {}
+        atasi.Read(dt, 0, CInt(atasi.Length))
+        atasi.Close()
+        Return dt
+
+    End Function
+
+    ''' <summary>
+    ''' ファイルの作成日時を取得する
+    ''' </summary>
+    ''' <param name="fname">ファイル名</param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Function GetFileCreationTime(ByVal fname As String) As Date
+
+        ' For a missing file these time getters return a fixed placeholder time instead of
+        ' throwing.
+        Dim info As Date = IO.File.GetCreationTime(fname)
+        Return info
+
+    End Function
+
+    ''' <summary>
+    ''' ファイルの最終更新日時を取得する
+    ''' </summary>
+    ''' <param name="fname">ファイル名</param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Function GetFileLastWriteTime(ByVal fname As String) As Date
+
+        Dim info As Date = IO.File.GetLastWriteTime(fname)
+        Return info
+
+    End Function
+
+    ''' <summary>
+    ''' ファイルの最終アクセス日時を取得する
+    ''' </summary>
+    ''' <param name="fname">ファイル名</param>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Function GetFileLastAccessTime(ByVal fname As String) As Date
+
+        Dim info As Date = IO.File.GetLastAccessTime(fname)
+        Return info
+
+    End Function
+
+End Class

@@ -1,0 +1,1516 @@
+Imports System.Threading
+
+Partial Public Class KingdomScreen
+
+    Public Event TechPicked As TechRequested
+    Public Event SaveLoadPicked As SaveLoadRequested
+    Public Event BlockedTurn As TurnBlocked
+    Public Event TurnBegan As TurnStarted
+    Public Event TurnEnded As TurnFinished
+    Public Event AutoSaveNeeded As AutoSaveRequested
+
+    '定数
+    Private Const TileSize As Integer = 80 'タイルサイズ
+    Private Const MapLeft As Integer = 400 'マップArea表示位置
+    Private Const MapTop As Integer = 180 'マップArea表示位置
+    Private Const MapWidth As Integer = 640 'マップArea横幅
+    Private Const MapHeight As Integer = 400 'マップArea縦幅
+    Private Const MenuButtonSize As Integer = 50 'メニューボタンサイズ
+
+    '変数
+    Private areaBitmaps(20) As Bitmap 'Area部分背景
+
+    '参照元
+    Private WithEvents Disp As PictureBox
+    Private WithEvents cMap As MapView
+    Private WithEvents cmdTech As GraphicalButton
+    Private WithEvents cmdUnit As GraphicalButton
+    Private WithEvents cmdItem As GraphicalButton
+    Private WithEvents cmdOrganize As GraphicalButton
+    Private WithEvents cmdSave As GraphicalButton
+    Private WithEvents cmdLoad As GraphicalButton
+    Private WithEvents cmdSystem As GraphicalButton
+    Private WithEvents cmdNextTurn As GraphicalButton
+    Private txLog As GraphicalReportControl
+    Private txReport As GraphicalReportControl
+
+    Private dtArea As Integer
+    Private dtYIndex As Integer
+    Private dtXIndex As Integer
+
+    Private sThisTurn As String = "" '今ターンのレポート記録
+
+    '処理
+    Private Sub DrawTurn(ByRef g As Graphics, ArIndex As Integer, YIndex As Integer, XIndex As Integer, Optional NoInfo As Boolean = False)
+        Dim px As Integer
+        Dim py As Integer
+        Dim tType As Integer
+        Dim tStr As Integer
+        Dim tUnt As Integer
+        Dim tStrU As Integer
+        Dim tItm As Integer
+        Dim iiMax As Integer
+        Dim iiNow As Integer
+        Dim SR As SolidBrush
+        Dim FT As Font
+        Dim rcf As RectangleF = Nothing
+        Dim sf As StringFormat
+        Dim aType As Integer
+        Dim aStr As Integer
+        Dim aArms As Integer
+
+        '座標作成
+        tType = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.種類)
+        tStr = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.資源)
+        tItm = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.改善追加)
+        tStrU = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.探索_作成)
+        px = (XIndex - 1) * 80
+        py = (YIndex - 1) * 80
+
+        '地形描画
+        Select Case GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.探索状況)
+            Case 0 '未探索
+            Case 1, 2 '探索可能，探索中
+
+                '背景描画
+
+                GameState3.Effects.bry("タイル", tType, aType, aStr)
+                g.DrawImage(GameState3.Images.GetImage("半透明地形一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
+
+                '探索進捗バー描画
+
+                Dim iMax As Integer
+                Dim iNow As Integer
+                Dim iPoint As Integer
+
+                iMax = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.探索値_必要量)
+                iNow = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.探索値_現在量)
+
+                iPoint = CInt(iNow / iMax * 60)
+
+                If iPoint > 0 Then
+
+                    g.DrawImage(GameState3.Images.GetImage("タイル探索"), px + 2, py + 70 - iPoint, New Rectangle(0, 60 - iPoint, 5, iPoint), GraphicsUnit.Pixel)
+
+                End If
+
+                'ユニットがいる場合
+
+                If tStrU > 0 Then
+
+                    'ユニット描画
+
+                    tUnt = GameState3.Display.bhy(tStrU)
+                    GameState3.Effects.bry("ユニット", tUnt, aType, aStr)
+                    g.DrawImage(GameState3.Images.GetImage("ユニット一覧"), px + 5, py + 5, New Rectangle(aStr * 70, aType * 70, 70, 70), GraphicsUnit.Pixel)
+
+                    'HPバー描画
+
+                    iPoint = GameState3.Display.bhz(tStrU)
+                    g.DrawImage(GameState3.Images.GetImage("タイル耐久"), px + 73, py + 70 - iPoint, New Rectangle(0, 60 - iPoint, 5, iPoint), GraphicsUnit.Pixel)
+
+                End If
+
+            Case 3, 4, 5, 6 '開拓可能，開拓中，改善解体可能，解体中
+
+                '背景描画
+
+                GameState3.Effects.bry("タイル", tType, aType, aStr)
+                g.DrawImage(GameState3.Images.GetImage("地形一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
+
+                '建物描画
+
+                GameState3.Effects.bry("改善", tItm, aType, aStr)
+                If tItm > 0 Then
+                    g.DrawImage(GameState3.Images.GetImage("建物一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
+                End If
+
+                '資源描画
+
+                If tStr > 0 Then
+                    GameState3.Effects.bry("資源", tStr, aType, aStr)
+                    g.DrawImage(GameState3.Images.GetImage("資源一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
+                End If
+
+                '背景描画
+                g.DrawImage(GameState3.Images.GetImage("タイル情報"), px, py, New Rectangle(0, 0, 80, 80), GraphicsUnit.Pixel)
+
+                '生産値描画
+
+                GameState3.Profile.box(ArIndex, YIndex, XIndex, iiMax, iiNow, aArms)
+                FT = New Font("MS UI Gothic", 14)
+                SR = New SolidBrush(Color.Gold)
+                sf = New StringFormat()
+                sf.Alignment = StringAlignment.Far
+                sf.LineAlignment = StringAlignment.Far
+
+                rcf.X = px + 15
+                rcf.Y = py + 15
+                rcf.Width = 28
+                rcf.Height = 20
+                g.DrawString(iiMax.ToString(), FT, SR, rcf, sf)
+                rcf.Y += 20
+                g.DrawString(iiNow.ToString(), FT, SR, rcf, sf)
+                rcf.Y += 20
+                g.DrawString(aArms.ToString(), FT, SR, rcf, sf)
+
+                FT.Dispose()
+                SR.Dispose()
+                sf.Dispose()
+
+        End Select
+
+        'タイルライン描画
+
+        g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py + 80 - 3, New Rectangle(0, 0, 80, 3), GraphicsUnit.Pixel)
+
+    End Sub
+    Private Sub DrawBackMain(ByRef g As Graphics)
+        g.DrawImage(GameState3.Images.GetImage("王国風景"), 600, 150, New Rectangle(600, 150, 180, 22), GraphicsUnit.Pixel)
+    End Sub
+    Private Sub DrawBackMainT(ByRef g As Graphics, YIndex As Integer, XIndex As Integer)
+        Dim rcf As New RectangleF(600, 155, 180, 20)
+        Dim s As String
+        Dim pf As Integer
+        Dim SR As SolidBrush
+        Dim FT As Font
+        Dim sf As StringFormat
+
+        'バックを描画
+
+        Me.DrawBackMain(g)
+
+        '描画
+
+        s = ""
+        pf = GameState3.Profile.boy(dtArea, YIndex, XIndex, StatusRecord.StatusField.探索状況)
+
+        FT = New Font("MS UI Gothic", 13)
+        SR = New SolidBrush(Color.White)
+        sf = New StringFormat()
+        sf.Alignment = StringAlignment.Center
+        sf.LineAlignment = StringAlignment.Far
+
+        Select Case pf
+
+            Case 0 '未探索
+                s = "探索できません"
+            Case 1
+                s = "探索できます"
+            Case 2
+                Dim cCls As Integer
+                cCls = GameState3.Profile.boy(dtArea, YIndex, XIndex, StatusRecord.StatusField.探索_作成)
+                s = "探索中(" & GameState3.Display.bhw(cCls) & ")"
+            Case 3
+                s = "改善を建設できます"
+            Case 4
+                s = "改善を建設中(" & CStr(GameState3.Profile.boy(dtArea, YIndex, XIndex, StatusRecord.StatusField.改善追加_経過)) & "ヶ月)"
+            Case 5
+                s = "改善を解体できます"
+            Case 6
+                s = "王都は解体できません"
+
+        End Select
+
+        g.DrawString(s, FT, SR, rcf, sf)
+        FT.Dispose()
+        SR.Dispose()
+        sf.Dispose()
+
+    End Sub
+    Private Sub DrawRectangleTurn(ByRef g As Graphics, YIndex As Integer, XIndex As Integer, ck As Boolean)
+        Dim px As Integer = 400 + (XIndex - 1) * 80
+        Dim py As Integer = 180 + YIndex * 80 - 3
+        Dim d As Integer
+
+        If ck Then
+            d = 3
+        Else
+            d = 0
+        End If
+
+        g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py, New Rectangle(0, d, 80, 3), GraphicsUnit.Pixel)
+
+    End Sub
+    Private Sub DrawBackMainS(ByRef g As Graphics)
+
+        Dim FT As Font
+        Dim SR As SolidBrush
+        Dim SR2 As SolidBrush
+
+        FT = New Font("MS UI Gothic", 14)
+        SR = New SolidBrush(Color.White)
+        SR2 = New SolidBrush(Color.Red)
+
+        Dim p1 As Integer
+        Dim pt As Integer
+        Dim p2 As Integer
+        Dim p3 As Integer
+        Dim p4 As Integer
+
+        Dim sfRT As StringFormat
+        sfRT = New StringFormat()
+        sfRT.Alignment = StringAlignment.Far
+        sfRT.LineAlignment = StringAlignment.Near
+        Dim sfLT As StringFormat
+        sfLT = New StringFormat()
+        sfLT.Alignment = StringAlignment.Near
+        sfLT.LineAlignment = StringAlignment.Near
+
+        '値取得
+
+        pt = 0
+        p1 = 0
+        p2 = 0
+        p3 = 0
+        p4 = 0
+
+        GameState3.Profile.bog(p2, p3, p4)
+
+        '背景描画
+
+        g.DrawImage(GameState3.Images.GetImage("王国風景"), 62, 52, New Rectangle(62, 52, 300, 122), GraphicsUnit.Pixel)
+
+        '描画
+
+        g.DrawString(CStr(GameState3.Effects.bro()), FT, SR, New RectangleF(170, 52, 38, 32), sfRT)
+        g.DrawString(CStr(GameState3.Effects.brp()), FT, SR, New RectangleF(220, 52, 35, 32), sfRT)
+        g.DrawString(CStr(GameState3.Effects.csa), FT, SR, New RectangleF(62, 76, 36, 19), sfRT)
+        g.DrawString(CStr(GameState3.Effects.brc(GameState3.Effects.csa + 1)), FT, SR, New RectangleF(110, 76, 65, 19), sfLT)
+        g.DrawString(p2.ToString, FT, SR, New RectangleF(226, 76, 45, 19), sfRT)
+        g.DrawString(CStr(GameState3.Effects.csd), FT, SR, New RectangleF(280, 76, 64, 65), sfLT)
+        g.DrawString(p4.ToString, FT, SR, New RectangleF(62, 101, 45, 19), sfRT)
+        g.DrawString(CStr(GameState3.Effects.csb), FT, SR, New RectangleF(114, 101, 65, 19), sfLT)
+        pt = GetConsumption()
+        If pt > p4 Then
+            g.DrawString(pt.ToString, FT, SR2, New RectangleF(226, 101, 66, 19), sfRT)
+        Else
+            g.DrawString(pt.ToString, FT, SR, New RectangleF(226, 101, 66, 19), sfRT)
+        End If
+        g.DrawString(p3.ToString, FT, SR, New RectangleF(62, 126, 45, 19), sfRT)
+        g.DrawString(CStr(GameState3.Effects.csc), FT, SR, New RectangleF(114, 126, 65, 19), sfLT)
+        g.DrawString(CStr(GameState3.Effects.crz - GameState3.Profile.bov()), FT, SR, New RectangleF(226, 126, 42, 19), sfRT)
+        g.DrawString(CStr(GameState3.Effects.crz), FT, SR, New RectangleF(282, 126, 58, 19), sfLT)
+        g.DrawString(CStr(GameState3.Display.bhr() - GameState3.Profile.bou()), FT, SR, New RectangleF(62, 152, 45, 18), sfRT)
+        g.DrawString(CStr(GameState3.Display.bhr()), FT, SR, New RectangleF(116, 152, 59, 18), sfLT)
+        g.DrawString(CStr(GameState3.Effects.cry - GameState3.Display.bhh()), FT, SR, New RectangleF(247, 152, 22, 18), sfRT)
+        g.DrawString(CStr(GameState3.Effects.cry), FT, SR, New RectangleF(283, 152, 57, 18), sfLT)
+
+        FT.Dispose()
+        SR.Dispose()
+        sfRT.Dispose()
+        sfLT.Dispose()
+
+    End Sub
+    Private Sub DrawBackMainK(ByRef g As Graphics)
+
+        Dim FT As Font
+        Dim SR As SolidBrush
+        Dim sf As StringFormat
+        Dim BoxRect As Rectangle
+        Dim rcf As RectangleF
+
+        sf = New StringFormat()
+        sf.Alignment = StringAlignment.Center
+        sf.LineAlignment = StringAlignment.Center
+        FT = New Font("MS UI Gothic", 14)
+        SR = New SolidBrush(Color.White)
+
+        BoxRect = New Rectangle(600, 125, 180, 20)
+        g.DrawImage(GameState3.Images.GetImage("王国風景"), 600, 125, BoxRect, GraphicsUnit.Pixel)
+        rcf = Nothing
+        rcf = BoxRect
+        g.DrawString(GameState3.Profile.bpd(dtArea) + GameState3.Profile.boz(dtArea), FT, SR, rcf, sf)
+
+        FT.Dispose()
+        sf.Dispose()
+
+    End Sub
+    Private Sub DrawBackMainR(ByRef g As Graphics, s As String)
+
+        Dim FT As Font
+        Dim SR As SolidBrush
+        Dim sf As StringFormat
+        Dim BoxRect As Rectangle
+        Dim rcf As RectangleF
+
+        sf = New StringFormat()
+        sf.Alignment = StringAlignment.Center
+        sf.LineAlignment = StringAlignment.Center
+        FT = New Font("MS UI Gothic", 14)
+        SR = New SolidBrush(Color.White)
+
+        BoxRect = New Rectangle(890, 120, 150, 25)
+        g.DrawImage(GameState3.Images.GetImage("王国風景"), 890, 120, BoxRect, GraphicsUnit.Pixel)
+
+        rcf = Nothing
+        rcf = BoxRect
+        g.DrawString(s, FT, SR, rcf, sf)
+
+        FT.Dispose()
+        sf.Dispose()
+
+    End Sub
+    Private Sub DrawMainTech(ByRef g As Graphics)
+
+        '背景
+
+        g.DrawImage(GameState3.Images.GetImage("技術バーbase"), 10, 190, New Rectangle(0, 0, 350, 30), GraphicsUnit.Pixel)
+
+        '描画
+
+        Dim pf As Integer
+        Dim sr As SolidBrush
+        Dim ft As Font
+        Dim rcf As RectangleF = Nothing
+        Dim sf As StringFormat
+        Dim s As String
+
+        pf = GameState3.Profile.bpt()
+
+        s = "技術:"
+
+        If pf = 0 Then
+            s += "選択なし"
+        Else
+
+            'パーセント描画
+
+            Dim standy As Integer
+            Dim standy2 As Integer
+            Dim standh As Integer
+            Dim kou As Integer
+
+            standy2 = GameState3.Profile.bpx(pf, LimitedSession.LimitedField.蓄積量)
+            standy = GameState3.Profile.bpx(pf, LimitedSession.LimitedField.必要量)
+            kou = GameState3.Effects.csa
+            standh = CInt(Fix((standy2 + kou) / standy * 100.0))
+            If standh > 100 Then
+                standh = 100
+            End If
+
+            If standh > 0 Then
+
+                g.DrawImage(GameState3.Images.GetImage("技術バーnext"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (standh / 100.0)), 30), GraphicsUnit.Pixel)
+
+            End If
+
+            If standy2 > 0 Then
+
+                g.DrawImage(GameState3.Images.GetImage("技術バーnow"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (standy2 / standy)), 30), GraphicsUnit.Pixel)
+
+            End If
+
+            s = s + GameState3.Profile.bpu(pf) + " (" + CStr(Math.Ceiling((standy - standy2) / kou)) + "turn)"
+
+        End If
+
+        ft = New Font("MS UI Gothic", 14)
+        sr = New SolidBrush(Color.Orange)
+        sf = New StringFormat()
+        sf.Alignment = StringAlignment.Near
+        sf.LineAlignment = StringAlignment.Center
+
+        rcf.Location = New PointF(20, 190)
+        rcf.Size = New Size(330, 30)
+        g.DrawString(s, ft, sr, rcf, sf)
+        sf.Dispose()
+        sr.Dispose()
+        ft.Dispose()
+
+    End Sub
+    Public Sub RenderArea(cls As Integer)
+        Dim pAreaNow As Graphics
+        Dim sDIndexX As Integer
+        Dim sDIndexY As Integer
+
+        pAreaNow = Graphics.FromImage(Me.areaBitmaps(cls))
+
+        'Area地形マップを描画
+
+        pAreaNow.DrawImage(GameState3.Images.GetImage("王国風景"), 0, 0, New Rectangle(MapLeft, MapTop, MapWidth, MapHeight), GraphicsUnit.Pixel)
+
+        For sDIndexY = 1 To 5
+            For sDIndexX = 1 To 8
+
+                DrawTurn(pAreaNow, cls, sDIndexY, sDIndexX)
+
+            Next sDIndexX
+        Next sDIndexY
+
+        pAreaNow.Dispose()
+
+    End Sub
+    Public Sub RefreshDisplay()
+        Dim pAreaNow As Graphics
+
+        pAreaNow = Graphics.FromImage(Me.Disp.Image)
+
+        Me.DrawMainTech(pAreaNow)
+
+        'テクスト描画
+
+        Me.DrawBackMainS(pAreaNow)
+        Me.DrawBackMainK(pAreaNow)
+
+        pAreaNow.Dispose()
+
+        With Me.Disp
+            .Visible = True
+            .Enabled = True
+            .BringToFront()
+        End With
+
+    End Sub
+    Public Sub GenerateMap()
+        Dim pAreaNow As Graphics
+
+        'マップ画面描画
+
+        For p1 As Integer = 1 To 20
+
+            Me.RenderArea(p1)
+            Me.cMap.SetEntryShown(p1, GameState3.Profile.bpf(p1))
+
+        Next p1
+
+        Me.cMap.RenderEntries()
+
+        'エリア初期化
+
+        dtArea = 1
+
+        pAreaNow = Graphics.FromImage(Me.Disp.Image)
+        pAreaNow.DrawImage(areaBitmaps(Me.dtArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+
+        Me.DrawMainTech(pAreaNow)
+        pAreaNow.Dispose()
+
+        Me.txLog.ResetPage()
+        Me.txReport.ResetPage()
+
+    End Sub
+    Public Sub New(ByRef owner As Form)
+
+        Dim BackSize As Size
+        Dim WorkBmp As Bitmap
+        Dim pAreaNow As Graphics
+
+        '【処理】
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "画像Size取得")
+
+        BackSize = GameState3.Images.GetImageSize("王国風景")
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "MainBitmap作成")
+
+        WorkBmp = New Bitmap(BackSize.Width, BackSize.Height)
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "画像のResolution処理")
+
+        WorkBmp.SetResolution(96.012F, 96.012F)
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Graphics作成")
+
+        pAreaNow = Graphics.FromImage(WorkBmp)
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Main画面Draw")
+
+        pAreaNow.DrawImage(GameState3.Images.GetImage("王国風景"), 0, 0, New Rectangle(0, 0, BackSize.Width, BackSize.Height), GraphicsUnit.Pixel)
+
+        pAreaNow.Dispose()
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Disp作成")
+
+        Me.Disp = New PictureBox()
+        With Me.Disp
+            .Location = New Point(0, 0)
+            .Size = New Size(owner.Width, owner.Height)
+            .Image = WorkBmp
+            .Visible = False
+            .Enabled = False
+        End With
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Disp登録")
+
+        owner.Controls.Add(Me.Disp)
+
+        For ip As Integer = 0 To 20
+
+            If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Area作成" & CStr(ip))
+
+            areaBitmaps(ip) = New Bitmap(640, 400)
+
+            If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "AreaのResolution処理" & CStr(ip))
+
+            areaBitmaps(ip).SetResolution(Me.Disp.Image.HorizontalResolution, Me.Disp.Image.VerticalResolution)
+
+        Next
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Map作成")
+
+        Me.cMap = New MapView(Me.Disp, 890, 20, 150, 100, "ミニマップbase", "ミニマップmask", "ミニマップmove")
+
+        With Me.cMap
+
+            For p1 As Integer = 1 To 20
+
+                If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "マップ登録" & CStr(p1))
+
+                .AddEntry(p1, GameState3.Profile.bpd(p1) + GameState3.Profile.boz(p1), GameState3.Profile.bpe(p1), False)
+
+            Next p1
+
+        End With
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Tech)")
+
+        Me.cmdTech = New GraphicalButton(New Point(10, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Unit)")
+
+        Me.cmdUnit = New GraphicalButton(New Point(65, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Item)")
+
+        Me.cmdItem = New GraphicalButton(New Point(120, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Organize)")
+
+        Me.cmdOrganize = New GraphicalButton(New Point(175, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Save)")
+
+        Me.cmdSave = New GraphicalButton(New Point(230, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Load)")
+
+        Me.cmdLoad = New GraphicalButton(New Point(285, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(System)")
+
+        Me.cmdSystem = New GraphicalButton(New Point(340, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(NextTurn)")
+
+        Me.cmdNextTurn = New GraphicalButton(New Point(120, 300), New Size(150, 40), GraphicalButton.DisplayMode.フェード)
+
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Log)")
+
+        Me.txLog = New GraphicalReportControl(New Point(10, 360), New Size(350, 216), GraphicalReportControl.ReportMode.Log)
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Report)")
+
+        Me.txReport = New GraphicalReportControl(New Point(10, 360), New Size(350, 216), GraphicalReportControl.ReportMode.Report)
+
+        'コントロール登録(Log)
+        With Me.txLog
+            .RenderImage(Me.Disp.Image)
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Log)")
+
+        Me.Disp.Controls.Add(Me.txLog)
+
+        'コントロール登録(Report)
+        With Me.txReport
+            .RenderImage(Me.Disp.Image)
+            .Visible = False
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Report)")
+
+        Me.Disp.Controls.Add(Me.txReport)
+
+        'コントロール登録(NextTurn)
+        With Me.cmdNextTurn
+            .BuildFadeFrames(Me.Disp.Image, GameState3.Images.GetImage("NextTurn"), 6, 70, GameState3.IsReady)
+            .Visible = True
+            .Enabled = True
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(NextTurn)")
+
+        Me.Disp.Controls.Add(Me.cmdNextTurn)
+
+        'コントロール登録(Tech)
+        With Me.cmdTech
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 0, 0, "")
+            .Visible = True
+            .Enabled = True
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Tech)")
+
+        Me.Disp.Controls.Add(Me.cmdTech)
+
+        'コントロール登録(Unit)
+        With Me.cmdUnit
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 0, 1, "")
+            .Visible = True
+            .Enabled = True
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Unit)")
+
+        Me.Disp.Controls.Add(Me.cmdUnit)
+
+        'コントロール登録(Item)
+        With Me.cmdItem
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 0, 2, "")
+            .Visible = True
+            .Enabled = True
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Item)")
+
+        Me.Disp.Controls.Add(Me.cmdItem)
+
+        'コントロール登録(Organize)
+        With Me.cmdOrganize
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 0, 3, "")
+            .Visible = True
+            .Enabled = True
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Organize)")
+
+        Me.Disp.Controls.Add(Me.cmdOrganize)
+
+        'コントロール登録(Save)
+        With Me.cmdSave
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 1, 2, "")
+            .Visible = True
+            .Enabled = True
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Save)")
+
+        Me.Disp.Controls.Add(Me.cmdSave)
+
+        'コントロール登録(Load)
+        With Me.cmdLoad
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 1, 1, "")
+            .Visible = True
+            .Enabled = True
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Load)")
+
+        Me.Disp.Controls.Add(Me.cmdLoad)
+
+        'コントロール登録(System)
+        With Me.cmdSystem
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 1, 0, "")
+            .Visible = True
+            .Enabled = True
+        End With
+        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(System)")
+
+        Me.Disp.Controls.Add(Me.cmdSystem)
+
+    End Sub
+    Private Sub DispMouseMove(sender As Object, e As MouseEventArgs) Handles Disp.MouseMove
+        Dim ThisMap As Graphics
+
+        ThisMap = Graphics.FromImage(Me.Disp.Image)
+
+        If e.X >= 400 AndAlso e.X < 1040 AndAlso e.Y >= 180 AndAlso e.Y < 580 Then
+
+            Dim pfX As Integer
+            Dim pfY As Integer = (e.Y - 180) \ 80 + 1
+            pfX = (e.X - 400) \ 80 + 1
+
+            If pfY = dtYIndex AndAlso pfX = dtXIndex Then Exit Sub
+
+            If dtYIndex <> 0 AndAlso dtXIndex <> 0 Then
+                DrawRectangleTurn(ThisMap, dtYIndex, dtXIndex, False)
+                DrawBackMain(ThisMap)
+            End If
+
+            DrawRectangleTurn(ThisMap, pfY, pfX, True)
+            DrawBackMainT(ThisMap, pfY, pfX)
+
+            GameState3.Sounds.[me]("mousemove")
+
+            dtYIndex = pfY
+            dtXIndex = pfX
+
+            Me.Disp.Refresh()
+
+        Else
+
+            If dtYIndex > 0 AndAlso dtXIndex > 0 Then
+                DrawRectangleTurn(ThisMap, dtYIndex, dtXIndex, False)
+                DrawBackMain(ThisMap)
+                Me.Disp.Refresh()
+            End If
+
+            dtYIndex = 0
+            dtXIndex = 0
+
+        End If
+
+        ThisMap.Dispose()
+
+    End Sub
+    Private Sub MapAreaCheck(nxArea As Integer) Handles cMap.AreaClicked
+
+        'Area変化
+
+        Dim wdGraphics As Graphics
+
+        wdGraphics = Graphics.FromImage(Disp.Image)
+        dtArea = nxArea
+        Me.DrawBackMainK(wdGraphics)
+        wdGraphics.DrawImage(areaBitmaps(nxArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+        wdGraphics.Dispose()
+        Me.Disp.Refresh()
+
+    End Sub
+    Private Sub MapBackgroundClick() Handles cMap.BackgroundClicked
+        Dim wdGraphics As Graphics = Graphics.FromImage(Disp.Image)
+        Me.DrawBackMainR(wdGraphics, "")
+        wdGraphics.Dispose()
+        Me.Disp.Refresh()
+    End Sub
+    Private Sub MapAreaHover(AreaName As String) Handles cMap.AreaHovered
+        Dim wdGraphics As Graphics = Graphics.FromImage(Disp.Image)
+        Me.DrawBackMainR(wdGraphics, AreaName)
+        wdGraphics.Dispose()
+        Me.Disp.Refresh()
+    End Sub
+    Private Sub DispTech(RefStr As String) Handles cmdTech.MessageRaised
+
+        If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
+
+        Disp.Enabled = False
+        RaiseEvent TechPicked()
+
+    End Sub
+    Private Sub DispRecruitment(RefStr As String) Handles cmdUnit.MessageRaised
+
+        If Disp.Visible = False OrElse Disp.Enabled = False Then Exit Sub
+
+        If GameState3.Effects.csa > 1 Then
+
+            Dim locFrame As UnitShopDialog
+            Dim locGraphics As Graphics
+            Dim locPoint As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
+            Dim locSize As New Size(800, 560)
+
+            locFrame = New UnitShopDialog(New Point(CInt(locPoint.X + (GameState3.Player.ClientSize.Width - locSize.Width) / 2), CInt(locPoint.Y + (GameState3.Player.ClientSize.Height - locSize.Height) / 2)), locSize, "募兵")
+            locFrame.ShowDialog()
+            locFrame.Dispose()
+
+            locGraphics = Graphics.FromImage(Disp.Image)
+            DrawBackMainS(locGraphics)
+            locGraphics.Dispose()
+
+        Else
+            ShowMessage("", False)
+        End If
+
+    End Sub
+    Private Function ShowMessage(msg As String, Optional ask As Boolean = False) As Boolean
+        Dim workBmp As Bitmap
+        Dim backBmp As Bitmap
+        Dim frm As MessageForm
+        Dim g As Graphics
+        Dim ret As Boolean
+        Dim style As Integer = CInt(GameState3.Saves("messageform"))
+
+        workBmp = New Bitmap(480, 320)
+        g = Graphics.FromImage(workBmp)
+
+        Dim scrPoint As Point
+        Dim parts() As String
+
+        If style < 1 OrElse style > 5 Then
+            backBmp = PictureHelper.abg(Me.Disp)
+            Helpers.ApplyAlphaMatrix(backBmp, workBmp, New Point(288, 137), New Size(480, 320), Color.Black, 50)
+            Helpers.DrawBorder(g, workBmp.Width, workBmp.Height, 1, Color.Gold)
+            backBmp.Dispose()
+        Else
+            g.DrawImage(GameState3.Images.GetImage("メッセージ画面" & CStr(style)), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+        End If
+
+        g.Dispose()
+
+        scrPoint = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
+        frm = New MessageForm(New Point(288 + scrPoint.X, 137 + scrPoint.Y), workBmp, "はい", "いいえ")
+
+        If msg.IndexOf(vbNullChar) > 0 Then
+            parts = msg.Split(ControlChars.NullChar)
+            frm.ShowLines(parts(0), 70, parts(1), parts(2), parts(3))
+        Else
+            frm.ShowTextInput(msg, ask, False, 10)
+        End If
+
+        If frm.ShowDialog() = DialogResult.OK Then
+            ret = True
+        Else
+            ret = False
+        End If
+
+        frm.Dispose()
+        workBmp.Dispose()
+
+        Return ret
+
+    End Function
+    Private Sub DispCreate(RefStr As String) Handles cmdItem.MessageRaised
+
+        If Me.Disp.Visible = False Then Exit Sub
+
+        Dim Frame As ProductionDialog
+        Dim pGraphics As Graphics
+        Dim p1point As Point
+        Dim s1size As Size
+        Dim Num As String
+
+        If GameState3.Effects.cry > GameState3.Display.bhh() Then
+
+            p1point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
+            s1size = New Size(800, 560)
+            Frame = New ProductionDialog(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, "作成")
+
+            Frame.ShowDialog()
+            Frame.Close()
+
+            pGraphics = Graphics.FromImage(Disp.Image)
+
+            Me.DrawBackMainS(pGraphics)
+            pGraphics.Dispose()
+
+        Else
+
+            Num = ""
+            If GameState3.Display.bhh() > 0 Then
+                Num = GameState3.Display.bhg()
+            End If
+            ShowMessage("アイテム作成枠がありません" & vbCrLf & Num, False)
+
+        End If
+
+    End Sub
+    Private Sub DispMouseUp(sender As Object, e As MouseEventArgs) Handles Disp.MouseUp
+
+        If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
+
+        'マウスがタイルの上にあるならば
+
+        If Me.dtYIndex = 0 OrElse Me.dtXIndex = 0 Then Exit Sub
+
+        Application.DoEvents()
+
+        Dim iTipType As Integer 'タイルの探索状況
+        Dim s As String
+        Dim iTipItem As Integer = 0 'タイルの改善
+        s = ""
+
+        iTipType = GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.探索状況)
+
+        Dim pGraphics As Graphics
+        Dim Act As Boolean = False
+
+        Select Case iTipType
+
+            Case 0 '未探索
+
+                ShowMessage("まだ未探索のタイルです", False)
+
+            Case 1 '探索可能
+
+                If GameState3.Display.bhr() > GameState3.Profile.bou() Then
+
+                    Dim p1point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
+                    Dim s1size As New Size(800, 560)
+                    Dim fr As ExplorationPanel
+                    fr = New ExplorationPanel(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, "探索")
+
+                    If fr.ShowDialog = DialogResult.OK Then
+                        GameState3.Profile.bos(dtArea, dtYIndex, dtXIndex, fr.GetSelectedUnitId())
+                        GameState3.Display.bgs(fr.GetSelectedUnitId())
+                        Act = True
+                    End If
+
+                    fr.Dispose()
+
+                Else
+                    ShowMessage("資源力が足りません", False)
+                End If
+
+            Case 2 '探索中
+
+                ShowMessage("まだ探索中です", False)
+
+            Case 3 '改善建設
+
+                If GameState3.Effects.crz > GameState3.Profile.bov() Then
+
+                    If GameState3.Profile.boo(GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.種類)) Then
+
+                        Dim p1point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
+                        Dim s1size As New Size(800, 560)
+                        Dim fr As BuildPanel
+                        fr = New BuildPanel(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, dtArea, dtYIndex, dtXIndex)
+
+                        If fr.ShowDialog = DialogResult.OK Then
+                            Act = True
+                        End If
+
+                        fr.Dispose()
+
+                    Else
+                        ShowMessage("建物と資源がマッチしません", False)
+                    End If
+
+                Else
+                    ShowMessage("建物管理可能数を超えます", False)
+                End If
+
+            Case 4 '建設中
+
+                iTipItem = GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.改善追加)
+                s = GameState3.Profile.bop(iTipItem)
+                ShowMessage(s & "を建設しています (" & CStr(GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.改善追加_経過)) & "ヶ月)", False)
+
+            Case 5 '解体
+
+                iTipItem = GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.改善追加)
+                s = GameState3.Profile.bop(iTipItem)
+                If ShowMessage(s & "を解体しますか？", True) Then
+                    GameState3.Profile.bok(dtArea, dtYIndex, dtXIndex)
+                    Act = True
+                End If
+
+            Case 6 '解体不可
+
+                ShowMessage("王都は解体できません", False)
+
+        End Select
+
+        'マップ更新
+
+        If Act Then
+
+            Call Me.RenderArea(dtArea)
+
+            pGraphics = Graphics.FromImage(Disp.Image)
+            pGraphics.DrawImage(areaBitmaps(dtArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+
+            Me.DrawBackMainS(pGraphics)
+
+            pGraphics.Dispose()
+
+            Me.Disp.Refresh()
+
+        End If
+
+    End Sub
+    Private Sub DispMapSW(RefStr As String) Handles cmdOrganize.MessageRaised
+
+        If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
+
+        If GameState3.Display.bhr() > GameState3.Profile.bou() Then
+
+            Dim Frame As UnitEquipScreen
+
+            Dim p1Point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
+            Dim p1size As New Size(800, 560)
+            Dim p2Point As New Point(CInt(p1Point.X + (GameState3.Player.ClientSize.Width - p1size.Width) / 2), CInt(p1Point.Y + (GameState3.Player.ClientSize.Height - p1size.Height) / 2))
+
+            Frame = New UnitEquipScreen(p2Point, p1size)
+
+            If Frame.ShowDialog() = DialogResult.OK Then
+
+            End If
+
+            Frame.Dispose()
+
+        Else
+            ShowMessage("所有ユニットが多すぎます", False)
+        End If
+
+    End Sub
+    Private Sub DispSystem(RefStr As String) Handles cmdSystem.MessageRaised
+
+        If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
+
+        Dim Frame As SettingsForm
+        Dim p1Point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
+        Dim p1Size As New Size(800, 560)
+
+        Frame = New SettingsForm(New Point(CInt(p1Point.X + (GameState3.Player.ClientSize.Width - p1Size.Width) / 2), CInt(p1Point.Y + (GameState3.Player.ClientSize.Height - p1Size.Height) / 2)), p1Size, "閉じる")
+        Frame.ShowDialog()
+        Frame.Dispose()
+
+    End Sub
+    Private Sub DispSave(RefStr As String) Handles cmdSave.MessageRaised
+
+        If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
+
+        RaiseEvent SaveLoadPicked("save")
+        Disp.Enabled = False
+
+    End Sub
+    Private Sub DispOpen(RefStr As String) Handles cmdLoad.MessageRaised
+
+        If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
+
+        RaiseEvent SaveLoadPicked("load")
+        Disp.Enabled = False
+
+    End Sub
+    Private Sub AddReport(RefStr As String)
+        If RefStr <> "" Then
+            txReport.SetText(RefStr)
+            Thread.Sleep(100)
+            sThisTurn = Helpers.AppendLine(sThisTurn, RefStr)
+        End If
+    End Sub
+    Private Sub NextTurn() Handles cmdNextTurn.Pressed
+        Dim iY As Integer
+        Dim p1NowDate As Integer
+        Dim iX As Integer
+        Dim prizeRank As Integer
+
+        If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
+
+        Dim xFile() As Boolean
+        Dim wdGraphics As Graphics
+        Dim wString As String
+        Dim returned As Boolean
+        Dim colList As Collection
+        Dim foundArea As Integer
+        Dim eventType As Integer
+        Dim techId As Integer
+        Dim moveIdx As Integer
+        Dim rec As Helpers.SortRecord
+        Dim resultCode As Integer
+        Dim uic As Combat
+        Dim enemy As Unit
+        Dim ally As Unit
+        Dim p1Point As Point
+        Dim lost As Boolean
+        Dim townId As Integer
+        Dim rate As Double
+        Dim itemId As Integer
+        Dim price As Integer
+        Dim newUnit As Unit
+        Dim prizeMsg As String
+        Dim prizeItem As Integer
+        Dim prizeCount As Integer
+        Dim prizeText As String
+
+        RaiseEvent TurnBegan()
+
+        'ターンリセット
+
+        xFile = New Boolean(20) {}
+        For p1 As Integer = 0 To 20
+            xFile(p1) = False
+        Next p1
+
+        sThisTurn = ""
+
+        Me.txReport.ResetPage()
+        Me.txReport.Visible = True
+        Me.txLog.Visible = False
+        Disp.Enabled = False
+
+        'ターンスタートレポート
+
+        wString = ""
+        GameState3.Profile.bog(iY, iX, p1NowDate)
+
+        GameState3.Effects.bqx(iY, iX, p1NowDate, GameState3.Profile.bpw(27), GameState3.Profile.bpw(28))
+
+        If GameState3.Effects.bqy(GetConsumption(), wString) Then
+
+            AddReport(wString)
+
+            '技術獲得
+
+            techId = GameState3.Profile.bnx(GameState3.Effects.csa)
+
+            If techId > 0 Then
+
+                AddReport("<color=#ffd700>" & GameState3.Profile.bpu(techId) & "</color>の技術を獲得しました")
+                AddReport(GameState3.Profile.bob(techId))
+                AddReport(GameState3.Profile.boa(techId))
+
+                Select Case techId
+                    Case 49, 51
+                        xFile(2) = True
+                        xFile(11) = True
+                        xFile(12) = True
+                    Case 1, 2, 3, 4, 5, 9, 12, 22, 32
+                        For areaIdx As Integer = 1 To 20
+                            xFile(areaIdx) = True
+                        Next areaIdx
+                End Select
+
+                Me.RenderArea(dtArea)
+                Me.Disp.Refresh()
+
+                AddReport(GameState3.Display.bgz(techId))
+                AddReport(GameState3.Display.bgy(techId))
+
+                If GameState3.Profile.bny(techId) Then
+                    AddReport("建設枠が増えました")
+                    GameState3.Effects.brf()
+                End If
+
+                If GameState3.Profile.bnz(techId) Then
+                    AddReport("アイテム作成枠が増えました")
+                    GameState3.Effects.bre()
+                End If
+
+            End If
+
+            'ユニット行動
+
+            colList = GameState3.Profile.bnt()
+            moveIdx = 0
+            foundArea = 0
+            returned = False
+
+            For Each rec In colList
+
+                If Not xFile(CInt(rec.GetCell(1))) Then
+                    xFile(CInt(rec.GetCell(1))) = True
+                End If
+
+                resultCode = GameState3.Display.bgt(CInt(rec.GetCell(0)), CInt(rec.GetCell(1)), CInt(rec.GetCell(2)), moveIdx, wString)
+
+                Select Case resultCode
+
+                    Case 1
+
+                        If GameState3.Profile.bnv(CInt(rec.GetCell(0)), moveIdx, False, dtArea, foundArea, returned) Then
+                            Me.cMap.SetEntryShown(foundArea, True)
+                            Me.cMap.RenderEntries()
+                            AddReport("<color=#ffd700>" & GameState3.Profile.bpd(foundArea) & GameState3.Profile.boz(foundArea) & "</color>を発見しました")
+                        ElseIf returned Then
+                            AddReport(GameState3.Display.bhw(CInt(rec.GetCell(0))) & "が帰還しました")
+                        End If
+
+                        If foundArea > 0 AndAlso Not xFile(foundArea) Then
+                            xFile(foundArea) = True
+                        End If
+
+                    Case 2
+
+                        If GameState3.Profile.bnv(CInt(rec.GetCell(0)), moveIdx, True, dtArea, foundArea, returned) Then
+                            Me.cMap.SetEntryShown(foundArea, True)
+                            Me.cMap.RenderEntries()
+                            AddReport(GameState3.Profile.bpd(foundArea) & GameState3.Profile.boz(foundArea) & "を発見しました")
+                        End If
+
+                        AddReport(GameState3.Display.bhw(CInt(rec.GetCell(0))) & "が帰還しました")
+
+                        If foundArea > 0 AndAlso Not xFile(foundArea) Then
+                            xFile(foundArea) = True
+                        End If
+
+                    Case 3
+
+                        AddReport(wString)
+                        Application.DoEvents()
+
+                        ally = GameState3.Display.bgr(CInt(rec.GetCell(0)))
+                        enemy = GameState3.Display.bij(CInt(rec.GetCell(1)))
+
+                        If CBool(GameState3.Saves("battleshow")) Then
+                            p1Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
+                            uic = New Combat(New Point(CInt(p1Point.X + (GameState3.Player.ClientSize.Width - 400) / 2), CInt(p1Point.Y + (GameState3.Player.ClientSize.Height - 200) / 2)), ally, enemy, CInt(rec.GetCell(1)))
+                        Else
+                            uic = New Combat(ally, enemy)
+                        End If
+
+                        If ally.GetMorale() = 0 Then
+
+                            GameState3.Profile.bnu(ally.Id)
+                            lost = True
+
+                            If ally.GetSpecialCode() = 11 Then
+                                If Helpers.NextRandom(1, 100) Mod 5 <= ally.GetSpecialPower() Then
+                                    lost = False
+                                End If
+                            ElseIf Helpers.NextRandom(1, 100) Mod 6 = 0 Then
+                                lost = False
+                            End If
+
+                            If lost Then
+                                AddReport("<color=#ff0000>" & ally.Name & "</color>の連絡が途絶えました")
+                                GameState3.Profile.bnu(ally.Id)
+                                GameState3.Display.bic(ally.Id)
+                            Else
+                                If ally.GetSpecialCode() <> 11 AndAlso Helpers.NextRandom(1, 100) Mod 6 <> 0 Then
+                                    For slot As Integer = 0 To 6
+                                        ally.ClearSlot(slot)
+                                    Next slot
+                                    AddReport("<color=#ffff00>" & ally.Name & "</color>は命からがら逃げ延びました")
+                                Else
+                                    AddReport(ally.Name & "は逃げ延びました")
+                                End If
+                                ally.TakeDamage(ally.GetMaxHp())
+                            End If
+
+                        ElseIf enemy.GetMorale() = 0 Then
+
+                            GameState3.Display.bih(ally.Id, 3)
+                            If ally.GetSpecialCode() = 8 Then
+                                GameState3.Display.bih(ally.Id, ally.GetSpecialPower())
+                            End If
+                            ally.TakeDamage((100 - ally.GetMorale()) \ 2)
+
+                        Else
+
+                            GameState3.Display.bih(ally.Id, 1)
+                            ally.TakeDamage((100 - ally.GetMorale()) \ 2)
+
+                        End If
+
+                        uic.CloseDisplay()
+                        uic = Nothing
+                        enemy = Nothing
+
+                    Case 4
+
+                        AddReport(wString)
+
+                End Select
+
+            Next
+
+            GameState3.Profile.bnw(dtArea, wString)
+            AddReport(wString)
+            AddReport(GameState3.Display.bgx())
+
+            '取引イベント
+
+            eventType = GameState3.Profile.bnr(GameState3.Effects.csa, GameState3.Effects.csb, GameState3.Effects.csc, GameState3.Effects.csd)
+
+            If eventType > 0 Then
+
+                itemId = 0
+                townId = Helpers.NextRandom(1, 11)
+                rate = 1.0
+                price = 0
+
+                Select Case eventType
+
+                    Case 1
+
+                        itemId = Helpers.NextRandom(1, 146)
+                        rate += GameState3.Profile.bnq(townId)
+                        price = CInt(GameState3.Display.bhk(itemId, SessionRecord.SessionStatus.価格) * rate)
+
+                        If price <= GameState3.Effects.csb Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>" & GameState3.Display.bhj(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & GameState3.Display.bhj(itemId) & " 所持" & CStr(GameState3.Display.bhk(itemId, SessionRecord.SessionStatus.所持数)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb - price)
+                            If ShowMessage(wString, True) Then
+                                GameState3.Sounds.[me]("coin")
+                                GameState3.Display.bhc(itemId)
+                                GameState3.Effects.brn(price)
+                            End If
+                        End If
+
+                    Case 2
+
+                        itemId = GameState3.Display.bgu()
+
+                        If itemId > 0 Then
+                            rate += GameState3.Profile.bnq(townId)
+                            price = CInt(Fix(GameState3.Display.bhk(itemId, SessionRecord.SessionStatus.価格) * rate))
+                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>" & GameState3.Display.bhj(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & GameState3.Display.bhj(itemId) & " 所持" & CStr(GameState3.Display.bhk(itemId, SessionRecord.SessionStatus.所持数)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb + price)
+                            If ShowMessage(wString, True) Then
+                                GameState3.Sounds.[me]("coin")
+                                GameState3.Display.bhd(itemId)
+                                GameState3.Effects.brm(price)
+                            End If
+                        End If
+
+                    Case 3
+
+                        If Helpers.NextRandom(1, 100) Mod 2 = 0 Then
+                            itemId = GameState3.Profile.bnp(townId, LabeledRecord.LabeledField.資源) \ Helpers.NextRandom(1, 4)
+                        Else
+                            itemId = GameState3.Profile.bnp(townId, LabeledRecord.LabeledField.資源) * Helpers.NextRandom(1, 4)
+                        End If
+                        rate += GameState3.Profile.bnq(townId)
+                        price = CInt(itemId * rate)
+
+                        If GameState3.Effects.csb >= price Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.csc) & "⇒" & CStr(GameState3.Effects.csc + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb - price)
+                            If ShowMessage(wString, True) Then
+                                GameState3.Sounds.[me]("coin")
+                                GameState3.Effects.brn(price)
+                                GameState3.Effects.bri(itemId)
+                            End If
+                        End If
+
+                    Case 4
+
+                        itemId = GameState3.Profile.bnp(townId, LabeledRecord.LabeledField.資源) \ Helpers.NextRandom(1, 5)
+                        rate += GameState3.Profile.bnq(townId)
+                        price = CInt(itemId * rate)
+
+                        If GameState3.Effects.csc >= itemId Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.csc) & "⇒" & CStr(GameState3.Effects.csc - itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb + price)
+                            If ShowMessage(wString, True) Then
+                                GameState3.Sounds.[me]("coin")
+                                GameState3.Effects.brj(itemId)
+                                GameState3.Effects.brm(price)
+                            End If
+                        End If
+
+                    Case 5
+
+                        itemId = GameState3.Profile.bnp(townId, LabeledRecord.LabeledField.食料) * Helpers.NextRandom(1, 5)
+                        rate += GameState3.Profile.bnq(townId)
+                        price = CInt(itemId * rate)
+
+                        If GameState3.Effects.csb >= price Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>食料</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "食料 " & CStr(GameState3.Effects.csd) & "⇒" & CStr(GameState3.Effects.csd + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb - price)
+                            If ShowMessage(wString, True) Then
+                                GameState3.Sounds.[me]("coin")
+                                GameState3.Effects.brn(price)
+                                GameState3.Effects.brk(itemId)
+                            End If
+                        End If
+
+                    Case 6
+
+                        itemId = Helpers.NextRandom(1, 10)
+                        rate = 10.0 + GameState3.Profile.bnq(townId)
+                        price = CInt(GameState3.Display.bid(itemId, MovieRecord.MovieAttribute.価格) * rate)
+
+                        If GameState3.Effects.csb >= price Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>からユニット<color=#ffd700>" & GameState3.Display.bie(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb - price)
+                            If ShowMessage(wString, True) Then
+                                GameState3.Sounds.[me]("coin")
+                                newUnit = GameState3.Display.bii(itemId)
+                                With newUnit
+                                    .Name = "ロンデール兵" & CStr(GameState3.Display.bhq())
+                                    .Id = GameState3.Display.bis()
+                                    For train As Integer = 1 To 10
+                                        Select Case Helpers.NextRandom(1, 6)
+                                            Case 1
+                                                .TrainStat(Unit.UnitStat.敏捷)
+                                            Case 2
+                                                .TrainStat(Unit.UnitStat.力)
+                                            Case 3
+                                                .TrainStat(Unit.UnitStat.体力)
+                                            Case 4
+                                                .TrainStat(Unit.UnitStat.器用)
+                                            Case 5
+                                                .TrainStat(Unit.UnitStat.知力)
+                                            Case 6
+                                                .TrainStat(Unit.UnitStat.精神)
+                                        End Select
+                                    Next train
+                                End With
+                                GameState3.Display.bib(newUnit)
+                                GameState3.Effects.brn(price)
+                            End If
+                        End If
+
+                End Select
+
+            End If
+
+            '月初レポート
+
+            If GameState3.Effects.brp() = 1 Then
+
+                Application.DoEvents()
+
+                prizeText = ""
+                prizeItem = 0
+                prizeCount = 0
+
+                GameState3.Display.bgw(prizeText, prizeRank)
+
+                wString = GameState3.Profile.bns(GameState3.Effects.bro(), GameState3.Effects.csa, GameState3.Effects.csb, iX, GameState3.Effects.csc, p1NowDate, GameState3.Display.bhr(), GameState3.Display.bgv(), prizeText, prizeRank, iY, prizeItem, prizeCount)
+                prizeMsg = ""
+
+                If prizeCount > 0 Then
+
+                    For cnt As Integer = 1 To prizeCount
+                        GameState3.Display.bhc(prizeItem)
+                    Next cnt
+
+                    prizeMsg = "賞品として<color=#ffa500>" & GameState3.Display.bhj(prizeItem) & "</color>を" & CStr(prizeCount) & "個貰いました"
+
+                End If
+
+                wString = wString & vbNullChar & prizeMsg
+
+                ShowMessage(wString, False)
+
+            End If
+
+            If GameState3.Profile.bnm() AndAlso Not GameState3.Effects.crw Then
+                Me.ShowMessage("おめでとうございます。全てのエリアが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(GameState3.Effects.bro()) & "年" & CStr(GameState3.Effects.brp()) & "月", False)
+                GameState3.Effects.crw = True
+            End If
+
+            If Not GameState3.Effects.crx AndAlso GameState3.Profile.bnn() Then
+                Me.ShowMessage("おめでとうございます。全てのタイルが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(GameState3.Effects.bro()) & "年" & CStr(GameState3.Effects.brp()) & "月", False)
+                GameState3.Effects.crx = True
+            End If
+
+            If CBool(GameState3.Saves("autosave")) Then
+                RaiseEvent AutoSaveNeeded()
+                AddReport("オートセーブしました")
+            End If
+
+            'マップ更新
+
+            For areaNo As Integer = 1 To 20
+                If xFile(areaNo) Then
+                    Me.RenderArea(areaNo)
+                End If
+            Next areaNo
+
+            wdGraphics = Graphics.FromImage(Disp.Image)
+            Me.DrawBackMainS(wdGraphics)
+            Me.DrawMainTech(wdGraphics)
+            wdGraphics.DrawImage(areaBitmaps(dtArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+            wdGraphics.Dispose()
+
+            Me.Disp.Refresh()
+
+            Me.txLog.ResetPage()
+            Me.txLog.SetText(sThisTurn)
+            Me.txReport.Visible = False
+            Me.txLog.Visible = True
+            Disp.Enabled = True
+
+            RaiseEvent TurnEnded()
+
+        Else
+
+            ShowMessage("", False)
+
+            RaiseEvent TurnEnded()
+            RaiseEvent BlockedTurn()
+
+        End If
+
+    End Sub
+    Private Sub ItemSound(RefStr As String) Handles cmdItem.SoundRequested
+        GameState3.Sounds.[me](RefStr)
+    End Sub
+    Private Sub LoadSound(RefStr As String) Handles cmdLoad.SoundRequested
+        GameState3.Sounds.[me](RefStr)
+    End Sub
+    Private Sub OrganizeSound(RefStr As String) Handles cmdOrganize.SoundRequested
+        GameState3.Sounds.[me](RefStr)
+    End Sub
+    Private Sub SaveSound(RefStr As String) Handles cmdSave.SoundRequested
+        GameState3.Sounds.[me](RefStr)
+    End Sub
+    Private Sub SystemSound(RefStr As String) Handles cmdSystem.SoundRequested
+        GameState3.Sounds.[me](RefStr)
+    End Sub
+    Private Sub TechSound(RefStr As String) Handles cmdTech.SoundRequested
+        GameState3.Sounds.[me](RefStr)
+    End Sub
+    Private Sub UnitSound(RefStr As String) Handles cmdUnit.SoundRequested
+        GameState3.Sounds.[me](RefStr)
+    End Sub
+
+    Public Delegate Sub TechRequested()
+    Public Delegate Sub SaveLoadRequested(cmd As String)
+    Public Delegate Sub TurnBlocked()
+    Public Delegate Sub TurnFinished()
+    Public Delegate Sub AutoSaveRequested()
+    Public Delegate Sub TurnStarted()
+End Class

@@ -1,0 +1,121 @@
+Partial Public Class ProductionDialog
+    Inherits MessageDialog
+
+    Private WithEvents cList As GraphicalGrid
+    Private WithEvents cForceCraft As GraphicalLabel
+    Private Const cItem_W As Integer = 50
+    Private zemuProductPrice As Integer
+    Private cItemID As Integer
+
+    Public Sub New(ByVal location As Point, ByVal size As Size, Optional ByVal Text As String = "閉じる")
+        MyBase.New(location, size, Text)
+        Me.zemuProductPrice = 560
+        Me.cItemID = 0
+
+        Me.cList = New GraphicalGrid(New Point(50, 50), Me.Display.Image)
+        With Me.cList
+            .CheckMode = False
+            ' At most 21 rows are visible at once.
+            .MaxDisplayRows = 21
+            .SetScrollBarImage(GameState3.Images.ky("スクロール"))
+            .LoadData(GameState3.Table.ye("Item"), GameState3.Display.bhp(GameState3.Effects.csc))
+            .Enabled = True
+            .Visible = True
+        End With
+        Me.Display.Controls.Add(Me.cList)
+
+        ' Starts inactive. Only cList_RowSelected turns it on.
+        Me.cForceCraft = New GraphicalLabel(New Point(Me.Size.Width - 220, Me.Size.Height - 30), New Size(100, 25))
+        With Me.cForceCraft
+            .Caption = "緊急生産"
+            .FontSize = 14
+            .SetImage(Me.Display.Image)
+            .IsActive = False
+        End With
+        Me.Display.Controls.Add(Me.cForceCraft)
+
+        ' zemuProductPrice is used only as the left x of the detail area, 560 px.
+        Me.DrawText(GameState3.Display.bhg(), Me.zemuProductPrice, 200, 230, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        AddHandler Me.cForceCraft.LeftClicked, AddressOf Me.bzv
+    End Sub
+
+    Private Sub push() Handles MyBase.Confirmed
+        Dim pars As Integer
+        Dim w As Integer = 400
+        GameState3.Sounds.[me]("craft")
+        ' Sleep runs on the UI thread, so the dialog neither repaints nor takes input for about
+        ' 800 ms across the three sounds.
+        Threading.Thread.Sleep(w)
+        GameState3.Sounds.[me]("craft")
+        Threading.Thread.Sleep(w)
+        GameState3.Sounds.[me]("craft")
+
+        ' The cost is passed to brj before bhe receives the item.
+        pars = GameState3.Display.bhk(Me.cItemID, SessionRecord.SessionStatus.CraftPoint)
+        GameState3.Effects.brj(pars)
+        GameState3.Display.bhe(Me.cItemID)
+    End Sub
+
+    Private Sub arrangement() Handles cList.MouseLeft
+        ' The 200x110 area covers the 50 px icon at y 50 and both text lines at y 110 and y 135.
+        Me.DrawBackgroundPart(Me.zemuProductPrice, 50, 200, 110)
+        If Me.cItemID > 0 Then Me.drawItemDetail(Me.cItemID)
+        Me.Display.Refresh()
+    End Sub
+
+    Private Sub drawItemDetail(ByVal ItemID As Integer)
+        Dim CraftPoint As Integer
+        Dim g As Graphics = Graphics.FromImage(Me.Display.Image)
+        Dim ItemImage As Integer = GameState3.Display.bhk(ItemID, SessionRecord.SessionStatus.ImageIndex)
+        CraftPoint = GameState3.Display.bhk(ItemID, SessionRecord.SessionStatus.CraftPoint)
+        Dim chip_x, chip_y As Integer
+        GameState3.Effects.bry("アイテム", ItemImage, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), Me.zemuProductPrice, 50, cItem_W * chip_x, cItem_W * chip_y, cItem_W, cItem_W, True)
+
+        Me.DrawBackgroundPart(Me.zemuProductPrice, 110, 200, 50)
+        ' Resources equal to the cost count as affordable, matching the check in
+        ' cList_RowSelected.
+        If CraftPoint <= GameState3.Effects.csc Then
+            Me.DrawText("資源 " & GameState3.Effects.csc & "⇒" & GameState3.Effects.csc - CraftPoint, Me.zemuProductPrice, 110, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        Else
+            Me.DrawText("資源 " & GameState3.Effects.csc, Me.zemuProductPrice, 110, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
+        End If
+        ' A ProductId of 0 or less means no yield line is drawn.
+        If GameState3.Display.bhk(ItemID, SessionRecord.SessionStatus.ProductId) > 0 Then
+            Me.DrawText(GameState3.Display.bhl(GameState3.Display.bhk(ItemID, SessionRecord.SessionStatus.ProductId)), Me.zemuProductPrice, 135, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        End If
+        g.Dispose()
+        Me.Display.Refresh()
+    End Sub
+
+    Private Sub cList_RowHovered(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowHovered
+        Dim c As Integer = CInt(Me.cList.GetCellText(Index, "ID"))
+        Me.drawItemDetail(c)
+    End Sub
+
+    Private Sub cList_RowSelected(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowSelected
+        If Me.cList.IsRowChecked(Index) Then
+            Me.cItemID = CInt(Me.cList.GetCellText(Index, "ID"))
+            Dim pars As Integer = GameState3.Display.bhk(Me.cItemID, SessionRecord.SessionStatus.CraftPoint)
+            If pars <= GameState3.Effects.csc Then
+                Me.OkEnabled = True
+                ' Offered only when normal production is allowed. It needs resources of at least
+                ' four times the cost and funds of at least the cost; for a cost of 30, that is
+                ' resources ≥ 120 and funds ≥ 30.
+                Me.cForceCraft.IsActive = If(pars * 4 <= GameState3.Effects.csc AndAlso pars <= GameState3.Effects.csb, True, False)
+            Else
+                Me.OkEnabled = False
+                Me.cForceCraft.IsActive = False
+            End If
+        Else
+            Me.OkEnabled = False
+            Me.cForceCraft.IsActive = False
+            Me.cItemID = 0
+        End If
+    End Sub
+
+    Private Sub cList_SoundRequested(ByVal n As String) Handles cList.SoundRequested
+        GameState3.Sounds.[me](n)
+    End Sub
+
+End Class

@@ -1,0 +1,2 @@
+Public Class SpareScreenA
+End Class

@@ -1,0 +1,3 @@
+Public Class SpareScreenB
+
+End Class

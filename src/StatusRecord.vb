@@ -1,0 +1,236 @@
+''' <summary>
+''' Holds twelve integer stats that round-trip through a semicolon-separated string.
+''' </summary>
+Public Class StatusRecord
+    Private _speed As Integer
+    Private _health As Integer
+    Private _level As Integer
+    Private _armor As Integer
+    Private _shield As Integer
+    Private _energy As Integer
+    Private _ammo As Integer
+    Private _charge As Integer
+    Private _maxCharge As Integer
+    Private _timer As Integer
+    Private _delay As Integer
+    Private _cooldown As Integer
+
+    Public Sub New()
+    End Sub
+
+    Public Enum StatusField As Integer
+        Speed = 1
+        Health = 2
+        Level = 3
+        Shield = 4
+        Energy = 5
+        Ammo = 6
+        Charge = 7
+        MaxCharge = 8
+        Timer = 9
+        Delay = 10
+        Cooldown = 11
+        Armor = 12
+    End Enum
+
+    ''' <summary>
+    ''' セミコロン区切りの文字列を返します。
+    ''' </summary>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Function Serialize() As String
+        Dim s As String
+        ' The order is level, speed, health, armor, shield, energy, ammo, charge, max charge,
+        ' timer, delay, cooldown. It does not follow the StatusField numbers, and Deserialize
+        ' reads the same order.
+        s = _level & ";" & _speed & ";" & _health & ";" & _armor & ";" & _shield & ";" & _energy & ";" & _ammo & ";" & _charge & ";" & _maxCharge & ";" & _timer & ";" & _delay & ";" & _cooldown
+        Return s
+    End Function
+
+    ''' <summary>
+    ''' セミコロン区切りの文字列より配列を初期化します。
+    ''' </summary>
+    ''' <param name="str"></param>
+    ''' <remarks></remarks>
+    Public Sub Deserialize(ByVal str As String)
+        Dim cellAry() As String
+        Dim s As String
+        s = str
+        ' Needs at least 12 fields. Fewer throw an index error, extras are ignored, and
+        ' non-numeric text fails the conversion to Integer.
+        cellAry = s.Split(";"c)
+        ' Charge is stored as written, without the MaxCharge limit the property applies.
+        _level = cellAry(0)
+        _speed = cellAry(1)
+        _health = cellAry(2)
+        _armor = cellAry(3)
+        _shield = cellAry(4)
+        _energy = cellAry(5)
+        _ammo = cellAry(6)
+        _charge = cellAry(7)
+        _maxCharge = cellAry(8)
+        _timer = cellAry(9)
+        _delay = cellAry(10)
+        _cooldown = cellAry(11)
+    End Sub
+
+    Public Function GetStatus(ByVal tp As StatusField) As Integer
+        Dim c As Integer
+        ' Values outside StatusField return 0.
+        c = 0
+        Select Case tp
+            Case StatusField.Level
+                c = _level
+            Case StatusField.Speed
+                c = _speed
+            Case StatusField.Health
+                c = _health
+            Case StatusField.Shield
+                c = _armor
+            Case StatusField.Delay
+                c = _delay
+            Case StatusField.Ammo
+                c = _ammo
+            Case StatusField.Energy
+                c = _shield
+            Case StatusField.MaxCharge
+                c = _maxCharge
+            Case StatusField.Timer
+                c = _timer
+            Case StatusField.Charge
+                c = _charge
+            Case StatusField.Armor
+                c = _energy
+            Case StatusField.Cooldown
+                c = _cooldown
+        End Select
+        Return c
+    End Function
+
+    ''' <summary>
+    ''' Speed, health and level keep their values.
+    ''' </summary>
+    Public Sub ResetStatus()
+        _armor = 0
+        _shield = 0
+        _energy = 0
+        _ammo = 0
+        _delay = 0
+        _charge = 0
+        _maxCharge = 0
+        _timer = 0
+        _cooldown = 0
+    End Sub
+
+    Public Property Cooldown As Integer
+        Get
+            Return _cooldown
+        End Get
+        Set(value As Integer)
+            _cooldown = value
+        End Set
+    End Property
+
+    Public Property Timer As Integer
+        Get
+            Return _timer
+        End Get
+        Set(value As Integer)
+            _timer = value
+        End Set
+    End Property
+
+    Public Property Delay As Integer
+        Get
+            Return _delay
+        End Get
+        Set(value As Integer)
+            _delay = value
+        End Set
+    End Property
+
+    Public Property Speed As Integer
+        Get
+            Return _speed
+        End Get
+        Set(value As Integer)
+            _speed = value
+        End Set
+    End Property
+
+    Public Property Health As Integer
+        Get
+            Return _health
+        End Get
+        Set(value As Integer)
+            _health = value
+        End Set
+    End Property
+
+    Public Property Level As Integer
+        Get
+            Return _level
+        End Get
+        Set(value As Integer)
+            _level = value
+        End Set
+    End Property
+
+    Public Property Armor As Integer
+        Get
+            Return _armor
+        End Get
+        Set(value As Integer)
+            _armor = value
+        End Set
+    End Property
+
+    Public Property Shield As Integer
+        Get
+            Return _shield
+        End Get
+        Set(value As Integer)
+            _shield = value
+        End Set
+    End Property
+
+    Public Property Energy As Integer
+        Get
+            Return _energy
+        End Get
+        Set(value As Integer)
+            _energy = value
+        End Set
+    End Property
+
+    Public Property Ammo As Integer
+        Get
+            Return _ammo
+        End Get
+        Set(value As Integer)
+            _ammo = value
+        End Set
+    End Property
+
+    Public Property Charge As Integer
+        Get
+            Return _charge
+        End Get
+        Set(value As Integer)
+            _charge = value
+            ' Clamped to the current MaxCharge, so set MaxCharge first. With the default maximum
+            ' of 0, any positive charge becomes 0.
+            If _charge > _maxCharge Then _charge = _maxCharge
+        End Set
+    End Property
+
+    Public Property MaxCharge As Integer
+        Get
+            Return _maxCharge
+        End Get
+        Set(value As Integer)
+            _maxCharge = value
+        End Set
+    End Property
+
+End Class

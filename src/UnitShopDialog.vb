@@ -1,0 +1,163 @@
+''' <summary>
+''' Hires a unit. OK is enabled only by cList_RowSelected, and only for a checked row whose price
+''' the funds cover.
+''' </summary>
+Public Class UnitShopDialog
+    Inherits MessageDialog
+
+    Private WithEvents cList As GraphicalGrid
+    Private WithEvents cUnitName As TextBox
+    Private Const cUnit_W As Integer = 70
+    Private Const cUnit_H As Integer = 50
+    ''' <summary>
+    ''' 0 means no row is checked. The detail panel is redrawn only for IDs above 0.
+    ''' </summary>
+    Private cUnitID As Integer
+
+    Public Sub New(ByVal location As Point, ByVal size As Size, Optional ByVal Text As String = "閉じる")
+        MyBase.New(location, size, Text)
+        Me.cUnitID = 0
+
+        Me.cList = New GraphicalGrid(New Point(50, 50), Me.Display.Image)
+        With Me.cList
+            .CheckMode = False
+            .SetScrollBarImage(GameState3.Images.ky("スクロール"))
+            .LoadData(GameState3.Table.ye("Unit"), GameState3.Display.bia(GameState3.Effects.csb))
+            .Enabled = True
+            .Visible = True
+        End With
+        Me.Display.Controls.Add(Me.cList)
+
+        Me.cUnitName = New TextBox
+        With Me.cUnitName
+            .Location = New Point(680, Me.Size.Height - 80)
+            .Size = New Size(100, 25)
+            .Text = "ロンデール兵" & GameState3.Display.bhq()
+        End With
+        Me.Display.Controls.Add(Me.cUnitName)
+
+        ' Drawn once when the dialog is built, so this funds label does not change while the
+        ' dialog is open.
+        Me.DrawText("資金" & GameState3.Effects.csb & "エニス", Me.Size.Width - 155, Me.Size.Height - 55, 150, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
+    End Sub
+
+    Private Sub arrangement() Handles cList.MouseLeft
+        Me.DrawBackgroundPart(600, 50, 250, 500)
+        ' Clears the panel a hover drew, then shows the checked unit again, or leaves it blank if
+        ' none is checked.
+        If Me.cUnitID > 0 Then Me.drawUnitDetail(Me.cUnitID)
+        Me.Display.Refresh()
+    End Sub
+
+    Private Sub drawUnitDetail(ByVal UnitID As Integer)
+        Dim n, ItemY, chip_x, Value As Integer
+        Dim cBig As ModeSettings = GameState3.Display.big(UnitID)
+        Me.DrawBackgroundPart(600, 50, 250, 500)
+        Dim chip_y As Integer
+        GameState3.Effects.bry("ユニット", UnitID, chip_y, chip_x)
+        ' The unit chip is a 70x70 square, so cUnit_W is used for both axes. For example, chip_x 2
+        ' and chip_y 1 read the source at (140,70).
+        Me.DrawImageLayer(GameState3.Images.ky("ユニット一覧"), 600, 50, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
+        GameState3.Effects.bry("アイテム", cBig.Height, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+        GameState3.Effects.bry("アイテム", cBig.Depth, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 650, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H - 1, cUnit_H, True)
+
+        ' Flag icons go in a two-column grid under the equipment row at y 130. A new row starts 50
+        ' px lower whenever n is even. With two flags set, they land at (600,180) and (650,180),
+        ' and the next icon at (600,230).
+        ItemY = 130
+        n = 0
+        If cBig.IsActive Then
+            If n Mod 2 = 0 Then ItemY += 50
+            GameState3.Effects.bry("アイテム", 12, chip_y, chip_x)
+            Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H - 1, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            n += 1
+        End If
+        If cBig.IsEnabled Then
+            If n Mod 2 = 0 Then ItemY += 50
+            GameState3.Effects.bry("アイテム", 9, chip_y, chip_x)
+            Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            n += 1
+        End If
+        If cBig.IsLocked Then
+            If n Mod 2 = 0 Then ItemY += 50
+            GameState3.Effects.bry("アイテム", 11, chip_y, chip_x)
+            Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            n += 1
+        End If
+        If cBig.IsVisible Then
+            If n Mod 2 = 0 Then ItemY += 50
+            GameState3.Effects.bry("アイテム", 10, chip_y, chip_x)
+            Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            n += 1
+        End If
+        ' Icon 13 is always drawn, in the next free grid cell after the flag icons.
+        If n Mod 2 = 0 Then ItemY += 50
+        GameState3.Effects.bry("アイテム", 13, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+
+        Value = GameState3.Display.bid(UnitID, MovieRecord.MovieAttribute.Price)
+        ItemY += 70
+        ' Funds equal to the price count as affordable, matching the >= check in
+        ' cList_RowSelected.
+        If Value <= GameState3.Effects.csb Then
+            Me.DrawText("資金 " & GameState3.Effects.csb & "⇒" & GameState3.Effects.csb - Value, 600, ItemY, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        Else
+            Me.DrawText("資金 " & GameState3.Effects.csb, 600, ItemY, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
+        End If
+
+        Me.Display.Refresh()
+    End Sub
+
+    Private Sub hire() Handles MyBase.Confirmed
+        Dim cUnit As Unit = GameState3.Display.bii(Me.cUnitID)
+        GameState3.Sounds.[me]("coin")
+        With cUnit
+            .Name = Me.cUnitName.Text
+            ' Name and new Id are set before bib receives the unit.
+            .Id = GameState3.Display.bis()
+        End With
+        GameState3.Display.bib(cUnit)
+        ' Price is read again from cUnitID, so it is the same value the OK check compared against.
+        GameState3.Effects.brn(GameState3.Display.bid(Me.cUnitID, MovieRecord.MovieAttribute.Price))
+        GameState3.Effects.brh()
+    End Sub
+
+    Private Sub cUnitName_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles cUnitName.Leave
+        ' An empty name falls back to the same default that the constructor sets.
+        If Me.cUnitName.Text = "" Then Me.cUnitName.Text = "ロンデール兵" & GameState3.Display.bhq()
+    End Sub
+
+    Private Sub cUnitName_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cUnitName.TextChanged
+        ' Setting Text raises TextChanged again, but the text is then 8 characters long, so the
+        ' cut runs only once.
+        If Me.cUnitName.Text.Count > 8 Then Me.cUnitName.Text = Me.cUnitName.Text.Substring(0, 8)
+    End Sub
+
+    Private Sub cList_SoundRequested(ByVal n As String) Handles cList.SoundRequested
+        GameState3.Sounds.[me](n)
+    End Sub
+
+    Private Sub cList_RowHovered(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowHovered
+        ' The ID cell must hold an integer; CInt throws on anything else.
+        Dim c As Integer = CInt(Me.cList.GetCellText(Index, "ID"))
+        Me.drawUnitDetail(c)
+    End Sub
+
+    Private Sub cList_RowSelected(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowSelected
+        ' Unchecking a row clears the selection and disables OK.
+        If Me.cList.IsRowChecked(Index) Then
+            Me.cUnitID = CInt(Me.cList.GetCellText(Index, "ID"))
+            If GameState3.Effects.csb >= GameState3.Display.bid(Me.cUnitID, MovieRecord.MovieAttribute.Price) Then
+                Me.OkEnabled = True
+            Else
+                Me.OkEnabled = False
+            End If
+        Else
+            Me.cUnitID = 0
+            Me.OkEnabled = False
+        End If
+    End Sub
+
+End Class
