@@ -26,14 +26,14 @@ Partial Public Class BuildPanel
 
         ' Column 4 of the tile record picks the terrain image and is passed with the current
         ' resources to filter the list rows.
-        cKind = Profile.boy(cLocalX, cLocalY, cMapNo, 4)
+        cKind = Profile.GetCellBonus(cLocalX, cLocalY, cMapNo, 4)
 
         cList = New GraphicalGrid(New Point(50, 50), Display.Image)
         With cList
             .CheckMode = False
             .MaxDisplayRows = 21
-            .SetScrollBarImage(Images.ky("スクロール"))
-            .LoadData(Table.ye("建設"), Profile.bof(cKind, Effects.csc))
+            .SetScrollBarImage(Images.GetImage("スクロール"))
+            .LoadData(Table.FindHeaders("建設"), Profile.GetBuildingOptions(cKind, Effects.Resources))
             .Enabled = True
             .Visible = True
         End With
@@ -52,49 +52,49 @@ Partial Public Class BuildPanel
 
             '地形画像
             Dim img_tileX, img_tileY As Integer
-            Effects.bry("タイル", cKind, img_tileY, img_tileX)
-            g.DrawImage(Images.ky("地形一覧"), 0, 0, _
+            Effects.TryFindEvent("タイル", cKind, img_tileY, img_tileX)
+            g.DrawImage(Images.GetImage("地形一覧"), 0, 0, _
                 New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                               cBSize, cBSize), GraphicsUnit.Pixel)
 
             '産出
-            Effects.bry("改善", tempSelectedIndex, img_tileY, img_tileX)
-            g.DrawImage(Images.ky("建物一覧"), 0, 0, _
+            Effects.TryFindEvent("改善", tempSelectedIndex, img_tileY, img_tileX)
+            g.DrawImage(Images.GetImage("建物一覧"), 0, 0, _
                 New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                               cBSize, cBSize), GraphicsUnit.Pixel)
 
-            Dim img_resource As Integer = Profile.boy(cLocalX, cLocalY, cMapNo, 5)
+            Dim img_resource As Integer = Profile.GetCellBonus(cLocalX, cLocalY, cMapNo, 5)
             ' Zero means the tile has no resource, so that layer is skipped.
             If img_resource > 0 Then
-                Effects.bry("資源", img_resource, img_tileY, img_tileX)
-                g.DrawImage(Images.ky("資源一覧"), 0, 0, _
+                Effects.TryFindEvent("資源", img_resource, img_tileY, img_tileX)
+                g.DrawImage(Images.GetImage("資源一覧"), 0, 0, _
                     New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                                   cBSize, cBSize), GraphicsUnit.Pixel)
             End If
 
             'マップデータをもとに計算
             Dim pro_food, pro_industry, pro_trade As Integer
-            Profile.box(cLocalX, cLocalY, cMapNo, _
+            Profile.ComputeCellYield(cLocalX, cLocalY, cMapNo, _
                 pro_food, pro_industry, pro_trade)
             'タイル履歴
             pro_food = pro_food + _
-                       Profile.boh(tempSelectedIndex, 3)
+                       Profile.GetBuildingValue(tempSelectedIndex, 3)
             pro_industry = pro_industry + _
-                           Profile.boh(tempSelectedIndex, 4)
+                           Profile.GetBuildingValue(tempSelectedIndex, 4)
             pro_trade = pro_trade + _
-                        Profile.boh(tempSelectedIndex, 5)
+                        Profile.GetBuildingValue(tempSelectedIndex, 5)
             ' The +1 bonuses apply only to yields already above zero, so an improvement does not
             ' create a yield the tile lacks.
             If pro_food > 0 AndAlso _
-               Profile.boi(cLocalX, cLocalY, cMapNo, 10) = True Then
+               Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 10) = True Then
                 pro_food = pro_food + 1
             End If
             If pro_industry > 0 AndAlso _
-               Profile.boi(cLocalX, cLocalY, cMapNo, 11) = True Then
+               Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 11) = True Then
                 pro_industry = pro_industry + 1
             End If
             If pro_trade > 0 AndAlso _
-               Profile.boi(cLocalX, cLocalY, cMapNo, 12) = True Then
+               Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 12) = True Then
                 pro_trade = pro_trade + 1
             End If
 
@@ -102,45 +102,45 @@ Partial Public Class BuildPanel
             '博物館がある
             If tempSelectedIndex = 5 AndAlso _
                img_resource = 7 Then
-                If Profile.bpw(6) = True Then
+                If Profile.IsTechResearched(6) = True Then
                     pro_trade = pro_trade + 1
                 End If
-                If Profile.bpw(7) = True Then
+                If Profile.IsTechResearched(7) = True Then
                     pro_trade = pro_trade + 3
                 End If
             End If
             If img_resource = 5 Then
                 '石炭火力発電を保有に
-                If Profile.bpw(23) = True Then
+                If Profile.IsTechResearched(23) = True Then
                     pro_industry = pro_industry + 2
                 End If
             End If
             '万里の長城を保有に
             If tempSelectedIndex = 2 Then
-                If Profile.bpw(19) = True Then
+                If Profile.IsTechResearched(19) = True Then
                     pro_food = pro_food + 2
                 End If
             ElseIf tempSelectedIndex = 3 Then
-                If Profile.bpw(26) = True Then
+                If Profile.IsTechResearched(26) = True Then
                     pro_food = pro_food + 2
                 End If
             ElseIf tempSelectedIndex = 6 Then
-                If Profile.bpw(52) = True Then
+                If Profile.IsTechResearched(52) = True Then
                     pro_trade = pro_trade + 2
                 End If
             End If
             ' Doubling comes after the flat bonuses, so they are doubled too. Because of ElseIf,
             ' at most one of these branches applies.
             If tempSelectedIndex = 2 AndAlso _
-               Profile.boi(cLocalX, cLocalY, cMapNo, 8) = True Then
+               Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 8) = True Then
                 pro_food = pro_food * 2
             ElseIf tempSelectedIndex = 5 AndAlso _
-                   Profile.boi(cLocalX, cLocalY, cMapNo, 9) = True Then
+                   Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 9) = True Then
                 pro_industry = pro_industry * 2
             ElseIf tempSelectedIndex = 10 Then
-                pro_trade = pro_trade + Profile.bor(cLocalX, cLocalY, cMapNo, 1)
+                pro_trade = pro_trade + Profile.CountAdjacentBonuses(cLocalX, cLocalY, cMapNo, 1)
             ElseIf tempSelectedIndex = 11 Then
-                pro_trade = pro_trade + Profile.bor(cLocalX, cLocalY, cMapNo, 2)
+                pro_trade = pro_trade + Profile.CountAdjacentBonuses(cLocalX, cLocalY, cMapNo, 2)
             End If
 
             'growUnit 技術効果
@@ -151,31 +151,31 @@ Partial Public Class BuildPanel
             oFood = 1.0
             oIndustry = 1.0
             oTrade = 1.0
-            If Profile.boi(cLocalX, cLocalY, cMapNo, 13) = True Then
+            If Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 13) = True Then
                 oFood = oFood + 0.5
                 oIndustry = oIndustry + 0.5
                 oTrade = oTrade + 0.5
             End If
             '清掃
-            If Profile.bpw(10) = True Then
+            If Profile.IsTechResearched(10) = True Then
                 oIndustry = oIndustry + 0.5
             End If
             '財政
-            If Profile.bpw(11) = True Then
+            If Profile.IsTechResearched(11) = True Then
                 oIndustry = oIndustry + 1.0
             End If
             '農業、記録
-            If Profile.bpw(20) = True Then
+            If Profile.IsTechResearched(20) = True Then
                 oFood = oFood + 0.5
             End If
-            If Profile.bpw(21) = True Then
+            If Profile.IsTechResearched(21) = True Then
                 oFood = oFood + 1.0
             End If
             '立法、国際貿易
-            If Profile.bpw(37) = True Then
+            If Profile.IsTechResearched(37) = True Then
                 oTrade = oTrade + 0.5
             End If
-            If Profile.bpw(38) = True Then
+            If Profile.IsTechResearched(38) = True Then
                 oTrade = oTrade + 0.5
             End If
             '小数点非表示
@@ -184,7 +184,7 @@ Partial Public Class BuildPanel
             pro_trade = CInt(Fix(pro_trade * oTrade))
 
             '情報出力
-            g.DrawImage(Images.ky("タイル情報"), 0, 0, _
+            g.DrawImage(Images.GetImage("タイル情報"), 0, 0, _
                 New Rectangle(0, 0, _
                               cBSize, cBSize), GraphicsUnit.Pixel)
 
@@ -217,14 +217,14 @@ Partial Public Class BuildPanel
 
         '建設の選択肢表示
         Dim need_trade_resource As Integer
-        need_trade_resource = Profile.boh(tempSelectedIndex, 7)
+        need_trade_resource = Profile.GetBuildingValue(tempSelectedIndex, 7)
         ' If the cost is affordable, this shows current ⇒ remaining. Otherwise it shows only the
         ' current amount, in red.
-        If need_trade_resource <= Effects.csc Then
-            DrawText("資源 " & CStr(Effects.csc) & "⇒" & CStr(Effects.csc - _
+        If need_trade_resource <= Effects.Resources Then
+            DrawText("資源 " & CStr(Effects.Resources) & "⇒" & CStr(Effects.Resources - _
                             need_trade_resource), 600, 130, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         Else
-            DrawText("資源 " & CStr(Effects.csc), 600, 130, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
+            DrawText("資源 " & CStr(Effects.Resources), 600, 130, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
         End If
 
 
@@ -234,12 +234,12 @@ Partial Public Class BuildPanel
         ' Only allowed terrains advance i, so the grid has no gaps. It has 3 columns of 80 px
         ' cells. For example, i = 4 lands at x = 600, y = 320.
         For tmp_tile As Integer = 1 To 8
-            If Profile.bon(tempSelectedIndex, tmp_tile) = True Then
+            If Profile.HasPrerequisite(tempSelectedIndex, tmp_tile) = True Then
                 Dim img_tileX, img_tileY As Integer
-                Effects.bry("タイル", tmp_tile, img_tileY, img_tileX)
-                DrawImageLayer(Images.ky("地形一覧"), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80, _
+                Effects.TryFindEvent("タイル", tmp_tile, img_tileY, img_tileX)
+                DrawImageLayer(Images.GetImage("地形一覧"), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80, _
                                  img_tileX * cBSize, img_tileY * cBSize, cBSize, cBSize, True)
-                DrawText(Profile.bol(tmp_tile), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80 + 60, 80, 20, Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                DrawText(Profile.GetUnitTypeName(tmp_tile), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80 + 60, 80, 20, Color.White, StringAlignment.Center, StringAlignment.Center, False)
                 i = i + 1
             End If
         Next
@@ -271,11 +271,11 @@ Partial Public Class BuildPanel
     End Sub
 
     Private Sub click_build() Handles MyBase.Confirmed
-        Call Sounds.me("build")
-        Call Profile.boj(cLocalX, cLocalY, cMapNo, cTarget)
+        Call Sounds.Play("build")
+        Call Profile.AssignBuilding(cLocalX, cLocalY, cMapNo, cTarget)
         ' Column 7 is the same cost checked in cListClickBox and previewed in
         ' update_tileInformation.
-        Call Effects.brj(Profile.boh(cTarget, 7))
+        Call Effects.RemoveResources(Profile.GetBuildingValue(cTarget, 7))
     End Sub
 
     Private Sub addIcon(ByVal windowLocalX As Integer, ByVal windowLocalY As Integer) Handles cList.RowHovered
@@ -289,7 +289,7 @@ Partial Public Class BuildPanel
             cTarget = cList.GetCellText(windowLocalX, "ID")
             OkEnabled = True
 
-            If Effects.csc < Profile.boh(cTarget, 7) Then
+            If Effects.Resources < Profile.GetBuildingValue(cTarget, 7) Then
                 cTarget = 0
                 OkEnabled = False
             End If
@@ -302,6 +302,6 @@ Partial Public Class BuildPanel
     End Sub
 
     Private Sub clickIcon(ByVal curerntButtonType As String) Handles cList.SoundRequested
-        Call Sounds.me(curerntButtonType)
+        Call Sounds.Play(curerntButtonType)
     End Sub
 End Class

@@ -125,6 +125,27 @@ Partial Public Class Combat
         End If
     End Sub
     ''' <summary>
+    ''' One strike. It hits when a roll up to the striker's accuracy plus the target's initiative
+    ''' falls within the accuracy. A hit takes the strike damage less half the target's guard, at
+    ''' least 1, off the target's morale.
+    ''' </summary>
+    Private Sub ExecuteAttack(ByRef striker As Unit, ByRef target As Unit, ByVal isAttacker As Boolean)
+        Dim text As String = "ミス"
+        If Helpers.NextRandom(0, CInt(striker.CalcAccuracyScore + target.CalcInitiative)) <= striker.CalcAccuracyScore Then
+            Dim damage As Integer = Math.Max(1, CInt(striker.CalcStrikeDamage - target.CalcGuardDamage / 2))
+            target.ReduceMorale(damage)
+            text = CStr(damage)
+        End If
+        If mShowDisplay = True Then
+            GameState3.Sounds.Play("damage")
+            If isAttacker Then
+                mForm.ShowMonsterDamage(text, mWaitTime)
+            Else
+                mForm.ShowUnitDamage(text, mWaitTime)
+            End If
+        End If
+    End Sub
+    ''' <summary>
     ''' Only the display constructor creates mForm.
     ''' </summary>
     Public Sub CloseDisplay()

@@ -187,7 +187,7 @@ Public Class SessionRecord
         End Set
     End Property
     Public Sub Advance()
-        _counter.ym(1L)
+        _counter.AddValue(1L)
     End Sub
     Public Sub Retreat()
         _counter.AdjustValue(1L)
@@ -261,6 +261,21 @@ Public Class SessionRecord
             Return _version
         End Get
     End Property
+    Public Function GetStatusValue(ByVal status As SessionStatus) As Integer
+        Dim result As Integer = 0
+        Select Case status
+            Case SessionStatus.Slot1 : result = _code
+            Case SessionStatus.Slot2 : result = _level
+            Case SessionStatus.Slot4 : result = _timeout
+            Case SessionStatus.Slot5 : result = _retries
+            Case SessionStatus.Slot6 : result = _delay
+            Case SessionStatus.Slot7 : result = _limit
+            Case SessionStatus.Slot8 : result = _maxItems
+            Case SessionStatus.Slot9 : result = _version
+            Case SessionStatus.Slot10 : result = CInt(_counter.ReadValue())
+        End Select
+        Return result
+    End Function
 End Class
 Public Class NamedRecord
     Private _kind As Integer, _label As String, _weight As Integer, _height As Integer, _cost As Integer, _rank As Integer, _level As Integer, _score As Integer
@@ -435,6 +450,21 @@ Public Class LabeledRecord
             Return _margin
         End Get
     End Property
+    Public Function GetFieldValue(ByVal field As LabeledField) As Integer
+        Dim result As Integer = 0
+        Select Case field
+            Case LabeledField.Slot1 : result = _index
+            Case LabeledField.Slot3 : result = _startX
+            Case LabeledField.Slot4 : result = _startY
+            Case LabeledField.Slot5 : result = _endX
+            Case LabeledField.Slot6 : result = _endY
+            Case LabeledField.Slot7 : result = _padding
+            Case LabeledField.Slot8 : result = _spacing
+            Case LabeledField.Slot9 : result = _offset
+            Case LabeledField.Slot10 : result = _margin
+        End Select
+        Return result
+    End Function
 End Class
 ''' <summary>
 ''' A counter capped at _maxCount. Once the cap is reached, it stays exhausted until Reset or
@@ -486,7 +516,7 @@ Public Class LimitedSession
     ''' </summary>
     Public Function TryConsume(ByVal amount As Integer) As Boolean
         Dim reached As Boolean = False
-        _progress.ym(amount)
+        _progress.AddValue(amount)
         If _progress.ReadValue() >= _maxCount Then
             _progress.WriteValue(_maxCount)
             _isExhausted = True

@@ -61,8 +61,8 @@ Public Class ExplorationPanel
         With cList
             .CheckMode = False
             .MaxDisplayRows = 21
-            .SetScrollBarImage(GameState3.Images.GetBitmap("スクロール"))
-            .LoadData(GameState3.Table.GetColumns("探索"), GameState3.Display.ListIdleAdventurers(GameState3.Profile.GetFilter()))
+            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
+            .LoadData(GameState3.Table.FindHeaders("探索"), GameState3.Display.ListIdleAdventurers(GameState3.Profile.GetAssignedCells()))
             .Enabled = True
             .Visible = True
         End With
@@ -70,28 +70,28 @@ Public Class ExplorationPanel
 
         Call Me.DrawText("探索方針", 600, 332, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
-        cSearch1 = New GraphicalButton(New Point(540, 360), New Size(145, 25), GraphicalButton.DisplayMode.CheckBox)
+        cSearch1 = New GraphicalButton(New Point(540, 360), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cSearch1
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetBitmap("チェック"), "慎重", False, True)
+            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "慎重", False, True)
             .Visible = True
             .Enabled = True
         End With
         Display.Controls.Add(cSearch1)
 
-        cSearch2 = New GraphicalButton(New Point(620, 360), New Size(145, 25), GraphicalButton.DisplayMode.CheckBox)
+        cSearch2 = New GraphicalButton(New Point(620, 360), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cSearch2
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetBitmap("チェック"), "普通", False, True)
+            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "普通", False, True)
             .Visible = True
             .Enabled = True
         End With
         Display.Controls.Add(cSearch2)
 
-        cSearch3 = New GraphicalButton(New Point(700, 360), New Size(145, 25), GraphicalButton.DisplayMode.CheckBox)
+        cSearch3 = New GraphicalButton(New Point(700, 360), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cSearch3
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetBitmap("チェック"), "大胆", False, True)
+            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "大胆", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -99,28 +99,28 @@ Public Class ExplorationPanel
 
         Call Me.DrawText("戦闘方針", 600, 400, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
-        cBattle1 = New GraphicalButton(New Point(540, 430), New Size(145, 25), GraphicalButton.DisplayMode.CheckBox)
+        cBattle1 = New GraphicalButton(New Point(540, 430), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle1
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetBitmap("チェック"), "攻撃的", False, True)
+            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "攻撃的", False, True)
             .Visible = True
             .Enabled = True
         End With
         Display.Controls.Add(cBattle1)
 
-        cBattle2 = New GraphicalButton(New Point(620, 430), New Size(145, 25), GraphicalButton.DisplayMode.CheckBox)
+        cBattle2 = New GraphicalButton(New Point(620, 430), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle2
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetBitmap("チェック"), "バランス", False, True)
+            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "バランス", False, True)
             .Visible = True
             .Enabled = True
         End With
         Display.Controls.Add(cBattle2)
 
-        cBattle3 = New GraphicalButton(New Point(700, 430), New Size(145, 25), GraphicalButton.DisplayMode.CheckBox)
+        cBattle3 = New GraphicalButton(New Point(700, 430), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle3
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetBitmap("チェック"), "守備的", False, True)
+            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "守備的", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -128,28 +128,28 @@ Public Class ExplorationPanel
 
         Call Me.DrawText("帰還方針", 600, 470, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
-        cRetreat1 = New GraphicalButton(New Point(540, 500), New Size(145, 25), GraphicalButton.DisplayMode.CheckBox)
+        cRetreat1 = New GraphicalButton(New Point(540, 500), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cRetreat1
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetBitmap("チェック"), "早め", False, True)
+            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "早め", False, True)
             .Visible = True
             .Enabled = True
         End With
         Display.Controls.Add(cRetreat1)
 
-        cRetreat2 = New GraphicalButton(New Point(620, 500), New Size(145, 25), GraphicalButton.DisplayMode.CheckBox)
+        cRetreat2 = New GraphicalButton(New Point(620, 500), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cRetreat2
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetBitmap("チェック"), "普通", False, True)
+            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "普通", False, True)
             .Visible = True
             .Enabled = True
         End With
         Display.Controls.Add(cRetreat2)
 
-        cRetreat3 = New GraphicalButton(New Point(700, 500), New Size(145, 25), GraphicalButton.DisplayMode.CheckBox)
+        cRetreat3 = New GraphicalButton(New Point(700, 500), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cRetreat3
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetBitmap("チェック"), "遅め", False, True)
+            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "遅め", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -247,11 +247,11 @@ Public Class ExplorationPanel
         Call Me.DrawBackgroundPart(540, 50, 250, 280)
         Dim x As Integer, y As Integer
         ' The row is passed before the column. The sheet is read as column x and row y.
-        GameState3.Effects.GetIconPosition("ユニット", ユニットID, y, x)
-        Call Me.DrawImageLayer(GameState3.Images.GetBitmap("ユニット一覧"), 540, 50, x * cMax, y * cMax, cMax, cMax, True)
+        GameState3.Effects.TryFindEvent("ユニット", ユニットID, y, x)
+        Call Me.DrawImageLayer(GameState3.Images.GetImage("ユニット一覧"), 540, 50, x * cMax, y * cMax, cMax, cMax, True)
         ' Six pixels per point of the stat. A value of 10 fills the full 60-pixel strip and 5
         ' fills half.
-        Dim rctSrc As New Rectangle(0, 0, GameState3.Display.GetAdventurerConditionValue(iNum, Unit.UnitStat.ユニット情報_移動力) * 6, pImage.Height)
+        Dim rctSrc As New Rectangle(0, 0, GameState3.Display.GetAdventurerConditionValue(iNum, Unit.UnitStat.Charge) * 6, pImage.Height)
         Dim G As Graphics = Graphics.FromImage(Display.Image)
         G.DrawImage(pImage, 545, 122, rctSrc, GraphicsUnit.Pixel)
         G.Dispose()

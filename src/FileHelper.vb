@@ -109,6 +109,25 @@ Public Class FileHelper
     End Function
 
     ''' <summary>
+    ''' ファイルを置くフォルダを作成する
+    ''' </summary>
+    ''' <param name="fname">ファイル名</param>
+    Public Sub CreateFolder(ByVal fname As String)
+
+        Directory.CreateDirectory(Path.GetDirectoryName(fname))
+
+    End Sub
+
+    ''' <summary>
+    ''' バイト列をファイルに書き込む(上書き)
+    ''' </summary>
+    Public Sub WriteFile(ByVal fname As String, ByVal data() As Byte)
+
+        File.WriteAllBytes(fname, data)
+
+    End Sub
+
+    ''' <summary>
     ''' ファイルの作成日時を取得する
     ''' </summary>
     ''' <param name="fname">ファイル名</param>

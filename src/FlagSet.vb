@@ -25,6 +25,23 @@ Public Class FlagSet
 
     End Enum
 
+    Public Sub Parse(ByVal str As String)
+
+        Dim cellAry() As String
+
+        ' Building id, then one flag for each tile type 1 to 8.
+        cellAry = str.Split(","c)
+        _counter = cellAry(0)
+        _flagA = CBool(cellAry(1))
+        _flagB = CBool(cellAry(2))
+        _flagC = CBool(cellAry(3))
+        _flagD = CBool(cellAry(4))
+        _flagE = CBool(cellAry(5))
+        _flagF = CBool(cellAry(6))
+        _flagG = CBool(cellAry(7))
+        _flagH = CBool(cellAry(8))
+    End Sub
+
     Public Function GetFlag(ByVal knd As Integer) As Boolean
         Dim b As Boolean = False
         ' 1 to 8 map to FlagA through FlagH; any other number returns False.

@@ -212,6 +212,9 @@ Public Class SaveData
     Public Sub AddCraftSlots()
         Me.craftSlotCounter.AddValue(2)
     End Sub
+    Public Sub AddBuildSlots()
+        Me.buildSlotCounter.AddValue(1)
+    End Sub
 #Region "総人口"
     Public Sub IncrementPopulation()
         Me.populationCounter.AddValue(1)
@@ -423,6 +426,10 @@ Partial Public Class TitleScreen
     Private Sub lblStart_MouseLeave(sender As Object, e As EventArgs) Handles lblStart.MouseLeave
         Me.lblStart.ForeColor = Color.White
     End Sub
+    Private Sub lblContinue_Click(sender As Object, e As EventArgs) Handles lblContinue.Click
+        RaiseEvent ContinueRequested()
+        Me.titlePicture.Enabled = False
+    End Sub
     Private Sub lblContinue_MouseEnter(sender As Object, e As EventArgs) Handles lblContinue.MouseEnter
         Me.lblContinue.ForeColor = Color.Gold
     End Sub
@@ -456,8 +463,8 @@ Partial Public Class TitleScreen
     Public Function LoadTitleScreen(ByRef target As Form) As Boolean
         Dim result As Boolean
         Dim path As String = Application.StartupPath & "\Data\title.yrt"
-        If GameState3.DebugLog.FileExists(path) Then
-            Dim data() As Byte = GameState3.DebugLog.ReadBytes(path)
+        If GameState3.Game.FileExists(path) Then
+            Dim data() As Byte = GameState3.Game.ReadAllBytes(path)
             Dim image As Bitmap = Helpers.BytesToBitmap(Helpers.DecodeSegment(data, 0, data.Length - 1))
             ' The form is sized to the image, so the label positions below are pixel positions on
             ' the title image.

@@ -251,7 +251,7 @@ Public Class GameState
             With item
                 ' Only items with a positive HEAL status and a Level other than 14 can be picked,
                 ' each with equal chance. With none, the result is 0.
-                If .GetStatusValue(SessionRecord.SessionStatus.HEAL) > 0 AndAlso .Level <> 14 Then
+                If .GetStatusValue(SessionRecord.SessionStatus.Slot10) > 0 AndAlso .Level <> 14 Then
                     record = New Helpers.SortRecord(0)
                     record.SetCell(0, .Code)
                     candidates.Add(record)
@@ -736,7 +736,7 @@ Public Class GameState
         Dim record As Helpers.SortRecord
         For Each item As SessionRecord In items
             With item
-                If .Level = category AndAlso .GetStatusValue(SessionRecord.SessionStatus.HEAL) > 0 Then
+                If .Level = category AndAlso .GetStatusValue(SessionRecord.SessionStatus.Slot10) > 0 Then
                     record = New Helpers.SortRecord(4)
                     record.SetCell(0, 0)
                     record.SetCell(1, .Token)
@@ -746,7 +746,7 @@ Public Class GameState
                     Else
                         record.SetCell(2, .Timeout)
                     End If
-                    record.SetCell(3, .GetStatusValue(SessionRecord.SessionStatus.HEAL))
+                    record.SetCell(3, .GetStatusValue(SessionRecord.SessionStatus.Slot10))
                     record.SetCell(4, .Code)
                     result.Add(record)
                 End If
@@ -780,7 +780,7 @@ Public Class GameState
                             .SetKey(4, "ff0000")
                         End If
                         .SetCell(5, item.Delay)
-                        .SetCell(6, item.GetStatusValue(SessionRecord.SessionStatus.HEAL))
+                        .SetCell(6, item.GetStatusValue(SessionRecord.SessionStatus.Slot10))
                         .SetCell(7, item.Code)
                     End With
                     list.Add(record)
@@ -841,7 +841,7 @@ Public Class GameState
                     If .GetSlotValue(slot) <> 0 Then
                         result = GetItemName(.GetSlotValue(slot))
                         If withStat = True Then
-                            result = result & "(" & GetItemStat(.GetSlotValue(slot), SessionRecord.SessionStatus.equip) & ")"
+                            result = result & "(" & GetItemStat(.GetSlotValue(slot), SessionRecord.SessionStatus.Slot4) & ")"
                         End If
                     ElseIf slot <> 6 Then
                         result = "支給品"

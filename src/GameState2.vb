@@ -285,8 +285,8 @@ Public Class GameState2
         ret = ret & vbNullChar
 
         Dim comparer1 As New Helpers.SortState
-        comparer1.AddSortKey(1)
-        comparer1.AddSortKey(1)
+        comparer1.SetSortColumn(1)
+        comparer1.SetSortColumn(1)
         Dim hisListSorter As New Helpers.RecordComparer(comparer1)
         historyEventList.Sort(hisListSorter)
 

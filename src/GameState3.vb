@@ -188,6 +188,9 @@ End Module
                 Picture = MapMemory
             End Get
         End Property
+        Public Function GetImageSize() As Size
+            Return MapMemory.Size
+        End Function
         ''' <summary>
         ''' 格納名称の取得
         ''' </summary>
@@ -374,6 +377,18 @@ End Module
                 STReadOggBytes(m_Handle, Bytes(0), nStart, 0)
             Else
                 STReadBytes(m_Handle, Bytes(0), 2)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Ogg music loops under the volume the manager has just set; other kinds play once at Volume.
+        ''' </summary>
+        Public Sub Play(ByVal Volume As Integer)
+            If m_Kind = SoundKind.Ogg Then
+                STLoop(m_Handle)
+            Else
+                STSetVolume(m_Handle, Volume)
+                STPlay(m_Handle)
             End If
         End Sub
 

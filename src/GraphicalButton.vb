@@ -492,6 +492,24 @@ Public Class GraphicalButton
 #End Region
 
 #Region "ハンドラ"
+    ''' <summary>
+    ''' A check button marks itself, or flips when IsToggle, before Pressed is raised. A menu button
+    ''' reacts only while the pointer is over its shape.
+    ''' </summary>
+    Private Sub DisplayBox_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        If Ptr.Enabled = False Then
+            Exit Sub
+        End If
+        If Ptr.Mode = DisplayMode.Highlight Then
+            If Ptr.Text.IsToggle Then LowerHalfImage = Not LowerHalfImage Else LowerHalfImage = True
+        ElseIf Ptr.Mode = DisplayMode.PixelMask Then
+            If Ptr.Images.IsHovered = False Then Exit Sub
+            RaiseEvent SoundRequested(Ptr.Images.SoundName)
+        End If
+        RaiseEvent Pressed()
+        RaiseEvent MessageRaised(Ptr.Text.Text)
+    End Sub
+
     Private Sub DisplayBox_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles DisplayBox.MouseEnter
         ' While Ptr.Enabled is False the pointer handlers change nothing.
         If Ptr.Enabled = False Then

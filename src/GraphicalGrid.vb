@@ -329,13 +329,13 @@ Public Class GraphicalGrid
         ' header after it get no edge, are never drawn and cannot be hovered.
         For i = 1 To Header.Count
             Dim Hdr As Helpers.HeaderEntry = CType(Me.Header.Item("header" & i), Helpers.HeaderEntry)
-            If Hdr.Kind = Helpers.HeaderEntry.HeaderKind.Status Then
+            If Hdr.Kind = Helpers.HeaderEntry.HeaderKind.Separator Then
                 Exit For
             End If
             state.LastVisibleColumn += 1
             state.ContentWidth += Hdr.HeaderHeight
             state.ColumnEdges(i) = state.ContentWidth
-            If Hdr.Kind = Helpers.HeaderEntry.HeaderKind.SelectButton Then
+            If Hdr.Kind = Helpers.HeaderEntry.HeaderKind.Image Then
                 state.HasCheckColumn = True
                 ' If several SelectButton columns come before any Status header, the last of them
                 ' becomes the check column.
@@ -526,14 +526,14 @@ Public Class GraphicalGrid
 
                         Select Case Hdr.Kind
                             'BitMap
-                            Case Helpers.HeaderEntry.HeaderKind.SelectButton
+                            Case Helpers.HeaderEntry.HeaderKind.Image
                                 If Rw.GetCell(col1) = "0" Then
                                     ReDrawBitMapFocused(g, Hdr.GetImage(), Place0)
                                 Else
                                     ReDrawBitMapVertical(g, Hdr.GetImage(), Place0)
                                 End If
                                 'Bar
-                            Case Helpers.HeaderEntry.HeaderKind.Icon
+                            Case Helpers.HeaderEntry.HeaderKind.ImageOverlay
                                 ' The icon image is a vertical strip of MaxValue equal frames, and
                                 ' the cell value selects the frame. A 16x80 image with MaxValue 5
                                 ' gives 16 px frames, and value 2 copies the frame starting at y
@@ -562,7 +562,7 @@ Public Class GraphicalGrid
 
                                 g.DrawImage(Hdr.GetImage(), x, Place0.Top + t, barRct, GraphicsUnit.Pixel)
                                 'Gauge
-                            Case Helpers.HeaderEntry.HeaderKind.Gauge
+                            Case Helpers.HeaderEntry.HeaderKind.Bar
                                 barRctUndo.Location = Place0.Location
                                 ' The bar length is proportional to value over (MaxValue -
                                 ' SecondaryValue) and kept within the cell. Width 98, value 30,
@@ -581,7 +581,7 @@ Public Class GraphicalGrid
                         ' lies on top of them.
                         Select Case Hdr.Kind
                             'string
-                            Case Helpers.HeaderEntry.HeaderKind.Text, Helpers.HeaderEntry.HeaderKind.Gauge
+                            Case Helpers.HeaderEntry.HeaderKind.Text, Helpers.HeaderEntry.HeaderKind.Bar
                                 If Rw.GetCell(col1) <> "" Then
                                     Place1 = Place0
 
@@ -597,7 +597,7 @@ Public Class GraphicalGrid
                                 End If
 
                                 'String And Bitmap
-                            Case Helpers.HeaderEntry.HeaderKind.Icon
+                            Case Helpers.HeaderEntry.HeaderKind.ImageOverlay
                                 If Rw.GetCell(col1) <> "" Then
                                     ' Near puts the text right of the icon, Far puts it left, and
                                     ' Center puts it over the icon. barRct.Width is the icon width
@@ -881,6 +881,11 @@ Public Class GraphicalGrid
         End Try
     End Function
 
+    Private Sub UpdateCheckState(ByVal Row As Integer, ByVal value As Boolean)
+        Dim Rw As Helpers.SortRecord = CType(dt.Item(Row), Helpers.SortRecord)
+        If value Then Rw.SetCell(state.CheckColumn, "1") Else Rw.SetCell(state.CheckColumn, "0")
+    End Sub
+
     ''' <summary>
     ''' Row is a display row. The previously highlighted row is redrawn first to erase its frame,
     ''' then the new frame is drawn and its data index kept in HighlightedRow.
@@ -919,6 +924,7 @@ Public Class GraphicalGrid
             comparer = New Helpers.RecordComparer(misc)
             dt.Sort(comparer)
             Call ReDrawList(state.HeaderRowCount, state.DisplayRows - state.HeaderRowCount, state.ScrollOffset)
+            RaiseEvent SoundRequested("sort")
             ' Sorting moves the selected row, so its new index is found by its "1" mark and
             ' reported through RowChecked.
             If state.HasCheckColumn AndAlso Not state.CheckMode AndAlso state.SelectedRow <> -1 Then
@@ -1109,6 +1115,7 @@ Public Class GraphicalGrid
             ' The row under the pointer now shows different data, so the frame is redrawn and
             ' RowHovered is raised for the new data index.
             Call ReDrawList(state.HeaderRowCount, state.DisplayRows - state.HeaderRowCount, state.ScrollOffset)
+            RaiseEvent SoundRequested("scroll")
             state.HighlightedRow = state.HoverRow + state.ScrollOffset - state.HeaderRowCount
             DrawTextBox(state.HoverRow)
             RaiseEvent RowHovered(state.ScrollOffset + state.HoverRow - state.HeaderRowCount, state.HoveredColumn)
@@ -1149,6 +1156,7 @@ Public Class GraphicalGrid
             If state.ScrollOffset <> state.PreviousScrollOffset Then
                 Call ReDrawList(state.HeaderRowCount, state.DisplayRows - state.HeaderRowCount, state.ScrollOffset)
                 state.PreviousScrollOffset = state.ScrollOffset
+                RaiseEvent SoundRequested("scroll")
             End If
         End If
     End Sub

@@ -8,7 +8,7 @@ Public Class GraphicalLabel
     Public Delegate Sub MouseLeftHandler()
 
     ''' <summary>
-    ''' The sound names raised are "move" on hover and "click" on a left or right click. The host
+    ''' The sound names raised are "mousemove" on hover and "click" on a left or right click. The host
     ''' maps them to sounds.
     ''' </summary>
     Public Event SoundRequested As SoundRequestedHandler
@@ -496,7 +496,7 @@ Public Class GraphicalLabel
         If _Style.Pressed = False Then
             _Style.Pressed = True
             _Initialization()
-            If _Style.SoundEnabled Then RaiseEvent SoundRequested("move")
+            If _Style.SoundEnabled Then RaiseEvent SoundRequested("mousemove")
             RaiseEvent Hovered()
         End If
     End Sub

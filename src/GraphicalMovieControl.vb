@@ -118,6 +118,11 @@ Public Class GraphicalMovieControl
     End Sub
 
 
+    ' A click ends a running AnimateText early.
+    Private Sub Display_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        State = False
+    End Sub
+
     Public Sub New()
         InitializeComponent()
         AddHandler Display.Click, AddressOf Display_Click

@@ -520,6 +520,18 @@ Public Class GraphicalSlider
         End If
     End Sub
 
+    ''' <summary>
+    ''' Moves the value one LargeChange toward target, stopping on target, then repaints.
+    ''' </summary>
+    Private Sub JumpToValue(ByVal target As Integer)
+        If target > ucControlData.Range.Value Then
+            ucControlData.Range.Value = Math.Min(target, ucControlData.Range.Value + ucControlData.Range.LargeChange)
+        Else
+            ucControlData.Range.Value = Math.Max(target, ucControlData.Range.Value - ucControlData.Range.LargeChange)
+        End If
+        ResizeRepaintBar()
+    End Sub
+
     Private Sub ResizeRepaintBar()
         '値を再設定し、描画を行う
         Dim CrickedPosition As Integer '描画開始地点の再設定を行う

@@ -1044,6 +1044,23 @@ Module Helpers
         Private onetimepw As String
 
         ''' <summary>
+        ''' Adds m to the stored value and never lets the result rise above RangeLimit.
+        ''' </summary>
+        Public Sub AddValue(ByVal m As Long)
+
+            Dim crValue As Long
+
+            crValue = ReadValue()
+
+            If CLng(crValue + m) > maxvalue Then
+                WriteValue(maxvalue)
+            Else
+                WriteValue(crValue + m)
+            End If
+
+        End Sub
+
+        ''' <summary>
         ''' Subtracts m from the stored value and never lets the result fall below MinimumValue. For
         ''' example, 50 minus 80 with a minimum of 0 stores 0.
         ''' </summary>
@@ -1418,6 +1435,32 @@ Module Helpers
             Return rt
         End Function
 
+        ''' <summary>
+        ''' col becomes the first sort key. Selecting the column that already sorts first flips
+        ''' the order between ascending and descending.
+        ''' </summary>
+        Public Sub SetSortColumn(ByVal col As Integer)
+
+            If ySelectedColmun.Count > 0 AndAlso CInt(ySelectedColmun(1)) = col Then
+                If orderList = SortOrder.Ascending Then
+                    orderList = SortOrder.Descending
+                Else
+                    orderList = SortOrder.Ascending
+                End If
+                Exit Sub
+            End If
+
+            If ySelectedColmun.Contains("col" & col) Then
+                ySelectedColmun.Remove("col" & col)
+            End If
+            If ySelectedColmun.Count > 0 Then
+                ySelectedColmun.Add(col, "col" & col, 1)
+            Else
+                ySelectedColmun.Add(col, "col" & col)
+            End If
+            orderList = SortOrder.Ascending
+        End Sub
+
         Public Property MaxSortColumns() As Integer
             Get
                 Return SortCount
@@ -1461,6 +1504,9 @@ Module Helpers
         Public Sub SetBitmap(ByRef bmp As Bitmap)
             Me.bmp = bmp
         End Sub
+        Public Function GetImage() As Bitmap
+            Return Me.bmp
+        End Function
         Public Property Kind() As HeaderKind
             Get
                 Return kindValue
@@ -1572,6 +1618,21 @@ Module Helpers
                 Me.wE_TimeS = parts(2)
             End If
         End Sub
+
+        ''' <summary>
+        ''' Adds the seconds to the clock, carrying into minutes and hours, and returns the new
+        ''' time as FormatTime does.
+        ''' </summary>
+        Public Function FormatSeconds(ByVal seconds As Long) As String
+            Dim total As Long
+
+            total = ((CLng(Me.wE_TimeH) * 60 + wE_TimeM) * 60 + wE_TimeS) + seconds
+            Me.wE_TimeH = CInt(total \ 3600)
+            Me.wE_TimeM = CInt((total \ 60) Mod 60)
+            Me.wE_TimeS = CInt(total Mod 60)
+
+            Return FormatTime()
+        End Function
 
         Public Function FormatTime() As String
             Dim m As String

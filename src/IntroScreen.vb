@@ -10,18 +10,18 @@ Partial Public Class IntroScreen
         Dim Img2 As Bitmap
         Dim Gr As Graphics
 
-        If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "BitMap作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMap作成")
         Img2 = New Bitmap(1056, 594)
-        If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "BitMapのResolution処理")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMapのResolution処理")
         Img2.SetResolution(96.012F, 96.012F)
 
-        If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Graphics作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
         Gr = Graphics.FromImage(Img2)
-        If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "画像をDraw")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像をDraw")
         Gr.DrawImage(GameState3.Images.GetImage("base王国風景画像"), 0, 0, New Rectangle(0, 0, 1056, 594), GraphicsUnit.Pixel)
         Gr.Dispose()
 
-        If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Disp作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp作成")
         Disp = New PictureBox
         With Disp
             .Location = New Point(0, 0)
@@ -31,10 +31,10 @@ Partial Public Class IntroScreen
             .Enabled = False
         End With
 
-        If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Disp登録")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp登録")
         FM.Controls.Add(Disp)
 
-        If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "コントロール作成(Movie)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Movie)")
         cMovie = New GraphicalMovieControl(New Point(178, 37), New Size(700, 500))
         With cMovie
             .FontSize = 12
@@ -44,10 +44,14 @@ Partial Public Class IntroScreen
             .SetImage(Disp.Image)
             .Visible = True
         End With
-        If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Movie登録")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Movie登録")
         Disp.Controls.Add(cMovie)
 
         AddHandler Disp.Click, AddressOf DispClick
+    End Sub
+
+    ' The backdrop takes clicks only while Play runs; only a click on the text itself ends it early.
+    Private Sub DispClick(ByVal sender As Object, ByVal e As EventArgs)
     End Sub
 
     Private Sub StartMovie()
@@ -82,7 +86,7 @@ Partial Public Class IntroScreen
         EscImg = New Bitmap(480, 320)
         Gr = Graphics.FromImage(EscImg)
         If Side < 1 OrElse Side > 5 Then
-            BackImg = PictureHelper.CaptureBackground(Disp)
+            BackImg = Helpers.CaptureControl(Disp)
             Helpers.ApplyAlphaMatrix(BackImg, EscImg, New Point(288, 137), New Size(480, 320), Color.Black, 50)
             Helpers.DrawBorder(Gr, EscImg.Width, EscImg.Height, 1, Color.Gold)
             BackImg.Dispose()

@@ -60,21 +60,21 @@ Partial Public Class KingdomScreen
         Dim aArms As Integer
 
         '座標作成
-        tType = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.種類)
-        tStr = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.資源)
-        tItm = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.改善追加)
-        tStrU = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.探索_作成)
+        tType = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Shield)
+        tStr = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Energy)
+        tItm = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Ammo)
+        tStrU = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Armor)
         px = (XIndex - 1) * 80
         py = (YIndex - 1) * 80
 
         '地形描画
-        Select Case GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.探索状況)
+        Select Case GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Delay)
             Case 0 '未探索
             Case 1, 2 '探索可能，探索中
 
                 '背景描画
 
-                GameState3.Effects.bry("タイル", tType, aType, aStr)
+                GameState3.Effects.TryFindEvent("タイル", tType, aType, aStr)
                 g.DrawImage(GameState3.Images.GetImage("半透明地形一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
 
                 '探索進捗バー描画
@@ -83,8 +83,8 @@ Partial Public Class KingdomScreen
                 Dim iNow As Integer
                 Dim iPoint As Integer
 
-                iMax = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.探索値_必要量)
-                iNow = GameState3.Profile.boy(ArIndex, YIndex, XIndex, StatusRecord.StatusField.探索値_現在量)
+                iMax = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.MaxCharge)
+                iNow = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Charge)
 
                 iPoint = CInt(iNow / iMax * 60)
 
@@ -100,13 +100,13 @@ Partial Public Class KingdomScreen
 
                     'ユニット描画
 
-                    tUnt = GameState3.Display.bhy(tStrU)
-                    GameState3.Effects.bry("ユニット", tUnt, aType, aStr)
+                    tUnt = GameState3.Display.GetAdventurerDropTableId(tStrU)
+                    GameState3.Effects.TryFindEvent("ユニット", tUnt, aType, aStr)
                     g.DrawImage(GameState3.Images.GetImage("ユニット一覧"), px + 5, py + 5, New Rectangle(aStr * 70, aType * 70, 70, 70), GraphicsUnit.Pixel)
 
                     'HPバー描画
 
-                    iPoint = GameState3.Display.bhz(tStrU)
+                    iPoint = GameState3.Display.GetAdventurerRank(tStrU)
                     g.DrawImage(GameState3.Images.GetImage("タイル耐久"), px + 73, py + 70 - iPoint, New Rectangle(0, 60 - iPoint, 5, iPoint), GraphicsUnit.Pixel)
 
                 End If
@@ -115,12 +115,12 @@ Partial Public Class KingdomScreen
 
                 '背景描画
 
-                GameState3.Effects.bry("タイル", tType, aType, aStr)
+                GameState3.Effects.TryFindEvent("タイル", tType, aType, aStr)
                 g.DrawImage(GameState3.Images.GetImage("地形一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
 
                 '建物描画
 
-                GameState3.Effects.bry("改善", tItm, aType, aStr)
+                GameState3.Effects.TryFindEvent("改善", tItm, aType, aStr)
                 If tItm > 0 Then
                     g.DrawImage(GameState3.Images.GetImage("建物一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
                 End If
@@ -128,7 +128,7 @@ Partial Public Class KingdomScreen
                 '資源描画
 
                 If tStr > 0 Then
-                    GameState3.Effects.bry("資源", tStr, aType, aStr)
+                    GameState3.Effects.TryFindEvent("資源", tStr, aType, aStr)
                     g.DrawImage(GameState3.Images.GetImage("資源一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
                 End If
 
@@ -137,7 +137,7 @@ Partial Public Class KingdomScreen
 
                 '生産値描画
 
-                GameState3.Profile.box(ArIndex, YIndex, XIndex, iiMax, iiNow, aArms)
+                GameState3.Profile.ComputeCellYield(ArIndex, YIndex, XIndex, iiMax, iiNow, aArms)
                 FT = New Font("MS UI Gothic", 14)
                 SR = New SolidBrush(Color.Gold)
                 sf = New StringFormat()
@@ -183,7 +183,7 @@ Partial Public Class KingdomScreen
         '描画
 
         s = ""
-        pf = GameState3.Profile.boy(dtArea, YIndex, XIndex, StatusRecord.StatusField.探索状況)
+        pf = GameState3.Profile.GetCellBonus(dtArea, YIndex, XIndex, StatusRecord.StatusField.Delay)
 
         FT = New Font("MS UI Gothic", 13)
         SR = New SolidBrush(Color.White)
@@ -199,12 +199,12 @@ Partial Public Class KingdomScreen
                 s = "探索できます"
             Case 2
                 Dim cCls As Integer
-                cCls = GameState3.Profile.boy(dtArea, YIndex, XIndex, StatusRecord.StatusField.探索_作成)
-                s = "探索中(" & GameState3.Display.bhw(cCls) & ")"
+                cCls = GameState3.Profile.GetCellBonus(dtArea, YIndex, XIndex, StatusRecord.StatusField.Armor)
+                s = "探索中(" & GameState3.Display.GetAdventurerName(cCls) & ")"
             Case 3
                 s = "改善を建設できます"
             Case 4
-                s = "改善を建設中(" & CStr(GameState3.Profile.boy(dtArea, YIndex, XIndex, StatusRecord.StatusField.改善追加_経過)) & "ヶ月)"
+                s = "改善を建設中(" & CStr(GameState3.Profile.GetCellBonus(dtArea, YIndex, XIndex, StatusRecord.StatusField.Cooldown)) & "ヶ月)"
             Case 5
                 s = "改善を解体できます"
             Case 6
@@ -232,6 +232,12 @@ Partial Public Class KingdomScreen
         g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py, New Rectangle(0, d, 80, 3), GraphicsUnit.Pixel)
 
     End Sub
+    ''' <summary>
+    ''' 毎ターンの維持費: 3 funds for each unit the kingdom keeps.
+    ''' </summary>
+    Private Function GetConsumption() As Integer
+        Return GameState3.Display.GetAdventurerCount() * 3
+    End Function
     Private Sub DrawBackMainS(ByRef g As Graphics)
 
         Dim FT As Font
@@ -265,7 +271,7 @@ Partial Public Class KingdomScreen
         p3 = 0
         p4 = 0
 
-        GameState3.Profile.bog(p2, p3, p4)
+        GameState3.Profile.AddCellYields(p2, p3, p4)
 
         '背景描画
 
@@ -273,14 +279,14 @@ Partial Public Class KingdomScreen
 
         '描画
 
-        g.DrawString(CStr(GameState3.Effects.bro()), FT, SR, New RectangleF(170, 52, 38, 32), sfRT)
-        g.DrawString(CStr(GameState3.Effects.brp()), FT, SR, New RectangleF(220, 52, 35, 32), sfRT)
-        g.DrawString(CStr(GameState3.Effects.csa), FT, SR, New RectangleF(62, 76, 36, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.brc(GameState3.Effects.csa + 1)), FT, SR, New RectangleF(110, 76, 65, 19), sfLT)
+        g.DrawString(CStr(GameState3.Effects.GetYear()), FT, SR, New RectangleF(170, 52, 38, 32), sfRT)
+        g.DrawString(CStr(GameState3.Effects.GetMonth()), FT, SR, New RectangleF(220, 52, 35, 32), sfRT)
+        g.DrawString(CStr(GameState3.Effects.Population), FT, SR, New RectangleF(62, 76, 36, 19), sfRT)
+        g.DrawString(CStr(GameState3.Effects.GetLevelThreshold(GameState3.Effects.Population + 1)), FT, SR, New RectangleF(110, 76, 65, 19), sfLT)
         g.DrawString(p2.ToString, FT, SR, New RectangleF(226, 76, 45, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.csd), FT, SR, New RectangleF(280, 76, 64, 65), sfLT)
+        g.DrawString(CStr(GameState3.Effects.Food), FT, SR, New RectangleF(280, 76, 64, 65), sfLT)
         g.DrawString(p4.ToString, FT, SR, New RectangleF(62, 101, 45, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.csb), FT, SR, New RectangleF(114, 101, 65, 19), sfLT)
+        g.DrawString(CStr(GameState3.Effects.Funds), FT, SR, New RectangleF(114, 101, 65, 19), sfLT)
         pt = GetConsumption()
         If pt > p4 Then
             g.DrawString(pt.ToString, FT, SR2, New RectangleF(226, 101, 66, 19), sfRT)
@@ -288,13 +294,13 @@ Partial Public Class KingdomScreen
             g.DrawString(pt.ToString, FT, SR, New RectangleF(226, 101, 66, 19), sfRT)
         End If
         g.DrawString(p3.ToString, FT, SR, New RectangleF(62, 126, 45, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.csc), FT, SR, New RectangleF(114, 126, 65, 19), sfLT)
-        g.DrawString(CStr(GameState3.Effects.crz - GameState3.Profile.bov()), FT, SR, New RectangleF(226, 126, 42, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.crz), FT, SR, New RectangleF(282, 126, 58, 19), sfLT)
-        g.DrawString(CStr(GameState3.Display.bhr() - GameState3.Profile.bou()), FT, SR, New RectangleF(62, 152, 45, 18), sfRT)
-        g.DrawString(CStr(GameState3.Display.bhr()), FT, SR, New RectangleF(116, 152, 59, 18), sfLT)
-        g.DrawString(CStr(GameState3.Effects.cry - GameState3.Display.bhh()), FT, SR, New RectangleF(247, 152, 22, 18), sfRT)
-        g.DrawString(CStr(GameState3.Effects.cry), FT, SR, New RectangleF(283, 152, 57, 18), sfLT)
+        g.DrawString(CStr(GameState3.Effects.Resources), FT, SR, New RectangleF(114, 126, 65, 19), sfLT)
+        g.DrawString(CStr(GameState3.Effects.BuildSlots - GameState3.Profile.CountBuildingCells()), FT, SR, New RectangleF(226, 126, 42, 19), sfRT)
+        g.DrawString(CStr(GameState3.Effects.BuildSlots), FT, SR, New RectangleF(282, 126, 58, 19), sfLT)
+        g.DrawString(CStr(GameState3.Display.GetAdventurerCount() - GameState3.Profile.CountPendingCells()), FT, SR, New RectangleF(62, 152, 45, 18), sfRT)
+        g.DrawString(CStr(GameState3.Display.GetAdventurerCount()), FT, SR, New RectangleF(116, 152, 59, 18), sfLT)
+        g.DrawString(CStr(GameState3.Effects.CraftSlots - GameState3.Display.GetCraftingCount()), FT, SR, New RectangleF(247, 152, 22, 18), sfRT)
+        g.DrawString(CStr(GameState3.Effects.CraftSlots), FT, SR, New RectangleF(283, 152, 57, 18), sfLT)
 
         FT.Dispose()
         SR.Dispose()
@@ -320,7 +326,7 @@ Partial Public Class KingdomScreen
         g.DrawImage(GameState3.Images.GetImage("王国風景"), 600, 125, BoxRect, GraphicsUnit.Pixel)
         rcf = Nothing
         rcf = BoxRect
-        g.DrawString(GameState3.Profile.bpd(dtArea) + GameState3.Profile.boz(dtArea), FT, SR, rcf, sf)
+        g.DrawString(GameState3.Profile.GetTileDescription(dtArea) + GameState3.Profile.GetTerrainName(dtArea), FT, SR, rcf, sf)
 
         FT.Dispose()
         sf.Dispose()
@@ -366,7 +372,7 @@ Partial Public Class KingdomScreen
         Dim sf As StringFormat
         Dim s As String
 
-        pf = GameState3.Profile.bpt()
+        pf = GameState3.Profile.GetFirstQueuedTech()
 
         s = "技術:"
 
@@ -381,9 +387,9 @@ Partial Public Class KingdomScreen
             Dim standh As Integer
             Dim kou As Integer
 
-            standy2 = GameState3.Profile.bpx(pf, LimitedSession.LimitedField.蓄積量)
-            standy = GameState3.Profile.bpx(pf, LimitedSession.LimitedField.必要量)
-            kou = GameState3.Effects.csa
+            standy2 = GameState3.Profile.GetTechEffect(pf, LimitedSession.LimitedField.Slot10)
+            standy = GameState3.Profile.GetTechEffect(pf, LimitedSession.LimitedField.Slot3)
+            kou = GameState3.Effects.Population
             standh = CInt(Fix((standy2 + kou) / standy * 100.0))
             If standh > 100 Then
                 standh = 100
@@ -401,7 +407,7 @@ Partial Public Class KingdomScreen
 
             End If
 
-            s = s + GameState3.Profile.bpu(pf) + " (" + CStr(Math.Ceiling((standy - standy2) / kou)) + "turn)"
+            s = s + GameState3.Profile.GetTechName(pf) + " (" + CStr(Math.Ceiling((standy - standy2) / kou)) + "turn)"
 
         End If
 
@@ -470,7 +476,7 @@ Partial Public Class KingdomScreen
         For p1 As Integer = 1 To 20
 
             Me.RenderArea(p1)
-            Me.cMap.SetEntryShown(p1, GameState3.Profile.bpf(p1))
+            Me.cMap.SetEntryShown(p1, GameState3.Profile.IsTileRevealed(p1))
 
         Next p1
 
@@ -498,29 +504,29 @@ Partial Public Class KingdomScreen
 
         '【処理】
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "画像Size取得")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像Size取得")
 
         BackSize = GameState3.Images.GetImageSize("王国風景")
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "MainBitmap作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "MainBitmap作成")
 
         WorkBmp = New Bitmap(BackSize.Width, BackSize.Height)
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "画像のResolution処理")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像のResolution処理")
 
         WorkBmp.SetResolution(96.012F, 96.012F)
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Graphics作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
 
         pAreaNow = Graphics.FromImage(WorkBmp)
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Main画面Draw")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Main画面Draw")
 
         pAreaNow.DrawImage(GameState3.Images.GetImage("王国風景"), 0, 0, New Rectangle(0, 0, BackSize.Width, BackSize.Height), GraphicsUnit.Pixel)
 
         pAreaNow.Dispose()
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Disp作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp作成")
 
         Me.Disp = New PictureBox()
         With Me.Disp
@@ -531,23 +537,23 @@ Partial Public Class KingdomScreen
             .Enabled = False
         End With
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Disp登録")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp登録")
 
         owner.Controls.Add(Me.Disp)
 
         For ip As Integer = 0 To 20
 
-            If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Area作成" & CStr(ip))
+            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Area作成" & CStr(ip))
 
             areaBitmaps(ip) = New Bitmap(640, 400)
 
-            If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "AreaのResolution処理" & CStr(ip))
+            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "AreaのResolution処理" & CStr(ip))
 
             areaBitmaps(ip).SetResolution(Me.Disp.Image.HorizontalResolution, Me.Disp.Image.VerticalResolution)
 
         Next
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "Map作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Map作成")
 
         Me.cMap = New MapView(Me.Disp, 890, 20, 150, 100, "ミニマップbase", "ミニマップmask", "ミニマップmove")
 
@@ -555,51 +561,51 @@ Partial Public Class KingdomScreen
 
             For p1 As Integer = 1 To 20
 
-                If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "マップ登録" & CStr(p1))
+                If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "マップ登録" & CStr(p1))
 
-                .AddEntry(p1, GameState3.Profile.bpd(p1) + GameState3.Profile.boz(p1), GameState3.Profile.bpe(p1), False)
+                .AddEntry(p1, GameState3.Profile.GetTileDescription(p1) + GameState3.Profile.GetTerrainName(p1), GameState3.Profile.GetTileCategory(p1), False)
 
             Next p1
 
         End With
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Tech)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Tech)")
 
-        Me.cmdTech = New GraphicalButton(New Point(10, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Unit)")
+        Me.cmdTech = New GraphicalButton(New Point(10, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Unit)")
 
-        Me.cmdUnit = New GraphicalButton(New Point(65, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Item)")
+        Me.cmdUnit = New GraphicalButton(New Point(65, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Item)")
 
-        Me.cmdItem = New GraphicalButton(New Point(120, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Organize)")
+        Me.cmdItem = New GraphicalButton(New Point(120, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Organize)")
 
-        Me.cmdOrganize = New GraphicalButton(New Point(175, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Save)")
+        Me.cmdOrganize = New GraphicalButton(New Point(175, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Save)")
 
-        Me.cmdSave = New GraphicalButton(New Point(230, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Load)")
+        Me.cmdSave = New GraphicalButton(New Point(230, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Load)")
 
-        Me.cmdLoad = New GraphicalButton(New Point(285, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(System)")
+        Me.cmdLoad = New GraphicalButton(New Point(285, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(System)")
 
-        Me.cmdSystem = New GraphicalButton(New Point(340, 230), New Size(50, 50), GraphicalButton.DisplayMode.フラット1)
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(NextTurn)")
+        Me.cmdSystem = New GraphicalButton(New Point(340, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(NextTurn)")
 
-        Me.cmdNextTurn = New GraphicalButton(New Point(120, 300), New Size(150, 40), GraphicalButton.DisplayMode.フェード)
+        Me.cmdNextTurn = New GraphicalButton(New Point(120, 300), New Size(150, 40), GraphicalButton.DisplayMode.Animated)
 
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Log)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Log)")
 
-        Me.txLog = New GraphicalReportControl(New Point(10, 360), New Size(350, 216), GraphicalReportControl.ReportMode.Log)
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール作成(Report)")
+        Me.txLog = New GraphicalReportControl(New Point(10, 360), New Size(350, 216), GraphicalReportControl.ReportMode.Paged)
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Report)")
 
-        Me.txReport = New GraphicalReportControl(New Point(10, 360), New Size(350, 216), GraphicalReportControl.ReportMode.Report)
+        Me.txReport = New GraphicalReportControl(New Point(10, 360), New Size(350, 216), GraphicalReportControl.ReportMode.Scrolling)
 
         'コントロール登録(Log)
         With Me.txLog
             .RenderImage(Me.Disp.Image)
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Log)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Log)")
 
         Me.Disp.Controls.Add(Me.txLog)
 
@@ -608,7 +614,7 @@ Partial Public Class KingdomScreen
             .RenderImage(Me.Disp.Image)
             .Visible = False
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Report)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Report)")
 
         Me.Disp.Controls.Add(Me.txReport)
 
@@ -618,7 +624,7 @@ Partial Public Class KingdomScreen
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(NextTurn)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(NextTurn)")
 
         Me.Disp.Controls.Add(Me.cmdNextTurn)
 
@@ -628,7 +634,7 @@ Partial Public Class KingdomScreen
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Tech)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Tech)")
 
         Me.Disp.Controls.Add(Me.cmdTech)
 
@@ -638,7 +644,7 @@ Partial Public Class KingdomScreen
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Unit)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Unit)")
 
         Me.Disp.Controls.Add(Me.cmdUnit)
 
@@ -648,7 +654,7 @@ Partial Public Class KingdomScreen
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Item)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Item)")
 
         Me.Disp.Controls.Add(Me.cmdItem)
 
@@ -658,7 +664,7 @@ Partial Public Class KingdomScreen
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Organize)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Organize)")
 
         Me.Disp.Controls.Add(Me.cmdOrganize)
 
@@ -668,7 +674,7 @@ Partial Public Class KingdomScreen
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Save)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Save)")
 
         Me.Disp.Controls.Add(Me.cmdSave)
 
@@ -678,7 +684,7 @@ Partial Public Class KingdomScreen
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(Load)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Load)")
 
         Me.Disp.Controls.Add(Me.cmdLoad)
 
@@ -688,7 +694,7 @@ Partial Public Class KingdomScreen
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.ix(GameState3.LogPath, "コントロール登録(System)")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(System)")
 
         Me.Disp.Controls.Add(Me.cmdSystem)
 
@@ -714,7 +720,7 @@ Partial Public Class KingdomScreen
             DrawRectangleTurn(ThisMap, pfY, pfX, True)
             DrawBackMainT(ThisMap, pfY, pfX)
 
-            GameState3.Sounds.[me]("mousemove")
+            GameState3.Sounds.Play("mousemove")
 
             dtYIndex = pfY
             dtXIndex = pfX
@@ -775,7 +781,7 @@ Partial Public Class KingdomScreen
 
         If Disp.Visible = False OrElse Disp.Enabled = False Then Exit Sub
 
-        If GameState3.Effects.csa > 1 Then
+        If GameState3.Effects.Population > 1 Then
 
             Dim locFrame As UnitShopDialog
             Dim locGraphics As Graphics
@@ -810,7 +816,7 @@ Partial Public Class KingdomScreen
         Dim parts() As String
 
         If style < 1 OrElse style > 5 Then
-            backBmp = PictureHelper.abg(Me.Disp)
+            backBmp = Helpers.CaptureControl(Me.Disp)
             Helpers.ApplyAlphaMatrix(backBmp, workBmp, New Point(288, 137), New Size(480, 320), Color.Black, 50)
             Helpers.DrawBorder(g, workBmp.Width, workBmp.Height, 1, Color.Gold)
             backBmp.Dispose()
@@ -852,7 +858,7 @@ Partial Public Class KingdomScreen
         Dim s1size As Size
         Dim Num As String
 
-        If GameState3.Effects.cry > GameState3.Display.bhh() Then
+        If GameState3.Effects.CraftSlots > GameState3.Display.GetCraftingCount() Then
 
             p1point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
             s1size = New Size(800, 560)
@@ -869,8 +875,8 @@ Partial Public Class KingdomScreen
         Else
 
             Num = ""
-            If GameState3.Display.bhh() > 0 Then
-                Num = GameState3.Display.bhg()
+            If GameState3.Display.GetCraftingCount() > 0 Then
+                Num = GameState3.Display.DescribeCrafting()
             End If
             ShowMessage("アイテム作成枠がありません" & vbCrLf & Num, False)
 
@@ -892,7 +898,7 @@ Partial Public Class KingdomScreen
         Dim iTipItem As Integer = 0 'タイルの改善
         s = ""
 
-        iTipType = GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.探索状況)
+        iTipType = GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Delay)
 
         Dim pGraphics As Graphics
         Dim Act As Boolean = False
@@ -905,7 +911,7 @@ Partial Public Class KingdomScreen
 
             Case 1 '探索可能
 
-                If GameState3.Display.bhr() > GameState3.Profile.bou() Then
+                If GameState3.Display.GetAdventurerCount() > GameState3.Profile.CountPendingCells() Then
 
                     Dim p1point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
                     Dim s1size As New Size(800, 560)
@@ -913,8 +919,8 @@ Partial Public Class KingdomScreen
                     fr = New ExplorationPanel(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, "探索")
 
                     If fr.ShowDialog = DialogResult.OK Then
-                        GameState3.Profile.bos(dtArea, dtYIndex, dtXIndex, fr.GetSelectedUnitId())
-                        GameState3.Display.bgs(fr.GetSelectedUnitId())
+                        GameState3.Profile.MarkCellAssigned(dtArea, dtYIndex, dtXIndex, fr.GetSelectedUnitId())
+                        GameState3.Display.ResetAdventurerStamina(fr.GetSelectedUnitId())
                         Act = True
                     End If
 
@@ -930,9 +936,9 @@ Partial Public Class KingdomScreen
 
             Case 3 '改善建設
 
-                If GameState3.Effects.crz > GameState3.Profile.bov() Then
+                If GameState3.Effects.BuildSlots > GameState3.Profile.CountBuildingCells() Then
 
-                    If GameState3.Profile.boo(GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.種類)) Then
+                    If GameState3.Profile.CanBuildAnywhere(GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Shield)) Then
 
                         Dim p1point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
                         Dim s1size As New Size(800, 560)
@@ -955,16 +961,16 @@ Partial Public Class KingdomScreen
 
             Case 4 '建設中
 
-                iTipItem = GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.改善追加)
-                s = GameState3.Profile.bop(iTipItem)
-                ShowMessage(s & "を建設しています (" & CStr(GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.改善追加_経過)) & "ヶ月)", False)
+                iTipItem = GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Ammo)
+                s = GameState3.Profile.GetBuildingName(iTipItem)
+                ShowMessage(s & "を建設しています (" & CStr(GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Cooldown)) & "ヶ月)", False)
 
             Case 5 '解体
 
-                iTipItem = GameState3.Profile.boy(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.改善追加)
-                s = GameState3.Profile.bop(iTipItem)
+                iTipItem = GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Ammo)
+                s = GameState3.Profile.GetBuildingName(iTipItem)
                 If ShowMessage(s & "を解体しますか？", True) Then
-                    GameState3.Profile.bok(dtArea, dtYIndex, dtXIndex)
+                    GameState3.Profile.ClearCellBuilding(dtArea, dtYIndex, dtXIndex)
                     Act = True
                 End If
 
@@ -996,7 +1002,7 @@ Partial Public Class KingdomScreen
 
         If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
 
-        If GameState3.Display.bhr() > GameState3.Profile.bou() Then
+        If GameState3.Display.GetAdventurerCount() > GameState3.Profile.CountPendingCells() Then
 
             Dim Frame As UnitEquipScreen
 
@@ -1106,23 +1112,23 @@ Partial Public Class KingdomScreen
         'ターンスタートレポート
 
         wString = ""
-        GameState3.Profile.bog(iY, iX, p1NowDate)
+        GameState3.Profile.AddCellYields(iY, iX, p1NowDate)
 
-        GameState3.Effects.bqx(iY, iX, p1NowDate, GameState3.Profile.bpw(27), GameState3.Profile.bpw(28))
+        GameState3.Effects.AdvanceTurn(iY, iX, p1NowDate, GameState3.Profile.IsTechResearched(27), GameState3.Profile.IsTechResearched(28))
 
-        If GameState3.Effects.bqy(GetConsumption(), wString) Then
+        If GameState3.Effects.TrySpendFunds(GetConsumption(), wString) Then
 
             AddReport(wString)
 
             '技術獲得
 
-            techId = GameState3.Profile.bnx(GameState3.Effects.csa)
+            techId = GameState3.Profile.ConsumeQueuedTech(GameState3.Effects.Population)
 
             If techId > 0 Then
 
-                AddReport("<color=#ffd700>" & GameState3.Profile.bpu(techId) & "</color>の技術を獲得しました")
-                AddReport(GameState3.Profile.bob(techId))
-                AddReport(GameState3.Profile.boa(techId))
+                AddReport("<color=#ffd700>" & GameState3.Profile.GetTechName(techId) & "</color>の技術を獲得しました")
+                AddReport(GameState3.Profile.UnlockBuilding(techId))
+                AddReport(GameState3.Profile.RevealWonder(techId))
 
                 Select Case techId
                     Case 49, 51
@@ -1138,24 +1144,24 @@ Partial Public Class KingdomScreen
                 Me.RenderArea(dtArea)
                 Me.Disp.Refresh()
 
-                AddReport(GameState3.Display.bgz(techId))
-                AddReport(GameState3.Display.bgy(techId))
+                AddReport(GameState3.Display.UnlockItemsForRecipe(techId))
+                AddReport(GameState3.Display.UnlockRecipe(techId))
 
-                If GameState3.Profile.bny(techId) Then
+                If GameState3.Profile.IsTechAvailable(techId) Then
                     AddReport("建設枠が増えました")
-                    GameState3.Effects.brf()
+                    GameState3.Effects.AddBuildSlots()
                 End If
 
-                If GameState3.Profile.bnz(techId) Then
+                If GameState3.Profile.IsTechMarked(techId) Then
                     AddReport("アイテム作成枠が増えました")
-                    GameState3.Effects.bre()
+                    GameState3.Effects.AddCraftSlots()
                 End If
 
             End If
 
             'ユニット行動
 
-            colList = GameState3.Profile.bnt()
+            colList = GameState3.Profile.GetPendingCells()
             moveIdx = 0
             foundArea = 0
             returned = False
@@ -1166,18 +1172,18 @@ Partial Public Class KingdomScreen
                     xFile(CInt(rec.GetCell(1))) = True
                 End If
 
-                resultCode = GameState3.Display.bgt(CInt(rec.GetCell(0)), CInt(rec.GetCell(1)), CInt(rec.GetCell(2)), moveIdx, wString)
+                resultCode = GameState3.Display.RunExpedition(CInt(rec.GetCell(0)), CInt(rec.GetCell(1)), CInt(rec.GetCell(2)), moveIdx, wString)
 
                 Select Case resultCode
 
                     Case 1
 
-                        If GameState3.Profile.bnv(CInt(rec.GetCell(0)), moveIdx, False, dtArea, foundArea, returned) Then
+                        If GameState3.Profile.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, False, dtArea, foundArea, returned) Then
                             Me.cMap.SetEntryShown(foundArea, True)
                             Me.cMap.RenderEntries()
-                            AddReport("<color=#ffd700>" & GameState3.Profile.bpd(foundArea) & GameState3.Profile.boz(foundArea) & "</color>を発見しました")
+                            AddReport("<color=#ffd700>" & GameState3.Profile.GetTileDescription(foundArea) & GameState3.Profile.GetTerrainName(foundArea) & "</color>を発見しました")
                         ElseIf returned Then
-                            AddReport(GameState3.Display.bhw(CInt(rec.GetCell(0))) & "が帰還しました")
+                            AddReport(GameState3.Display.GetAdventurerName(CInt(rec.GetCell(0))) & "が帰還しました")
                         End If
 
                         If foundArea > 0 AndAlso Not xFile(foundArea) Then
@@ -1186,13 +1192,13 @@ Partial Public Class KingdomScreen
 
                     Case 2
 
-                        If GameState3.Profile.bnv(CInt(rec.GetCell(0)), moveIdx, True, dtArea, foundArea, returned) Then
+                        If GameState3.Profile.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, True, dtArea, foundArea, returned) Then
                             Me.cMap.SetEntryShown(foundArea, True)
                             Me.cMap.RenderEntries()
-                            AddReport(GameState3.Profile.bpd(foundArea) & GameState3.Profile.boz(foundArea) & "を発見しました")
+                            AddReport(GameState3.Profile.GetTileDescription(foundArea) & GameState3.Profile.GetTerrainName(foundArea) & "を発見しました")
                         End If
 
-                        AddReport(GameState3.Display.bhw(CInt(rec.GetCell(0))) & "が帰還しました")
+                        AddReport(GameState3.Display.GetAdventurerName(CInt(rec.GetCell(0))) & "が帰還しました")
 
                         If foundArea > 0 AndAlso Not xFile(foundArea) Then
                             xFile(foundArea) = True
@@ -1203,8 +1209,8 @@ Partial Public Class KingdomScreen
                         AddReport(wString)
                         Application.DoEvents()
 
-                        ally = GameState3.Display.bgr(CInt(rec.GetCell(0)))
-                        enemy = GameState3.Display.bij(CInt(rec.GetCell(1)))
+                        ally = GameState3.Display.GetAdventurer(CInt(rec.GetCell(0)))
+                        enemy = GameState3.Display.CreateAdventurerFromMaterial(CInt(rec.GetCell(1)))
 
                         If CBool(GameState3.Saves("battleshow")) Then
                             p1Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
@@ -1215,7 +1221,7 @@ Partial Public Class KingdomScreen
 
                         If ally.GetMorale() = 0 Then
 
-                            GameState3.Profile.bnu(ally.Id)
+                            GameState3.Profile.ReleaseCellAssignment(ally.Id)
                             lost = True
 
                             If ally.GetSpecialCode() = 11 Then
@@ -1228,8 +1234,8 @@ Partial Public Class KingdomScreen
 
                             If lost Then
                                 AddReport("<color=#ff0000>" & ally.Name & "</color>の連絡が途絶えました")
-                                GameState3.Profile.bnu(ally.Id)
-                                GameState3.Display.bic(ally.Id)
+                                GameState3.Profile.ReleaseCellAssignment(ally.Id)
+                                GameState3.Display.RemoveAdventurer(ally.Id)
                             Else
                                 If ally.GetSpecialCode() <> 11 AndAlso Helpers.NextRandom(1, 100) Mod 6 <> 0 Then
                                     For slot As Integer = 0 To 6
@@ -1244,15 +1250,15 @@ Partial Public Class KingdomScreen
 
                         ElseIf enemy.GetMorale() = 0 Then
 
-                            GameState3.Display.bih(ally.Id, 3)
+                            GameState3.Display.RollEncounterOutcome(ally.Id, 3)
                             If ally.GetSpecialCode() = 8 Then
-                                GameState3.Display.bih(ally.Id, ally.GetSpecialPower())
+                                GameState3.Display.RollEncounterOutcome(ally.Id, ally.GetSpecialPower())
                             End If
                             ally.TakeDamage((100 - ally.GetMorale()) \ 2)
 
                         Else
 
-                            GameState3.Display.bih(ally.Id, 1)
+                            GameState3.Display.RollEncounterOutcome(ally.Id, 1)
                             ally.TakeDamage((100 - ally.GetMorale()) \ 2)
 
                         End If
@@ -1269,13 +1275,13 @@ Partial Public Class KingdomScreen
 
             Next
 
-            GameState3.Profile.bnw(dtArea, wString)
+            GameState3.Profile.CompleteImprovements(dtArea, wString)
             AddReport(wString)
-            AddReport(GameState3.Display.bgx())
+            AddReport(GameState3.Display.AdvanceCrafting())
 
             '取引イベント
 
-            eventType = GameState3.Profile.bnr(GameState3.Effects.csa, GameState3.Effects.csb, GameState3.Effects.csc, GameState3.Effects.csd)
+            eventType = GameState3.Profile.RollEventOutcome(GameState3.Effects.Population, GameState3.Effects.Funds, GameState3.Effects.Resources, GameState3.Effects.Food)
 
             If eventType > 0 Then
 
@@ -1289,115 +1295,115 @@ Partial Public Class KingdomScreen
                     Case 1
 
                         itemId = Helpers.NextRandom(1, 146)
-                        rate += GameState3.Profile.bnq(townId)
-                        price = CInt(GameState3.Display.bhk(itemId, SessionRecord.SessionStatus.価格) * rate)
+                        rate += GameState3.Profile.GetNationMultiplier(townId)
+                        price = CInt(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate)
 
-                        If price <= GameState3.Effects.csb Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>" & GameState3.Display.bhj(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & GameState3.Display.bhj(itemId) & " 所持" & CStr(GameState3.Display.bhk(itemId, SessionRecord.SessionStatus.所持数)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb - price)
+                        If price <= GameState3.Effects.Funds Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>" & GameState3.Display.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & GameState3.Display.GetItemName(itemId) & " 所持" & CStr(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
                             If ShowMessage(wString, True) Then
-                                GameState3.Sounds.[me]("coin")
-                                GameState3.Display.bhc(itemId)
-                                GameState3.Effects.brn(price)
+                                GameState3.Sounds.Play("coin")
+                                GameState3.Display.StockItem(itemId)
+                                GameState3.Effects.RemoveFunds(price)
                             End If
                         End If
 
                     Case 2
 
-                        itemId = GameState3.Display.bgu()
+                        itemId = GameState3.Display.PickRandomItemId()
 
                         If itemId > 0 Then
-                            rate += GameState3.Profile.bnq(townId)
-                            price = CInt(Fix(GameState3.Display.bhk(itemId, SessionRecord.SessionStatus.価格) * rate))
-                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>" & GameState3.Display.bhj(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & GameState3.Display.bhj(itemId) & " 所持" & CStr(GameState3.Display.bhk(itemId, SessionRecord.SessionStatus.所持数)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb + price)
+                            rate += GameState3.Profile.GetNationMultiplier(townId)
+                            price = CInt(Fix(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate))
+                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>" & GameState3.Display.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & GameState3.Display.GetItemName(itemId) & " 所持" & CStr(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds + price)
                             If ShowMessage(wString, True) Then
-                                GameState3.Sounds.[me]("coin")
-                                GameState3.Display.bhd(itemId)
-                                GameState3.Effects.brm(price)
+                                GameState3.Sounds.Play("coin")
+                                GameState3.Display.UnstockItem(itemId)
+                                GameState3.Effects.AddFunds(price)
                             End If
                         End If
 
                     Case 3
 
                         If Helpers.NextRandom(1, 100) Mod 2 = 0 Then
-                            itemId = GameState3.Profile.bnp(townId, LabeledRecord.LabeledField.資源) \ Helpers.NextRandom(1, 4)
+                            itemId = GameState3.Profile.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 4)
                         Else
-                            itemId = GameState3.Profile.bnp(townId, LabeledRecord.LabeledField.資源) * Helpers.NextRandom(1, 4)
+                            itemId = GameState3.Profile.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) * Helpers.NextRandom(1, 4)
                         End If
-                        rate += GameState3.Profile.bnq(townId)
+                        rate += GameState3.Profile.GetNationMultiplier(townId)
                         price = CInt(itemId * rate)
 
-                        If GameState3.Effects.csb >= price Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.csc) & "⇒" & CStr(GameState3.Effects.csc + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb - price)
+                        If GameState3.Effects.Funds >= price Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.Resources) & "⇒" & CStr(GameState3.Effects.Resources + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
                             If ShowMessage(wString, True) Then
-                                GameState3.Sounds.[me]("coin")
-                                GameState3.Effects.brn(price)
-                                GameState3.Effects.bri(itemId)
+                                GameState3.Sounds.Play("coin")
+                                GameState3.Effects.RemoveFunds(price)
+                                GameState3.Effects.AddResources(itemId)
                             End If
                         End If
 
                     Case 4
 
-                        itemId = GameState3.Profile.bnp(townId, LabeledRecord.LabeledField.資源) \ Helpers.NextRandom(1, 5)
-                        rate += GameState3.Profile.bnq(townId)
+                        itemId = GameState3.Profile.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 5)
+                        rate += GameState3.Profile.GetNationMultiplier(townId)
                         price = CInt(itemId * rate)
 
-                        If GameState3.Effects.csc >= itemId Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.csc) & "⇒" & CStr(GameState3.Effects.csc - itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb + price)
+                        If GameState3.Effects.Resources >= itemId Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.Resources) & "⇒" & CStr(GameState3.Effects.Resources - itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds + price)
                             If ShowMessage(wString, True) Then
-                                GameState3.Sounds.[me]("coin")
-                                GameState3.Effects.brj(itemId)
-                                GameState3.Effects.brm(price)
+                                GameState3.Sounds.Play("coin")
+                                GameState3.Effects.RemoveResources(itemId)
+                                GameState3.Effects.AddFunds(price)
                             End If
                         End If
 
                     Case 5
 
-                        itemId = GameState3.Profile.bnp(townId, LabeledRecord.LabeledField.食料) * Helpers.NextRandom(1, 5)
-                        rate += GameState3.Profile.bnq(townId)
+                        itemId = GameState3.Profile.GetNationStat(townId, LabeledRecord.LabeledField.Slot10) * Helpers.NextRandom(1, 5)
+                        rate += GameState3.Profile.GetNationMultiplier(townId)
                         price = CInt(itemId * rate)
 
-                        If GameState3.Effects.csb >= price Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>から<color=#ffd700>食料</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "食料 " & CStr(GameState3.Effects.csd) & "⇒" & CStr(GameState3.Effects.csd + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb - price)
+                        If GameState3.Effects.Funds >= price Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>食料</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "食料 " & CStr(GameState3.Effects.Food) & "⇒" & CStr(GameState3.Effects.Food + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
                             If ShowMessage(wString, True) Then
-                                GameState3.Sounds.[me]("coin")
-                                GameState3.Effects.brn(price)
-                                GameState3.Effects.brk(itemId)
+                                GameState3.Sounds.Play("coin")
+                                GameState3.Effects.RemoveFunds(price)
+                                GameState3.Effects.AddFood(itemId)
                             End If
                         End If
 
                     Case 6
 
                         itemId = Helpers.NextRandom(1, 10)
-                        rate = 10.0 + GameState3.Profile.bnq(townId)
-                        price = CInt(GameState3.Display.bid(itemId, MovieRecord.MovieAttribute.価格) * rate)
+                        rate = 10.0 + GameState3.Profile.GetNationMultiplier(townId)
+                        price = CInt(GameState3.Display.GetRecipeStat(itemId, MovieRecord.MovieAttribute.Duration) * rate)
 
-                        If GameState3.Effects.csb >= price Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.bno(townId) & "</color>からユニット<color=#ffd700>" & GameState3.Display.bie(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.csb) & "⇒" & CStr(GameState3.Effects.csb - price)
+                        If GameState3.Effects.Funds >= price Then
+                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>からユニット<color=#ffd700>" & GameState3.Display.GetRecipeName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
                             If ShowMessage(wString, True) Then
-                                GameState3.Sounds.[me]("coin")
-                                newUnit = GameState3.Display.bii(itemId)
+                                GameState3.Sounds.Play("coin")
+                                newUnit = GameState3.Display.CreateAdventurerFromRecipe(itemId)
                                 With newUnit
-                                    .Name = "ロンデール兵" & CStr(GameState3.Display.bhq())
-                                    .Id = GameState3.Display.bis()
+                                    .Name = "ロンデール兵" & CStr(GameState3.Display.GetRecruitedCount())
+                                    .Id = GameState3.Display.NextFreeAdventurerId()
                                     For train As Integer = 1 To 10
                                         Select Case Helpers.NextRandom(1, 6)
                                             Case 1
-                                                .TrainStat(Unit.UnitStat.敏捷)
+                                                .TrainStat(Unit.UnitStat.Dash)
                                             Case 2
-                                                .TrainStat(Unit.UnitStat.力)
+                                                .TrainStat(Unit.UnitStat.Strike)
                                             Case 3
-                                                .TrainStat(Unit.UnitStat.体力)
+                                                .TrainStat(Unit.UnitStat.Guard)
                                             Case 4
-                                                .TrainStat(Unit.UnitStat.器用)
+                                                .TrainStat(Unit.UnitStat.Aim)
                                             Case 5
-                                                .TrainStat(Unit.UnitStat.知力)
+                                                .TrainStat(Unit.UnitStat.Focus)
                                             Case 6
-                                                .TrainStat(Unit.UnitStat.精神)
+                                                .TrainStat(Unit.UnitStat.Rally)
                                         End Select
                                     Next train
                                 End With
-                                GameState3.Display.bib(newUnit)
-                                GameState3.Effects.brn(price)
+                                GameState3.Display.AddAdventurer(newUnit)
+                                GameState3.Effects.RemoveFunds(price)
                             End If
                         End If
 
@@ -1407,7 +1413,7 @@ Partial Public Class KingdomScreen
 
             '月初レポート
 
-            If GameState3.Effects.brp() = 1 Then
+            If GameState3.Effects.GetMonth() = 1 Then
 
                 Application.DoEvents()
 
@@ -1415,18 +1421,18 @@ Partial Public Class KingdomScreen
                 prizeItem = 0
                 prizeCount = 0
 
-                GameState3.Display.bgw(prizeText, prizeRank)
+                GameState3.Display.FindStrongestAdventurer(prizeText, prizeRank)
 
-                wString = GameState3.Profile.bns(GameState3.Effects.bro(), GameState3.Effects.csa, GameState3.Effects.csb, iX, GameState3.Effects.csc, p1NowDate, GameState3.Display.bhr(), GameState3.Display.bgv(), prizeText, prizeRank, iY, prizeItem, prizeCount)
+                wString = GameState3.Profile.BuildRankingMessage(GameState3.Effects.GetYear(), GameState3.Effects.Population, GameState3.Effects.Funds, iX, GameState3.Effects.Resources, p1NowDate, GameState3.Display.GetAdventurerCount(), GameState3.Display.GetTurn(), prizeText, prizeRank, iY, prizeItem, prizeCount)
                 prizeMsg = ""
 
                 If prizeCount > 0 Then
 
                     For cnt As Integer = 1 To prizeCount
-                        GameState3.Display.bhc(prizeItem)
+                        GameState3.Display.StockItem(prizeItem)
                     Next cnt
 
-                    prizeMsg = "賞品として<color=#ffa500>" & GameState3.Display.bhj(prizeItem) & "</color>を" & CStr(prizeCount) & "個貰いました"
+                    prizeMsg = "賞品として<color=#ffa500>" & GameState3.Display.GetItemName(prizeItem) & "</color>を" & CStr(prizeCount) & "個貰いました"
 
                 End If
 
@@ -1436,14 +1442,14 @@ Partial Public Class KingdomScreen
 
             End If
 
-            If GameState3.Profile.bnm() AndAlso Not GameState3.Effects.crw Then
-                Me.ShowMessage("おめでとうございます。全てのエリアが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(GameState3.Effects.bro()) & "年" & CStr(GameState3.Effects.brp()) & "月", False)
-                GameState3.Effects.crw = True
+            If GameState3.Profile.AllTilesRevealed() AndAlso Not GameState3.Effects.FirstFlag Then
+                Me.ShowMessage("おめでとうございます。全てのエリアが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(GameState3.Effects.GetYear()) & "年" & CStr(GameState3.Effects.GetMonth()) & "月", False)
+                GameState3.Effects.FirstFlag = True
             End If
 
-            If Not GameState3.Effects.crx AndAlso GameState3.Profile.bnn() Then
-                Me.ShowMessage("おめでとうございます。全てのタイルが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(GameState3.Effects.bro()) & "年" & CStr(GameState3.Effects.brp()) & "月", False)
-                GameState3.Effects.crx = True
+            If Not GameState3.Effects.SecondFlag AndAlso GameState3.Profile.AllCellsReady() Then
+                Me.ShowMessage("おめでとうございます。全てのタイルが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(GameState3.Effects.GetYear()) & "年" & CStr(GameState3.Effects.GetMonth()) & "月", False)
+                GameState3.Effects.SecondFlag = True
             End If
 
             If CBool(GameState3.Saves("autosave")) Then
@@ -1486,25 +1492,25 @@ Partial Public Class KingdomScreen
 
     End Sub
     Private Sub ItemSound(RefStr As String) Handles cmdItem.SoundRequested
-        GameState3.Sounds.[me](RefStr)
+        GameState3.Sounds.Play(RefStr)
     End Sub
     Private Sub LoadSound(RefStr As String) Handles cmdLoad.SoundRequested
-        GameState3.Sounds.[me](RefStr)
+        GameState3.Sounds.Play(RefStr)
     End Sub
     Private Sub OrganizeSound(RefStr As String) Handles cmdOrganize.SoundRequested
-        GameState3.Sounds.[me](RefStr)
+        GameState3.Sounds.Play(RefStr)
     End Sub
     Private Sub SaveSound(RefStr As String) Handles cmdSave.SoundRequested
-        GameState3.Sounds.[me](RefStr)
+        GameState3.Sounds.Play(RefStr)
     End Sub
     Private Sub SystemSound(RefStr As String) Handles cmdSystem.SoundRequested
-        GameState3.Sounds.[me](RefStr)
+        GameState3.Sounds.Play(RefStr)
     End Sub
     Private Sub TechSound(RefStr As String) Handles cmdTech.SoundRequested
-        GameState3.Sounds.[me](RefStr)
+        GameState3.Sounds.Play(RefStr)
     End Sub
     Private Sub UnitSound(RefStr As String) Handles cmdUnit.SoundRequested
-        GameState3.Sounds.[me](RefStr)
+        GameState3.Sounds.Play(RefStr)
     End Sub
 
     Public Delegate Sub TechRequested()

@@ -137,7 +137,7 @@ Public Class MessageForm
             .MinimumValue = minValue
             .Enabled = True
             .Visible = True
-            .wd(Me.picMain.Image, initialValue)
+            .csPaint(Me.picMain.Image, initialValue)
         End With
         Me.picMain.Controls.Add(Me.cSlider)
         Me.quantityFormat = formatText
@@ -164,10 +164,10 @@ Public Class MessageForm
                                                   Me.picMain.Image)
         AddHandler Me.cList.RowHovered, AddressOf Me.cList_RowHovered
         With Me.cList
-            .SetScrollBarImage(GameState3.Images.ky("スクロール"))
+            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
             .CheckMode = multiSelect
             .MaxDisplayRows = 10
-            .LoadData(GameState3.Table.ye(tableName), items)
+            .LoadData(GameState3.Table.FindHeaders(tableName), items)
             .Visible = True
             .Enabled = True
         End With
@@ -223,6 +223,10 @@ Public Class MessageForm
         Else
             Me.cmdOK.IsActive = False
         End If
+    End Sub
+
+    ' Hovering a choice changes nothing; only a selection sets the result.
+    Private Sub cList_RowHovered(ByVal rowIndex As Integer, ByVal subIndex As Integer)
     End Sub
 
     Private Sub cList_RowSelected(ByVal rowIndex As Integer, ByVal subIndex As Integer) Handles cList.RowSelected

@@ -17,8 +17,8 @@ Partial Public Class ProductionDialog
             .CheckMode = False
             ' At most 21 rows are visible at once.
             .MaxDisplayRows = 21
-            .SetScrollBarImage(GameState3.Images.ky("スクロール"))
-            .LoadData(GameState3.Table.ye("Item"), GameState3.Display.bhp(GameState3.Effects.csc))
+            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
+            .LoadData(GameState3.Table.FindHeaders("Item"), GameState3.Display.ListEquippedItems(GameState3.Effects.Resources))
             .Enabled = True
             .Visible = True
         End With
@@ -35,25 +35,39 @@ Partial Public Class ProductionDialog
         Me.Display.Controls.Add(Me.cForceCraft)
 
         ' zemuProductPrice is used only as the left x of the detail area, 560 px.
-        Me.DrawText(GameState3.Display.bhg(), Me.zemuProductPrice, 200, 230, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
-        AddHandler Me.cForceCraft.LeftClicked, AddressOf Me.bzv
+        Me.DrawText(GameState3.Display.DescribeCrafting(), Me.zemuProductPrice, 200, 230, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        AddHandler Me.cForceCraft.LeftClicked, AddressOf Me.cForceCraft_LeftClicked
     End Sub
 
     Private Sub push() Handles MyBase.Confirmed
         Dim pars As Integer
         Dim w As Integer = 400
-        GameState3.Sounds.[me]("craft")
+        GameState3.Sounds.Play("craft")
         ' Sleep runs on the UI thread, so the dialog neither repaints nor takes input for about
         ' 800 ms across the three sounds.
         Threading.Thread.Sleep(w)
-        GameState3.Sounds.[me]("craft")
+        GameState3.Sounds.Play("craft")
         Threading.Thread.Sleep(w)
-        GameState3.Sounds.[me]("craft")
+        GameState3.Sounds.Play("craft")
 
         ' The cost is passed to brj before bhe receives the item.
-        pars = GameState3.Display.bhk(Me.cItemID, SessionRecord.SessionStatus.CraftPoint)
-        GameState3.Effects.brj(pars)
-        GameState3.Display.bhe(Me.cItemID)
+        pars = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
+        GameState3.Effects.RemoveResources(pars)
+        GameState3.Display.StartCrafting(Me.cItemID)
+    End Sub
+
+    ''' <summary>
+    ''' 緊急生産: four times the cost in resources and the cost in funds stock the item at once. The
+    ''' dialog then closes with OK without Confirmed, so no normal order is placed.
+    ''' </summary>
+    Private Sub cForceCraft_LeftClicked()
+        Dim pars As Integer = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
+        GameState3.Sounds.Play("craft")
+        GameState3.Effects.RemoveResources(pars * 4)
+        GameState3.Effects.RemoveFunds(pars)
+        GameState3.Display.StockItem(Me.cItemID)
+        Me.DialogResult = Windows.Forms.DialogResult.OK
+        Me.Close()
     End Sub
 
     Private Sub arrangement() Handles cList.MouseLeft
@@ -66,23 +80,23 @@ Partial Public Class ProductionDialog
     Private Sub drawItemDetail(ByVal ItemID As Integer)
         Dim CraftPoint As Integer
         Dim g As Graphics = Graphics.FromImage(Me.Display.Image)
-        Dim ItemImage As Integer = GameState3.Display.bhk(ItemID, SessionRecord.SessionStatus.ImageIndex)
-        CraftPoint = GameState3.Display.bhk(ItemID, SessionRecord.SessionStatus.CraftPoint)
+        Dim ItemImage As Integer = GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot2)
+        CraftPoint = GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot5)
         Dim chip_x, chip_y As Integer
-        GameState3.Effects.bry("アイテム", ItemImage, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), Me.zemuProductPrice, 50, cItem_W * chip_x, cItem_W * chip_y, cItem_W, cItem_W, True)
+        GameState3.Effects.TryFindEvent("アイテム", ItemImage, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), Me.zemuProductPrice, 50, cItem_W * chip_x, cItem_W * chip_y, cItem_W, cItem_W, True)
 
         Me.DrawBackgroundPart(Me.zemuProductPrice, 110, 200, 50)
         ' Resources equal to the cost count as affordable, matching the check in
         ' cList_RowSelected.
-        If CraftPoint <= GameState3.Effects.csc Then
-            Me.DrawText("資源 " & GameState3.Effects.csc & "⇒" & GameState3.Effects.csc - CraftPoint, Me.zemuProductPrice, 110, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        If CraftPoint <= GameState3.Effects.Resources Then
+            Me.DrawText("資源 " & GameState3.Effects.Resources & "⇒" & GameState3.Effects.Resources - CraftPoint, Me.zemuProductPrice, 110, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         Else
-            Me.DrawText("資源 " & GameState3.Effects.csc, Me.zemuProductPrice, 110, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText("資源 " & GameState3.Effects.Resources, Me.zemuProductPrice, 110, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
         End If
         ' A ProductId of 0 or less means no yield line is drawn.
-        If GameState3.Display.bhk(ItemID, SessionRecord.SessionStatus.ProductId) > 0 Then
-            Me.DrawText(GameState3.Display.bhl(GameState3.Display.bhk(ItemID, SessionRecord.SessionStatus.ProductId)), Me.zemuProductPrice, 135, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        If GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7) > 0 Then
+            Me.DrawText(GameState3.Display.GetStatName(GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7)), Me.zemuProductPrice, 135, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         End If
         g.Dispose()
         Me.Display.Refresh()
@@ -96,13 +110,13 @@ Partial Public Class ProductionDialog
     Private Sub cList_RowSelected(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowSelected
         If Me.cList.IsRowChecked(Index) Then
             Me.cItemID = CInt(Me.cList.GetCellText(Index, "ID"))
-            Dim pars As Integer = GameState3.Display.bhk(Me.cItemID, SessionRecord.SessionStatus.CraftPoint)
-            If pars <= GameState3.Effects.csc Then
+            Dim pars As Integer = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
+            If pars <= GameState3.Effects.Resources Then
                 Me.OkEnabled = True
                 ' Offered only when normal production is allowed. It needs resources of at least
                 ' four times the cost and funds of at least the cost; for a cost of 30, that is
                 ' resources ≥ 120 and funds ≥ 30.
-                Me.cForceCraft.IsActive = If(pars * 4 <= GameState3.Effects.csc AndAlso pars <= GameState3.Effects.csb, True, False)
+                Me.cForceCraft.IsActive = If(pars * 4 <= GameState3.Effects.Resources AndAlso pars <= GameState3.Effects.Funds, True, False)
             Else
                 Me.OkEnabled = False
                 Me.cForceCraft.IsActive = False
@@ -115,7 +129,7 @@ Partial Public Class ProductionDialog
     End Sub
 
     Private Sub cList_SoundRequested(ByVal n As String) Handles cList.SoundRequested
-        GameState3.Sounds.[me](n)
+        GameState3.Sounds.Play(n)
     End Sub
 
 End Class

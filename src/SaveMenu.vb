@@ -3,13 +3,13 @@ Sub New(ByVal FM As Form)
     Dim Img2 As Bitmap
     Dim Gr As Graphics
 
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Disp作成")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp作成")
     Disp = New PictureBox
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "BitMap作成")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMap作成")
     Img2 = New Bitmap(FM.Width, FM.Height)
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Graphics作成")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
     Gr = Graphics.FromImage(Img2)
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "画像Draw")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像Draw")
     Gr.DrawImage(GameState3.Images.GetImage("base王国風景画像"), 0, 0, New Rectangle(0, 0, Img2.Width, Img2.Height), GraphicsUnit.Pixel)
     Gr.Dispose()
 
@@ -21,18 +21,18 @@ Sub New(ByVal FM As Form)
         .Visible = True
     End With
 
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Disp登録")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp登録")
     FM.Controls.Add(Disp)
 
 
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "コントロール作成(List)")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(List)")
     cList = New GraphicalGrid(New Point(50, 50), Disp.Image)
     With cList
         .CheckMode = False
         .MaxDisplayRows = 21
         .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
     End With
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "List登録")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "List登録")
     Disp.Controls.Add(cList)
 
     cBack = New GraphicalLabel(New Point(850, 550), New Size(150, 25))
@@ -41,7 +41,7 @@ Sub New(ByVal FM As Form)
         .SetImage(Disp.Image)
         .Caption = "戻る"
     End With
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Back登録")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Back登録")
     Disp.Controls.Add(cBack)
 
     cTitle = New GraphicalLabel(New Point(50, 550), New Size(150, 25))
@@ -50,7 +50,7 @@ Sub New(ByVal FM As Form)
         .SetImage(Disp.Image)
         .Caption = "タイトルへ"
     End With
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Title登録")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Title登録")
     Disp.Controls.Add(cTitle)
 
     cCmd = New GraphicalLabel(New Point(425, 550), New Size(200, 25))
@@ -58,7 +58,7 @@ Sub New(ByVal FM As Form)
         .FontSize = 14
         .SetImage(Disp.Image)
     End With
-    If GameState3.IsReady Then GameState3.Game.WriteLog(GameState3.LogPath, "Cmd登録")
+    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Cmd登録")
     Disp.Controls.Add(cCmd)
 End Sub
 
@@ -115,7 +115,7 @@ End Sub
         EscImg = New Bitmap(480, 320)
         Gr = Graphics.FromImage(EscImg)
         If Side < 1 OrElse Side > 5 Then
-            BackImg = PictureHelper.CaptureBackground(Disp)
+            BackImg = Helpers.CaptureControl(Disp)
             Helpers.ApplyAlphaMatrix(BackImg, EscImg, New Point(288, 137), New Size(480, 320), Color.Black, 50)
             Helpers.DrawBorder(Gr, EscImg.Width, EscImg.Height, 1, Color.Gold)
             BackImg.Dispose()
@@ -213,9 +213,9 @@ End Sub
         Dim Line As String
         Dim FilePath As String = Application.StartupPath & "\Save\letk2_" & Index & ".sav"
 
-        NameBin = System.Text.Encoding.Unicode.GetBytes(GameState3.Effects.GetName())
+        NameBin = System.Text.Encoding.Unicode.GetBytes(GameState3.Effects.BuildStatusReport())
 
-        Str = {GameState3.Effects.GetState(), GameState3.Profile.GetState(), GameState3.Display.GetState()}
+        Str = {GameState3.Effects.ToSaveString(), GameState3.Profile.SaveGameState(), GameState3.Display.SaveState()}
         Line = String.Join(",", Str)
         Bin2 = System.Text.Encoding.Unicode.GetBytes(Line)
 
@@ -236,7 +236,7 @@ End Sub
         Dim Text As String
         Dim FilePath As String = Application.StartupPath & "\Save\letk2_" & Index & ".sav"
 
-        Bin = GameState3.Game.ReadFile(FilePath)
+        Bin = GameState3.Game.ReadAllBytes(FilePath)
 
         ReDim Bin2(Bin.Length - 151)
         Helpers.MoveMemory(Bin2(0), Bin(150), Bin.Length - 150)
@@ -246,9 +246,9 @@ End Sub
         Text = System.Text.Encoding.Unicode.GetString(Bin3)
         Str = Text.Split(","c)
         If UBound(Str) = 2 Then
-            GameState3.Effects.SetState(Str(0))
-            GameState3.Profile.SetState(Str(1))
-            GameState3.Display.SetState(Str(2))
+            GameState3.Effects.LoadSaveString(Str(0))
+            GameState3.Profile.LoadGameState(Str(1))
+            GameState3.Display.LoadState(Str(2))
         End If
     End Sub
 #End Region
@@ -269,7 +269,7 @@ End Sub
                 .SetCell(0, 0)
                 .SetCell(1, Ind)
                 If GameState3.Game.FileExists(PathSTR) Then
-                    Bin = GameState3.Game.ReadFileHead(PathSTR, 150)
+                    Bin = GameState3.Game.ReadBytesRange(PathSTR, 150)
                     Str = System.Text.Encoding.Unicode.GetString(Bin, 0, Bin.Length).Split("\"c)
                     If UBound(Str) = 7 Then
                         .SetCell(2, 1 + CLng(Str(0)) \ 12 & "年" & 1 + CLng(Str(0)) Mod 12 & "月")
@@ -294,7 +294,7 @@ End Sub
 
         With cList
             .SortEnabled = False
-            .LoadData(GameState3.Table.GetCollection("ゲームデータ"), MyList)
+            .LoadData(GameState3.Table.FindHeaders("ゲームデータ"), MyList)
         End With
     End Sub
 End Class

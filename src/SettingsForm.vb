@@ -143,7 +143,7 @@ Partial Public Class SettingsForm
         DrawText(CStr(P_cCnt), 300, 80, 50, 20, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         Display.Refresh()
         'サウンドデバイスインスタンスのボリュームを変更
-        GameState3.Sounds.BgmVolume = P_cCnt
+        GameState3.Sounds.Volume = P_cCnt
     End Sub
 
     ''' <summary>
@@ -158,7 +158,7 @@ Partial Public Class SettingsForm
         DrawText(CStr(P_cCnt), 300, 150, 50, 20, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         Display.Refresh()
         'サウンドデバイスインスタンスのボリュームを変更
-        GameState3.Sounds.SeVolume = P_cCnt
+        GameState3.Sounds.DefaultVolume = P_cCnt
     End Sub
 
 
@@ -186,9 +186,17 @@ Partial Public Class SettingsForm
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub cPlay_Click() Handles cPlay.LeftClicked
-        GameState3.Sounds.PlaySound("coin")
+        GameState3.Sounds.Play("coin")
     End Sub
 
+
+    ''' <summary>
+    ''' オートセーブの設定（する）を押した時
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private Sub cAutoSave_Click1()
+        cAutoSave2.LowerHalfImage = False
+    End Sub
 
     ''' <summary>
     ''' オートセーブの設定（しない）を押した時
@@ -234,7 +242,7 @@ Partial Public Class SettingsForm
             .SetTrackImage(GameState3.Images.GetImage("スクロール"))
             ' The starting position comes from the saved "bgm" text. CInt throws if that text
             ' is not numeric.
-            .BarControl(Display.Image, CInt(GameState3.Saves("bgm")))
+            .csPaint(Display.Image, CInt(GameState3.Saves("bgm")))
         End With
         Me.Display.Controls.Add(cBGM)
 
@@ -248,7 +256,7 @@ Partial Public Class SettingsForm
             .SetTrackImage(GameState3.Images.GetImage("スクロール"))
             ' The starting position comes from the saved "se" text, with the same CInt rule as
             ' BGM.
-            .BarControl(Display.Image, CInt(GameState3.Saves("se")))
+            .csPaint(Display.Image, CInt(GameState3.Saves("se")))
         End With
         Me.Display.Controls.Add(cSE)
 
@@ -271,7 +279,7 @@ Partial Public Class SettingsForm
 
 
         'メッセージ画面
-        cMSG1 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cMSG1 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG1
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "無地", False, True)
@@ -281,7 +289,7 @@ Partial Public Class SettingsForm
         ' Each box moves right by w + pos_plus_x = 80, so the six boxes start at x = 50, 130,
         ' 210, 290, 370 and 450.
         pos_x = pos_x + w + pos_plus_x              'パラメータ変更
-        cMSG2 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cMSG2 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG2
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "柄物", False, True)
@@ -290,7 +298,7 @@ Partial Public Class SettingsForm
 
 
         pos_x = pos_x + w + pos_plus_x              'パラメータ変更
-        cMSG3 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cMSG3 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG3
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "キルト", False, True)
@@ -298,7 +306,7 @@ Partial Public Class SettingsForm
         Me.Display.Controls.Add(cMSG3)
 
         pos_x = pos_x + w + pos_plus_x              'パラメータ変更
-        cMSG4 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cMSG4 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG4
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "木目", False, True)
@@ -306,7 +314,7 @@ Partial Public Class SettingsForm
         Me.Display.Controls.Add(cMSG4)
 
         pos_x = pos_x + w + pos_plus_x              'パラメータ変更
-        cMSG5 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cMSG5 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG5
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "アート", False, True)
@@ -314,7 +322,7 @@ Partial Public Class SettingsForm
         Me.Display.Controls.Add(cMSG5)
 
         pos_x = pos_x + w + pos_plus_x              'パラメータ変更
-        cMSG6 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cMSG6 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG6
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "半透明", False, True)
@@ -340,7 +348,7 @@ Partial Public Class SettingsForm
         Call DrawText("戦闘", 50, 280, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
         ' x 50 and x 130 match the first two message-style columns, so the rows line up.
-        cBattle1 = New GraphicalButton(New Point(50, 310), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cBattle1 = New GraphicalButton(New Point(50, 310), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle1
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "見る", False, True)
@@ -348,7 +356,7 @@ Partial Public Class SettingsForm
         Me.Display.Controls.Add(cBattle1)
 
 
-        cBattle2 = New GraphicalButton(New Point(130, 310), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cBattle2 = New GraphicalButton(New Point(130, 310), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle2
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "見ない", False, True)
@@ -364,7 +372,7 @@ Partial Public Class SettingsForm
 
         Call DrawText("オートセーブ", 50, 360, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
-        cAutoSave1 = New GraphicalButton(New Point(50, 390), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cAutoSave1 = New GraphicalButton(New Point(50, 390), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cAutoSave1
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "する", False, True)
@@ -372,7 +380,7 @@ Partial Public Class SettingsForm
         Me.Display.Controls.Add(cAutoSave1)
 
 
-        cAutoSave2 = New GraphicalButton(New Point(130, 390), New Size(w, 25), GraphicalButton.DisplayMode.画像_チェック)
+        cAutoSave2 = New GraphicalButton(New Point(130, 390), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cAutoSave2
             .FontSize = 14
             .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "しない", False, True)

@@ -41,9 +41,9 @@ Public Class TechTreePanel
         lcrSenkei.Size = New Size(950, 44)
         lcrSenkei.Location = New PointF(5, 550)
 
-        lcsInfo = GameState3.Profile.GetInformationText()
+        lcsInfo = GameState3.Profile.GetQueueSummary()
 
-        g.DrawImage(GameState3.Images.FetchBitmap("技術ツリー"), 5, 550, New Rectangle(5, 550, 950, 44), GraphicsUnit.Pixel)
+        g.DrawImage(GameState3.Images.GetImage("技術ツリー"), 5, 550, New Rectangle(5, 550, 950, 44), GraphicsUnit.Pixel)
 
         g.DrawString(lcsInfo, lcyFont, lcsbrs, lcrSenkei, lcsfm)
 
@@ -95,12 +95,12 @@ Public Class TechTreePanel
                 lcIcopRect.Location = New Point(0, 0)
         End Select
 
-        GameState3.Profile.GetItemPosition(itemId, lcd_pos_y, lcd_pos_x)
+        GameState3.Profile.GetTechCost(itemId, lcd_pos_y, lcd_pos_x)
 
-        g.DrawImage(GameState3.Images.FetchBitmap("技術ツリー用イメージ"), cTipsOffsetX + lcd_pos_x * cIconサイズ幅, cTipsOffsetY + lcd_pos_y * cIconサイズ高, lcIcopRect, GraphicsUnit.Pixel)
+        g.DrawImage(GameState3.Images.GetImage("技術ツリー用イメージ"), cTipsOffsetX + lcd_pos_x * cIconサイズ幅, cTipsOffsetY + lcd_pos_y * cIconサイズ高, lcIcopRect, GraphicsUnit.Pixel)
 
         lcrectSenkei.Location = New PointF(cTipsOffsetX + lcd_pos_x * cIconサイズ幅, cTipsOffsetY + lcd_pos_y * cIconサイズ高)
-        g.DrawString(GameState3.Profile.GetItemName(itemId), lcyFont, lcsbrs, lcrectSenkei, lcsfm)
+        g.DrawString(GameState3.Profile.GetTechName(itemId), lcyFont, lcsbrs, lcrectSenkei, lcsfm)
 
         lcyFont.Dispose()
         lcsbrs.Dispose()
@@ -117,7 +117,7 @@ Public Class TechTreePanel
         Dim lcGrap As Graphics
         lcGrap = Graphics.FromImage(Disp.Image)
         For liIndex As Integer = 1 To 52
-            extsubDrawTechItemName(lcGrap, liIndex, GameState3.Profile.GetItemState(liIndex))
+            extsubDrawTechItemName(lcGrap, liIndex, GameState3.Profile.GetTechStatus(liIndex))
         Next liIndex
         extsubSetInformation(lcGrap)
         lcGrap.Dispose()
@@ -129,23 +129,23 @@ Public Class TechTreePanel
 
     Public Sub New(ByVal ownerForm As Form)
 
-        If GameState3.IsReady Then GameState3.Game.処理ログメッセージ(GameState3.LogPath, "Disp作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp作成")
         Disp = New PictureBox
 
-        If GameState3.IsReady Then GameState3.Game.処理ログメッセージ(GameState3.LogPath, "BitMap作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMap作成")
         Dim lcIn As New Bitmap(ownerForm.Width, ownerForm.Height)
 
-        If GameState3.IsReady Then GameState3.Game.処理ログメッセージ(GameState3.LogPath, "画像のResolution処理")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像のResolution処理")
         lcIn.SetResolution(96.012, 96.012)
 
-        If GameState3.IsReady Then GameState3.Game.処理ログメッセージ(GameState3.LogPath, "Tip用BitMap作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Tip用BitMap作成")
         Dim lcTips As New Bitmap(200, 100)
 
-        If GameState3.IsReady Then GameState3.Game.処理ログメッセージ(GameState3.LogPath, "Graphics作成")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
         Dim lcGrap As Graphics = Graphics.FromImage(lcIn)
 
-        If GameState3.IsReady Then GameState3.Game.処理ログメッセージ(GameState3.LogPath, "技術ツリーDraw")
-        lcGrap.DrawImage(GameState3.Images.FetchBitmap("技術ツリー"), 0, 0, New Rectangle(0, 0, lcIn.Width, lcIn.Height), GraphicsUnit.Pixel)
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "技術ツリーDraw")
+        lcGrap.DrawImage(GameState3.Images.GetImage("技術ツリー"), 0, 0, New Rectangle(0, 0, lcIn.Width, lcIn.Height), GraphicsUnit.Pixel)
 
         lcGrap.Dispose()
 
@@ -158,7 +158,7 @@ Public Class TechTreePanel
         End With
 
 
-        If GameState3.IsReady Then GameState3.Game.処理ログメッセージ(GameState3.LogPath, "Disp登録")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp登録")
         ownerForm.Controls.Add(Me.Disp)
 
         Me.pbTips = New PictureBox
@@ -168,7 +168,7 @@ Public Class TechTreePanel
             .Enabled = False
             .Visible = False
         End With
-        If GameState3.IsReady Then GameState3.Game.処理ログメッセージ(GameState3.LogPath, "Tip登録")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Tip登録")
 
         Me.Disp.Controls.Add(Me.pbTips)
 
@@ -179,7 +179,7 @@ Public Class TechTreePanel
             .Caption = "戻る"
             .ToggleEnabled = False
         End With
-        If GameState3.IsReady Then GameState3.Game.処理ログメッセージ(GameState3.LogPath, "Return登録")
+        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Return登録")
 
         Me.Disp.Controls.Add(Me.cmdReturn)
 
@@ -200,7 +200,7 @@ Public Class TechTreePanel
         liSelectItem = 0
 
         For liIndex As Integer = 1 To 52
-            GameState3.Profile.GetItemPosition(liIndex, lca_pos_y, lca_pos_x)
+            GameState3.Profile.GetTechCost(liIndex, lca_pos_y, lca_pos_x)
             ' These are the same offsets and sizes as the drawing constants. Edges do not count.
             ' For example, row 2, column 1 is hit for x 271..369 and y 105..128.
             If (e.X > 70 + lca_pos_x * 200) AndAlso (e.X < 70 + lca_pos_x * 200 + 100) AndAlso (e.Y > 34 + lca_pos_y * 35) AndAlso (e.Y < 34 + lca_pos_y * 35 + 25) Then
@@ -216,11 +216,11 @@ Public Class TechTreePanel
 
         If liSelectItem = 0 Then
             ' mCurrenctItemID is above 0 here, because equal zeros already exited above.
-            extsubDrawTechItemName(lcGrap, mCurrenctItemID, GameState3.Profile.GetItemState(mCurrenctItemID))
+            extsubDrawTechItemName(lcGrap, mCurrenctItemID, GameState3.Profile.GetTechStatus(mCurrenctItemID))
             pbTips.Visible = False
         Else
             If mCurrenctItemID > 0 Then
-                extsubDrawTechItemName(lcGrap, mCurrenctItemID, GameState3.Profile.GetItemState(mCurrenctItemID))
+                extsubDrawTechItemName(lcGrap, mCurrenctItemID, GameState3.Profile.GetTechStatus(mCurrenctItemID))
             End If
             ' Restore the old item's real state first, then show the hover as state 2.
             extsubDrawTechItemName(lcGrap, liSelectItem, 2)
@@ -250,9 +250,9 @@ Public Class TechTreePanel
             lcsfm.LineAlignment = StringAlignment.Near
             ' A 20 px header line plus an 80 px text area fill the 100 px tip.
             Dim lcrSenkei As New RectangleF(0, 0, 200, 20)
-            Tips_Graphics.DrawString(GameState3.Profile.GetItemField(liSelectItem, LimitedField.MasterID) & " / " & GameState3.Profile.GetItemField(liSelectItem, LimitedField.NecessaryTechnique), lcFont, lcbrs, lcrSenkei, lcsfm)
+            Tips_Graphics.DrawString(GameState3.Profile.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot10) & " / " & GameState3.Profile.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot3), lcFont, lcbrs, lcrSenkei, lcsfm)
             lcrSenkei = New RectangleF(0, 20, 200, 80)
-            Tips_Graphics.DrawString(GameState3.Effects.GetTechText(1, liSelectItem), lcFont, lcbrs, lcrSenkei, lcsfm)
+            Tips_Graphics.DrawString(GameState3.Effects.FindChoiceText(1, liSelectItem), lcFont, lcbrs, lcrSenkei, lcsfm)
 
             Tips_Graphics.Dispose()
             lcsfm.Dispose()
@@ -271,12 +271,12 @@ Public Class TechTreePanel
         ' Acts on the item hovered at the last mouse move, not on the release point. Locked items
         ' ignore both buttons.
         If mCurrenctItemID <= 0 Then Exit Sub
-        If GameState3.Profile.IsResearchLocked(mCurrenctItemID) Then Exit Sub
+        If GameState3.Profile.IsTechResearched(mCurrenctItemID) Then Exit Sub
 
         If e.Button = MouseButtons.Left Then
-            GameState3.Profile.StartResearch(mCurrenctItemID)
+            GameState3.Profile.QueueTech(mCurrenctItemID)
         ElseIf e.Button = MouseButtons.Right Then
-            GameState3.Profile.CancelResearch(mCurrenctItemID)
+            GameState3.Profile.DequeueTech(mCurrenctItemID)
         End If
 
         ' Every item is drawn with its real state, which removes the hover highlight. Because
@@ -285,7 +285,7 @@ Public Class TechTreePanel
         Dim lcGrap As Graphics = Graphics.FromImage(Disp.Image)
 
         For liIndex As Integer = 1 To 52
-            extsubDrawTechItemName(lcGrap, liIndex, GameState3.Profile.GetItemState(liIndex))
+            extsubDrawTechItemName(lcGrap, liIndex, GameState3.Profile.GetTechStatus(liIndex))
         Next liIndex
         extsubSetInformation(lcGrap)
         lcGrap.Dispose()
@@ -293,7 +293,7 @@ Public Class TechTreePanel
     End Sub
 
     Private Sub cmdReturn_SoundRequested(ByVal szname As String) Handles cmdReturn.SoundRequested
-        GameState3.Sounds.効果音再生(szname)
+        GameState3.Sounds.Play(szname)
     End Sub
 
     Public Delegate Sub ReturnHandler()

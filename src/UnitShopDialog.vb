@@ -21,8 +21,8 @@ Public Class UnitShopDialog
         Me.cList = New GraphicalGrid(New Point(50, 50), Me.Display.Image)
         With Me.cList
             .CheckMode = False
-            .SetScrollBarImage(GameState3.Images.ky("スクロール"))
-            .LoadData(GameState3.Table.ye("Unit"), GameState3.Display.bia(GameState3.Effects.csb))
+            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
+            .LoadData(GameState3.Table.FindHeaders("Unit"), GameState3.Display.ListUnlockedRecipes(GameState3.Effects.Funds))
             .Enabled = True
             .Visible = True
         End With
@@ -32,13 +32,13 @@ Public Class UnitShopDialog
         With Me.cUnitName
             .Location = New Point(680, Me.Size.Height - 80)
             .Size = New Size(100, 25)
-            .Text = "ロンデール兵" & GameState3.Display.bhq()
+            .Text = "ロンデール兵" & GameState3.Display.GetRecruitedCount()
         End With
         Me.Display.Controls.Add(Me.cUnitName)
 
         ' Drawn once when the dialog is built, so this funds label does not change while the
         ' dialog is open.
-        Me.DrawText("資金" & GameState3.Effects.csb & "エニス", Me.Size.Width - 155, Me.Size.Height - 55, 150, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
+        Me.DrawText("資金" & GameState3.Effects.Funds & "エニス", Me.Size.Width - 155, Me.Size.Height - 55, 150, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
     End Sub
 
     Private Sub arrangement() Handles cList.MouseLeft
@@ -51,17 +51,17 @@ Public Class UnitShopDialog
 
     Private Sub drawUnitDetail(ByVal UnitID As Integer)
         Dim n, ItemY, chip_x, Value As Integer
-        Dim cBig As ModeSettings = GameState3.Display.big(UnitID)
+        Dim cBig As ModeSettings = GameState3.Display.GetArea(UnitID)
         Me.DrawBackgroundPart(600, 50, 250, 500)
         Dim chip_y As Integer
-        GameState3.Effects.bry("ユニット", UnitID, chip_y, chip_x)
+        GameState3.Effects.TryFindEvent("ユニット", UnitID, chip_y, chip_x)
         ' The unit chip is a 70x70 square, so cUnit_W is used for both axes. For example, chip_x 2
         ' and chip_y 1 read the source at (140,70).
-        Me.DrawImageLayer(GameState3.Images.ky("ユニット一覧"), 600, 50, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
-        GameState3.Effects.bry("アイテム", cBig.Height, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
-        GameState3.Effects.bry("アイテム", cBig.Depth, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 650, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H - 1, cUnit_H, True)
+        Me.DrawImageLayer(GameState3.Images.GetImage("ユニット一覧"), 600, 50, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
+        GameState3.Effects.TryFindEvent("アイテム", cBig.Height, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+        GameState3.Effects.TryFindEvent("アイテム", cBig.Depth, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 650, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H - 1, cUnit_H, True)
 
         ' Flag icons go in a two-column grid under the equipment row at y 130. A new row starts 50
         ' px lower whenever n is even. With two flags set, they land at (600,180) and (650,180),
@@ -70,63 +70,63 @@ Public Class UnitShopDialog
         n = 0
         If cBig.IsActive Then
             If n Mod 2 = 0 Then ItemY += 50
-            GameState3.Effects.bry("アイテム", 12, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H - 1, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            GameState3.Effects.TryFindEvent("アイテム", 12, chip_y, chip_x)
+            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H - 1, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
             n += 1
         End If
         If cBig.IsEnabled Then
             If n Mod 2 = 0 Then ItemY += 50
-            GameState3.Effects.bry("アイテム", 9, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            GameState3.Effects.TryFindEvent("アイテム", 9, chip_y, chip_x)
+            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
             n += 1
         End If
         If cBig.IsLocked Then
             If n Mod 2 = 0 Then ItemY += 50
-            GameState3.Effects.bry("アイテム", 11, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            GameState3.Effects.TryFindEvent("アイテム", 11, chip_y, chip_x)
+            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
             n += 1
         End If
         If cBig.IsVisible Then
             If n Mod 2 = 0 Then ItemY += 50
-            GameState3.Effects.bry("アイテム", 10, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            GameState3.Effects.TryFindEvent("アイテム", 10, chip_y, chip_x)
+            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
             n += 1
         End If
         ' Icon 13 is always drawn, in the next free grid cell after the flag icons.
         If n Mod 2 = 0 Then ItemY += 50
-        GameState3.Effects.bry("アイテム", 13, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.ky("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+        GameState3.Effects.TryFindEvent("アイテム", 13, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
 
-        Value = GameState3.Display.bid(UnitID, MovieRecord.MovieAttribute.Price)
+        Value = GameState3.Display.GetRecipeStat(UnitID, MovieRecord.MovieAttribute.Duration)
         ItemY += 70
         ' Funds equal to the price count as affordable, matching the >= check in
         ' cList_RowSelected.
-        If Value <= GameState3.Effects.csb Then
-            Me.DrawText("資金 " & GameState3.Effects.csb & "⇒" & GameState3.Effects.csb - Value, 600, ItemY, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        If Value <= GameState3.Effects.Funds Then
+            Me.DrawText("資金 " & GameState3.Effects.Funds & "⇒" & GameState3.Effects.Funds - Value, 600, ItemY, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         Else
-            Me.DrawText("資金 " & GameState3.Effects.csb, 600, ItemY, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText("資金 " & GameState3.Effects.Funds, 600, ItemY, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
         End If
 
         Me.Display.Refresh()
     End Sub
 
     Private Sub hire() Handles MyBase.Confirmed
-        Dim cUnit As Unit = GameState3.Display.bii(Me.cUnitID)
-        GameState3.Sounds.[me]("coin")
+        Dim cUnit As Unit = GameState3.Display.CreateAdventurerFromRecipe(Me.cUnitID)
+        GameState3.Sounds.Play("coin")
         With cUnit
             .Name = Me.cUnitName.Text
             ' Name and new Id are set before bib receives the unit.
-            .Id = GameState3.Display.bis()
+            .Id = GameState3.Display.NextFreeAdventurerId()
         End With
-        GameState3.Display.bib(cUnit)
+        GameState3.Display.AddAdventurer(cUnit)
         ' Price is read again from cUnitID, so it is the same value the OK check compared against.
-        GameState3.Effects.brn(GameState3.Display.bid(Me.cUnitID, MovieRecord.MovieAttribute.Price))
-        GameState3.Effects.brh()
+        GameState3.Effects.RemoveFunds(GameState3.Display.GetRecipeStat(Me.cUnitID, MovieRecord.MovieAttribute.Duration))
+        GameState3.Effects.DecrementPopulation()
     End Sub
 
     Private Sub cUnitName_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles cUnitName.Leave
         ' An empty name falls back to the same default that the constructor sets.
-        If Me.cUnitName.Text = "" Then Me.cUnitName.Text = "ロンデール兵" & GameState3.Display.bhq()
+        If Me.cUnitName.Text = "" Then Me.cUnitName.Text = "ロンデール兵" & GameState3.Display.GetRecruitedCount()
     End Sub
 
     Private Sub cUnitName_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cUnitName.TextChanged
@@ -136,7 +136,7 @@ Public Class UnitShopDialog
     End Sub
 
     Private Sub cList_SoundRequested(ByVal n As String) Handles cList.SoundRequested
-        GameState3.Sounds.[me](n)
+        GameState3.Sounds.Play(n)
     End Sub
 
     Private Sub cList_RowHovered(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowHovered
@@ -149,7 +149,7 @@ Public Class UnitShopDialog
         ' Unchecking a row clears the selection and disables OK.
         If Me.cList.IsRowChecked(Index) Then
             Me.cUnitID = CInt(Me.cList.GetCellText(Index, "ID"))
-            If GameState3.Effects.csb >= GameState3.Display.bid(Me.cUnitID, MovieRecord.MovieAttribute.Price) Then
+            If GameState3.Effects.Funds >= GameState3.Display.GetRecipeStat(Me.cUnitID, MovieRecord.MovieAttribute.Duration) Then
                 Me.OkEnabled = True
             Else
                 Me.OkEnabled = False
