@@ -1,3 +1,15 @@
 Public Class SpareScreenB
-
+    ''' <summary>
+    ''' Data\Images\ の PNG をすべて、拡張子を除いたファイル名をキーに画像キャッシュへ登録します。
+    ''' フォルダがないか PNG が一枚もなければ False を返します。
+    ''' </summary>
+    Public Function LoadImages() As Boolean
+        Dim folder As String = Application.StartupPath & "\Data\Images"
+        If Not GameState3.Game.DirectoryExists(folder) Then Return False
+        Dim files() As String = IO.Directory.GetFiles(folder, "*.png")
+        For Each png As String In files
+            GameState3.Images.AddImage(IO.Path.GetFileNameWithoutExtension(png), Helpers.BytesToBitmap(GameState3.Game.ReadAllBytes(png)))
+        Next
+        Return files.Length > 0
+    End Function
 End Class
