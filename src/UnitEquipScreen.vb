@@ -67,6 +67,7 @@ Public Class UnitEquipScreen
             .FontSize = 14
             .SetImage(Me.Display.Image)
             .IsActive = False
+            .Visible = False
         End With
         Me.Display.Controls.Add(Me.cUnequip)
 
@@ -185,6 +186,7 @@ Public Class UnitEquipScreen
         Else
             Me.cUnequip.IsActive = False
         End If
+        Me.cUnequip.Visible = Me.cSlot >= 0
         Me.Display.Refresh()
     End Sub
 
