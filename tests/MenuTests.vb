@@ -1,0 +1,62 @@
+Public Class MenuTests
+
+    <Fact>
+    Public Sub SaveThenContinueFromTitleRestoresTheGame()
+        Play.NewGame()
+        IO.File.Delete(IO.Path.Combine(Application.StartupPath, "Save", "letk2_4.sav"))
+        GameState3.Effects.AddFunds(123)
+        Dim menu As Object = Play.Field(Play.Window, "cSaveLoad")
+        Dim list As GraphicalGrid = CType(Play.Field(menu, "cList"), GraphicalGrid)
+        Dim command As GraphicalLabel = CType(Play.Field(menu, "cCmd"), GraphicalLabel)
+        Play.Press(CType(Play.Field(Play.Kingdom(), "cmdSave"), GraphicalButton))
+        Play.PickRow(list, 2)
+        Play.Answer(True)
+        Play.Press(command)
+        Assert.True(IO.File.Exists(IO.Path.Combine(Application.StartupPath, "Save", "letk2_3.sav")))
+        Play.NextTurn()
+        GameState3.Effects.AddFunds(1000)
+        Play.Answer(True)
+        Play.Press(CType(Play.Field(menu, "cTitle"), GraphicalLabel))
+        Assert.True(CType(Play.Field(Play.Field(Play.Window, "cTitle"), "lblContinue"), Label).Visible)
+        Play.Run(Play.Field(Play.Window, "cTitle"), "lblContinue_Click", Nothing, EventArgs.Empty)
+        Play.PickRow(list, 3)
+        Assert.False(command.IsActive)
+        Play.PickRow(list, 2)
+        Play.Answer(True)
+        Play.Press(command)
+        Assert.Equal(123, GameState3.Effects.Funds)
+        Assert.Equal(1, GameState3.Effects.GetMonth())
+    End Sub
+
+    <Fact>
+    Public Sub PlayTimeCarriesSecondsIntoMinutes()
+        Dim clock As New Helpers.ClockTime()
+        clock.ParseTime("1:59:50")
+        Assert.Equal("2:0:5", clock.FormatSeconds(15))
+    End Sub
+
+    <Fact>
+    Public Sub SettingsAreStoredOnClose()
+        Play.NewGame()
+        Dim before As String = GameState3.Saves("bgm")
+        Play.Answer(Sub(f)
+                        Dim bgm As Object = Play.Field(f, "cBGM")
+                        Play.Run(bgm, "csMouseMove_Display", Nothing, New MouseEventArgs(MouseButtons.None, 0, 200, 10, 0))
+                        Play.Run(bgm, "csMouseDown_Display", Nothing, New MouseEventArgs(MouseButtons.Left, 1, 200, 10, 0))
+                        Play.Press(CType(Play.Field(f, "cPlay"), GraphicalLabel))
+                        Play.Press(CType(Play.Field(f, "cMSG4"), GraphicalButton))
+                        Play.Press(CType(Play.Field(f, "cAutoSave2"), GraphicalButton))
+                        Play.Press(CType(Play.Field(f, "cAutoSave2"), GraphicalButton))
+                        Play.Confirm(f)
+                    End Sub)
+        Play.Press(CType(Play.Field(Play.Kingdom(), "cmdSystem"), GraphicalButton))
+        Assert.Equal(CStr(CInt(before) + 10), GameState3.Saves("bgm"))
+        Assert.True(GameState3.Sounds.IsPlaying("coin"))
+        Assert.Equal("4", GameState3.Saves("messageform"))
+        Assert.Equal("False", GameState3.Saves("autosave"))
+        GameState3.Saves("bgm") = before
+        GameState3.Saves("messageform") = "6"
+        GameState3.Saves("autosave") = "True"
+    End Sub
+
+End Class

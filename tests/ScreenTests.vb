@@ -1,0 +1,88 @@
+Public Class ScreenTests
+
+    <Fact>
+    Public Sub CloseIsRefusedDuringTurnAndQuitStoresSettings()
+        Play.NewGame()
+        For i As Integer = 1 To 11 : GameState3.Effects.AdvanceTurn(0, 0, 0, False, False) : Next
+        Dim openDuringTurn As Boolean
+        Play.Answer(Sub(f)
+                        Play.Window.Close()
+                        openDuringTurn = Play.Window.Visible
+                        f.DialogResult = DialogResult.OK
+                    End Sub)
+        Play.NextTurn()
+        Assert.True(openDuringTurn)
+        Dim images As ImageCache = GameState3.Images
+        Play.Run(Play.Window, "MainWindow_FormClosed", Play.Window, New FormClosedEventArgs(CloseReason.UserClosing))
+        GameState3.Images = images
+        Dim stored As New SettingsStore()
+        Assert.True(stored.Load(IO.Path.Combine(Application.StartupPath, "setting.xml")))
+        Assert.Equal(CStr(Play.Window.Left), stored("left"))
+        Assert.Equal(GameState3.Saves("messageform"), stored("messageform"))
+    End Sub
+
+    <Fact>
+    Public Sub ClickOnOpeningSkipsItToKingdom()
+        Play.Start()
+        Dim movie As Object = Play.Field(Play.Field(Play.Window, "cOpening"), "cMovie")
+        Dim skip As New Timer With {.Interval = 300}
+        AddHandler skip.Tick, Sub()
+                                  skip.Enabled = False
+                                  Play.Run(movie, "Display_Click", Nothing, EventArgs.Empty)
+                              End Sub
+        Play.Answer(Sub(f)
+                        skip.Enabled = True
+                        f.DialogResult = DialogResult.OK
+                    End Sub)
+        Dim watch As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+        Play.Run(Play.Field(Play.Window, "cTitle"), "lblStart_Click", Nothing, EventArgs.Empty)
+        Assert.InRange(watch.ElapsedMilliseconds, 2000, 6000)
+        Assert.Equal(1, Play.Field(Play.Kingdom(), "dtArea"))
+        Assert.True(CType(Play.Field(Play.Kingdom(), "Disp"), PictureBox).Visible)
+        Assert.Equal(6, GameState3.Profile.GetCellBonus(1, 3, 4, StatusRecord.StatusField.Delay))
+    End Sub
+
+    <Fact>
+    Public Sub TradeHouseBringsOffers()
+        Play.NewGame()
+        GameState3.Effects.AddFunds(100000)
+        GameState3.Effects.AddResources(100000)
+        GameState3.Profile.AssignBuilding(1, 2, 4, 7)
+        Dim offers As Integer
+        Play.Answer(Sub(f)
+                        offers += 1
+                        f.DialogResult = DialogResult.Cancel
+                    End Sub)
+        For i As Integer = 1 To 10
+            Play.NextTurn()
+            If offers > 0 Then Exit For
+        Next
+        Assert.Equal(1, offers)
+    End Sub
+
+    <Fact>
+    Public Sub RankingListsHigherScoreFirst()
+        Play.NewGame()
+        Dim prize, count As Integer
+        Dim msg As String = GameState3.Profile.BuildRankingMessage(1, 1, 0, 100000, 0, 0, 1, 0, "", 0, 0, prize, count)
+        Dim scores = Text.RegularExpressions.Regex.Matches(msg, "\((\d+)p\)").Cast(Of Text.RegularExpressions.Match).Select(Function(m) CInt(m.Groups(1).Value)).ToList()
+        Assert.True(scores.Count > 5)
+        Assert.Equal(scores.OrderByDescending(Function(s) s), scores)
+    End Sub
+
+    <Fact>
+    Public Sub MinimapShowsTheClickedArea()
+        Play.NewGame()
+        Play.Field(GameState3.Profile, "blockList")("ID2").IsEnabled = True
+        Play.Kingdom().GenerateMap()
+        Dim map As Object = Play.Field(Play.Kingdom(), "cMap")
+        Play.Run(map, "Disp_MouseMove", Nothing, New MouseEventArgs(MouseButtons.None, 0, 45, 12, 0))
+        Play.Run(map, "Disp_Click", Nothing, EventArgs.Empty)
+        Assert.Equal(2, Play.Field(Play.Kingdom(), "dtArea"))
+        Dim shown As Integer
+        Play.Answer(Sub(f) shown += 1)
+        Play.ClickCell(1, 1)
+        Assert.Equal(1, shown)
+    End Sub
+
+End Class
