@@ -126,13 +126,13 @@ Partial Public Class Combat
     End Sub
     ''' <summary>
     ''' One strike. It hits when a roll up to the striker's accuracy plus the target's initiative
-    ''' falls within the accuracy. A hit takes the strike damage less half the target's guard, at
-    ''' least 1, off the target's morale.
+    ''' falls within the accuracy. A hit takes the strike's share of strike plus guard, out of 100
+    ''' and at least 1, off the target's morale: equal units lose half their morale to a full hit.
     ''' </summary>
     Private Sub ExecuteAttack(ByRef striker As Unit, ByRef target As Unit, ByVal isAttacker As Boolean)
         Dim text As String = "ミス"
         If Helpers.NextRandom(0, CInt(striker.CalcAccuracyScore + target.CalcInitiative)) <= striker.CalcAccuracyScore Then
-            Dim damage As Integer = Math.Max(1, CInt(striker.CalcStrikeDamage - target.CalcGuardDamage / 2))
+            Dim damage As Integer = Math.Max(1, CInt(100 * striker.CalcStrikeDamage / (striker.CalcStrikeDamage + target.CalcGuardDamage)))
             target.ReduceMorale(damage)
             text = CStr(damage)
         End If

@@ -105,6 +105,15 @@ Friend Module Play
     Friend Sub ClickCell(ByVal row As Integer, ByVal col As Integer)
         Dim x As Integer = 400 + (col - 1) * 80 + 40
         Dim y As Integer = 180 + (row - 1) * 80 + 40
+        ' DispMouseUp runs Application.DoEvents, which delivers the real pointer's queued moves, so
+        ' the pointer is put on this cell and its move waited for first.
+        Run(Kingdom(), "DispMouseMove", Nothing, Mouse(0, 0))
+        Cursor.Position = CType(Field(Kingdom(), "Disp"), Control).PointToScreen(New Point(x, y))
+        For i As Integer = 1 To 100
+            Application.DoEvents()
+            If CInt(Field(Kingdom(), "dtYIndex")) = row AndAlso CInt(Field(Kingdom(), "dtXIndex")) = col Then Exit For
+            Threading.Thread.Sleep(10)
+        Next
         Run(Kingdom(), "DispMouseMove", Nothing, Mouse(x, y))
         Run(Kingdom(), "DispMouseUp", Nothing, Mouse(x, y, MouseButtons.Left))
     End Sub

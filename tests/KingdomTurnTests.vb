@@ -1,0 +1,99 @@
+Public Class KingdomTurnTests
+
+    <Fact>
+    Public Sub UnpayableUpkeepReturnsToTitle()
+        Play.NewGame()
+        For i As Integer = 1 To 4
+            Dim u As Unit = GameState3.Display.CreateAdventurerFromRecipe(1)
+            u.Id = GameState3.Display.NextFreeAdventurerId()
+            GameState3.Display.AddAdventurer(u)
+        Next
+        Dim title As PictureBox = CType(Play.Field(Play.Field(Play.Window, "cTitle"), "titlePicture"), PictureBox)
+        Assert.False(title.Enabled)
+        Play.NextTurn()
+        Assert.True(title.Enabled)
+        Assert.Equal(0, Play.Window.Controls.GetChildIndex(title))
+    End Sub
+
+    <Fact>
+    Public Sub ExploringAnEdgeCellFindsTheLinkedArea()
+        Play.NewGame()
+        Dim cell As StatusRecord = Nothing
+        For Each s As StatusRecord In CType(Play.Field(GameState3.Profile, "blockImproveList"), Collection)
+            If s.Level = 1 AndAlso s.Timer > 0 Then cell = s
+        Next
+        cell.Delay = 1
+        GameState3.Display.GetAdventurer(1).Luck = 50
+        Play.Answer(Sub(f)
+                        Play.PickRow(CType(Play.Field(f, "cList"), GraphicalGrid), 0)
+                        Play.Press(CType(Play.Field(f, "cRetreat3"), GraphicalButton))
+                        Play.Confirm(f)
+                    End Sub)
+        Play.ClickCell(cell.Speed, cell.Health)
+        Assert.Equal(2, cell.Delay)
+        Assert.Equal(3, GameState3.Display.GetAdventurerTier(1))
+        For turn As Integer = 1 To 10
+            If cell.Delay = 2 Then Play.NextTurn()
+        Next
+        Assert.Equal(3, cell.Delay)
+        Assert.True(GameState3.Profile.IsTileRevealed(cell.Timer))
+        For Each m As MapEntry In CType(Play.Field(Play.Field(Play.Kingdom(), "cMap"), "ListLookedMap"), Collection)
+            If m.Id = cell.Timer Then Assert.True(m.IsShown)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub StrongUnitBeatsWeakMonster()
+        Play.Start()
+        Dim ally As Unit = GameState3.Display.CreateAdventurerFromRecipe(10)
+        ally.Attack = 200
+        ally.Accuracy = 1000
+        Dim enemy As Unit = GameState3.Display.CreateAdventurerFromMaterial(1)
+        Dim fight As New Combat(ally, enemy)
+        Assert.Equal(0, enemy.GetMorale())
+        Assert.True(ally.GetMorale() > 0)
+    End Sub
+
+    <Fact>
+    Public Sub FarmIsBuiltCompletedAndDemolished()
+        Play.NewGame()
+        Dim p As GameState2 = GameState3.Profile
+        Dim found As Integer, back As Boolean
+        p.MarkCellAssigned(1, 2, 4, 1)
+        p.AdvanceCellProgress(1, 1000, False, 1, found, back)
+        p.UnlockBuilding(1)
+        GameState3.Effects.AddResources(10)
+        Play.Answer(Sub(f)
+                        Play.PickRow(CType(Play.Field(f, "cList"), GraphicalGrid), 0)
+                        Play.Confirm(f)
+                    End Sub)
+        Play.ClickCell(2, 4)
+        Assert.Equal(4, p.GetCellBonus(1, 2, 4, StatusRecord.StatusField.Delay))
+        Assert.Equal(7, GameState3.Effects.Resources)
+        Dim before, after, none As Integer
+        p.AddCellYields(before, none, none)
+        Play.NextTurn()
+        Assert.Equal(5, p.GetCellBonus(1, 2, 4, StatusRecord.StatusField.Delay))
+        p.AddCellYields(after, none, none)
+        Assert.True(after > before)
+        Play.Answer(True)
+        Play.ClickCell(2, 4)
+        Assert.Equal(3, p.GetCellBonus(1, 2, 4, StatusRecord.StatusField.Delay))
+    End Sub
+
+    <Fact>
+    Public Sub BuildingIsOfferedOnlyOnTilesItsFlagAllows()
+        Play.NewGame()
+        GameState3.Profile.UnlockBuilding(1)
+        GameState3.Profile.UnlockBuilding(2)
+        Dim rule As FlagSet = CType(CType(Play.Field(GameState3.Profile, "buildingRequireList"), Collection)("ID2"), FlagSet)
+        rule.Parse("2,0,1,1,1,1,1,1,1")
+        Try
+            Assert.Equal(1, GameState3.Profile.GetBuildingOptions(1, 100).Count)
+            Assert.Equal(2, GameState3.Profile.GetBuildingOptions(2, 100).Count)
+        Finally
+            rule.Parse("2,1,1,1,1,1,1,1,1")
+        End Try
+    End Sub
+
+End Class
