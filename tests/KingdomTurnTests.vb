@@ -85,15 +85,10 @@ Public Class KingdomTurnTests
     Public Sub BuildingIsOfferedOnlyOnTilesItsFlagAllows()
         Play.NewGame()
         GameState3.Profile.UnlockBuilding(1)
-        GameState3.Profile.UnlockBuilding(2)
-        Dim rule As FlagSet = CType(CType(Play.Field(GameState3.Profile, "buildingRequireList"), Collection)("ID2"), FlagSet)
-        rule.Parse("2,0,1,1,1,1,1,1,1")
-        Try
-            Assert.Equal(1, GameState3.Profile.GetBuildingOptions(1, 100).Count)
-            Assert.Equal(2, GameState3.Profile.GetBuildingOptions(2, 100).Count)
-        Finally
-            rule.Parse("2,1,1,1,1,1,1,1,1")
-        End Try
+        GameState3.Profile.UnlockBuilding(10)
+        ' 農場 may stand on every tile, 鉱山 on tile types 3, 4 and 6 only.
+        Assert.Equal(1, GameState3.Profile.GetBuildingOptions(1, 100).Count)
+        Assert.Equal(2, GameState3.Profile.GetBuildingOptions(4, 100).Count)
     End Sub
 
 End Class
