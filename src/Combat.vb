@@ -139,9 +139,9 @@ Partial Public Class Combat
         If mShowDisplay = True Then
             GameState3.Sounds.Play("damage")
             If isAttacker Then
-                mForm.ShowMonsterDamage(text, mWaitTime)
-            Else
                 mForm.ShowUnitDamage(text, mWaitTime)
+            Else
+                mForm.ShowMonsterDamage(text, mWaitTime)
             End If
         End If
     End Sub

@@ -49,9 +49,14 @@ Public Class KingdomTurnTests
         ally.Attack = 200
         ally.Accuracy = 1000
         Dim enemy As Unit = GameState3.Display.CreateAdventurerFromMaterial(1)
-        Dim fight As New Combat(ally, enemy)
+        Dim fight As New Combat(Point.Empty, ally, enemy, 1)
         Assert.Equal(0, enemy.GetMorale())
         Assert.True(ally.GetMorale() > 0)
+        ' The left gauge stands under the monster, the right one under the unit.
+        Dim shown As BattleForm = CType(Play.Field(fight, "mForm"), BattleForm)
+        Assert.Equal(enemy.GetMorale(), CInt(Play.Field(shown, "mUnitHp")))
+        Assert.Equal(ally.GetMorale(), CInt(Play.Field(shown, "mMonsterHp")))
+        fight.CloseDisplay()
     End Sub
 
     <Fact>
