@@ -1275,7 +1275,7 @@ Partial Public Class KingdomScreen
 
             Next
 
-            GameState3.Profile.CompleteImprovements(dtArea, wString)
+            If GameState3.Profile.CompleteImprovements(dtArea, wString) Then xFile(dtArea) = True
             AddReport(wString)
             AddReport(GameState3.Display.AdvanceCrafting())
 

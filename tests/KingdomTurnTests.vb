@@ -77,7 +77,10 @@ Public Class KingdomTurnTests
         Assert.Equal(7, GameState3.Effects.Resources)
         Dim before, after, none As Integer
         p.AddCellYields(before, none, none)
+        Dim map As Bitmap = CType(Play.Field(Play.Kingdom(), "areaBitmaps"), Bitmap())(1)
+        Dim shown As Bitmap = map.Clone(New Rectangle(240, 80, 80, 80), map.PixelFormat)
         Play.NextTurn()
+        Assert.True(Enumerable.Range(0, 6400).Any(Function(i) map.GetPixel(240 + i Mod 80, 80 + i \ 80) <> shown.GetPixel(i Mod 80, i \ 80)))
         Assert.Equal(5, p.GetCellBonus(1, 2, 4, StatusRecord.StatusField.Delay))
         p.AddCellYields(after, none, none)
         Assert.True(after > before)
