@@ -382,11 +382,11 @@ Public Class GraphicalGrid
 
         '選択済みの行を探す
         If Not state.CheckMode AndAlso state.HasCheckColumn Then
-            ' Only the first row marked "1" in cell 0 becomes SelectedRow. Any further marked rows
-            ' keep their mark but are not tracked.
+            ' Only the first row marked "1" in the check column becomes SelectedRow. Any further
+            ' marked rows keep their mark but are not tracked.
             Dim rowIdx As Integer = 0
             For Each Rw As Helpers.SortRecord In dt
-                If Rw.GetCell(0) = "1" Then
+                If Rw.GetCell(state.CheckColumn) = "1" Then
                     state.SelectedRow = rowIdx
                     Exit For
                 End If
@@ -436,6 +436,7 @@ Public Class GraphicalGrid
 
         fnt.Dispose()
         SBrush.Dispose()
+        SFormat.Dispose()
     End Sub
 
     ''' <summary>
@@ -494,6 +495,7 @@ Public Class GraphicalGrid
         Dim g As Graphics = Graphics.FromImage(DisplayBox.Image)          '描画オブジェクトを描画先キャンパスから作成
         If cellNo >= 0 Then
             If visibleRows > state.DisplayRows Then
+                g.Dispose()
                 Return
             End If
 
@@ -633,8 +635,8 @@ Public Class GraphicalGrid
             Next
 
             DisplayBox.Refresh()
-            g.Dispose()
         End If
+        g.Dispose()
     End Sub
 
     Private Sub DrawScrollBar(ByRef g As Graphics)
@@ -668,6 +670,7 @@ Public Class GraphicalGrid
         If state.ScrollState.BackImage Is Nothing Then
             ScrollBox.BackColor = state.ScrollState.BackColor
         Else
+            If ScrollBox.Image IsNot Nothing Then ScrollBox.Image.Dispose()
             bmp = New Bitmap(ScrollBox.Width, ScrollBox.Height)
             ScrollBox.Image = bmp
             sg = Graphics.FromImage(ScrollBox.Image)
@@ -836,7 +839,8 @@ Public Class GraphicalGrid
         Hdr = CType(Header.Item("header" & state.CheckColumn + 1), Helpers.HeaderEntry)
         Dim Place As Rectangle
         ' In single-check mode the old selection is unmarked first, and value only chooses the
-        ' image drawn. The row is marked "1" unless it was the selected row. No event is raised.
+        ' image drawn. The row is marked "1" and becomes SelectedRow unless it was the selected
+        ' row. No event is raised.
         If Not state.CheckMode Then
             If state.SelectedRow <> -1 Then
                 Dim Rw0 As Helpers.SortRecord = CType(dt.Item(state.SelectedRow), Helpers.SortRecord)
@@ -850,6 +854,7 @@ Public Class GraphicalGrid
                 state.SelectedRow = -1
             Else
                 Rw.SetCell(state.CheckColumn, "1")
+                state.SelectedRow = Row
             End If
         ElseIf value Then
             Rw.SetCell(state.CheckColumn, "1")
