@@ -197,6 +197,7 @@ Public Class GraphicalReportControl
         ' visible lines. VisibleLines stays 0 until this runs, so no text is drawn before
         ' RenderImage.
         Res.VisibleLines = Me.Size.Height \ (Str_Font.Height + 2)                           '現在の文字ハイトに対する表示可能行数の算定
+        Str_Font.Dispose()
         Helpers.ApplyAlphaMatrix(Res.Image, Res.Style.Canvas, Me.Location, Me.Size, Res.Style.OutlineColor, Res.Style.OutlineWidth)      '指定されたサイズに画像を合わせる
         ' A new background also drops any text shown.
         Me.ResetPage()
@@ -221,6 +222,7 @@ Public Class GraphicalReportControl
 
         Str_Font.Dispose()                                                                      '中身を開放する
         my_b.Dispose()
+        Fmt.Dispose()
     End Sub
 
     ''' <summary>
@@ -262,10 +264,11 @@ Public Class GraphicalReportControl
         For i = 0 To Res.VisibleLines - Space - 1                    '1行ずつ追加
             If ((i + start) < Res.LineCount) Then
 
-                ' A line holding a backslash is read as "text\colour". The part before the first
-                ' backslash is drawn whole in the hex colour after it, inline <color=#...> markup
-                ' on that line is not parsed, and anything after a second backslash is dropped.
-                If d_ReadData(i + start).IndexOf("\") >= 0 Then
+                ' A line whose first backslash is followed by a hex colour is read as "text\colour".
+                ' The part before the first backslash is drawn whole in that colour, inline
+                ' <color=#...> markup on that line is not parsed, and anything after a second
+                ' backslash is dropped. Any other line with a backslash is drawn as plain text.
+                If d_ReadData(i + start).IndexOf("\") >= 0 AndAlso Integer.TryParse(d_ReadData(i + start).Split("\"c)(1), Globalization.NumberStyles.AllowHexSpecifier, Nothing, 0) Then
                     Dim str_ary() As String
                     str_ary = d_ReadData(i + start).Split("\"c)
                     Dim col As Color
@@ -340,6 +343,8 @@ Public Class GraphicalReportControl
         ' Refresh paints at once. The animation callers sleep on the UI thread, so a plain
         ' invalidate would not show the in-between frames.
         Display.Refresh()
+        Str_Font.Dispose()
+        Fmt.Dispose()
     End Sub
 
     Private Sub Writer2(ByRef str_ As String)
@@ -362,7 +367,7 @@ Public Class GraphicalReportControl
         ' Short text (fewer than VisibleLines \ 2 + 1 lines) is placed toward the bottom with no
         ' animation.
         If (Res.VisibleLines \ 2) > (Ary_str.Length - 1) Then                       '文字列の行数が可読行数の半分より少ない場合
-            Writer2(Gr, 0, Res.VisibleLines - (Ary_str.Length - 1))                 '先頭だけ読み込む
+            Writer2(Gr, 0, Res.VisibleLines - Ary_str.Length)                       '先頭だけ読み込む
         Else                                                                        '文字列の行数が可読行数の半分以上の場合
             'スクロールのアニメーション
             Writer2(Gr, 0, Res.VisibleLines \ 2)                                    '先頭だけ読み込む
@@ -458,6 +463,9 @@ Public Class GraphicalReportControl
             d_ReadData(i) = Ary_str(i)
         Next
 
+        ' New text is shown from its first line, so the thumb and the wheel start there too.
+        Res.Scroll.Index = 0
+        Res.Scroll.LastIndex = 0
         Writer2(Gr, 0)                                                             '先頭から描画
 
         If (Res.VisibleLines < Res.LineCount) Then                                 '可動域より大きい場合、
@@ -481,6 +489,7 @@ Public Class GraphicalReportControl
 
         Else                                                                        'できないなら
             Res.IsScrollable = False                                                'スクロールバーは描画しない
+            Res.WheelEnabled = False
             Scrollbar.Visible = False
 
         End If
@@ -525,8 +534,12 @@ Public Class GraphicalReportControl
     Public Sub ResetPage()
         Res.AddedLines = 0
         ' With LineCount at 0, later draws skip the old buffer contents and the next
-        ' scrolling-mode SetText starts a new buffer.
+        ' scrolling-mode SetText starts a new buffer. With no text there is nothing to scroll.
         Res.LineCount = 0
+        Res.IsScrollable = False
+        Res.WheelEnabled = False
+        Res.Scroll.Index = 0
+        Res.Scroll.LastIndex = 0
         ClearBackBmp()                                                                         '背景の再設定（＋画像のクリア）
         Scrollbar.Visible = False
         Display.Refresh()
