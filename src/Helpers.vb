@@ -509,9 +509,9 @@ Module Helpers
         p = New Pen(c)
         p.Width = Thickness
 
-        ' The pen is centred on the outline, so half of Thickness falls outside on every side. For
-        ' example, Width 100 with Thickness 4 strokes from -2 to 98.
-        g.DrawRectangle(p, 0, 0, Width - Thickness, Height - Thickness)
+        ' The pen is centred on the outline, so the outline is inset by half of Thickness. For
+        ' example, Width 100 with Thickness 4 strokes from 0 to 100.
+        g.DrawRectangle(p, Thickness \ 2, Thickness \ 2, Width - Thickness, Height - Thickness)
         p.Dispose()
 
     End Sub
@@ -522,7 +522,7 @@ Module Helpers
     ''' </summary>
     Public Function CaptureControl(ByRef cont As Control) As Bitmap
 
-        Dim screenRect As Rectangle = cont.RectangleToScreen(cont.Bounds)
+        Dim screenRect As Rectangle = cont.RectangleToScreen(cont.ClientRectangle)
         Dim bmp As New Bitmap(screenRect.Width, screenRect.Height)
         Dim g As Graphics = Graphics.FromImage(bmp)
         g.CopyFromScreen(screenRect.X, screenRect.Y, 0, 0, screenRect.Size, CopyPixelOperation.SourceCopy)
@@ -737,8 +737,7 @@ Module Helpers
         ms = New MemoryStream(bt)
         Dim img As Bitmap
         img = New Bitmap(ms)
-        ms.Close()
-        ms.Dispose()
+        ' The stream stays open: GDI+ reads the image from it for the bitmap's whole life.
 
         Return img
     End Function
@@ -763,6 +762,8 @@ Module Helpers
         rgn = g.MeasureCharacterRanges(text, fnt, rc, sf)
         rc = rgn(0).GetBounds(g)
         sz = rc.Width
+        rgn(0).Dispose()
+        sf.Dispose()
         Return sz
 
     End Function
@@ -796,11 +797,13 @@ Module Helpers
         Dim sha As SHA256CryptoServiceProvider
 
         sha = New SHA256CryptoServiceProvider()
-        Dim hash As Byte() = sha.ComputeHash(fs)
-
-        fs.Close()
-
-        Return hash
+        Try
+            Dim hash As Byte() = sha.ComputeHash(fs)
+            Return hash
+        Finally
+            fs.Close()
+            sha.Dispose()
+        End Try
     End Function
 
 
@@ -1328,7 +1331,7 @@ Module Helpers
         ''' <summary>
         ''' Compares rows by the sort column at priority colmun, then by each later priority while
         ''' they are still equal. It stops when GetColumn returns -1. Numeric cells compare as
-        ''' integers, and others as culture-aware strings.
+        ''' numbers, and others as culture-aware strings.
         ''' </summary>
         Private Sub compareCol( _
         ByRef x As SortRecord, _
@@ -1343,7 +1346,7 @@ Module Helpers
             If Index < 0 Then Exit Sub
 
             If IsNumeric(x.GetCell(Index)) AndAlso IsNumeric(y.GetCell(Index)) Then
-                iResult = Integer.Parse(x.GetCell(Index)) - Integer.Parse(y.GetCell(Index))
+                iResult = CDbl(x.GetCell(Index)).CompareTo(CDbl(y.GetCell(Index)))
             Else
                 iResult = String.Compare(x.GetCell(Index), y.GetCell(Index))
             End If
