@@ -95,7 +95,11 @@ Public Class MapView
 			End With
 		Next
 		g.Dispose()
+		'ベースマップとして保持
+		AreaBaseImage.Dispose()
+		AreaBaseImage = New Bitmap(Bmp)
 		'FogMapObjectに表示
+		If Disp.Image IsNot Nothing Then Disp.Image.Dispose()
 		Disp.Image = Bmp
 	End Sub
 
@@ -188,6 +192,8 @@ Public Class MapView
 		Dim pRGB As String
 		Dim g As Graphics
 
+		'マップの外(ボタンを押したままのドラッグ)は除外
+		If e.X < 0 OrElse e.Y < 0 OrElse e.X >= MapWidth OrElse e.Y >= MapHeight Then Exit Sub
 		Bmp = CType(Disp.Image, Bitmap)
 		pColor = Bmp.GetPixel(e.X, e.Y)
 
@@ -215,6 +221,7 @@ Public Class MapView
 
 		'エリアを非表示として再作成
 		Call RenderEntries()
+		ClickID = 0
 		'一致するエリアを表示
 		For Each LookMap As MapEntry In ListLookedMap
 			With LookMap
@@ -229,7 +236,8 @@ Public Class MapView
 				End If
 			End With
 		Next
-		PrevPointColor = pRGB
+		' A colour that matches no area counts as no area, so a click there raises nothing.
+		If ClickID <> 0 Then PrevPointColor = pRGB Else PrevPointColor = ""
 	End Sub
 
 	Public Delegate Sub AreaNameHandler(ByVal AreaName As String)
