@@ -31,9 +31,9 @@ Public Class SettingsStore
                 '子要素のInnerTextをセット
                 key = node.ChildNodes.Item(0).InnerText
                 value = node.ChildNodes.Item(1).InnerText
-                ' Add throws if the key repeats in the file or was already set before loading,
-                ' because existing entries are never cleared here.
-                Me.settings.Add(key, value)
+                ' A key that repeats in the file or was already set before loading keeps the
+                ' value read last.
+                Me.settings(key) = value
             Next node
 
             ' True even when the file holds no List entries.
