@@ -1376,6 +1376,7 @@ Public Class GameState
         firstRecipe.IsEnabled = True
         ' AddAdventurer below raises this, so a reset game starts at 2.
         recruitedCount = 1
+        turn = 0
 
 
         For Each item As SessionRecord In items
