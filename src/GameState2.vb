@@ -226,7 +226,7 @@ Public Class GameState2
         Dim suikouTaiseiPower As Integer
 
         pList = New Helpers.SortRecord(1)
-        pList.SetCell(0, "")
+        pList.SetCell(0, "ロンデール王国")
 
         Select Case turnNum Mod 6
             Case 0 '経済力ランキング
