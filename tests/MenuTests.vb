@@ -29,6 +29,29 @@ Public Class MenuTests
     End Sub
 
     <Fact>
+    Public Sub NewGameAfterLoadStartsAtTurnZero()
+        Play.NewGame()
+        Dim state() As String = GameState3.Display.SaveState().Split("/"c)
+        state(5) = "5"
+        GameState3.Display.LoadState(Join(state, "/"))
+        Assert.Equal(5, GameState3.Display.GetTurn())
+        Play.NewGame()
+        Assert.Equal(0, GameState3.Display.GetTurn())
+    End Sub
+
+    <Fact>
+    Public Sub SettingsLoadAgainFromTheSameFile()
+        Dim path As String = IO.Path.Combine(Application.StartupPath, "reload.xml")
+        IO.File.Delete(path)
+        Dim store As New SettingsStore()
+        store.Load(path)
+        store("bgm") = "30"
+        store.Save()
+        Assert.True(store.Load(path))
+        Assert.Equal("30", store("bgm"))
+    End Sub
+
+    <Fact>
     Public Sub PlayTimeCarriesSecondsIntoMinutes()
         Dim clock As New Helpers.ClockTime()
         clock.ParseTime("1:59:50")

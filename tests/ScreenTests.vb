@@ -68,6 +68,9 @@ Public Class ScreenTests
         Dim scores = Text.RegularExpressions.Regex.Matches(msg, "\((\d+)p\)").Cast(Of Text.RegularExpressions.Match).Select(Function(m) CInt(m.Groups(1).Value)).ToList()
         Assert.True(scores.Count > 5)
         Assert.Equal(scores.OrderByDescending(Function(s) s), scores)
+        Assert.Contains("1位  <color=#ffd700>　ロンデール王国</color>(100000p)", msg)
+        Assert.Equal(147, prize)
+        Assert.Equal(10, count)
     End Sub
 
     <Fact>
@@ -83,6 +86,35 @@ Public Class ScreenTests
         Play.Answer(Sub(f) shown += 1)
         Play.ClickCell(1, 1)
         Assert.Equal(1, shown)
+    End Sub
+
+    <Fact>
+    Public Sub MinimapIgnoresUnknownColoursAndDragsOutside()
+        Play.NewGame()
+        Play.Field(GameState3.Profile, "blockList")("ID2").IsEnabled = True
+        Play.Kingdom().GenerateMap()
+        Dim map As Object = Play.Field(Play.Kingdom(), "cMap")
+        Dim shown As Bitmap = CType(CType(Play.Field(map, "Disp"), PictureBox).Image, Bitmap)
+        Dim fog As Color = shown.GetPixel(45, 12)
+        ' An edge pixel of the mask blends two area colours and so matches no area.
+        Dim mask As Bitmap = GameState3.Images.GetImage("ミニマップmask")
+        Dim edge As Color = mask.GetPixel(46, 12)
+        mask.SetPixel(46, 12, Color.FromArgb(55, 192, 70))
+        Try
+            Play.Run(map, "Disp_MouseMove", Nothing, New MouseEventArgs(MouseButtons.None, 0, 45, 12, 0))
+            Play.Run(map, "Disp_MouseMove", Nothing, New MouseEventArgs(MouseButtons.None, 0, 46, 12, 0))
+            Play.Run(map, "Disp_Click", Nothing, EventArgs.Empty)
+        Finally
+            mask.SetPixel(46, 12, edge)
+        End Try
+        Assert.Equal(1, Play.Field(Play.Kingdom(), "dtArea"))
+        Play.Run(map, "Disp_MouseMove", Nothing, New MouseEventArgs(MouseButtons.Left, 0, 200, 150, 0))
+        ' The hover highlight is drawn over the fog; RedrawCanvas puts the fog back.
+        Play.Run(map, "Disp_MouseMove", Nothing, New MouseEventArgs(MouseButtons.None, 0, 45, 12, 0))
+        shown = CType(CType(Play.Field(map, "Disp"), PictureBox).Image, Bitmap)
+        Assert.NotEqual(fog, shown.GetPixel(45, 12))
+        Play.Run(map, "RedrawCanvas")
+        Assert.Equal(fog, shown.GetPixel(45, 12))
     End Sub
 
 End Class
