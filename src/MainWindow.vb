@@ -35,13 +35,13 @@ Public Class MainWindow
 
     ''' <summary>
     ''' The position is taken from the form and saved with the other settings; STEnd runs last,
-    ''' after STInit in Load.
+    ''' after STInit in Load. A minimized or maximized form saves its normal position.
     ''' </summary>
     Private Sub MainWindow_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
 
         GameState3.Images = Nothing
-        GameState3.Saves("left") = CStr(Me.Left)
-        GameState3.Saves("top") = CStr(Me.Top)
+        GameState3.Saves("left") = CStr(If(Me.WindowState = FormWindowState.Normal, Me.Left, Me.RestoreBounds.Left))
+        GameState3.Saves("top") = CStr(If(Me.WindowState = FormWindowState.Normal, Me.Top, Me.RestoreBounds.Top))
         GameState3.Saves.Save()
 
         StoolsInterop.STEnd()
