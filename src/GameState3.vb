@@ -233,12 +233,12 @@ End Module
                 Volume = m_Volume
             End Get
             Set(ByVal value As Integer)
-                ' Applies only to the first Ogg track in load order, then stops looking. Later Ogg
-                ' tracks keep their volume.
+                ' Applies to the Ogg track now playing; any other track gets the volume when Play
+                ' starts it.
                 m_Volume = value
                 Dim Sound As SoundTrack
                 For Each Sound In SoundContainer
-                    If Sound.Kind = SoundTrack.SoundKind.Ogg Then
+                    If Sound.Kind = SoundTrack.SoundKind.Ogg AndAlso Sound.Name = m_NowPlaying Then
                         STSetVolume(Sound.Handle, m_Volume)
                         Exit Property
                     End If
