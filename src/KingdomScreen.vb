@@ -304,6 +304,7 @@ Partial Public Class KingdomScreen
 
         FT.Dispose()
         SR.Dispose()
+        SR2.Dispose()
         sfRT.Dispose()
         sfLT.Dispose()
 
@@ -329,6 +330,7 @@ Partial Public Class KingdomScreen
         g.DrawString(GameState3.Profile.GetTileDescription(dtArea) + GameState3.Profile.GetTerrainName(dtArea), FT, SR, rcf, sf)
 
         FT.Dispose()
+        SR.Dispose()
         sf.Dispose()
 
     End Sub
@@ -354,6 +356,7 @@ Partial Public Class KingdomScreen
         g.DrawString(s, FT, SR, rcf, sf)
 
         FT.Dispose()
+        SR.Dispose()
         sf.Dispose()
 
     End Sub
@@ -710,7 +713,7 @@ Partial Public Class KingdomScreen
             Dim pfY As Integer = (e.Y - 180) \ 80 + 1
             pfX = (e.X - 400) \ 80 + 1
 
-            If pfY = dtYIndex AndAlso pfX = dtXIndex Then Exit Sub
+            If pfY = dtYIndex AndAlso pfX = dtXIndex Then ThisMap.Dispose() : Exit Sub
 
             If dtYIndex <> 0 AndAlso dtXIndex <> 0 Then
                 DrawRectangleTurn(ThisMap, dtYIndex, dtXIndex, False)
