@@ -19,7 +19,7 @@ Namespace Global.Game.Resources
         Friend ReadOnly Property Manager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
-                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("王国を作ろう2.Resources", GetType(LocalizedText).Assembly)
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("Kingdom.LocalizedText", GetType(LocalizedText).Assembly)
                     resourceMan = temp
                 End If
                 Return resourceMan
