@@ -309,7 +309,7 @@ Public Class ExplorationPanel
         If pSelectedID > 0 Then
             Call p本尊一覧表示(pSelectedID)
         Else
-            Call Me.DrawBackgroundPart(540, 50, 250, 270)
+            Call Me.DrawBackgroundPart(540, 50, 250, 280)
 
             Call p方針_探索(0)
             Call p方針_戦闘(0)

@@ -89,12 +89,12 @@ Public Class SaveData
     ''' <param name="amount">資金の消費額（正の数を指定）</param>
     ''' <param name="reason">失敗した場合の理由</param>
     ''' <returns>成功したか失敗したか</returns>
-    Public Function TrySpendFunds(amount As Integer, reason As String) As Boolean
+    Public Function TrySpendFunds(amount As Integer, ByRef reason As String) As Boolean
         Dim succeeded As Boolean = True
         reason = ""
         ' Funds are deducted only when the balance covers the amount. Otherwise they stay as they
         ' were and the result is False.
-        If fundsCounter.ReadValue >= amount Then fundsCounter.AdjustValue(amount) Else succeeded = False
+        If fundsCounter.ReadValue >= amount Then fundsCounter.AdjustValue(amount) Else succeeded = False : reason = "資金が足りません"
         Return succeeded
     End Function
     Public Function BuildStatusReport() As String

@@ -61,7 +61,7 @@ Public Class UnitShopDialog
         GameState3.Effects.TryFindEvent("アイテム", cBig.Height, chip_y, chip_x)
         Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
         GameState3.Effects.TryFindEvent("アイテム", cBig.Depth, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 650, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H - 1, cUnit_H, True)
+        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 650, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
 
         ' Flag icons go in a two-column grid under the equipment row at y 130. A new row starts 50
         ' px lower whenever n is even. With two flags set, they land at (600,180) and (650,180),
@@ -71,7 +71,7 @@ Public Class UnitShopDialog
         If cBig.IsActive Then
             If n Mod 2 = 0 Then ItemY += 50
             GameState3.Effects.TryFindEvent("アイテム", 12, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H - 1, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
             n += 1
         End If
         If cBig.IsEnabled Then
