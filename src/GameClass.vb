@@ -191,8 +191,8 @@ Public Class SaveData
 
 #Region "初期化関数"
     ''' <summary>
-    ''' These starting values match those given in the constructor. The loaded tables and the play
-    ''' clock are left as they are.
+    ''' These starting values match those given in the constructor, and the play clock starts again
+    ''' at 0:0:0. The loaded tables are left as they are.
     ''' </summary>
     Public Sub ResetState()
         populationCounter.WriteValue(1)
@@ -203,6 +203,7 @@ Public Class SaveData
         craftSlotCounter.WriteValue(0)
         buildSlotCounter.WriteValue(1)
         lastSaveTime = Now
+        playClock = New Helpers.ClockTime()
         firstFlagValue = False
         secondFlagValue = False
     End Sub

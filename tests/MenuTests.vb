@@ -34,9 +34,11 @@ Public Class MenuTests
         Dim state() As String = GameState3.Display.SaveState().Split("/"c)
         state(5) = "5"
         GameState3.Display.LoadState(Join(state, "/"))
+        GameState3.Effects.LoadSaveString("1:2:3/1/0/0/0/5/0/1/False/False")
         Assert.Equal(5, GameState3.Display.GetTurn())
         Play.NewGame()
         Assert.Equal(0, GameState3.Display.GetTurn())
+        Assert.StartsWith("0:0:0/", GameState3.Effects.ToSaveString())
     End Sub
 
     <Fact>
