@@ -244,6 +244,10 @@ Public Class GraphicalButton
 #Region "オーバーロード"
     Sub New()
         InitializeComponent()
+        ' As in the sized constructor, the bitmaps take the size the designer gives; no mode is set.
+        Me.DisplayBox.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        Ptr.Fade.Canvas = New Bitmap(Me.Size.Width, Me.Size.Height)
+        SetPermanentValue()
         AddHandler DisplayBox.Click, AddressOf DisplayBox_Click
     End Sub
 

@@ -356,11 +356,18 @@ Public Class GraphicalLabel
 #Region "Constructors"
     Public Sub New()
         InitializeComponent()
+        ' The same bitmaps and style as the sized constructor, at the size the designer gives.
+        Display.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        _Style.Normal.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        _Style.Highlight.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        _Style.Shadow.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        _Style.Label.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        _SetStyle()
     End Sub
 
     ''' <summary>
-    ''' Only this constructor creates the layer bitmaps and applies the default style. The bitmaps
-    ''' take the size at construction, and later resizes do not recreate them.
+    ''' Both constructors create the layer bitmaps and apply the default style. The bitmaps take
+    ''' the size at construction, and later resizes do not recreate them.
     ''' </summary>
     Public Sub New(ByVal Location As System.Drawing.Point, ByVal Size As System.Drawing.Size)
         InitializeComponent()

@@ -125,6 +125,10 @@ Public Class GraphicalMovieControl
 
     Public Sub New()
         InitializeComponent()
+        ' The same images and defaults as the sized constructor, at the size the designer gives.
+        Display.Image = New Bitmap(Size.Width, Size.Height)
+        ST.Drawing.Canvas = New Bitmap(Size.Width, Size.Height)
+        Init()
         AddHandler Display.Click, AddressOf Display_Click
     End Sub
 

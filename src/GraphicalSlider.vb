@@ -381,10 +381,13 @@ Public Class GraphicalSlider
 
     'デフォルトコンストラクタ
     Public Sub New()
-        ' Only the sized constructor applies the defaults. Here every field stays zero, False or
-        ' Nothing, including IsInteractive, and Display has no image.
+        ' The same bitmaps and defaults as the sized constructor, at the size the designer gives,
+        ' so csPaint can draw and the pointer handlers take input.
         MyBase.New()
         InitializeComponent()
+        Me.Display.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        ucControlData.Background.Picture = New Bitmap(Me.Size.Width, Me.Size.Height)
+        Call ucGraphicalSliderInit()
     End Sub
 
     'コンストラクタ

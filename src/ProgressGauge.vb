@@ -273,9 +273,14 @@ Public Class ProgressGauge
         ' この呼び出しは、Windows フォーム デザイナーで必要です。
         InitializeComponent()
         ' InitializeComponent() 呼び出しの後で初期化を追加します。
+        ' The same bitmaps and defaults as the sized constructor, at the size the designer gives.
+        Display.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        Me.state.Primary.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        Me.state.Secondary.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        InitializeDefaults()
     End Sub
     ''' <summary>
-    ''' Only this constructor creates the display and bar bitmaps and sets the defaults. The drawing
+    ''' Both constructors create the display and bar bitmaps and set the defaults. The drawing
     ''' paths use all of them.
     ''' </summary>
     Public Sub New(ByVal position As Point, ByVal dimensions As Size)
