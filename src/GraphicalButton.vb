@@ -102,8 +102,9 @@ Public Class GraphicalButton
         End Get
         Set(ByVal value As Integer)
             Ptr.Text.FontSize = value
-            ' Redraws only after Source is assigned, because the redraw copies Source.
-            If Ptr.Source IsNot Nothing Then
+            ' Redraws only after SetCaption, because the redraw copies Source and draws ImageSheet.
+            ' A button set up by SetImagePair or BuildFadeFrames only stores the value.
+            If Ptr.Text.ImageSheet IsNot Nothing Then
                 MouseOverExit(False)
             End If
         End Set
@@ -115,7 +116,7 @@ Public Class GraphicalButton
         End Get
         Set(ByVal value As String)
             Ptr.Text.Text = value
-            If Ptr.Source IsNot Nothing Then
+            If Ptr.Text.ImageSheet IsNot Nothing Then
 
                 '幅を自動調整
                 If Ptr.Text.AutoSize = True Then
@@ -144,7 +145,7 @@ Public Class GraphicalButton
         End Get
         Set(ByVal value As Boolean)
             Ptr.Text.LowerHalfImage = value
-            If Ptr.Source IsNot Nothing Then
+            If Ptr.Text.ImageSheet IsNot Nothing Then
                 MouseOverExit(False)
             End If
         End Set
@@ -156,7 +157,7 @@ Public Class GraphicalButton
         End Get
         Set(ByVal value As Boolean)
             Ptr.Text.Bold = value
-            If Ptr.Source IsNot Nothing Then
+            If Ptr.Text.ImageSheet IsNot Nothing Then
                 MouseOverExit(False)
             End If
         End Set
@@ -186,7 +187,7 @@ Public Class GraphicalButton
         End Get
         Set(ByVal value As Integer)
             Ptr.Text.TextOffset = value
-            If Ptr.Source IsNot Nothing Then
+            If Ptr.Text.ImageSheet IsNot Nothing Then
                 MouseOverExit(False)
             End If
         End Set
@@ -198,7 +199,7 @@ Public Class GraphicalButton
         End Get
         Set(ByVal value As Color)
             Ptr.Text.TextColor = value
-            If Ptr.Source IsNot Nothing Then
+            If Ptr.Text.ImageSheet IsNot Nothing Then
                 MouseOverExit(False)
             End If
         End Set
