@@ -290,6 +290,7 @@ Public Class GraphicalButton
         CaptureImage.DrawImage(ImageBmp, 0, 0, New Rectangle(ImageSourceXIndex * ImageSourceBmpWidth, ImageSourceYIndex * ImageSourceBmpHeight, ImageSourceBmpWidth, ImageSourceBmpHeight), GraphicsUnit.Pixel)
         CaptureImage.Dispose()
         ImageBmp.Dispose()
+        Bmp.Dispose()
 
         Ptr.Images.HoverImage = New Bitmap(ImageSourceBmpWidth, ImageSourceBmpHeight)
         Dim CaptureImageRev As Graphics = Graphics.FromImage(Ptr.Images.HoverImage)
@@ -493,6 +494,8 @@ Public Class GraphicalButton
 
         ButtonFontColorSolid.Dispose()
         ButtonDrawImage.Dispose()
+        ButtonStyle.Dispose()
+        Bmp.Dispose()
     End Sub
 #End Region
 
