@@ -326,7 +326,7 @@ Public Class ProgressGauge
             DrawBorder(g)
             DrawText(g)
             g.Dispose()
-
+            Display.Refresh()
         End If
 
 
@@ -345,7 +345,7 @@ Public Class ProgressGauge
             DrawBorder(g)
             DrawText(g)
             g.Dispose()
-
+            Display.Refresh()
         End If
 
 
@@ -381,14 +381,14 @@ Public Class ProgressGauge
         Dim rect0 As Rectangle = New Rectangle(0, 0, Me.Size.Width, Me.Size.Height)
         g.DrawImage(Me.state.Primary.Image, 0, 0, rect0, GraphicsUnit.Pixel)
 
-        ' Percent is Value over the range span, truncated toward zero, and the bar is that many
-        ' pixels wide rather than a share of Width. With Minimum 0 and Maximum 100, a Value of 30
-        ' gives 30 pixels. With Minimum 50 and Maximum 150, a Value of 60 gives 60 and not 10.
-        ' When Maximum equals Minimum the quotient is not finite and CInt throws.
-        Dim percent As Integer = CInt(Fix(Me.state.Range.Value / (Me.state.Range.Maximum - Me.state.Range.Minimum) * 100))
+        ' Percent is Value's distance from Minimum over the range span, truncated toward zero,
+        ' and the bar fills that share of Width. With Minimum 50 and Maximum 150, a Value of 60
+        ' gives 10, which is 20 pixels of a 200-pixel gauge. An empty range (Maximum equal to
+        ' Minimum) counts as 0.
+        Dim percent As Integer = If(Me.state.Range.Maximum = Me.state.Range.Minimum, 0, CInt(Fix((Me.state.Range.Value - Me.state.Range.Minimum) / (Me.state.Range.Maximum - Me.state.Range.Minimum) * 100)))
         ' At zero or below, only the base bar shows.
         If percent > 0 Then
-            Dim rect1 As Rectangle = New Rectangle(0, 0, percent, Me.Size.Height)
+            Dim rect1 As Rectangle = New Rectangle(0, 0, percent * Me.Size.Width \ 100, Me.Size.Height)
             g.DrawImage(Me.state.Secondary.Image, 0, 0, rect1, GraphicsUnit.Pixel)
         End If
 
@@ -407,7 +407,7 @@ Public Class ProgressGauge
         Dim textFont As New Font(Me.Font.Name, Me.state.Range.FontSize)
         ' This uses the same formula as DrawBars, so the caption and the bar agree. For example, 2
         ' of 3 gives 66.67, which Fix turns into 66.
-        Dim percent As Integer = CInt(Fix(Me.state.Range.Value / (Me.state.Range.Maximum - Me.state.Range.Minimum) * 100))
+        Dim percent As Integer = If(Me.state.Range.Maximum = Me.state.Range.Minimum, 0, CInt(Fix((Me.state.Range.Value - Me.state.Range.Minimum) / (Me.state.Range.Maximum - Me.state.Range.Minimum) * 100)))
         Dim outStr As String
         ' Both flags on shows the caption and the percent. ShowPercent alone shows nothing.
         ' ShowValue alone shows the raw Value. Neither flag shows the caption only.
