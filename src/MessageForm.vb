@@ -148,7 +148,7 @@ Public Class MessageForm
         Me.picMain.Refresh()
         ' A slider starting at or below its minimum leaves OK unusable at first.
         If initialValue <= minValue Then
-            Me.cmdOK.Enabled = False
+            Me.cmdOK.IsActive = False
         End If
     End Sub
 
