@@ -681,12 +681,12 @@ Public Class GraphicalSlider
                 ' The left half of ThumbBitmap is the left arrow and the right half is the right
                 ' arrow. Each is centred only when it fits the arrow area.
                 g.DrawImage(ucControlData.ThumbStyle.ThumbBitmap, (ucControlData.ThumbStyle.ThumbWidth - ucControlData.ThumbStyle.ThumbBitmap.Width \ 2) \ 2, (Me.Size.Height - ucControlData.ThumbStyle.ThumbBitmap.Height) \ 2, d, GraphicsUnit.Pixel)
-                g.DrawImage(ucControlData.ThumbStyle.ThumbBitmap, ucControlData.Track.TrackEnd + (ucControlData.ThumbStyle.ThumbWidth - ucControlData.ThumbStyle.ThumbWidth \ 2) \ 2, (Me.Size.Height - ucControlData.ThumbStyle.ThumbBitmap.Height) \ 2, d2, GraphicsUnit.Pixel)
+                g.DrawImage(ucControlData.ThumbStyle.ThumbBitmap, Me.Size.Width - ucControlData.ThumbStyle.ThumbWidth + (ucControlData.ThumbStyle.ThumbWidth - ucControlData.ThumbStyle.ThumbBitmap.Width \ 2) \ 2, (Me.Size.Height - ucControlData.ThumbStyle.ThumbBitmap.Height) \ 2, d2, GraphicsUnit.Pixel)
 
             Else
                 'それ以外の場合、左右にそのままの大きさで合成
                 g.DrawImage(ucControlData.ThumbStyle.ThumbBitmap, 0, 0, d, GraphicsUnit.Pixel)
-                g.DrawImage(ucControlData.ThumbStyle.ThumbBitmap, ucControlData.Track.TrackEnd, 0, d2, GraphicsUnit.Pixel)
+                g.DrawImage(ucControlData.ThumbStyle.ThumbBitmap, Me.Size.Width - ucControlData.ThumbStyle.ThumbBitmap.Width \ 2, 0, d2, GraphicsUnit.Pixel)
             End If
         End If
 
@@ -788,13 +788,13 @@ Public Class GraphicalSlider
 
         If ucControlData.Track.State = TrackState.HoverLeft Then
 
-            dragBarStartPosToCrickedPos = New Rectangle(0, 0, ucControlData.Track.ThumbSize - 1, Me.Size.Height - 1)
+            dragBarStartPosToCrickedPos = New Rectangle(0, 0, ucControlData.ThumbStyle.ThumbWidth - 1, Me.Size.Height - 1)
             Pe = New Pen(Color.Aqua, 1)
             g.DrawRectangle(Pe, dragBarStartPosToCrickedPos)
             Pe.Dispose()
 
         ElseIf ucControlData.Track.State = TrackState.HoverRight Then
-            dragBarStartPosToCrickedPos2 = New Rectangle(Me.Size.Width - ucControlData.Track.ThumbSize - 1, 0, ucControlData.Track.ThumbSize, Me.Size.Height - 1)
+            dragBarStartPosToCrickedPos2 = New Rectangle(Me.Size.Width - ucControlData.ThumbStyle.ThumbWidth - 1, 0, ucControlData.ThumbStyle.ThumbWidth, Me.Size.Height - 1)
             Pe2 = New Pen(Color.Aqua, 1)
             g.DrawRectangle(Pe2, dragBarStartPosToCrickedPos2)
             Pe2.Dispose()
