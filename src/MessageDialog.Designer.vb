@@ -5,6 +5,8 @@ Partial Class MessageDialog
     'フォームがコンポーネントの一覧をクリーンアップするために dispose をオーバーライドします。
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
+        ' The picture box lets go of its image when it is disposed, so it is taken first.
+        Dim shown As Image = If(disposing AndAlso Display IsNot Nothing, Display.Image, Nothing)
         Try
             If disposing Then
                 If Not (components Is Nothing) Then
@@ -13,6 +15,9 @@ Partial Class MessageDialog
             End If
         Finally
             MyBase.Dispose(disposing)
+            ' The background and the display picture are this dialog's own; the labels on it are gone now.
+            If shown IsNot Nothing Then shown.Dispose()
+            If disposing AndAlso _background IsNot Nothing Then _background.Dispose()
         End Try
     End Sub
 
