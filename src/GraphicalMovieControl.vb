@@ -2,7 +2,8 @@ Imports System.Drawing.Text
 
 ''' <summary>
 ''' Scrolls multi-line text upward over a faded copy of a picture inside a border. It raises
-''' AnimationFinished when the text has left the top or the run was stopped.
+''' AnimationFinished once the last line has come up to the bottom edge and Wait has passed, with
+''' the text left on screen, or when the run was stopped.
 ''' </summary>
 Public Class GraphicalMovieControl
 
