@@ -560,7 +560,9 @@ Public Class GraphicalButton
         ElseIf Ptr.Mode = DisplayMode.PixelMask Then
             ' Hit testing uses the alpha of the image under the pointer. Entry needs a visible
             ' pixel of the normal image, and exit needs a transparent pixel of the hover image.
-            ' GetPixel throws outside a bitmap, so both images must cover the control.
+            ' GetPixel throws outside a bitmap, so both images must cover the control, and a drag
+            ' that carries the pointer past the edge is not tested.
+            If e.X < 0 OrElse e.Y < 0 OrElse e.X >= Ptr.Images.NormalImage.Width OrElse e.Y >= Ptr.Images.NormalImage.Height Then Exit Sub
             If Ptr.Images.IsHovered = False Then
                 Dim structPixel As Color = Ptr.Images.NormalImage.GetPixel(e.X, e.Y)
                 If structPixel.A > 0 AndAlso Ptr.Images.IsHovered = False Then

@@ -28,6 +28,13 @@ Public Class ControlTests
     End Sub
 
     <Fact>
+    Public Sub MenuButtonDraggedPastItsEdgeIsNotHitTested()
+        Dim button As GraphicalButton = CType(Play.Field(Play.NewGame(), "cmdTech"), GraphicalButton)
+        Play.Run(button, "DisplayBox_MouseMove", Nothing, Pointer(25, -10, MouseButtons.Left))
+        Play.Run(button, "DisplayBox_MouseMove", Nothing, Pointer(80, 25, MouseButtons.Left))
+    End Sub
+
+    <Fact>
     Public Sub DesignerLabelTakesPicture()
         Dim label As New GraphicalLabel()
         label.SetImage(New Bitmap(400, 300))
