@@ -149,6 +149,11 @@ Public Class GraphicalReportControl
     '============================================================
     Sub New()
         InitializeComponent()
+        ' The same images, thumb and defaults as the sized constructor, at the size the designer gives.
+        Display.Image = New Bitmap(Me.Size.Width, Me.Size.Height)
+        Res.Style.Canvas = New Bitmap(Me.Size.Width, Me.Size.Height)
+        Display.Controls.Add(Scrollbar)
+        Initialize_MemberVariable()
     End Sub
 
     '============================================================
@@ -159,8 +164,7 @@ Public Class GraphicalReportControl
         Me.Location = Loc                                               '場所設定
         Me.Size = Sz                                                    '大きさ設定
 
-        ' Display.Image and the canvas are created only by this constructor and keep this size.
-        ' The parameterless constructor leaves them unset, and every draw needs them.
+        ' Display.Image and the canvas keep the size given here; every draw needs them.
         Display.Image = New Bitmap(Me.Size.Width, Me.Size.Height)       '描画ビットマップを設定
         Res.Style.Canvas = New Bitmap(Me.Size.Width, Me.Size.Height)    '背景ビットマップを設定
         Res.Mode = Mode                                                 '動作モードを設定

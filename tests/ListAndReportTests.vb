@@ -125,6 +125,14 @@ Public Class ListAndReportTests
     End Sub
 
     <Fact>
+    Public Sub DesignerReportShowsText()
+        Dim view As New GraphicalReportControl()
+        view.RenderImage(New Bitmap(400, 300))
+        view.SetText("一行")
+        Assert.Equal(1, Play.Field(Play.Field(view, "Res"), "LineCount"))
+    End Sub
+
+    <Fact>
     Public Sub CaptureOfControlAwayFromOriginCopiesThatControl()
         Dim f As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New Point(0, 0), .Size = New Size(300, 200),
                                 .FormBorderStyle = FormBorderStyle.None, .BackColor = Color.Blue, .TopMost = True}
