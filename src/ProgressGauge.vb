@@ -377,15 +377,21 @@ Public Class ProgressGauge
 #End Region
 #Region "バー"
 
+    ''' <summary>
+    ''' Value's distance from Minimum over the range span, in percent, truncated toward zero. With
+    ''' Minimum 50 and Maximum 150, a Value of 60 gives 10. An empty range (Maximum equal to
+    ''' Minimum) counts as 0.
+    ''' </summary>
+    Private Function FilledPercent() As Integer
+        Return If(Me.state.Range.Maximum = Me.state.Range.Minimum, 0, CInt(Fix((Me.state.Range.Value - Me.state.Range.Minimum) / (Me.state.Range.Maximum - Me.state.Range.Minimum) * 100)))
+    End Function
+
     Private Sub DrawBars(ByRef g As Graphics)
         Dim rect0 As Rectangle = New Rectangle(0, 0, Me.Size.Width, Me.Size.Height)
         g.DrawImage(Me.state.Primary.Image, 0, 0, rect0, GraphicsUnit.Pixel)
 
-        ' Percent is Value's distance from Minimum over the range span, truncated toward zero,
-        ' and the bar fills that share of Width. With Minimum 50 and Maximum 150, a Value of 60
-        ' gives 10, which is 20 pixels of a 200-pixel gauge. An empty range (Maximum equal to
-        ' Minimum) counts as 0.
-        Dim percent As Integer = If(Me.state.Range.Maximum = Me.state.Range.Minimum, 0, CInt(Fix((Me.state.Range.Value - Me.state.Range.Minimum) / (Me.state.Range.Maximum - Me.state.Range.Minimum) * 100)))
+        ' The bar fills that share of Width: 10 percent is 20 pixels of a 200-pixel gauge.
+        Dim percent As Integer = FilledPercent()
         ' At zero or below, only the base bar shows.
         If percent > 0 Then
             Dim rect1 As Rectangle = New Rectangle(0, 0, percent * Me.Size.Width \ 100, Me.Size.Height)
@@ -405,9 +411,9 @@ Public Class ProgressGauge
 
         ' The size is in points, and the face follows the control's Font.
         Dim textFont As New Font(Me.Font.Name, Me.state.Range.FontSize)
-        ' This uses the same formula as DrawBars, so the caption and the bar agree. For example, 2
+        ' DrawBars takes the same FilledPercent, so the caption and the bar agree. For example, 2
         ' of 3 gives 66.67, which Fix turns into 66.
-        Dim percent As Integer = If(Me.state.Range.Maximum = Me.state.Range.Minimum, 0, CInt(Fix((Me.state.Range.Value - Me.state.Range.Minimum) / (Me.state.Range.Maximum - Me.state.Range.Minimum) * 100)))
+        Dim percent As Integer = FilledPercent()
         Dim outStr As String
         ' Both flags on shows the caption and the percent. ShowPercent alone shows nothing.
         ' ShowValue alone shows the raw Value. Neither flag shows the caption only.

@@ -73,12 +73,19 @@ Public Class ScreenTests
         Assert.Equal(10, count)
     End Sub
 
-    <Fact>
-    Public Sub MinimapShowsTheClickedArea()
+    ''' <summary>
+    ''' A new game whose area 2 is explored, and its minimap.
+    ''' </summary>
+    Private Shared Function Minimap() As Object
         Play.NewGame()
         Play.Field(GameState3.Profile, "blockList")("ID2").IsEnabled = True
         Play.Kingdom().GenerateMap()
-        Dim map As Object = Play.Field(Play.Kingdom(), "cMap")
+        Return Play.Field(Play.Kingdom(), "cMap")
+    End Function
+
+    <Fact>
+    Public Sub MinimapShowsTheClickedArea()
+        Dim map As Object = Minimap()
         Play.Run(map, "Disp_MouseMove", Nothing, New MouseEventArgs(MouseButtons.None, 0, 45, 12, 0))
         Play.Run(map, "Disp_Click", Nothing, EventArgs.Empty)
         Assert.Equal(2, Play.Field(Play.Kingdom(), "dtArea"))
@@ -90,10 +97,7 @@ Public Class ScreenTests
 
     <Fact>
     Public Sub MinimapIgnoresUnknownColoursAndDragsOutside()
-        Play.NewGame()
-        Play.Field(GameState3.Profile, "blockList")("ID2").IsEnabled = True
-        Play.Kingdom().GenerateMap()
-        Dim map As Object = Play.Field(Play.Kingdom(), "cMap")
+        Dim map As Object = Minimap()
         Dim shown As Bitmap = CType(CType(Play.Field(map, "Disp"), PictureBox).Image, Bitmap)
         Dim fog As Color = shown.GetPixel(45, 12)
         ' An edge pixel of the mask blends two area colours and so matches no area.
