@@ -21,7 +21,7 @@ Public Class GraphicalLabel
 #Region "プロパティー"
     Private _Style As RenderState
 
-    Private Structure BorderStyle
+    Private Structure BorderSettings
         Public Color As System.Drawing.Color
         Public Width As Integer
     End Structure
@@ -48,7 +48,7 @@ Public Class GraphicalLabel
     Private Structure RenderState
         Public Shadow As ShadowStyle
         Public Normal As NormalStyle
-        Public Border As BorderStyle
+        Public Border As BorderSettings
         Public Highlight As HighlightStyle
         Public Label As LabelStyle
         Public SourceImage As System.Drawing.Image

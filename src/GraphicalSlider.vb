@@ -27,7 +27,7 @@ Public Class GraphicalSlider
 #End Region
 
 #Region "枠"
-    Private Structure BorderStyle
+    Private Structure BorderSettings
         Public BorderColor As Color '枠を描画する時の色
         Public Width As Integer     '枠の幅
     End Structure
@@ -59,7 +59,7 @@ Public Class GraphicalSlider
     Private Structure SliderData
 
         Public Background As BackgroundStyle
-        Public Border As BorderStyle
+        Public Border As BorderSettings
         Public Range As RangeData
         Public ThumbStyle As ThumbStyle
         Public Track As TrackData
