@@ -105,7 +105,7 @@ Public Class GraphicalButton
             ' Redraws only after SetCaption, because the redraw copies Source and draws ImageSheet.
             ' A button set up by SetImagePair or BuildFadeFrames only stores the value.
             If Ptr.Text.ImageSheet IsNot Nothing Then
-                MouseOverExit(False)
+                RedrawCaption(False)
             End If
         End Set
     End Property
@@ -134,7 +134,7 @@ Public Class GraphicalButton
                     ButtonFont.Dispose()
                 End If
 
-                MouseOverExit(False)
+                RedrawCaption(False)
             End If
         End Set
     End Property
@@ -146,7 +146,7 @@ Public Class GraphicalButton
         Set(ByVal value As Boolean)
             Ptr.Text.LowerHalfImage = value
             If Ptr.Text.ImageSheet IsNot Nothing Then
-                MouseOverExit(False)
+                RedrawCaption(False)
             End If
         End Set
     End Property
@@ -158,7 +158,7 @@ Public Class GraphicalButton
         Set(ByVal value As Boolean)
             Ptr.Text.Bold = value
             If Ptr.Text.ImageSheet IsNot Nothing Then
-                MouseOverExit(False)
+                RedrawCaption(False)
             End If
         End Set
     End Property
@@ -188,7 +188,7 @@ Public Class GraphicalButton
         Set(ByVal value As Integer)
             Ptr.Text.TextOffset = value
             If Ptr.Text.ImageSheet IsNot Nothing Then
-                MouseOverExit(False)
+                RedrawCaption(False)
             End If
         End Set
     End Property
@@ -200,7 +200,7 @@ Public Class GraphicalButton
         Set(ByVal value As Color)
             Ptr.Text.TextColor = value
             If Ptr.Text.ImageSheet IsNot Nothing Then
-                MouseOverExit(False)
+                RedrawCaption(False)
             End If
         End Set
     End Property
@@ -300,7 +300,7 @@ Public Class GraphicalButton
         CaptureImageRev.Dispose()
         ImageRevBmp.Dispose()
 
-        MouseOverExitTrans()
+        RedrawImagePair()
     End Sub
 
     Public Sub SetCaption(ByRef ButtonTrueText As Image, ByRef ButtonIconForText As Bitmap, ByVal ButtonTextValue As String, Optional ByVal LowerHalf As Boolean = False, Optional ByVal ButtonTextRuledLineAutoChangeForAuto As Boolean = True)
@@ -323,7 +323,7 @@ Public Class GraphicalButton
             ButtonFont.Dispose()
         End If
 
-        MouseOverExit()
+        RedrawCaption()
     End Sub
 
     ''' <summary>
@@ -373,13 +373,13 @@ Public Class GraphicalButton
             Ptr.Frames.Frames(w).SetResolution(BgBmp.HorizontalResolution, BgBmp.VerticalResolution)
             If BackGroundMode = False Then
                 If System.Environment.Is64BitOperatingSystem = True Then
-                    Dim NinjaGaiden As Graphics = Graphics.FromImage(Ptr.Frames.Frames(w))
-                    NinjaGaiden.DrawImage(BgBmp, 0, 0, FrameRect, GraphicsUnit.Pixel)
+                    Dim frameGraphics As Graphics = Graphics.FromImage(Ptr.Frames.Frames(w))
+                    frameGraphics.DrawImage(BgBmp, 0, 0, FrameRect, GraphicsUnit.Pixel)
                     ' Frame w is read from the sheet at row w * Height. With a height of 40, frame
                     ' 2 starts at row 80, so the sheet must be at least FrameCount * Height tall
                     ' and as wide as the control.
-                    NinjaGaiden.DrawImage(ImageSourceAryBmpVar, FrameRect, 0, w * Me.Size.Height, Me.Size.Width, Me.Size.Height, GraphicsUnit.Pixel, BmpImgAttr)
-                    NinjaGaiden.Dispose()
+                    frameGraphics.DrawImage(ImageSourceAryBmpVar, FrameRect, 0, w * Me.Size.Height, Me.Size.Width, Me.Size.Height, GraphicsUnit.Pixel, BmpImgAttr)
+                    frameGraphics.Dispose()
                 End If
             End If
             ' Exactly one of the two paths runs for each frame. The GDI+ path runs on a 64-bit OS
@@ -417,7 +417,7 @@ Public Class GraphicalButton
     ''' <summary>
     ''' Draws the background crop, then the normal or hover image chosen by IsHovered.
     ''' </summary>
-    Private Sub MouseOverExitTrans()
+    Private Sub RedrawImagePair()
         Dim Bmp As New Bitmap(Ptr.Source)
         '背景変換
         Dim BmpBackCaptured As Bitmap = New Bitmap(Me.Size.Width, Me.Size.Height)
@@ -441,7 +441,7 @@ Public Class GraphicalButton
     ''' Redraws from scratch with the background crop, then the icon, the caption and an optional
     ''' frame. It relies on ImageSheet having been set by SetCaption.
     ''' </summary>
-    Private Sub MouseOverExit(Optional ByVal ButtonDrawFrame As Boolean = False)
+    Private Sub RedrawCaption(Optional ByVal ButtonDrawFrame As Boolean = False)
         Dim Bmp As New Bitmap(Ptr.Source)
         '背景変換
         Dim ButtonBmpBackCaptured As Bitmap = New Bitmap(Me.Size.Width, Me.Size.Height)
@@ -525,7 +525,7 @@ Public Class GraphicalButton
         End If
         If Ptr.Mode = DisplayMode.Highlight Then
             ' Only the enter redraw in Highlight mode adds the border. Other redraws remove it.
-            MouseOverExit(True)
+            RedrawCaption(True)
         End If
     End Sub
 
@@ -544,9 +544,9 @@ Public Class GraphicalButton
 
         ElseIf Ptr.Mode = DisplayMode.PixelMask Then
             Ptr.Images.IsHovered = False
-            MouseOverExitTrans()
+            RedrawImagePair()
         ElseIf Ptr.Mode = DisplayMode.Highlight Then
-            MouseOverExit()
+            RedrawCaption()
             Ptr.Images.IsHovered = False
         End If
     End Sub
@@ -570,13 +570,13 @@ Public Class GraphicalButton
                     ' Raised only on the change into hover, so moving inside the shape does not
                     ' repeat the sound.
                     RaiseEvent SoundRequested("mousemove")
-                    MouseOverExitTrans()
+                    RedrawImagePair()
                 End If
             Else
                 Dim structPixel As Color = Ptr.Images.HoverImage.GetPixel(e.X, e.Y)
                 If structPixel.A = 0 AndAlso Ptr.Images.IsHovered = True Then
                     Ptr.Images.IsHovered = False
-                    MouseOverExitTrans()
+                    RedrawImagePair()
                 End If
             End If
         ElseIf Ptr.Mode = DisplayMode.Highlight Then
