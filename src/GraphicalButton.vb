@@ -44,10 +44,6 @@ Public Class GraphicalButton
         Public NormalImage As Bitmap
         Public HoverImage As Bitmap
         Public IsHovered As Boolean
-        Public Spare1 As Integer
-        Public Spare2 As Integer
-        Public Spare3 As Integer
-        Public Spare4 As Integer
         Public SoundName As String
     End Structure
 
