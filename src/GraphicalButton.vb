@@ -116,17 +116,17 @@ Public Class GraphicalButton
 
                 '幅を自動調整
                 If Ptr.Text.AutoSize = True Then
-                    Dim DrawString As Graphics = DisplayBox.CreateGraphics
+                    Dim MeasureGraphics As Graphics = DisplayBox.CreateGraphics
                     Dim ButtonFont As New Font(Me.Font.Name, Ptr.Text.FontSize)
                     Dim SizeValInt As Integer
                     ' The width becomes TextOffset plus the measured caption, measured within 1000
                     ' pixels. A caption measuring 61.4 gives 75 here and 76 in SetCaption, which
                     ' adds 1.
-                    Dim SizeVal As SizeF = DrawString.MeasureString(Ptr.Text.Text, ButtonFont, 1000, Ptr.Text.Format)
+                    Dim SizeVal As SizeF = MeasureGraphics.MeasureString(Ptr.Text.Text, ButtonFont, 1000, Ptr.Text.Format)
                     SizeValInt = CInt(Ptr.Text.TextOffset + SizeVal.Width)
                     Dim NewSize As Size = New Size(SizeValInt, Me.Size.Height)
                     Me.Size = NewSize
-                    DrawString.Dispose()
+                    MeasureGraphics.Dispose()
                     ButtonFont.Dispose()
                 End If
 
@@ -299,23 +299,23 @@ Public Class GraphicalButton
         RedrawImagePair()
     End Sub
 
-    Public Sub SetCaption(ByRef ButtonTrueText As Image, ByRef ButtonIconForText As Bitmap, ByVal ButtonTextValue As String, Optional ByVal LowerHalf As Boolean = False, Optional ByVal ButtonTextRuledLineAutoChangeForAuto As Boolean = True)
+    Public Sub SetCaption(ByRef BackgroundSource As Image, ByRef IconSheet As Bitmap, ByVal ButtonTextValue As String, Optional ByVal LowerHalf As Boolean = False, Optional ByVal AutoSizeWidth As Boolean = True)
 
-        Ptr.Source = ButtonTrueText
+        Ptr.Source = BackgroundSource
         Ptr.Text.LowerHalfImage = LowerHalf
-        Ptr.Text.AutoSize = ButtonTextRuledLineAutoChangeForAuto
+        Ptr.Text.AutoSize = AutoSizeWidth
         Ptr.Text.Text = ButtonTextValue
-        Ptr.Text.ImageSheet = ButtonIconForText
+        Ptr.Text.ImageSheet = IconSheet
 
         If Ptr.Text.AutoSize = True Then
-            Dim DrawString As Graphics = DisplayBox.CreateGraphics
+            Dim MeasureGraphics As Graphics = DisplayBox.CreateGraphics
             Dim ButtonFont As New Font(Me.Font.Name, Ptr.Text.FontSize)
             Dim SizeValInt As Integer
-            Dim SizeVal As SizeF = DrawString.MeasureString(Ptr.Text.Text, ButtonFont, 1000, Ptr.Text.Format)
+            Dim SizeVal As SizeF = MeasureGraphics.MeasureString(Ptr.Text.Text, ButtonFont, 1000, Ptr.Text.Format)
             SizeValInt = CInt(Ptr.Text.TextOffset + SizeVal.Width + 1)
             Dim NewSize As Size = New Size(SizeValInt, Me.Size.Height)
             Me.Size = NewSize
-            DrawString.Dispose()
+            MeasureGraphics.Dispose()
             ButtonFont.Dispose()
         End If
 
