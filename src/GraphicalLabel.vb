@@ -57,7 +57,7 @@ Public Class GraphicalLabel
         Public ToggleEnabled As Boolean
         Public SoundEnabled As Boolean
         Public Enabled As Boolean
-        Public Pressed As Boolean
+        Public IsHovered As Boolean
     End Structure
 
     Private Structure HighlightStyle
@@ -95,7 +95,7 @@ Public Class GraphicalLabel
         _Style.ToggleEnabled = False
         _Style.SoundEnabled = True
         _Style.StickyMode = False
-        _Style.Pressed = False
+        _Style.IsHovered = False
     End Sub
 #End Region
 
@@ -115,8 +115,8 @@ Public Class GraphicalLabel
             ' Before SetImage, setters only store the value. Afterwards, they derive the shadow
             ' layer again and repaint it.
             If _Style.SourceImage IsNot Nothing Then
-                _PaintColorNot()
-                _Initialization()
+                _BuildShadowLayer()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -129,8 +129,8 @@ Public Class GraphicalLabel
         Set(ByVal value As System.Drawing.Color)
             _Style.Shadow.Color = value
             If _Style.SourceImage IsNot Nothing Then
-                _PaintColorNot()
-                _Initialization()
+                _BuildShadowLayer()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -145,8 +145,8 @@ Public Class GraphicalLabel
             ' look.
             _Style.Highlight.Width = value
             If _Style.SourceImage IsNot Nothing Then
-                _PaintColor()
-                _Initialization()
+                _BuildHighlightLayer()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -159,8 +159,8 @@ Public Class GraphicalLabel
         Set(ByVal value As System.Drawing.Color)
             _Style.Highlight.Color = value
             If _Style.SourceImage IsNot Nothing Then
-                _PaintColor()
-                _Initialization()
+                _BuildHighlightLayer()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -174,8 +174,8 @@ Public Class GraphicalLabel
             ' This derives only the normal layer again.
             _Style.Normal.Width = value
             If _Style.SourceImage IsNot Nothing Then
-                _TransparentColor()
-                _Initialization()
+                _BuildNormalLayer()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -188,8 +188,8 @@ Public Class GraphicalLabel
         Set(ByVal value As System.Drawing.Color)
             _Style.Normal.Color = value
             If _Style.SourceImage IsNot Nothing Then
-                _TransparentColor()
-                _Initialization()
+                _BuildNormalLayer()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -205,7 +205,7 @@ Public Class GraphicalLabel
             ' Border and caption settings need no derived layer. They only compose the current
             ' layer again.
             If _Style.SourceImage IsNot Nothing Then
-                _Initialization()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -218,7 +218,7 @@ Public Class GraphicalLabel
         Set(ByVal value As Integer)
             _Style.Border.Width = value
             If _Style.SourceImage IsNot Nothing Then
-                _Initialization()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -233,7 +233,7 @@ Public Class GraphicalLabel
         Set(ByVal value As String)
             _Style.Label.Text = value
             If _Style.SourceImage IsNot Nothing Then
-                _Initialization()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -246,7 +246,7 @@ Public Class GraphicalLabel
         Set(ByVal value As System.Drawing.StringAlignment)
             _Style.Label.Format.Alignment = value
             If _Style.SourceImage IsNot Nothing Then
-                _Initialization()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -259,7 +259,7 @@ Public Class GraphicalLabel
         Set(ByVal value As Integer)
             _Style.Label.FontSize = value
             If _Style.SourceImage IsNot Nothing Then
-                _Initialization()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -272,7 +272,7 @@ Public Class GraphicalLabel
         Set(ByVal value As Boolean)
             _Style.Label.Bold = value
             If _Style.SourceImage IsNot Nothing Then
-                _Initialization()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -285,7 +285,7 @@ Public Class GraphicalLabel
         Set(ByVal value As System.Drawing.Color)
             _Style.Label.Color = value
             If _Style.SourceImage IsNot Nothing Then
-                _Initialization()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -301,7 +301,7 @@ Public Class GraphicalLabel
             ' Setting this in code repaints but raises no click or sound events.
             _Style.IsToggled = value
             If _Style.SourceImage IsNot Nothing Then
-                _Initialization()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -314,7 +314,7 @@ Public Class GraphicalLabel
         Set(ByVal value As Boolean)
             _Style.Enabled = value
             If _Style.SourceImage IsNot Nothing Then
-                _Initialization()
+                _Repaint()
                 Display.Refresh()
             End If
         End Set
@@ -392,13 +392,13 @@ Public Class GraphicalLabel
         ' be replaced, and the caller's image is kept by reference rather than copied.
         If _Style.SourceImage Is Nothing Then
             _Style.SourceImage = pict2
-            _TransparentColor()
-            _PaintColor()
-            _PaintColorNot()
+            _BuildNormalLayer()
+            _BuildHighlightLayer()
+            _BuildShadowLayer()
 
             Dim g As System.Drawing.Graphics = Graphics.FromImage(Display.Image)
             _PaintNewImage(g)
-            ' Here the caption is drawn before the border, while _Initialization draws the border
+            ' Here the caption is drawn before the border, while _Repaint draws the border
             ' first, so they overlap differently on the first paint.
             _PaintLabelStr(g)
             _PaintBorderLine(g)
@@ -412,7 +412,7 @@ Public Class GraphicalLabel
 #End Region
 
 #Region "Private Method"
-    Private Sub _Initialization()
+    Private Sub _Repaint()
         Dim g As System.Drawing.Graphics = Graphics.FromImage(Display.Image)
         _PaintNewImage(g)
         _PaintBorderLine(g)
@@ -420,15 +420,15 @@ Public Class GraphicalLabel
         g.Dispose()
         Display.Refresh()
     End Sub
-    Private Sub _TransparentColor()
+    Private Sub _BuildNormalLayer()
         ' The current Location and Size are passed each time, so a layer derived again after a
         ' move uses the new position.
         Helpers.ApplyAlphaMatrix(_Style.SourceImage, _Style.Normal.Image, Me.Location, Me.Size, _Style.Normal.Color, _Style.Normal.Width)
     End Sub
-    Private Sub _PaintColor()
+    Private Sub _BuildHighlightLayer()
         Helpers.ApplyAlphaMatrix(_Style.SourceImage, _Style.Highlight.Image, Me.Location, Me.Size, _Style.Highlight.Color, _Style.Highlight.Width)
     End Sub
-    Private Sub _PaintColorNot()
+    Private Sub _BuildShadowLayer()
         Helpers.ApplyAlphaMatrix(_Style.SourceImage, _Style.Shadow.Image, Me.Location, Me.Size, _Style.Shadow.Color, _Style.Shadow.Width)
     End Sub
     Private Sub _PaintBorderLine(ByRef pict As System.Drawing.Graphics)
@@ -464,32 +464,32 @@ Public Class GraphicalLabel
     End Sub
     Private Sub _PaintNewImage(ByRef pict As System.Drawing.Graphics)
         Dim rect As New System.Drawing.Rectangle(0, 0, Me.Size.Width, Me.Size.Height)
-        ' Pressed means the pointer is over the label, not a held button. The order here is the
+        ' IsHovered means the pointer is over the label, not a held button. The order here is the
         ' look priority: disabled, then hover, then toggled, then normal. For example, a toggled
         ' label under the pointer shows the highlight layer.
         If _Style.Enabled = False Then
             '無効
             pict.DrawImage(_Style.Label.Image, 0, 0, rect, System.Drawing.GraphicsUnit.Pixel)
-        ElseIf _Style.Pressed = False AndAlso _Style.IsToggled = True Then
+        ElseIf _Style.IsHovered = False AndAlso _Style.IsToggled = True Then
             '押された状態
             pict.DrawImage(_Style.Shadow.Image, 0, 0, rect, System.Drawing.GraphicsUnit.Pixel)
-        ElseIf _Style.Pressed = False AndAlso _Style.IsToggled = False Then
+        ElseIf _Style.IsHovered = False AndAlso _Style.IsToggled = False Then
             'デフォルト
             pict.DrawImage(_Style.Normal.Image, 0, 0, rect, System.Drawing.GraphicsUnit.Pixel)
-        ElseIf _Style.Pressed = True Then
+        ElseIf _Style.IsHovered = True Then
             'マウスオーバー
             pict.DrawImage(_Style.Highlight.Image, 0, 0, rect, System.Drawing.GraphicsUnit.Pixel)
         End If
     End Sub
 
     Private Sub Disp_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles Display.MouseLeave
-        ' While disabled, mouse events are ignored, so Pressed keeps whatever value it had when
+        ' While disabled, mouse events are ignored, so IsHovered keeps whatever value it had when
         ' IsActive was set to False.
         If _Style.Enabled = False Then
             Return
         End If
-        _Style.Pressed = False
-        _Initialization()
+        _Style.IsHovered = False
+        _Repaint()
         RaiseEvent MouseLeft()
     End Sub
     Private Sub Disp_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Display.MouseMove
@@ -498,11 +498,11 @@ Public Class GraphicalLabel
         End If
         ' The picture box takes focus on hover.
         If Display.Visible = True Then Display.Focus()
-        ' This runs once per entry. Later moves while Pressed is True raise no more sound or
+        ' This runs once per entry. Later moves while IsHovered is True raise no more sound or
         ' Hovered until MouseLeave clears it.
-        If _Style.Pressed = False Then
-            _Style.Pressed = True
-            _Initialization()
+        If _Style.IsHovered = False Then
+            _Style.IsHovered = True
+            _Repaint()
             If _Style.SoundEnabled Then RaiseEvent SoundRequested("mousemove")
             RaiseEvent Hovered()
         End If
@@ -534,7 +534,7 @@ Public Class GraphicalLabel
             _Style.IsToggled = Not _Style.IsToggled
         End If
 
-        _Initialization()
+        _Repaint()
     End Sub
     Private Sub Disp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Display.Click
     End Sub
