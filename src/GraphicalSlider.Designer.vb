@@ -24,7 +24,7 @@ Partial Class GraphicalSlider
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
         Me.Display = New System.Windows.Forms.PictureBox()
-        Me.AnimationTimer = New System.Windows.Forms.Timer(Me.components)
+        Me.RepeatTimer = New System.Windows.Forms.Timer(Me.components)
         CType(Me.Display, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
@@ -48,6 +48,6 @@ Partial Class GraphicalSlider
 
     End Sub
     Friend WithEvents Display As System.Windows.Forms.PictureBox
-    Friend WithEvents AnimationTimer As System.Windows.Forms.Timer
+    Friend WithEvents RepeatTimer As System.Windows.Forms.Timer
 
 End Class

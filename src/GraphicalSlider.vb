@@ -416,18 +416,18 @@ Public Class GraphicalSlider
         ucControlData.BackgroundImage = csimg
         ' Runs before the geometry and drawing steps, which copy Background.Picture over the whole
         ' display.
-        csResizeSetBar()
+        csBuildBackground()
         csSetDragBarPosition()
         ResizeRepaintBar()
         Me.Display.Refresh()
     End Sub
 
-    Public Sub csPaint(ByRef csimg As Image, ByVal CrickedPosition As Integer)
+    Public Sub csPaint(ByRef csimg As Image, ByVal InitialValue As Integer)
         ' Assigned without clamping. ResizeRepaintBar clamps it and raises ValueChanging if it
         ' differs from PreviousValue.
-        ucControlData.Range.Value = CrickedPosition
+        ucControlData.Range.Value = InitialValue
         ucControlData.BackgroundImage = csimg
-        csResizeSetBar()
+        csBuildBackground()
         csSetDragBarPosition()
         ResizeRepaintBar()
         Me.Display.Refresh()
@@ -441,7 +441,7 @@ Public Class GraphicalSlider
     ' イベント
 #Region "リサイズイベント"
 
-    Private Sub csResizeSetBar()
+    Private Sub csBuildBackground()
         Helpers.ApplyAlphaMatrix(ucControlData.BackgroundImage, ucControlData.Background.Picture, Me.Location, Me.Size, ucControlData.Background.Tint, ucControlData.Background.Opacity)
     End Sub
 
@@ -468,7 +468,7 @@ Public Class GraphicalSlider
 
 
 #Region " 描画 "
-    Private Sub ResizeBarPaint(ByVal DragBarStatusSetPosition As Integer)
+    Private Sub DragThumbTo(ByVal DragBarStatusSetPosition As Integer)
         Dim ValueFLG As Boolean = True '値が変更可能であるかどうか
         ' Removing DragOffset keeps the point where the thumb was grabbed under the pointer
         ' instead of snapping the thumb's left edge to it.
@@ -515,7 +515,7 @@ Public Class GraphicalSlider
             g.DrawImage(ucControlData.Background.Picture, 0, 0, r, GraphicsUnit.Pixel)
             Call PaintFrameSet(g)
             Call PaintDragBar(g, DragBarStatusSetPosition)
-            Call PaintVLine(g)
+            Call PaintArrows(g)
             g.Dispose()
 
             ' Updated only after drawing, so a vetoed value never becomes the previous one.
@@ -537,7 +537,7 @@ Public Class GraphicalSlider
 
     Private Sub ResizeRepaintBar()
         '値を再設定し、描画を行う
-        Dim CrickedPosition As Integer '描画開始地点の再設定を行う
+        Dim ThumbX As Integer '描画開始地点の再設定を行う
         Dim ValueFLG As Boolean = True '値が変更可能であるかどうか
 
 
@@ -560,13 +560,13 @@ Public Class GraphicalSlider
         End If
 
         '値から描画位置を求める
-        CrickedPosition = Fix((ucControlData.Track.TrackLength / (ucControlData.Range.Maximum - ucControlData.Range.Minimum + 1)) * (ucControlData.Range.Value - ucControlData.Range.Minimum) + ucControlData.Track.TrackStart)
+        ThumbX = Fix((ucControlData.Track.TrackLength / (ucControlData.Range.Maximum - ucControlData.Range.Minimum + 1)) * (ucControlData.Range.Value - ucControlData.Range.Minimum) + ucControlData.Track.TrackStart)
 
         '余り物を0や右端に寄せてしまう
         If ucControlData.Range.Value = ucControlData.Range.Minimum Then
-            CrickedPosition = ucControlData.Track.TrackStart
+            ThumbX = ucControlData.Track.TrackStart
         ElseIf ucControlData.Range.Value = ucControlData.Range.Maximum Then
-            CrickedPosition = ucControlData.Track.TrackEnd
+            ThumbX = ucControlData.Track.TrackEnd
         End If
 
         Dim g As Graphics
@@ -574,13 +574,13 @@ Public Class GraphicalSlider
         Dim r As New Rectangle(0, 0, Me.Size.Width, Me.Size.Height)
 
 
-        ucControlData.Track.ThumbPosition = CrickedPosition
+        ucControlData.Track.ThumbPosition = ThumbX
         g.DrawImage(ucControlData.Background.Picture, 0, 0, r, GraphicsUnit.Pixel)
         Call PaintFrameSet(g)
-        Call PaintDragBar(g, CrickedPosition)
-        Call PaintVLine(g)
+        Call PaintDragBar(g, ThumbX)
+        Call PaintArrows(g)
         ' Redraws the aqua hover outline, which the background copy above has erased.
-        Call PaintStatusBar(g)
+        Call PaintArrowHover(g)
         g.Dispose()
 
         ucControlData.Range.PreviousValue = ucControlData.Range.Value
@@ -615,7 +615,7 @@ Public Class GraphicalSlider
     End Sub
 
     'バー;左右のつまみの描画を行う
-    Private Sub PaintVLine(ByRef g As Graphics)
+    Private Sub PaintArrows(ByRef g As Graphics)
         Dim d, d2 As Rectangle
         Dim vlinebitmap, vlinebitmap2 As Bitmap       'つまみを作る画像
         Dim baseBrush As SolidBrush                   'つまみ(ベース)を作る
@@ -741,7 +741,7 @@ Public Class GraphicalSlider
             If ucControlData.Track.State = TrackState.HoverLeft OrElse ucControlData.Track.State = TrackState.HoverRight Then
                 ' Holding an arrow steps the value on each timer tick. MouseUp and MouseLeave stop
                 ' the timer.
-                AnimationTimer.Enabled = True
+                RepeatTimer.Enabled = True
             End If
         End If
 
@@ -749,7 +749,7 @@ Public Class GraphicalSlider
         ' the thumb is grabbed.
         If ucControlData.Track.State = TrackState.Dragging Then
             '値が含まれる場所にジャンプする
-            JumpToValue(CrickedPositionToValue(e.X))
+            JumpToValue(PositionToValue(e.X))
         End If
     End Sub
 
@@ -770,7 +770,7 @@ Public Class GraphicalSlider
             Me.Display.Refresh()
         End If
         ucControlData.IsThumbGrabbed = False
-        AnimationTimer.Enabled = False
+        RepeatTimer.Enabled = False
         ucControlData.Track.DragOffset = 0
         ucControlData.IsMouseInside = False
         RaiseEvent ChangeCompleted()
@@ -779,24 +779,24 @@ Public Class GraphicalSlider
 #End Region
 
 #Region "ステータスバーの識別と描画"
-    Private Sub PaintStatusBar(ByRef g As Graphics)
-        Dim dragBarStartPosToCrickedPos As Rectangle
+    Private Sub PaintArrowHover(ByRef g As Graphics)
+        Dim leftOutline As Rectangle
         Dim Pe As Pen
 
-        Dim dragBarStartPosToCrickedPos2 As Rectangle
+        Dim rightOutline As Rectangle
         Dim Pe2 As Pen
 
         If ucControlData.Track.State = TrackState.HoverLeft Then
 
-            dragBarStartPosToCrickedPos = New Rectangle(0, 0, ucControlData.ThumbStyle.ThumbWidth - 1, Me.Size.Height - 1)
+            leftOutline = New Rectangle(0, 0, ucControlData.ThumbStyle.ThumbWidth - 1, Me.Size.Height - 1)
             Pe = New Pen(Color.Aqua, 1)
-            g.DrawRectangle(Pe, dragBarStartPosToCrickedPos)
+            g.DrawRectangle(Pe, leftOutline)
             Pe.Dispose()
 
         ElseIf ucControlData.Track.State = TrackState.HoverRight Then
-            dragBarStartPosToCrickedPos2 = New Rectangle(Me.Size.Width - ucControlData.ThumbStyle.ThumbWidth - 1, 0, ucControlData.ThumbStyle.ThumbWidth, Me.Size.Height - 1)
+            rightOutline = New Rectangle(Me.Size.Width - ucControlData.ThumbStyle.ThumbWidth - 1, 0, ucControlData.ThumbStyle.ThumbWidth, Me.Size.Height - 1)
             Pe2 = New Pen(Color.Aqua, 1)
-            g.DrawRectangle(Pe2, dragBarStartPosToCrickedPos2)
+            g.DrawRectangle(Pe2, rightOutline)
             Pe2.Dispose()
         End If
 
@@ -816,7 +816,7 @@ Public Class GraphicalSlider
 
         ucControlData.IsMouseInside = True
         If ucControlData.IsThumbGrabbed = True Then
-            ResizeBarPaint(e.X)
+            DragThumbTo(e.X)
             Display.Refresh()
         ElseIf ucControlData.ShowThumbs = True Then
             If e.X < ucControlData.Track.TrackStart Then
@@ -828,7 +828,7 @@ Public Class GraphicalSlider
                 ' Drawn straight onto the current image without repainting the background. A later
                 ' full repaint removes it.
                 Dim g As Graphics = Graphics.FromImage(Display.Image)
-                Call PaintStatusBar(g)
+                Call PaintArrowHover(g)
                 g.Dispose()
                 Display.Refresh()
             ElseIf e.X > ucControlData.Track.TrackEnd + ucControlData.Track.ThumbSize Then
@@ -837,7 +837,7 @@ Public Class GraphicalSlider
                 End If
                 ucControlData.Track.State = TrackState.HoverRight
                 Dim g As Graphics = Graphics.FromImage(Display.Image)
-                Call PaintStatusBar(g)
+                Call PaintArrowHover(g)
                 g.Dispose()
                 Display.Refresh()
             Else
@@ -861,14 +861,14 @@ Public Class GraphicalSlider
             Exit Sub
         End If
 
-        AnimationTimer.Enabled = False
+        RepeatTimer.Enabled = False
         ucControlData.Track.DragOffset = 0
     End Sub
 #End Region
 
 
-#Region "csMouseEvent;MouseWheelの制御"
-    Private Sub csMouseEvent(ByVal sender As Object, ByVal e As MouseEventArgs) Handles Display.MouseWheel
+#Region "csMouseWheel_Display;MouseWheelの制御"
+    Private Sub csMouseWheel_Display(ByVal sender As Object, ByVal e As MouseEventArgs) Handles Display.MouseWheel
         ' The wheel is ignored while the thumb is grabbed or the pointer is outside.
         If ucControlData.IsThumbGrabbed = False Then
             If ucControlData.IsMouseInside = False Then
@@ -897,11 +897,11 @@ Public Class GraphicalSlider
     ''' No Interval is set in the designer, so the Windows Forms default of 100 ms gives about ten
     ''' steps a second while an arrow is held.
     ''' </summary>
-    Private Sub csTimer_AnimationTimer(ByVal sender As Object, ByVal e As EventArgs) Handles AnimationTimer.Tick
+    Private Sub csTimer_AnimationTimer(ByVal sender As Object, ByVal e As EventArgs) Handles RepeatTimer.Tick
 
         If ucControlData.Track.State = TrackState.Dragging Then
             Dim CPos As Point = Display.PointToClient(Windows.Forms.Cursor.Position)
-            JumpToValue(CrickedPositionToValue(CPos.X))
+            JumpToValue(PositionToValue(CPos.X))
         ElseIf ucControlData.Track.State = TrackState.HoverLeft Then
             ucControlData.Range.Value -= ucControlData.Range.SmallChange
             ResizeRepaintBar()
@@ -917,7 +917,7 @@ Public Class GraphicalSlider
 #Region "変換処理"
 
     'クリックされた場所の座標から値へ変換する処理
-    Private Function CrickedPositionToValue(ByVal cpos As Integer) As Integer
+    Private Function PositionToValue(ByVal cpos As Integer) As Integer
         Dim intValue As Integer
         ' Same slot mapping as in dragging, but without DragOffset and without clamping. A
         ' position 5 px left of TrackStart gives Fix(-3.66) = -3, so Min - 3.
