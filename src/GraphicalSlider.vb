@@ -897,7 +897,7 @@ Public Class GraphicalSlider
     ''' No Interval is set in the designer, so the Windows Forms default of 100 ms gives about ten
     ''' steps a second while an arrow is held.
     ''' </summary>
-    Private Sub csTimer_AnimationTimer(ByVal sender As Object, ByVal e As EventArgs) Handles RepeatTimer.Tick
+    Private Sub csTimer_RepeatTimer(ByVal sender As Object, ByVal e As EventArgs) Handles RepeatTimer.Tick
 
         If ucControlData.Track.State = TrackState.Dragging Then
             Dim CPos As Point = Display.PointToClient(Windows.Forms.Cursor.Position)
