@@ -14,7 +14,7 @@ Public Class GraphicalGrid
     Private Header As Microsoft.VisualBasic.Collection                'データを含まないヘッダ部
     Private dt As System.Collections.ArrayList     'データの中味
 
-    Private misc As Helpers.SortState = New Helpers.SortState
+    Private sorting As Helpers.SortState = New Helpers.SortState
 
     Private Sub SetColor()
         state.RowHeight = 20
@@ -395,7 +395,7 @@ Public Class GraphicalGrid
         End If
 
         ' New data starts with no sort column.
-        misc.ResetSort()
+        sorting.ResetSort()
 
         Dim g, g1 As Graphics
 
@@ -441,10 +441,10 @@ Public Class GraphicalGrid
 
     ''' <summary>
     ''' The check image holds two states stacked. The top half is drawn for an unchecked cell
-    ''' (ReDrawBitMapFocused) and the bottom half for a checked one (here). The half is centred in
+    ''' (DrawUncheckedImage) and the bottom half for a checked one (here). The half is centred in
     ''' Place: a 40x18 cell at (10, 21) with a 16x32 image is drawn at (22, 22), 16x16.
     ''' </summary>
-    Private Sub ReDrawBitMapVertical(ByRef g As Graphics, _
+    Private Sub DrawCheckedImage(ByRef g As Graphics, _
             ByRef graphicMag As Bitmap, ByRef Place As Rectangle)
 
         '中央寄せ
@@ -467,7 +467,7 @@ Public Class GraphicalGrid
     End Sub
 
     'フォーカス枠
-    Private Sub ReDrawBitMapFocused(ByRef g As Graphics, _
+    Private Sub DrawUncheckedImage(ByRef g As Graphics, _
             ByRef graphicMag As Bitmap, ByRef Place As Rectangle)
 
         '中央寄せ
@@ -514,7 +514,7 @@ Public Class GraphicalGrid
 
             Dim i As Integer = 0
             Dim fColor As Color
-            Dim barWidthUm, barH, x, t As Integer
+            Dim barWidth, barH, x, t As Integer
             Dim drawn As Integer = 0
             For Each Rw As Helpers.SortRecord In dt
                 Dim Place0 As Rectangle
@@ -530,9 +530,9 @@ Public Class GraphicalGrid
                             'BitMap
                             Case Helpers.HeaderEntry.HeaderKind.Image
                                 If Rw.GetCell(col1) = "0" Then
-                                    ReDrawBitMapFocused(g, Hdr.GetImage(), Place0)
+                                    DrawUncheckedImage(g, Hdr.GetImage(), Place0)
                                 Else
-                                    ReDrawBitMapVertical(g, Hdr.GetImage(), Place0)
+                                    DrawCheckedImage(g, Hdr.GetImage(), Place0)
                                 End If
                                 'Bar
                             Case Helpers.HeaderEntry.HeaderKind.ImageOverlay
@@ -569,13 +569,13 @@ Public Class GraphicalGrid
                                 ' The bar length is proportional to value over (MaxValue -
                                 ' SecondaryValue) and kept within the cell. Width 98, value 30,
                                 ' MaxValue 100 and SecondaryValue 0 give 29.4, stored as 29.
-                                barWidthUm = Place0.Width * Rw(col1) / (Hdr.MaxValue - Hdr.SecondaryValue)
-                                If barWidthUm > Place0.Width Then
-                                    barWidthUm = Place0.Width
-                                ElseIf barWidthUm < 0 Then
-                                    barWidthUm = 0
+                                barWidth = Place0.Width * Rw(col1) / (Hdr.MaxValue - Hdr.SecondaryValue)
+                                If barWidth > Place0.Width Then
+                                    barWidth = Place0.Width
+                                ElseIf barWidth < 0 Then
+                                    barWidth = 0
                                 End If
-                                barRctUndo.Size = New Size(barWidthUm, Place0.Height)
+                                barRctUndo.Size = New Size(barWidth, Place0.Height)
                                 g.DrawImage(state.HighlightStyle.HighlightBuffer, barRctUndo.Left, barRctUndo.Top, barRctUndo, GraphicsUnit.Pixel)
                         End Select
 
@@ -699,7 +699,7 @@ Public Class GraphicalGrid
         fnt0 = New Font(Me.Font.Name, state.HeaderFontSize)
         frontBrush = New SolidBrush(state.HeaderTextColor)
 
-        Dim PPlace32 As RectangleF
+        Dim captionRect As RectangleF
         Dim SFormat0 As New StringFormat
         SFormat0.Alignment = StringAlignment.Center
         SFormat0.LineAlignment = StringAlignment.Center
@@ -719,9 +719,9 @@ Public Class GraphicalGrid
             g.DrawLine(p1, state.ColumnEdges(hc) + 1, state.RowHeight - 1, state.ColumnEdges(hc) + HeaderHit.HeaderHeight - 1, state.RowHeight - 1)
             g.DrawLine(p1, state.ColumnEdges(hc) + HeaderHit.HeaderHeight - 1, 0, state.ColumnEdges(hc) + HeaderHit.HeaderHeight - 1, state.RowHeight - 1)
             '文字列の表示(ヘッダー)
-            PPlace32.Location = New System.Drawing.Point(state.ColumnEdges(hc) + 1, 1)
-            PPlace32.Size = New System.Drawing.Size(HeaderHit.HeaderHeight - 1, state.RowHeight - 1)
-            g.DrawString(HeaderHit.Caption, fnt0, frontBrush, PPlace32, SFormat0)
+            captionRect.Location = New System.Drawing.Point(state.ColumnEdges(hc) + 1, 1)
+            captionRect.Size = New System.Drawing.Size(HeaderHit.HeaderHeight - 1, state.RowHeight - 1)
+            g.DrawString(HeaderHit.Caption, fnt0, frontBrush, captionRect, SFormat0)
         Next
         fnt0.Dispose()
         frontBrush.Dispose()
@@ -848,7 +848,7 @@ Public Class GraphicalGrid
             End If
             If state.SelectedRow >= state.ScrollOffset AndAlso state.SelectedRow <= state.ScrollOffset + (state.DisplayRows - state.HeaderRowCount) Then
                 Place = GridCellArea(state.SelectedRow - state.ScrollOffset, state.CheckColumn)
-                ReDrawBitMapFocused(g, Hdr.GetImage(), Place)
+                DrawUncheckedImage(g, Hdr.GetImage(), Place)
             End If
             If state.SelectedRow = Row Then
                 state.SelectedRow = -1
@@ -865,16 +865,16 @@ Public Class GraphicalGrid
         If Row >= state.ScrollOffset AndAlso Row <= state.ScrollOffset + (state.DisplayRows - state.HeaderRowCount) Then
             Place = GridCellArea(Row - state.ScrollOffset, state.CheckColumn)
             If value Then
-                ReDrawBitMapVertical(g, Hdr.GetImage(), Place)
+                DrawCheckedImage(g, Hdr.GetImage(), Place)
             Else
-                ReDrawBitMapFocused(g, Hdr.GetImage(), Place)
+                DrawUncheckedImage(g, Hdr.GetImage(), Place)
             End If
         End If
         g.Dispose()
         DisplayBox.Refresh()
     End Sub
 
-    Private Function ReturnSelectStatus(ByRef Row As Integer) As Boolean
+    Private Function IsCheckedAt(ByRef Row As Integer) As Boolean
         Try
             Dim RW3 As Helpers.SortRecord = CType(dt.Item(Row), Helpers.SortRecord)
             If RW3.GetCell(state.CheckColumn) = "0" Then
@@ -895,7 +895,7 @@ Public Class GraphicalGrid
     ''' Row is a display row. The previously highlighted row is redrawn first to erase its frame,
     ''' then the new frame is drawn and its data index kept in HighlightedRow.
     ''' </summary>
-    Private Sub DrawTextBox(ByVal Row As Integer)                       '選択行を枠で囲んで描画
+    Private Sub DrawHoverFrame(ByVal Row As Integer)                       '選択行を枠で囲んで描画
         If state.HighlightedRow <> -1 AndAlso state.HighlightedRow <= state.ScrollOffset + (state.DisplayRows - state.HeaderRowCount) Then
             Call ReDrawList(state.HighlightedRow - state.ScrollOffset + state.HeaderRowCount, state.HighlightedRow - state.ScrollOffset + state.HeaderRowCount, state.HighlightedRow)
         End If
@@ -914,8 +914,8 @@ Public Class GraphicalGrid
         Dim rowIdx As Integer = 0
         Dim comparer As Helpers.RecordComparer
         Dim Rw As Helpers.SortRecord
-        Dim CitH As Helpers.HeaderEntry
-        Dim CitIsFocus As Graphics
+        Dim checkHeader As Helpers.HeaderEntry
+        Dim checkGraphics As Graphics
         Dim Place1 As Rectangle
 
         ' A click on the header row sorts by the hovered column. A click elsewhere on a row
@@ -925,8 +925,8 @@ Public Class GraphicalGrid
             If Not state.SortEnabled Then
                 Return
             End If
-            misc.SetSortColumn(state.HoveredColumn)
-            comparer = New Helpers.RecordComparer(misc)
+            sorting.SetSortColumn(state.HoveredColumn)
+            comparer = New Helpers.RecordComparer(sorting)
             dt.Sort(comparer)
             Call ReDrawList(state.HeaderRowCount, state.DisplayRows - state.HeaderRowCount, state.ScrollOffset)
             RaiseEvent SoundRequested("sort")
@@ -945,8 +945,8 @@ Public Class GraphicalGrid
             End If
         Else
             If state.HasCheckColumn AndAlso state.MouseX < state.ContentWidth Then
-                CitIsFocus = Graphics.FromImage(DisplayBox.Image)
-                CitH = CType(Header.Item("header" & state.CheckColumn + 1), Helpers.HeaderEntry)
+                checkGraphics = Graphics.FromImage(DisplayBox.Image)
+                checkHeader = CType(Header.Item("header" & state.CheckColumn + 1), Helpers.HeaderEntry)
                 ' In single-check mode the previous selection is cleared and repainted as
                 ' unchecked. Clicking the selected row again leaves nothing selected.
                 If Not state.CheckMode Then
@@ -955,28 +955,28 @@ Public Class GraphicalGrid
                     End If
                     If state.SelectedRow >= state.ScrollOffset AndAlso state.SelectedRow <= state.ScrollOffset + (state.DisplayRows - state.HeaderRowCount) Then
                         Place1 = GridCellArea(state.SelectedRow - state.ScrollOffset, state.CheckColumn)
-                        Call ReDrawBitMapFocused(CitIsFocus, CitH.GetImage(), Place1)
+                        Call DrawUncheckedImage(checkGraphics, checkHeader.GetImage(), Place1)
                     End If
                     If state.SelectedRow = state.HoveredRow Then
                         state.SelectedRow = -1
                     Else
                         UpdateCheckState(state.HoveredRow, True)
                         Place1 = GridCellArea(state.HoverRow - state.HeaderRowCount, state.CheckColumn)
-                        Call ReDrawBitMapVertical(CitIsFocus, CitH.GetImage(), Place1)
+                        Call DrawCheckedImage(checkGraphics, checkHeader.GetImage(), Place1)
                         state.SelectedRow = state.HoveredRow
                     End If
                 Else
                     Place1 = GridCellArea(state.HoverRow - state.HeaderRowCount, state.CheckColumn)
-                    If Not ReturnSelectStatus(state.HoveredRow) Then
+                    If Not IsCheckedAt(state.HoveredRow) Then
                         UpdateCheckState(state.HoveredRow, True)
-                        Call ReDrawBitMapVertical(CitIsFocus, CitH.GetImage(), Place1)
+                        Call DrawCheckedImage(checkGraphics, checkHeader.GetImage(), Place1)
                     Else
                         UpdateCheckState(state.HoveredRow, False)
-                        Call ReDrawBitMapFocused(CitIsFocus, CitH.GetImage(), Place1)
+                        Call DrawUncheckedImage(checkGraphics, checkHeader.GetImage(), Place1)
                     End If
                 End If
 
-                CitIsFocus.Dispose()
+                checkGraphics.Dispose()
                 DisplayBox.Refresh()
                 RaiseEvent RowSelected(state.HoveredRow, state.HoveredColumn)
             ElseIf state.MouseX < state.ContentWidth Then
@@ -1064,12 +1064,12 @@ Public Class GraphicalGrid
             End If
             If state.HeaderRowCount = 1 AndAlso Row <> -1 AndAlso e.X < state.ContentWidth Then
                 state.HoverRow = Row
-                DrawTextBox(state.HoverRow)
+                DrawHoverFrame(state.HoverRow)
                 state.HoveredRow = state.HoverRow + state.ScrollOffset - state.HeaderRowCount
                 RaiseEvent RowHovered(state.HoveredRow, state.HoveredColumn)
             ElseIf state.HeaderRowCount = 0 AndAlso Row <> -1 AndAlso e.X < state.ContentWidth Then
                 state.HoverRow = Row
-                DrawTextBox(state.HoverRow)
+                DrawHoverFrame(state.HoverRow)
                 state.HoveredRow = state.HoverRow + state.ScrollOffset
                 RaiseEvent RowHovered(state.HoveredRow, state.HoveredColumn)
             End If
@@ -1122,7 +1122,7 @@ Public Class GraphicalGrid
             Call ReDrawList(state.HeaderRowCount, state.DisplayRows - state.HeaderRowCount, state.ScrollOffset)
             RaiseEvent SoundRequested("scroll")
             state.HighlightedRow = state.HoverRow + state.ScrollOffset - state.HeaderRowCount
-            DrawTextBox(state.HoverRow)
+            DrawHoverFrame(state.HoverRow)
             RaiseEvent RowHovered(state.ScrollOffset + state.HoverRow - state.HeaderRowCount, state.HoveredColumn)
             state.HoveredRow = state.ScrollOffset + state.HoverRow - state.HeaderRowCount
         End If
