@@ -553,7 +553,7 @@ Public Class GraphicalReportControl
     'マウスイベント
     '==============================================================
 
-    Private Sub Event_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Display.Click
+    Private Sub Display_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Display.Click
         ' Clicked is raised only in paged mode.
         If (Res.Mode = ReportMode.Paged) Then
             RaiseEvent Clicked()
@@ -562,14 +562,14 @@ Public Class GraphicalReportControl
 
 
     '========================================================================================================================
-    Private Sub M_Leave(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Display.MouseLeave
+    Private Sub Display_MouseLeave(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Display.MouseLeave
 
         Res.WheelEnabled = False
 
 
     End Sub
 
-    Private Sub M_Down(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Display.MouseMove
+    Private Sub Display_MouseMove(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Display.MouseMove
         ' Despite its name this handles MouseMove. In paged mode with a thumb shown, hovering
         ' gives Display focus so wheel messages reach it; leaving turns the wheel off again.
         If (Res.Mode <> ReportMode.Scrolling) Then
@@ -580,13 +580,13 @@ Public Class GraphicalReportControl
         End If
     End Sub
 
-    Private Sub BarPushDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Scrollbar.MouseDown
+    Private Sub Scrollbar_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Scrollbar.MouseDown
         Res.Scroll.IsDragging = True
         ' e.Y is relative to the thumb, so this is where on the thumb it was grabbed.
         Res.Scroll.DragStartY = e.Y
     End Sub
 
-    Private Sub M_Move(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Scrollbar.MouseMove
+    Private Sub Scrollbar_MouseMove(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Scrollbar.MouseMove
         If (Not Res.Scroll.IsDragging) Then Exit Sub
         Dim tp_point As Point
 
@@ -612,7 +612,7 @@ Public Class GraphicalReportControl
         End If
     End Sub
 
-    Private Sub Release_MousePushDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Scrollbar.MouseUp
+    Private Sub Scrollbar_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Scrollbar.MouseUp
         Res.Scroll.IsDragging = False
         If Res.Scroll.Index = 0 Then
             Scrollbar.Location = New Point(Scrollbar.Location.X, Res.Border.Thickness)
@@ -621,7 +621,7 @@ Public Class GraphicalReportControl
         End If
     End Sub
 
-    Private Sub M_WheelScroll(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Display.MouseWheel
+    Private Sub Display_MouseWheel(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Display.MouseWheel
         If (Not Res.WheelEnabled) Then Exit Sub
         ' Each wheel event moves one line whatever the Delta size. The thumb goes to border +
         ' Fix(ScrollStep × Index), or to a track end at the limits.

@@ -105,8 +105,8 @@ Public Class ListAndReportTests
         Dim view As GraphicalReportControl = Log()
         view.SetText(Lines(30, "行"))
         view.ResetPage()
-        Play.Run(view, "M_Down", Nothing, Mouse(5, 5))
-        Play.Run(view, "M_WheelScroll", Nothing, Mouse(5, 5, -120))
+        Play.Run(view, "Display_MouseMove", Nothing, Mouse(5, 5))
+        Play.Run(view, "Display_MouseWheel", Nothing, Mouse(5, 5, -120))
         Assert.Equal(0, WheelIndex(view))
     End Sub
 
@@ -114,13 +114,13 @@ Public Class ListAndReportTests
     Public Sub NewLogTextStartsTheWheelAtTheTop()
         Dim view As GraphicalReportControl = Log()
         view.SetText(Lines(30, "行"))
-        Play.Run(view, "M_Down", Nothing, Mouse(5, 5))
-        For i As Integer = 1 To 3 : Play.Run(view, "M_WheelScroll", Nothing, Mouse(5, 5, -120)) : Next
+        Play.Run(view, "Display_MouseMove", Nothing, Mouse(5, 5))
+        For i As Integer = 1 To 3 : Play.Run(view, "Display_MouseWheel", Nothing, Mouse(5, 5, -120)) : Next
         view.SetText(Lines(30, "次"))
-        Play.Run(view, "M_WheelScroll", Nothing, Mouse(5, 5, -120))
+        Play.Run(view, "Display_MouseWheel", Nothing, Mouse(5, 5, -120))
         Assert.Equal(1, WheelIndex(view))
         view.SetText("一行")
-        Play.Run(view, "M_WheelScroll", Nothing, Mouse(5, 5, -120))
+        Play.Run(view, "Display_MouseWheel", Nothing, Mouse(5, 5, -120))
         Assert.Equal(0, WheelIndex(view))
     End Sub
 
