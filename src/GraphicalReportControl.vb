@@ -25,8 +25,8 @@ Public Class GraphicalReportControl
 
     Private Structure TextStyle
         Dim Canvas As Bitmap                            '描画ビットマップ
-        Dim OutlineColor As Color
-        Dim OutlineWidth As Integer
+        Dim BackgroundColor As Color
+        Dim BackgroundOpacity As Integer
         Dim FontSize As Integer                         '文字サイズ
         Dim TextColor As Color                          '描画色
     End Structure
@@ -65,7 +65,7 @@ Public Class GraphicalReportControl
     ''' <summary>
     ''' Only the first Res.LineCount entries are current.
     ''' </summary>
-    Private d_ReadData() As String
+    Private textLines() As String
 
     '===========================================
     'よそから見える変数
@@ -93,24 +93,24 @@ Public Class GraphicalReportControl
     End Property
 
     ''' <summary>
-    ''' OutlineWidth and OutlineColor are read only by RenderImage, so a change shows after the next
+    ''' BackgroundOpacity and BackgroundColor are read only by RenderImage, so a change shows after the next
     ''' RenderImage call.
     ''' </summary>
-    Public Property OutlineWidth As Integer
+    Public Property BackgroundOpacity As Integer
         Get
-            Return Res.Style.OutlineWidth
+            Return Res.Style.BackgroundOpacity
         End Get
         Set(value As Integer)
-            Res.Style.OutlineWidth = value
+            Res.Style.BackgroundOpacity = value
         End Set
     End Property
 
-    Public Property OutlineColor As Color
+    Public Property BackgroundColor As Color
         Get
-            Return Res.Style.OutlineColor
+            Return Res.Style.BackgroundColor
         End Get
         Set(value As Color)
-            Res.Style.OutlineColor = value
+            Res.Style.BackgroundColor = value
         End Set
     End Property
 
@@ -177,8 +177,8 @@ Public Class GraphicalReportControl
     Private Sub Initialize_MemberVariable()
         Res.Style.TextColor = Color.White                               'デフォルト描画色は白
         Res.Style.FontSize = 12                                         '文字の大きさはデフォルト12
-        Res.Style.OutlineColor = Color.Black                            'アウトライン色はデフォルト黒
-        Res.Style.OutlineWidth = 50                                     'アウトライン幅はデフォルトで50
+        Res.Style.BackgroundColor = Color.Black                            'アウトライン色はデフォルト黒
+        Res.Style.BackgroundOpacity = 50                                     'アウトライン幅はデフォルトで50
         Res.Border.Color = Color.Gold                                   '枠色はデフォルトでゴールド
         Res.Border.Thickness = 1                                        '枠幅はデフォルトで1
         Res.ScrollbarWidth = 10
@@ -202,7 +202,7 @@ Public Class GraphicalReportControl
         ' RenderImage.
         Res.VisibleLines = Me.Size.Height \ (Str_Font.Height + 2)                           '現在の文字ハイトに対する表示可能行数の算定
         Str_Font.Dispose()
-        Helpers.ApplyAlphaMatrix(Res.Image, Res.Style.Canvas, Me.Location, Me.Size, Res.Style.OutlineColor, Res.Style.OutlineWidth)      '指定されたサイズに画像を合わせる
+        Helpers.ApplyAlphaMatrix(Res.Image, Res.Style.Canvas, Me.Location, Me.Size, Res.Style.BackgroundColor, Res.Style.BackgroundOpacity)      '指定されたサイズに画像を合わせる
         ' A new background also drops any text shown.
         Me.ResetPage()
     End Sub
@@ -215,7 +215,7 @@ Public Class GraphicalReportControl
     ''' <param name="str_">描画文字列</param>
     ''' <param name="color_">描画色</param>
     ''' <remarks></remarks>
-    Private Sub Writer1(ByRef Gr As Graphics, ByRef bounds As RectangleF, ByVal str_ As String, ByVal color_ As Color)
+    Private Sub DrawSegment(ByRef Gr As Graphics, ByRef bounds As RectangleF, ByVal str_ As String, ByVal color_ As Color)
         Dim Str_Font As New Font(Me.Font.Name, Res.Style.FontSize)                              '一時的に文字枠を作り、
         Dim my_b As New SolidBrush(color_)
         Dim Fmt As New StringFormat                                                             '文字列の描画方向を指定する
@@ -236,7 +236,7 @@ Public Class GraphicalReportControl
     ''' <param name="Start">読位置。0の時は作成時。</param>
     ''' <param name="Space"></param>
     ''' <remarks></remarks>
-    Private Sub Writer2(ByRef Gr As Graphics, ByVal start As Integer, Optional ByVal Space As Integer = 0)
+    Private Sub DrawLines(ByRef Gr As Graphics, ByVal start As Integer, Optional ByVal Space As Integer = 0)
         Dim i As Integer                                            '添え字
         Dim Str_Font As New Font(Me.Font.Name, Res.Style.FontSize)  '一時的に文字枠を作り、
         Dim str_ As String
@@ -272,9 +272,9 @@ Public Class GraphicalReportControl
                 ' The part before the first backslash is drawn whole in that colour, inline
                 ' <color=#...> markup on that line is not parsed, and anything after a second
                 ' backslash is dropped. Any other line with a backslash is drawn as plain text.
-                If d_ReadData(i + start).IndexOf("\") >= 0 AndAlso Integer.TryParse(d_ReadData(i + start).Split("\"c)(1), Globalization.NumberStyles.AllowHexSpecifier, Nothing, 0) Then
+                If textLines(i + start).IndexOf("\") >= 0 AndAlso Integer.TryParse(textLines(i + start).Split("\"c)(1), Globalization.NumberStyles.AllowHexSpecifier, Nothing, 0) Then
                     Dim str_ary() As String
-                    str_ary = d_ReadData(i + start).Split("\"c)
+                    str_ary = textLines(i + start).Split("\"c)
                     Dim col As Color
 
                     col = System.Drawing.ColorTranslator.FromHtml("#" + str_ary(1))           'カラーコードを RGB Colorに直す
@@ -285,28 +285,28 @@ Public Class GraphicalReportControl
                     Rc.Location = New PointF(2, 1 + (Str_Font.Height + 2) * i + Space * (Str_Font.Height + 2))
                     Rc.Size = New Size(Me.Size.Width - 2, Str_Font.Height + 2)
 
-                    Writer1(Gr, Rc, str_ary(0), col)
+                    DrawSegment(Gr, Rc, str_ary(0), col)
                 Else
                     Rc.Location = New PointF(2, 1 + (Str_Font.Height + 2) * i + Space * (Str_Font.Height + 2))
 
                     begin_point = 0                                                         '全文読む
                     begin_color = 0
-                    begin_color = d_ReadData(i + start).IndexOf(To_Begin_str)                             '行始まりから色変更命令<color=があるかどうかを判定する。
+                    begin_color = textLines(i + start).IndexOf(To_Begin_str)                             '行始まりから色変更命令<color=があるかどうかを判定する。
 
                     If begin_color >= 0 Then                                                '色付け変更命令がある場合、
                         While begin_color >= 0
-                            referer_end = d_ReadData(i + start).IndexOf(">", begin_color)
+                            referer_end = textLines(i + start).IndexOf(">", begin_color)
                             Dim color_code As String = ""
                             If referer_end >= 0 Then
-                                color_code = d_ReadData(i + start).Substring(begin_color + To_Begin_str.Length, referer_end - (begin_color + To_Begin_str.Length))
+                                color_code = textLines(i + start).Substring(begin_color + To_Begin_str.Length, referer_end - (begin_color + To_Begin_str.Length))
                             End If
-                            color_reader = d_ReadData(i + start).IndexOf(To_End_str, begin_color)                              'EndCmdを探す
+                            color_reader = textLines(i + start).IndexOf(To_End_str, begin_color)                              'EndCmdを探す
                             ' Text before a tag is drawn in TextColor. Segments are laid out left
                             ' to right by moving Rc right by the measured width plus 1 pixel.
                             If begin_point < begin_color Then                                   '色を変える前にためた文字をかく
-                                str_ = d_ReadData(i + start).Substring(begin_point, begin_color - begin_point)
+                                str_ = textLines(i + start).Substring(begin_point, begin_color - begin_point)
                                 Rc.Size = New SizeF(Gr.MeasureString(str_, Str_Font, 1000, Fmt))
-                                Writer1(Gr, Rc, str_, Res.Style.TextColor)
+                                DrawSegment(Gr, Rc, str_, Res.Style.TextColor)
                                 Rc.Location = New PointF(Rc.Left + Helpers.MeasureCharWidth(Gr, Str_Font, str_) + 1, Rc.Top)
                             End If
 
@@ -314,32 +314,32 @@ Public Class GraphicalReportControl
                             ' -1, which is never above referer_end) or when the closing tag comes
                             ' before it. The text from that opening tag to the end of the line is
                             ' then not drawn.
-                            If (referer_end >= color_reader) OrElse (color_reader >= d_ReadData(i + start).Length) Then    'もし色つけ命令、色消し命令の順序が間違ってるなら
+                            If (referer_end >= color_reader) OrElse (color_reader >= textLines(i + start).Length) Then    'もし色つけ命令、色消し命令の順序が間違ってるなら
                                 Exit While
                             End If
-                            str_ = d_ReadData(i + start).Substring(referer_end + 1, color_reader - referer_end - 1)        '色変更命令からカラーが終わるまでの文字列を作る
+                            str_ = textLines(i + start).Substring(referer_end + 1, color_reader - referer_end - 1)        '色変更命令からカラーが終わるまでの文字列を作る
                             Dim col As Color
                             col = System.Drawing.ColorTranslator.FromHtml("#" + color_code)  'カラーコードを RGB Colorに直す
 
                             Rc.Size = New SizeF(Gr.MeasureString(str_, Str_Font, 1000, Fmt))        '色がかわっている分を書く。
-                            Writer1(Gr, Rc, str_, col)
+                            DrawSegment(Gr, Rc, str_, col)
                             Rc.Location = New PointF(Rc.Left + Helpers.MeasureCharWidth(Gr, Str_Font, str_) + 1, Rc.Top)
-                            begin_color = d_ReadData(i + start).IndexOf(To_Begin_str, color_reader)     '次の色変更命令を探す
+                            begin_color = textLines(i + start).IndexOf(To_Begin_str, color_reader)     '次の色変更命令を探す
                             begin_point = color_reader + To_End_str.Length                      '見始める点を色消し命令の後ろにする
                             ' The tail after the last closing tag is drawn only when no further
                             ' opening tag exists. Otherwise the next pass draws it as the text
                             ' before that tag.
-                            If begin_color = -1 AndAlso begin_point < d_ReadData(i + start).Length Then  '後ろに色付け命令がない時
-                                str_ = d_ReadData(i + start).Substring(begin_point, d_ReadData(i + start).Length - begin_point)     '残りの文字列を作る
+                            If begin_color = -1 AndAlso begin_point < textLines(i + start).Length Then  '後ろに色付け命令がない時
+                                str_ = textLines(i + start).Substring(begin_point, textLines(i + start).Length - begin_point)     '残りの文字列を作る
                                 Rc.Size = New SizeF(Gr.MeasureString(str_, Str_Font, 1000, Fmt))
-                                Writer1(Gr, Rc, str_, Res.Style.TextColor)
+                                DrawSegment(Gr, Rc, str_, Res.Style.TextColor)
                                 Rc.Location = New PointF(Rc.Left + Helpers.MeasureCharWidth(Gr, Str_Font, str_) + 1, Rc.Top)
                             End If
                         End While
                     Else
                         ' A line without markup gets one full-width box and is not measured.
                         Rc.Size = New Size(Me.Size.Width - 1, Str_Font.Height + 2)
-                        Writer1(Gr, Rc, d_ReadData(i + start), Res.Style.TextColor)
+                        DrawSegment(Gr, Rc, textLines(i + start), Res.Style.TextColor)
                     End If
                 End If
             End If
@@ -351,7 +351,7 @@ Public Class GraphicalReportControl
         Fmt.Dispose()
     End Sub
 
-    Private Sub Writer2(ByRef str_ As String)
+    Private Sub SetScrollText(ByRef str_ As String)
         Dim Ary_str() As String
         Dim i, page As Integer
         Dim Gr As Graphics
@@ -360,10 +360,10 @@ Public Class GraphicalReportControl
         ' Lines split on CRLF only, so a lone LF or CR stays inside a line. A NUL already in the
         ' text also splits, because CRLF is swapped for NUL before splitting.
         Ary_str = str_.Replace(vbCrLf, vbNullChar).Split(vbNullChar)
-        ReDim d_ReadData(Ary_str.Length - 1)                                                '行数に合わせた描画バッファを作る。
+        ReDim textLines(Ary_str.Length - 1)                                                '行数に合わせた描画バッファを作る。
         Res.LineCount = Ary_str.Length                                                      '何行あるか記録
         For i = 0 To Ary_str.Length - 1
-            d_ReadData(i) = Ary_str(i)
+            textLines(i) = Ary_str(i)
         Next
 
         Gr = Graphics.FromImage(Display.Image)                                      '描画するためのグラフィック系を読み込む
@@ -371,10 +371,10 @@ Public Class GraphicalReportControl
         ' Short text (fewer than VisibleLines \ 2 + 1 lines) is placed toward the bottom with no
         ' animation.
         If (Res.VisibleLines \ 2) > (Ary_str.Length - 1) Then                       '文字列の行数が可読行数の半分より少ない場合
-            Writer2(Gr, 0, Res.VisibleLines - Ary_str.Length)                       '先頭だけ読み込む
+            DrawLines(Gr, 0, Res.VisibleLines - Ary_str.Length)                       '先頭だけ読み込む
         Else                                                                        '文字列の行数が可読行数の半分以上の場合
             'スクロールのアニメーション
-            Writer2(Gr, 0, Res.VisibleLines \ 2)                                    '先頭だけ読み込む
+            DrawLines(Gr, 0, Res.VisibleLines \ 2)                                    '先頭だけ読み込む
 
             System.Threading.Thread.Sleep(Res.ScrollDelay)
             For page = 1 To Ary_str.Length - Res.VisibleLines \ 2       'readlength/2から読み進めていく。
@@ -387,7 +387,7 @@ Public Class GraphicalReportControl
                 r = Res.VisibleLines \ 2 - page
 
                 If (r) < 0 Then r = 0
-                Writer2(Gr, w, r)                                                      '文字列をスクロールするためにフレーム移動する。
+                DrawLines(Gr, w, r)                                                      '文字列をスクロールするためにフレーム移動する。
                 System.Threading.Thread.Sleep(Res.ScrollDelay)
             Next
         End If
@@ -395,7 +395,7 @@ Public Class GraphicalReportControl
         Gr.Dispose()                                                               '解放する
     End Sub
 
-    Private Sub Reading_Write(ByRef str_ As String)
+    Private Sub AppendScrollText(ByRef str_ As String)
         Dim Ary_str() As String
         Dim i As Integer
         Dim Gr As Graphics
@@ -405,9 +405,9 @@ Public Class GraphicalReportControl
         Ary_str = str_.Replace(vbCrLf, vbNullChar).Split(vbNullChar)
 
         r = 0
-        ReDim Preserve d_ReadData(Res.LineCount + Ary_str.Length - 1)               '行数に合わせた描画バッファを作る。
+        ReDim Preserve textLines(Res.LineCount + Ary_str.Length - 1)               '行数に合わせた描画バッファを作る。
         For i = 0 To Ary_str.Length - 1
-            d_ReadData(i + Res.LineCount) = Ary_str(i)
+            textLines(i + Res.LineCount) = Ary_str(i)
         Next
 
         Gr = Graphics.FromImage(Display.Image)                                      '描画するためのグラフィック系を読み込む
@@ -419,12 +419,12 @@ Public Class GraphicalReportControl
         '1回の処理により描画される行数だけ上に上げる
         If (Res.VisibleLines \ 2) > (Res.LineCount - 1) Then                       '文字列の行数が可読行数の半分より少ない場合
             ' The whole text is still short, so it is bottom-aligned with no animation.
-            Writer2(Gr, 0, Res.VisibleLines - (Res.LineCount))                     '先読み込みに必要な文字数を読み込む
+            DrawLines(Gr, 0, Res.VisibleLines - (Res.LineCount))                     '先読み込みに必要な文字数を読み込む
         ElseIf (Res.VisibleLines \ 2) >= Res.AddedLines Then                       '最後に書き足した行数が可読域の半分以下
             If Res.VisibleLines >= Res.LineCount Then                              '最初から可読の最後まで書く（アニメーションなし）
-                Writer2(Gr, 0, Res.VisibleLines - (Res.LineCount))
+                DrawLines(Gr, 0, Res.VisibleLines - (Res.LineCount))
             Else
-                Writer2(Gr, Res.LineCount - Res.VisibleLines, 0)                   '末尾が見える位置で更新する
+                DrawLines(Gr, Res.LineCount - Res.VisibleLines, 0)                   '末尾が見える位置で更新する
             End If
         Else
             w = Res.LineCount - Res.AddedLines - Res.VisibleLines \ 2                        '格納開始位置 = スタート + 現在のリード位置 - 格納サイズ
@@ -432,7 +432,7 @@ Public Class GraphicalReportControl
                 w = 0
                 r = Res.VisibleLines \ 2 - (Res.LineCount - Res.AddedLines)                         'スタートスキップ位置
             End If
-            Writer2(Gr, w, r)
+            DrawLines(Gr, w, r)
             System.Threading.Thread.Sleep(Res.ScrollDelay)
             For i = 1 To Res.AddedLines - Res.VisibleLines \ 2         'readlength/2から読み進めていく。
                 If (Res.LineCount - Res.AddedLines + Res.VisibleLines \ 2 + i) <= Res.VisibleLines Then      '開始位置が終端より手前なら読み込み開始位置は先頭となる
@@ -444,7 +444,7 @@ Public Class GraphicalReportControl
                 r = Res.VisibleLines - (Res.LineCount - Res.AddedLines) - Res.VisibleLines \ 2 - i
 
                 If (r) < 0 Then r = 0
-                Writer2(Gr, w, r)                                      '文字列をスクロールするためにフレーム移動する。
+                DrawLines(Gr, w, r)                                      '文字列をスクロールするためにフレーム移動する。
                 System.Threading.Thread.Sleep(Res.ScrollDelay)
             Next
         End If
@@ -452,7 +452,7 @@ Public Class GraphicalReportControl
         Gr.Dispose()                                                               '解放する
     End Sub
 
-    Private Sub Writer3(ByRef str_ As String)
+    Private Sub SetPageText(ByRef str_ As String)
         Dim Ary_str() As String
         Dim HowManyDrop As Single
         Dim Gr As Graphics
@@ -460,17 +460,17 @@ Public Class GraphicalReportControl
 
 
         Ary_str = str_.Replace(vbCrLf, vbNullChar).Split(vbNullChar)
-        ReDim d_ReadData(Ary_str.Length - 1)                                                '行数に合わせた描画バッファを作る。
+        ReDim textLines(Ary_str.Length - 1)                                                '行数に合わせた描画バッファを作る。
         Res.LineCount = Ary_str.Length                                                      '何行あるか記録
         Gr = Graphics.FromImage(Display.Image)                                      '描画するためのグラフィック系を読み込む
         For i = 0 To Ary_str.Length - 1
-            d_ReadData(i) = Ary_str(i)
+            textLines(i) = Ary_str(i)
         Next
 
         ' New text is shown from its first line, so the thumb and the wheel start there too.
         Res.Scroll.Index = 0
         Res.Scroll.LastIndex = 0
-        Writer2(Gr, 0)                                                             '先頭から描画
+        DrawLines(Gr, 0)                                                             '先頭から描画
 
         If (Res.VisibleLines < Res.LineCount) Then                                 '可動域より大きい場合、
             Res.IsScrollable = True                                                 'スクロールバーを表示
@@ -511,11 +511,11 @@ Public Class GraphicalReportControl
         ' Paged mode always replaces the text. Scrolling mode replaces it only while the buffer is
         ' empty (after construction or ResetPage) and appends otherwise.
         If Res.Mode = ReportMode.Paged Then
-            Writer3(str_)
+            SetPageText(str_)
         ElseIf Res.LineCount = 0 Then                                               'バッファの初期化がまだなら
-            Writer2(str_)
+            SetScrollText(str_)
         Else                                                                        'バッファが初期化済みならストリームリード
-            Reading_Write(str_)
+            AppendScrollText(str_)
         End If
     End Sub
 
@@ -604,7 +604,7 @@ Public Class GraphicalReportControl
             If (Res.Scroll.Index <> Res.Scroll.LastIndex) Then
                 Dim Gr As Graphics = Graphics.FromImage(Display.Image)
 
-                Writer2(Gr, Res.Scroll.Index)
+                DrawLines(Gr, Res.Scroll.Index)
                 Display.Refresh()
                 Res.Scroll.LastIndex = Res.Scroll.Index
                 Gr.Dispose()
@@ -646,7 +646,7 @@ Public Class GraphicalReportControl
             End If
         End If
         Dim Gr As Graphics = Graphics.FromImage(Display.Image)
-        Writer2(Gr, Res.Scroll.Index)
+        DrawLines(Gr, Res.Scroll.Index)
         Gr.Dispose()
         Display.Refresh()
     End Sub
