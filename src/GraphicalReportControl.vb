@@ -177,8 +177,8 @@ Public Class GraphicalReportControl
     Private Sub Initialize_MemberVariable()
         Res.Style.TextColor = Color.White                               'デフォルト描画色は白
         Res.Style.FontSize = 12                                         '文字の大きさはデフォルト12
-        Res.Style.BackgroundColor = Color.Black                            'アウトライン色はデフォルト黒
-        Res.Style.BackgroundOpacity = 50                                     'アウトライン幅はデフォルトで50
+        Res.Style.BackgroundColor = Color.Black                            '背景の色はデフォルト黒
+        Res.Style.BackgroundOpacity = 50                                     '背景の濃さはデフォルトで50
         Res.Border.Color = Color.Gold                                   '枠色はデフォルトでゴールド
         Res.Border.Thickness = 1                                        '枠幅はデフォルトで1
         Res.ScrollbarWidth = 10
@@ -570,7 +570,7 @@ Public Class GraphicalReportControl
     End Sub
 
     Private Sub Display_MouseMove(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Display.MouseMove
-        ' Despite its name this handles MouseMove. In paged mode with a thumb shown, hovering
+        ' In paged mode with a thumb shown, hovering
         ' gives Display focus so wheel messages reach it; leaving turns the wheel off again.
         If (Res.Mode <> ReportMode.Scrolling) Then
             If Res.IsScrollable Then
