@@ -283,7 +283,7 @@ Public Class GraphicalGrid
                 + 1)            'Y軸
         '横幅
         Hdr = CType(Me.Header.Item("header" & col + 1), Helpers.HeaderEntry)
-        Place.Size = New System.Drawing.Size(Hdr.HeaderHeight - 2, state.RowHeight - 2) 'Width Height
+        Place.Size = New System.Drawing.Size(Hdr.ColumnWidth - 2, state.RowHeight - 2) 'Width Height
         Return Place
     End Function
 
@@ -324,7 +324,7 @@ Public Class GraphicalGrid
 
         '左からx列目の場所を計算しColumnEdgesに格納
         Dim i As Integer
-        ' Columns are laid out left to right by the keys "header1".."headerN", with HeaderHeight
+        ' Columns are laid out left to right by the keys "header1".."headerN", with ColumnWidth
         ' used as the column width. The first Status header ends the layout, so it and every
         ' header after it get no edge, are never drawn and cannot be hovered.
         For i = 1 To Header.Count
@@ -333,7 +333,7 @@ Public Class GraphicalGrid
                 Exit For
             End If
             state.LastVisibleColumn += 1
-            state.ContentWidth += Hdr.HeaderHeight
+            state.ContentWidth += Hdr.ColumnWidth
             state.ColumnEdges(i) = state.ContentWidth
             If Hdr.Kind = Helpers.HeaderEntry.HeaderKind.Image Then
                 state.HasCheckColumn = True
@@ -716,11 +716,11 @@ Public Class GraphicalGrid
 
         For hc = 0 To state.LastVisibleColumn
             HeaderHit = CType(Me.Header.Item("header" & hc + 1), Helpers.HeaderEntry)
-            g.DrawLine(p1, state.ColumnEdges(hc) + 1, state.RowHeight - 1, state.ColumnEdges(hc) + HeaderHit.HeaderHeight - 1, state.RowHeight - 1)
-            g.DrawLine(p1, state.ColumnEdges(hc) + HeaderHit.HeaderHeight - 1, 0, state.ColumnEdges(hc) + HeaderHit.HeaderHeight - 1, state.RowHeight - 1)
+            g.DrawLine(p1, state.ColumnEdges(hc) + 1, state.RowHeight - 1, state.ColumnEdges(hc) + HeaderHit.ColumnWidth - 1, state.RowHeight - 1)
+            g.DrawLine(p1, state.ColumnEdges(hc) + HeaderHit.ColumnWidth - 1, 0, state.ColumnEdges(hc) + HeaderHit.ColumnWidth - 1, state.RowHeight - 1)
             '文字列の表示(ヘッダー)
             captionRect.Location = New System.Drawing.Point(state.ColumnEdges(hc) + 1, 1)
-            captionRect.Size = New System.Drawing.Size(HeaderHit.HeaderHeight - 1, state.RowHeight - 1)
+            captionRect.Size = New System.Drawing.Size(HeaderHit.ColumnWidth - 1, state.RowHeight - 1)
             g.DrawString(HeaderHit.Caption, fnt0, frontBrush, captionRect, SFormat0)
         Next
         fnt0.Dispose()
@@ -756,8 +756,8 @@ Public Class GraphicalGrid
         For i = state.HeaderRowCount To state.DisplayRows
             For j = 0 To state.LastVisibleColumn
                 Hdr = CType(Me.Header.Item("header" & j + 1), Helpers.HeaderEntry)
-                g.DrawLine(p1, state.ColumnEdges(j) + 1, (i + 1) * state.RowHeight - 1, state.ColumnEdges(j) + Hdr.HeaderHeight - 1, (i + 1) * state.RowHeight - 1)
-                g.DrawLine(p1, state.ColumnEdges(j) + Hdr.HeaderHeight - 1, i * state.RowHeight, state.ColumnEdges(j) + Hdr.HeaderHeight - 1, (i + 1) * state.RowHeight - 1)
+                g.DrawLine(p1, state.ColumnEdges(j) + 1, (i + 1) * state.RowHeight - 1, state.ColumnEdges(j) + Hdr.ColumnWidth - 1, (i + 1) * state.RowHeight - 1)
+                g.DrawLine(p1, state.ColumnEdges(j) + Hdr.ColumnWidth - 1, i * state.RowHeight, state.ColumnEdges(j) + Hdr.ColumnWidth - 1, (i + 1) * state.RowHeight - 1)
             Next
         Next
         p.Dispose()

@@ -8,7 +8,7 @@ Module Helpers
     ''' Every NextRandom call draws from this one instance, and so does every encoding salt and
     ''' scatter position.
     ''' </summary>
-    Private ww As New System.Random '乱数
+    Private randomSource As New System.Random '乱数
 
     ''' <summary>
     ''' The first argument receives and the second supplies. Passing array elements ByRef hands over
@@ -48,24 +48,24 @@ Module Helpers
     ''' top is inclusive: Random.Next excludes its upper bound, hence top + 1.
     ''' </summary>
     Public Function NextRandom(ByVal bottom As Integer, ByVal top As Integer) As Integer
-        Dim rnd As Integer = ww.Next(bottom, top + 1)
+        Dim rnd As Integer = randomSource.Next(bottom, top + 1)
 
         Return rnd
 
     End Function
 
     ''' <summary>
-    ''' temp is percent of Max, truncated: Max 250 with percent 30 gives 75. With Kuriage 0, min
-    ''' acts as a floor (min 80 returns 80). Any other Kuriage makes min a ceiling (min 80 returns
+    ''' temp is percent of Max, truncated: Max 250 with percent 30 gives 75. With AsCeiling 0, min
+    ''' acts as a floor (min 80 returns 80). Any other AsCeiling makes min a ceiling (min 80 returns
     ''' 75).
     ''' </summary>
-    Public Function ClampPercent(ByVal Max As Integer, ByVal percent As Integer, ByVal min As Integer, Optional ByVal Kuriage As Integer = 0) As Integer
+    Public Function ClampPercent(ByVal Max As Integer, ByVal percent As Integer, ByVal min As Integer, Optional ByVal AsCeiling As Integer = 0) As Integer
 
         Dim temp As Integer
 
         temp = Fix(Max / 100.0 * percent)
 
-        If Kuriage = 0 Then
+        If AsCeiling = 0 Then
             If temp > min Then
                 Return temp
             Else
@@ -568,14 +568,14 @@ Module Helpers
 
     ''' <summary>
     ''' Draws text in which "&lt;color=#RRGGBB&gt;...&lt;/color&gt;" marks coloured runs; text
-    ''' outside tags is drawn in backgroundColor. Lines are split only on CRLF. Tags do not nest:
+    ''' outside tags is drawn in textColor. Lines are split only on CRLF. Tags do not nest:
     ''' each opening tag pairs with the first "&lt;/color&gt;" after it.
     ''' </summary>
     Public Sub DrawMarkupText( _
                ByRef g As Graphics, _
                ByRef text As String, _
                 ByRef Font As Font, _
-            ByVal backgroundColor As Color, _
+            ByVal textColor As Color, _
             Optional ByVal x As Integer = 2, _
             Optional ByVal y As Integer = 2 _
               )
@@ -653,7 +653,7 @@ Module Helpers
                             CInt(r.Size.Width + 2), CInt(r.Size.Height) _
                             )
 
-                        DrawColoredText(g, textBuff, Font, r, backgroundColor, StringAlignment.Near, StringAlignment.Center, False)
+                        DrawColoredText(g, textBuff, Font, r, textColor, StringAlignment.Near, StringAlignment.Center, False)
                         ' The advance uses MeasureCharWidth, which leaves out the padding that
                         ' MeasureString adds. The next run therefore starts right after the
                         ' visible text, not after the padded box.
@@ -702,7 +702,7 @@ Module Helpers
                             CInt(r.Size.Width + 2), CInt(r.Size.Height) _
                             )
 
-                        DrawColoredText(g, textBuff, Font, r, backgroundColor, StringAlignment.Near, StringAlignment.Center, False)
+                        DrawColoredText(g, textBuff, Font, r, textColor, StringAlignment.Near, StringAlignment.Center, False)
                         p = New PointF( _
                                     r.Left + MeasureCharWidth(g, Font, textBuff) + 1, r.Top _
                                     )
@@ -724,7 +724,7 @@ Module Helpers
                     CInt(r.Size.Width + 1), CInt(r.Size.Height) _
                     )
 
-                DrawColoredText(g, textBuff, Font, r, backgroundColor, StringAlignment.Near, StringAlignment.Center, False)
+                DrawColoredText(g, textBuff, Font, r, textColor, StringAlignment.Near, StringAlignment.Center, False)
 
             End If
 
@@ -861,7 +861,7 @@ Module Helpers
                 ' added. FindHeaders relies on this sequence having no gaps.
                 .GroupIndex = CountHeaders(wFGpr) + 1
                 .Alignment = StringAlignment.Center '列に表示する文字列の表示位置
-                .HeaderHeight = Me.buff
+                .ColumnWidth = Me.buff
                 .SetBitmap(headerImage)
             End With
 
@@ -882,7 +882,7 @@ Module Helpers
                 .GroupIndex = CountHeaders(wFGpr) + 1
                 .CaptionAlignment = a1 '列に表示する文字列の表示位置
                 .Caption = m
-                .HeaderHeight = col
+                .ColumnWidth = col
             End With
 
             wF3Lst.Add(wFilt1, "Header" & wF3Cnt)
@@ -902,7 +902,7 @@ Module Helpers
                 .GroupIndex = CountHeaders(wFGpr) + 1
                 .CaptionAlignment = a1 '列に表示する文字列の表示位置
                 .Caption = m
-                .HeaderHeight = col
+                .ColumnWidth = col
                 ' A plain bar header uses a fixed maximum of 100 and a secondary value of 0;
                 ' AddPercentBarHeader lets the caller set both.
                 .MaxValue = 100
@@ -925,7 +925,7 @@ Module Helpers
                 .Kind = HeaderEntry.HeaderKind.ImageOverlay
                 .GroupIndex = CountHeaders(wFGpr) + 1
                 .Caption = m
-                .HeaderHeight = col
+                .ColumnWidth = col
                 .Alignment = a1
 
                 .CaptionAlignment = a2
@@ -951,7 +951,7 @@ Module Helpers
                 .GroupIndex = CountHeaders(wFGpr) + 1
                 .CaptionAlignment = a1 '列に表示する文字列の表示位置
                 .Caption = m
-                .HeaderHeight = col
+                .ColumnWidth = col
                 .MaxValue = txt_col
                 .SecondaryValue = txt_margin
             End With
@@ -1233,7 +1233,7 @@ Module Helpers
     Public Class SortRecord
 
         Private TextList() As String
-        Private ColWidth() As Integer
+        Private sortValues() As Integer
         Private col As Integer
         Private listediting As String()
 
@@ -1244,14 +1244,14 @@ Module Helpers
         Sub New(ByVal count As Integer)
 
             ReDim TextList(0 To count)
-            ReDim ColWidth(0 To count)
+            ReDim sortValues(0 To count)
             ReDim listediting(0 To count)
 
 
             col = count
             For cnt As Integer = 0 To col
                 Me.TextList(cnt) = ""
-                Me.ColWidth(cnt) = 0
+                Me.sortValues(cnt) = 0
                 Me.listediting(cnt) = "0"
             Next
         End Sub
@@ -1264,11 +1264,11 @@ Module Helpers
         ''' Reads outside 0 to count give 0, and writes there are ignored. RecordComparer uses this
         ''' value to break ties between equal cells.
         ''' </summary>
-        Default Public Property datalist(ByVal index As Integer) As Integer
+        Default Public Property SortValue(ByVal index As Integer) As Integer
             Get
 
                 If (0 <= index AndAlso index <= Me.col) Then
-                    Return Me.ColWidth(index)
+                    Return Me.sortValues(index)
                 Else
                     Return 0
                 End If
@@ -1276,7 +1276,7 @@ Module Helpers
             End Get
             Set(ByVal Value As Integer)
                 If (0 <= index AndAlso index <= Me.col) Then
-                    Me.ColWidth(index) = Value
+                    Me.sortValues(index) = Value
                 End If
             End Set
         End Property
@@ -1486,7 +1486,7 @@ Module Helpers
         Private grpName As String
         Private capText As String
         Private grpIndex As Integer
-        Private hdrHeight As Integer
+        Private colWidth As Integer
         Private subValue As Integer
         Private maxVal As Integer
         Private capFormat As StringFormat
@@ -1564,12 +1564,12 @@ Module Helpers
             End Set
         End Property
 
-        Public Property HeaderHeight() As Integer
+        Public Property ColumnWidth() As Integer
             Get
-                Return hdrHeight
+                Return colWidth
             End Get
             Set(ByVal Value As Integer)
-                Me.hdrHeight = Value
+                Me.colWidth = Value
             End Set
         End Property
 
