@@ -35,7 +35,7 @@ Public Class GraphicalMovieControl
   ''' True only while AnimateText is looping. The loop ends early once anything run during DoEvents
   ''' sets this back to False.
   ''' </summary>
-  Private State As Boolean
+  Private Running As Boolean
 
   Public Property BackgroundColor As Drawing.Color
     Get
@@ -102,7 +102,7 @@ Public Class GraphicalMovieControl
 
   Public ReadOnly Property IsAnimating As Boolean
     Get
-      Return State
+      Return Running
     End Get
   End Property
 
@@ -121,7 +121,7 @@ Public Class GraphicalMovieControl
 
     ' A click ends a running AnimateText early.
     Private Sub Display_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        State = False
+        Running = False
     End Sub
 
     Public Sub New()
@@ -246,7 +246,7 @@ Public Class GraphicalMovieControl
         my = 0
         dy = 0
         pen = New Pen(ST.Pen.PenColor, ST.Pen.Width)
-        State = True
+        Running = True
 
         ' Each step scrolls one pixel, dest.Height + 1 steps at Delay ms each. A 54-row strip at
         ' 100 ms takes about 5.5 s on the UI thread.
@@ -277,12 +277,12 @@ Public Class GraphicalMovieControl
             System.Windows.Forms.Application.DoEvents()
 
 
-            If State <> True Then
+            If Running <> True Then
                 Exit For
             End If
         Next
 
-        State = False
+        Running = False
         ' The Wait pause also blocks the UI thread before the event is raised.
         System.Threading.Thread.Sleep(CInt(Wait))
         pen.Dispose()

@@ -8,7 +8,7 @@ Public Class ProgressGauge
         Public Caption As String   '表示したいメッセージ
         Public ShowPercent As Boolean   'メッセージとパーセント同時表示フラグ
         Public ShowValue As Boolean   'パーセントのみ表示フラグ
-        Public BarColor As Color     '表示メッセージカラー
+        Public TextColor As Color     '表示メッセージカラー
         Public FontSize As Integer  '表示サイズ
     End Structure
     Private Structure BorderSettings    '枠情報
@@ -179,12 +179,12 @@ Public Class ProgressGauge
         End Set
     End Property
 #End Region
-    Public Shadows Property BarColor() As Color
+    Public Shadows Property TextColor() As Color
         Get
-            Return Me.state.Range.BarColor
+            Return Me.state.Range.TextColor
         End Get
         Set(ByVal newValue As Color)
-            Me.state.Range.BarColor = newValue
+            Me.state.Range.TextColor = newValue
             If Me.state.Backdrop IsNot Nothing Then
                 Redraw()
                 Display.Refresh()
@@ -256,7 +256,7 @@ Public Class ProgressGauge
         Me.state.Range.Maximum = 100             'MAX
         Me.state.Range.Minimum = 0                  'MIN
         Me.state.Range.Value = 0                  'この時の描画値。
-        Me.state.Range.BarColor = Color.Gold     '表示メッセージカラー
+        Me.state.Range.TextColor = Color.Gold     '表示メッセージカラー
         Me.state.Range.FontSize = 9                '表示サイズ
         Me.state.Range.ShowValue = True
         Me.state.Range.ShowPercent = True
@@ -331,11 +331,11 @@ Public Class ProgressGauge
 
 
     End Sub
-    Public Sub SetBackdropWithValue(ByRef backdropImage As Image, ByVal ldata As Integer)
+    Public Sub SetBackdropWithValue(ByRef backdropImage As Image, ByVal initialValue As Integer)
         If Me.state.Backdrop Is Nothing Then
             ' Value is set while Backdrop is still Nothing, so its setter clamps without drawing
             ' before the bar images are built.
-            Me.Value = ldata
+            Me.Value = initialValue
 
             Me.state.Backdrop = backdropImage
             RebuildPrimaryBar()
@@ -407,7 +407,7 @@ Public Class ProgressGauge
         textFormat.LineAlignment = StringAlignment.Center
 
         Dim rect As New RectangleF(0, 0, Me.Size.Width, Me.Size.Height)
-        Dim textBrush As New SolidBrush(Me.state.Range.BarColor)
+        Dim textBrush As New SolidBrush(Me.state.Range.TextColor)
 
         ' The size is in points, and the face follows the control's Font.
         Dim textFont As New Font(Me.Font.Name, Me.state.Range.FontSize)
