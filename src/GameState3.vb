@@ -19,20 +19,20 @@ Module GameState3
     Public LogPath As String = Application.StartupPath & "\log.txt" 'ログファイル
 #Region "clsVBSplitterTabDef"
     ''' <summary>
-    ''' Each table block starts with SetDefaultText, then AddImageHeader and its text columns, and
+    ''' Each table block starts with SetGroupName, then AddImageHeader and its text columns, and
     ''' ends with AddSeparator("ID"). The final block has no separator. Keep that order when adding
     ''' a table.
     ''' </summary>
     Public Sub BuildTableLayouts()
         With Table
             ' A missing image key does not fail here, because GetImage returns a 1x1 bitmap.
-            .SetBackgroundImage(Images.GetImage("チェック"), 20)
-            .SetDefaultText("test")
+            .SetCheckImage(Images.GetImage("チェック"), 20)
+            .SetGroupName("test")
             .AddImageHeader()
             .AddTextHeader("Header1", 120, StringAlignment.Center)
             .AddBarHeader("Header2", 100, StringAlignment.Far)
             .AddSeparator("ID")
-            .SetDefaultText("Unit")
+            .SetGroupName("Unit")
             .AddImageHeader()
             .AddTextHeader("ユニット名", 120, StringAlignment.Center)
             .AddTextHeader("攻撃", 50, StringAlignment.Far)
@@ -43,7 +43,7 @@ Module GameState3
             .AddTextHeader("探索", 50, StringAlignment.Far)
             .AddTextHeader("コスト", 50, StringAlignment.Far)
             .AddSeparator("ID")
-            .SetDefaultText("Item")
+            .SetGroupName("Item")
             .AddImageHeader()
             .AddTextHeader("アイテム名", 120, StringAlignment.Center)
             .AddTextHeader("種類", 100, StringAlignment.Center)
@@ -52,7 +52,7 @@ Module GameState3
             .AddTextHeader("期間", 50, StringAlignment.Far)
             .AddTextHeader("数量", 50, StringAlignment.Far)
             .AddSeparator("ID")
-            .SetDefaultText("探索")
+            .SetGroupName("探索")
             .AddImageHeader()
             .AddTextHeader("ユニット名", 120, StringAlignment.Center)
             .AddTextHeader("攻撃", 50, StringAlignment.Far)
@@ -62,7 +62,7 @@ Module GameState3
             .AddTextHeader("速度", 50, StringAlignment.Far)
             .AddTextHeader("探索", 50, StringAlignment.Far)
             .AddSeparator("ID")
-            .SetDefaultText("建設")
+            .SetGroupName("建設")
             .AddImageHeader()
             .AddTextHeader("改善名", 100, StringAlignment.Center)
             .AddTextHeader("食料", 50, StringAlignment.Far)
@@ -71,19 +71,19 @@ Module GameState3
             .AddTextHeader("コスト", 50, StringAlignment.Far)
             .AddTextHeader("期間", 50, StringAlignment.Far)
             .AddSeparator("ID")
-            .SetDefaultText("装備")
+            .SetGroupName("装備")
             .AddImageHeader()
             .AddTextHeader("アイテム名", 120, StringAlignment.Center)
             .AddTextHeader("威力", 50, StringAlignment.Far)
             .AddTextHeader("数量", 50, StringAlignment.Far)
             .AddSeparator("ID")
-            .SetDefaultText("装飾品")
+            .SetGroupName("装飾品")
             .AddImageHeader()
             .AddTextHeader("アイテム名", 120, StringAlignment.Center)
             .AddTextHeader("効果", 170, StringAlignment.Center)
             .AddTextHeader("数量", 50, StringAlignment.Far)
             .AddSeparator("ID")
-            .SetDefaultText("ゲームデータ")
+            .SetGroupName("ゲームデータ")
             .AddImageHeader()
             .AddTextHeader("", 25, StringAlignment.Far)
             .AddTextHeader("王国暦", 120, StringAlignment.Center)

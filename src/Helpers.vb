@@ -808,65 +808,65 @@ Module Helpers
 
 
     ''' <summary>
-    ''' Header definitions for list columns, grouped by the name set with SetDefaultText. Keys
+    ''' Header definitions for list columns, grouped by the name set with SetGroupName. Keys
     ''' "Header0", "Header1", ... come from a counter that never goes back, so they stay unique.
     ''' </summary>
     Public Class HeaderCollection
 
 
-        Private wF3Lst As Collection
-        Private wFGpr As String
-        Private wF3Cnt As Integer
-        Private headerImage As Bitmap
+        Private entries As Collection
+        Private currentGroup As String
+        Private keyCount As Integer
+        Private checkImage As Bitmap
 
         'column幅計算のための情報
-        Private buff As Integer
+        Private checkWidth As Integer
 
 
         Sub New()
 
-            wF3Lst = New Collection() 'データ格納用コレクション
-            wF3Cnt = 0
-            buff = 20
+            entries = New Collection() 'データ格納用コレクション
+            keyCount = 0
+            checkWidth = 20
 
         End Sub
 
         ''' <summary>
         ''' The bitmap is kept by reference and shared by every image header added afterwards.
         ''' </summary>
-        Public Sub SetBackgroundImage(ByRef bmp As Bitmap, Optional ByVal buff As Integer = 20)
-            headerImage = bmp
-            Me.buff = buff
+        Public Sub SetCheckImage(ByRef bmp As Bitmap, Optional ByVal checkWidth As Integer = 20)
+            checkImage = bmp
+            Me.checkWidth = checkWidth
         End Sub
 
-        Public Sub SetDefaultText(ByVal m As String)
-            wFGpr = m
+        Public Sub SetGroupName(ByVal m As String)
+            currentGroup = m
         End Sub
 
         ''' <summary>
-        ''' Uses the bitmap and width from SetBackgroundImage. Like every Add method, it adds
-        ''' nothing while the group name from SetDefaultText is empty.
+        ''' Uses the bitmap and width from SetCheckImage. Like every Add method, it adds
+        ''' nothing while the group name from SetGroupName is empty.
         ''' </summary>
         Public Sub AddImageHeader()
             Dim m As HeaderEntry
             m = New HeaderEntry()
 
             '空の時は処理を行わない
-            If wFGpr = "" Then Exit Sub
+            If currentGroup = "" Then Exit Sub
 
             With m
-                .GroupName = wFGpr '行名
+                .GroupName = currentGroup '行名
                 .Kind = HeaderEntry.HeaderKind.Image '列名の種類
                 ' GroupIndex numbers the entries within a group from 1, in the order they were
                 ' added. FindHeaders relies on this sequence having no gaps.
-                .GroupIndex = CountHeaders(wFGpr) + 1
+                .GroupIndex = CountHeaders(currentGroup) + 1
                 .Alignment = StringAlignment.Center '列に表示する文字列の表示位置
-                .ColumnWidth = Me.buff
-                .SetBitmap(headerImage)
+                .ColumnWidth = Me.checkWidth
+                .SetBitmap(checkImage)
             End With
 
-            wF3Lst.Add(m, "Header" & wF3Cnt)
-            wF3Cnt += 1
+            entries.Add(m, "Header" & keyCount)
+            keyCount += 1
         End Sub
 
         Public Sub AddTextHeader(ByVal m As String, ByVal col As Integer, ByVal a1 As StringAlignment)
@@ -874,19 +874,19 @@ Module Helpers
             wFilt1 = New HeaderEntry()
 
             '空の時は処理を行わない
-            If wFGpr = "" Then Exit Sub
+            If currentGroup = "" Then Exit Sub
 
             With wFilt1
-                .GroupName = wFGpr '行名
+                .GroupName = currentGroup '行名
                 .Kind = HeaderEntry.HeaderKind.Text
-                .GroupIndex = CountHeaders(wFGpr) + 1
+                .GroupIndex = CountHeaders(currentGroup) + 1
                 .CaptionAlignment = a1 '列に表示する文字列の表示位置
                 .Caption = m
                 .ColumnWidth = col
             End With
 
-            wF3Lst.Add(wFilt1, "Header" & wF3Cnt)
-            wF3Cnt += 1
+            entries.Add(wFilt1, "Header" & keyCount)
+            keyCount += 1
         End Sub
 
         Public Sub AddBarHeader(ByVal m As String, ByVal col As Integer, ByVal a1 As StringAlignment)
@@ -894,12 +894,12 @@ Module Helpers
             m3 = New HeaderEntry()
 
             '空の時は処理を行わない
-            If wFGpr = "" Then Exit Sub
+            If currentGroup = "" Then Exit Sub
 
             With m3
-                .GroupName = wFGpr '行名
+                .GroupName = currentGroup '行名
                 .Kind = HeaderEntry.HeaderKind.Bar
-                .GroupIndex = CountHeaders(wFGpr) + 1
+                .GroupIndex = CountHeaders(currentGroup) + 1
                 .CaptionAlignment = a1 '列に表示する文字列の表示位置
                 .Caption = m
                 .ColumnWidth = col
@@ -909,8 +909,8 @@ Module Helpers
                 .SecondaryValue = 0
             End With
 
-            wF3Lst.Add(m3, "Header" & wF3Cnt)
-            wF3Cnt += 1
+            entries.Add(m3, "Header" & keyCount)
+            keyCount += 1
         End Sub
 
         Public Sub AddImageOverlayHeader(ByVal m As String, ByVal col As Integer, ByRef img As Bitmap, ByVal a1 As StringAlignment, ByVal a2 As StringAlignment, ByVal txt_col As Integer)
@@ -918,12 +918,12 @@ Module Helpers
             wFilt1 = New HeaderEntry()
 
             '空の時は処理を行わない
-            If wFGpr = "" Then Exit Sub
+            If currentGroup = "" Then Exit Sub
 
             With wFilt1
-                .GroupName = wFGpr '行名
+                .GroupName = currentGroup '行名
                 .Kind = HeaderEntry.HeaderKind.ImageOverlay
-                .GroupIndex = CountHeaders(wFGpr) + 1
+                .GroupIndex = CountHeaders(currentGroup) + 1
                 .Caption = m
                 .ColumnWidth = col
                 .Alignment = a1
@@ -934,8 +934,8 @@ Module Helpers
                 .SetBitmap(img)
             End With
 
-            wF3Lst.Add(wFilt1, "Header" & wF3Cnt)
-            wF3Cnt += 1
+            entries.Add(wFilt1, "Header" & keyCount)
+            keyCount += 1
         End Sub
 
         Public Sub AddPercentBarHeader(ByVal m As String, ByVal col As Integer, ByVal a1 As StringAlignment, ByVal txt_col As Integer, ByVal txt_margin As Integer)
@@ -943,12 +943,12 @@ Module Helpers
             wFilt1 = New HeaderEntry()
 
             '空の時は処理を行わない
-            If wFGpr = "" Then Exit Sub
+            If currentGroup = "" Then Exit Sub
 
             With wFilt1
-                .GroupName = wFGpr '行名
+                .GroupName = currentGroup '行名
                 .Kind = HeaderEntry.HeaderKind.Bar
-                .GroupIndex = CountHeaders(wFGpr) + 1
+                .GroupIndex = CountHeaders(currentGroup) + 1
                 .CaptionAlignment = a1 '列に表示する文字列の表示位置
                 .Caption = m
                 .ColumnWidth = col
@@ -956,8 +956,8 @@ Module Helpers
                 .SecondaryValue = txt_margin
             End With
 
-            wF3Lst.Add(wFilt1, "Header" & wF3Cnt)
-            wF3Cnt += 1
+            entries.Add(wFilt1, "Header" & keyCount)
+            keyCount += 1
         End Sub
 
         Public Sub AddSeparator(ByVal m As String)
@@ -965,17 +965,17 @@ Module Helpers
             wFilt1 = New HeaderEntry()
 
             '空の時は処理を行わない
-            If wFGpr = "" Then Exit Sub
+            If currentGroup = "" Then Exit Sub
 
             With wFilt1
-                .GroupName = wFGpr '行名
+                .GroupName = currentGroup '行名
                 .Kind = HeaderEntry.HeaderKind.Separator
-                .GroupIndex = CountHeaders(wFGpr) + 1
+                .GroupIndex = CountHeaders(currentGroup) + 1
                 .Caption = m
             End With
 
-            wF3Lst.Add(wFilt1, "Header" & wF3Cnt)
-            wF3Cnt += 1
+            entries.Add(wFilt1, "Header" & keyCount)
+            keyCount += 1
         End Sub
 
         ''' <summary>
@@ -991,7 +991,7 @@ Module Helpers
             rtVal = New Collection()
 
             '総列数の取得
-            For Each mData In wF3Lst
+            For Each mData In entries
                 If mData.GroupName = hName Then
                     TempCnt = TempCnt + 1
                 End If
@@ -1001,7 +1001,7 @@ Module Helpers
             For cnt As Integer = 1 To TempCnt
 
                 '一致データ探索
-                For Each Filt2 As HeaderEntry In wF3Lst
+                For Each Filt2 As HeaderEntry In entries
                     If Filt2.GroupName = hName AndAlso _
                         Filt2.GroupIndex = cnt Then
 
@@ -1019,7 +1019,7 @@ Module Helpers
         Public Function CountHeaders(ByVal hName As String) As Integer
             Dim tdc As Integer = 0
 
-            For Each mData As HeaderEntry In wF3Lst
+            For Each mData As HeaderEntry In entries
                 If mData.GroupName = hName Then
                     tdc += 1
                 End If

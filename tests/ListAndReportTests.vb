@@ -52,8 +52,8 @@ Public Class ListAndReportTests
     <Fact>
     Public Sub LoadedMarkIsReadFromTheCheckColumn()
         Dim headers As New Helpers.HeaderCollection()
-        headers.SetBackgroundImage(New Bitmap(16, 32), 20)
-        headers.SetDefaultText("list")
+        headers.SetCheckImage(New Bitmap(16, 32), 20)
+        headers.SetGroupName("list")
         headers.AddTextHeader("数量", 50, StringAlignment.Far)
         headers.AddImageHeader()
         Dim rows As New ArrayList
