@@ -34,14 +34,14 @@ Partial Public Class KingdomScreen
     Private txLog As GraphicalReportControl
     Private txReport As GraphicalReportControl
 
-    Private dtArea As Integer
-    Private dtYIndex As Integer
-    Private dtXIndex As Integer
+    Private currentArea As Integer
+    Private hoverTileRow As Integer
+    Private hoverTileCol As Integer
 
     Private sThisTurn As String = "" '今ターンのレポート記録
 
     '処理
-    Private Sub DrawTurn(ByRef g As Graphics, ArIndex As Integer, YIndex As Integer, XIndex As Integer, Optional NoInfo As Boolean = False)
+    Private Sub DrawTile(ByRef g As Graphics, ArIndex As Integer, YIndex As Integer, XIndex As Integer, Optional NoInfo As Boolean = False)
         Dim px As Integer
         Dim py As Integer
         Dim tType As Integer
@@ -165,10 +165,10 @@ Partial Public Class KingdomScreen
         g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py + 80 - 3, New Rectangle(0, 0, 80, 3), GraphicsUnit.Pixel)
 
     End Sub
-    Private Sub DrawBackMain(ByRef g As Graphics)
+    Private Sub ClearTileStatus(ByRef g As Graphics)
         g.DrawImage(GameState3.Images.GetImage("王国風景"), 600, 150, New Rectangle(600, 150, 180, 22), GraphicsUnit.Pixel)
     End Sub
-    Private Sub DrawBackMainT(ByRef g As Graphics, YIndex As Integer, XIndex As Integer)
+    Private Sub DrawTileStatus(ByRef g As Graphics, YIndex As Integer, XIndex As Integer)
         Dim rcf As New RectangleF(600, 155, 180, 20)
         Dim s As String
         Dim pf As Integer
@@ -178,12 +178,12 @@ Partial Public Class KingdomScreen
 
         'バックを描画
 
-        Me.DrawBackMain(g)
+        Me.ClearTileStatus(g)
 
         '描画
 
         s = ""
-        pf = GameState3.Profile.GetCellBonus(dtArea, YIndex, XIndex, StatusRecord.StatusField.Delay)
+        pf = GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Delay)
 
         FT = New Font("MS UI Gothic", 13)
         SR = New SolidBrush(Color.White)
@@ -199,12 +199,12 @@ Partial Public Class KingdomScreen
                 s = "探索できます"
             Case 2
                 Dim cCls As Integer
-                cCls = GameState3.Profile.GetCellBonus(dtArea, YIndex, XIndex, StatusRecord.StatusField.Armor)
+                cCls = GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Armor)
                 s = "探索中(" & GameState3.Display.GetAdventurerName(cCls) & ")"
             Case 3
                 s = "改善を建設できます"
             Case 4
-                s = "改善を建設中(" & CStr(GameState3.Profile.GetCellBonus(dtArea, YIndex, XIndex, StatusRecord.StatusField.Cooldown)) & "ヶ月)"
+                s = "改善を建設中(" & CStr(GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Cooldown)) & "ヶ月)"
             Case 5
                 s = "改善を解体できます"
             Case 6
@@ -218,7 +218,7 @@ Partial Public Class KingdomScreen
         sf.Dispose()
 
     End Sub
-    Private Sub DrawRectangleTurn(ByRef g As Graphics, YIndex As Integer, XIndex As Integer, ck As Boolean)
+    Private Sub DrawTileLine(ByRef g As Graphics, YIndex As Integer, XIndex As Integer, ck As Boolean)
         Dim px As Integer = 400 + (XIndex - 1) * 80
         Dim py As Integer = 180 + YIndex * 80 - 3
         Dim d As Integer
@@ -238,7 +238,7 @@ Partial Public Class KingdomScreen
     Private Function GetConsumption() As Integer
         Return GameState3.Display.GetAdventurerCount() * 3
     End Function
-    Private Sub DrawBackMainS(ByRef g As Graphics)
+    Private Sub DrawKingdomStatus(ByRef g As Graphics)
 
         Dim FT As Font
         Dim SR As SolidBrush
@@ -309,7 +309,7 @@ Partial Public Class KingdomScreen
         sfLT.Dispose()
 
     End Sub
-    Private Sub DrawBackMainK(ByRef g As Graphics)
+    Private Sub DrawAreaName(ByRef g As Graphics)
 
         Dim FT As Font
         Dim SR As SolidBrush
@@ -327,14 +327,14 @@ Partial Public Class KingdomScreen
         g.DrawImage(GameState3.Images.GetImage("王国風景"), 600, 125, BoxRect, GraphicsUnit.Pixel)
         rcf = Nothing
         rcf = BoxRect
-        g.DrawString(GameState3.Profile.GetTileDescription(dtArea) + GameState3.Profile.GetTerrainName(dtArea), FT, SR, rcf, sf)
+        g.DrawString(GameState3.Profile.GetTileDescription(currentArea) + GameState3.Profile.GetTerrainName(currentArea), FT, SR, rcf, sf)
 
         FT.Dispose()
         SR.Dispose()
         sf.Dispose()
 
     End Sub
-    Private Sub DrawBackMainR(ByRef g As Graphics, s As String)
+    Private Sub DrawMinimapName(ByRef g As Graphics, s As String)
 
         Dim FT As Font
         Dim SR As SolidBrush
@@ -360,7 +360,7 @@ Partial Public Class KingdomScreen
         sf.Dispose()
 
     End Sub
-    Private Sub DrawMainTech(ByRef g As Graphics)
+    Private Sub DrawTechProgress(ByRef g As Graphics)
 
         '背景
 
@@ -442,7 +442,7 @@ Partial Public Class KingdomScreen
         For sDIndexY = 1 To 5
             For sDIndexX = 1 To 8
 
-                DrawTurn(pAreaNow, cls, sDIndexY, sDIndexX)
+                DrawTile(pAreaNow, cls, sDIndexY, sDIndexX)
 
             Next sDIndexX
         Next sDIndexY
@@ -455,12 +455,12 @@ Partial Public Class KingdomScreen
 
         pAreaNow = Graphics.FromImage(Me.Disp.Image)
 
-        Me.DrawMainTech(pAreaNow)
+        Me.DrawTechProgress(pAreaNow)
 
         'テクスト描画
 
-        Me.DrawBackMainS(pAreaNow)
-        Me.DrawBackMainK(pAreaNow)
+        Me.DrawKingdomStatus(pAreaNow)
+        Me.DrawAreaName(pAreaNow)
 
         pAreaNow.Dispose()
 
@@ -487,12 +487,12 @@ Partial Public Class KingdomScreen
 
         'エリア初期化
 
-        dtArea = 1
+        currentArea = 1
 
         pAreaNow = Graphics.FromImage(Me.Disp.Image)
-        pAreaNow.DrawImage(areaBitmaps(Me.dtArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+        pAreaNow.DrawImage(areaBitmaps(Me.currentArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
 
-        Me.DrawMainTech(pAreaNow)
+        Me.DrawTechProgress(pAreaNow)
         pAreaNow.Dispose()
 
         Me.txLog.ResetPage()
@@ -713,62 +713,62 @@ Partial Public Class KingdomScreen
             Dim pfY As Integer = (e.Y - 180) \ 80 + 1
             pfX = (e.X - 400) \ 80 + 1
 
-            If pfY = dtYIndex AndAlso pfX = dtXIndex Then ThisMap.Dispose() : Exit Sub
+            If pfY = hoverTileRow AndAlso pfX = hoverTileCol Then ThisMap.Dispose() : Exit Sub
 
-            If dtYIndex <> 0 AndAlso dtXIndex <> 0 Then
-                DrawRectangleTurn(ThisMap, dtYIndex, dtXIndex, False)
-                DrawBackMain(ThisMap)
+            If hoverTileRow <> 0 AndAlso hoverTileCol <> 0 Then
+                DrawTileLine(ThisMap, hoverTileRow, hoverTileCol, False)
+                ClearTileStatus(ThisMap)
             End If
 
-            DrawRectangleTurn(ThisMap, pfY, pfX, True)
-            DrawBackMainT(ThisMap, pfY, pfX)
+            DrawTileLine(ThisMap, pfY, pfX, True)
+            DrawTileStatus(ThisMap, pfY, pfX)
 
             GameState3.Sounds.Play("mousemove")
 
-            dtYIndex = pfY
-            dtXIndex = pfX
+            hoverTileRow = pfY
+            hoverTileCol = pfX
 
             Me.Disp.Refresh()
 
         Else
 
-            If dtYIndex > 0 AndAlso dtXIndex > 0 Then
-                DrawRectangleTurn(ThisMap, dtYIndex, dtXIndex, False)
-                DrawBackMain(ThisMap)
+            If hoverTileRow > 0 AndAlso hoverTileCol > 0 Then
+                DrawTileLine(ThisMap, hoverTileRow, hoverTileCol, False)
+                ClearTileStatus(ThisMap)
                 Me.Disp.Refresh()
             End If
 
-            dtYIndex = 0
-            dtXIndex = 0
+            hoverTileRow = 0
+            hoverTileCol = 0
 
         End If
 
         ThisMap.Dispose()
 
     End Sub
-    Private Sub MapAreaCheck(nxArea As Integer) Handles cMap.AreaClicked
+    Private Sub MapAreaClick(nxArea As Integer) Handles cMap.AreaClicked
 
         'Area変化
 
         Dim wdGraphics As Graphics
 
         wdGraphics = Graphics.FromImage(Disp.Image)
-        dtArea = nxArea
-        Me.DrawBackMainK(wdGraphics)
+        currentArea = nxArea
+        Me.DrawAreaName(wdGraphics)
         wdGraphics.DrawImage(areaBitmaps(nxArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
         wdGraphics.Dispose()
         Me.Disp.Refresh()
 
     End Sub
-    Private Sub MapBackgroundClick() Handles cMap.BackgroundClicked
+    Private Sub MapBackgroundHover() Handles cMap.BackgroundHovered
         Dim wdGraphics As Graphics = Graphics.FromImage(Disp.Image)
-        Me.DrawBackMainR(wdGraphics, "")
+        Me.DrawMinimapName(wdGraphics, "")
         wdGraphics.Dispose()
         Me.Disp.Refresh()
     End Sub
     Private Sub MapAreaHover(AreaName As String) Handles cMap.AreaHovered
         Dim wdGraphics As Graphics = Graphics.FromImage(Disp.Image)
-        Me.DrawBackMainR(wdGraphics, AreaName)
+        Me.DrawMinimapName(wdGraphics, AreaName)
         wdGraphics.Dispose()
         Me.Disp.Refresh()
     End Sub
@@ -796,7 +796,7 @@ Partial Public Class KingdomScreen
             locFrame.Dispose()
 
             locGraphics = Graphics.FromImage(Disp.Image)
-            DrawBackMainS(locGraphics)
+            DrawKingdomStatus(locGraphics)
             locGraphics.Dispose()
 
         Else
@@ -872,7 +872,7 @@ Partial Public Class KingdomScreen
 
             pGraphics = Graphics.FromImage(Disp.Image)
 
-            Me.DrawBackMainS(pGraphics)
+            Me.DrawKingdomStatus(pGraphics)
             pGraphics.Dispose()
 
         Else
@@ -892,7 +892,7 @@ Partial Public Class KingdomScreen
 
         'マウスがタイルの上にあるならば
 
-        If Me.dtYIndex = 0 OrElse Me.dtXIndex = 0 Then Exit Sub
+        If Me.hoverTileRow = 0 OrElse Me.hoverTileCol = 0 Then Exit Sub
 
         Application.DoEvents()
 
@@ -901,7 +901,7 @@ Partial Public Class KingdomScreen
         Dim iTipItem As Integer = 0 'タイルの改善
         s = ""
 
-        iTipType = GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Delay)
+        iTipType = GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Delay)
 
         Dim pGraphics As Graphics
         Dim Act As Boolean = False
@@ -922,7 +922,7 @@ Partial Public Class KingdomScreen
                     fr = New ExplorationPanel(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, "探索")
 
                     If fr.ShowDialog = DialogResult.OK Then
-                        GameState3.Profile.MarkCellAssigned(dtArea, dtYIndex, dtXIndex, fr.GetSelectedUnitId())
+                        GameState3.Profile.MarkCellAssigned(currentArea, hoverTileRow, hoverTileCol, fr.GetSelectedUnitId())
                         GameState3.Display.ResetAdventurerStamina(fr.GetSelectedUnitId())
                         Act = True
                     End If
@@ -941,12 +941,12 @@ Partial Public Class KingdomScreen
 
                 If GameState3.Effects.BuildSlots > GameState3.Profile.CountBuildingCells() Then
 
-                    If GameState3.Profile.CanBuildAnywhere(GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Shield)) Then
+                    If GameState3.Profile.CanBuildAnywhere(GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Shield)) Then
 
                         Dim p1point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
                         Dim s1size As New Size(800, 560)
                         Dim fr As BuildPanel
-                        fr = New BuildPanel(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, dtArea, dtYIndex, dtXIndex)
+                        fr = New BuildPanel(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, currentArea, hoverTileRow, hoverTileCol)
 
                         If fr.ShowDialog = DialogResult.OK Then
                             Act = True
@@ -964,16 +964,16 @@ Partial Public Class KingdomScreen
 
             Case 4 '建設中
 
-                iTipItem = GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Ammo)
+                iTipItem = GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Ammo)
                 s = GameState3.Profile.GetBuildingName(iTipItem)
-                ShowMessage(s & "を建設しています (" & CStr(GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Cooldown)) & "ヶ月)", False)
+                ShowMessage(s & "を建設しています (" & CStr(GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Cooldown)) & "ヶ月)", False)
 
             Case 5 '解体
 
-                iTipItem = GameState3.Profile.GetCellBonus(dtArea, dtYIndex, dtXIndex, StatusRecord.StatusField.Ammo)
+                iTipItem = GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Ammo)
                 s = GameState3.Profile.GetBuildingName(iTipItem)
                 If ShowMessage(s & "を解体しますか？", True) Then
-                    GameState3.Profile.ClearCellBuilding(dtArea, dtYIndex, dtXIndex)
+                    GameState3.Profile.ClearCellBuilding(currentArea, hoverTileRow, hoverTileCol)
                     Act = True
                 End If
 
@@ -987,12 +987,12 @@ Partial Public Class KingdomScreen
 
         If Act Then
 
-            Call Me.RenderArea(dtArea)
+            Call Me.RenderArea(currentArea)
 
             pGraphics = Graphics.FromImage(Disp.Image)
-            pGraphics.DrawImage(areaBitmaps(dtArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+            pGraphics.DrawImage(areaBitmaps(currentArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
 
-            Me.DrawBackMainS(pGraphics)
+            Me.DrawKingdomStatus(pGraphics)
 
             pGraphics.Dispose()
 
@@ -1001,7 +1001,7 @@ Partial Public Class KingdomScreen
         End If
 
     End Sub
-    Private Sub DispMapSW(RefStr As String) Handles cmdOrganize.MessageRaised
+    Private Sub DispOrganize(RefStr As String) Handles cmdOrganize.MessageRaised
 
         If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
 
@@ -1047,7 +1047,7 @@ Partial Public Class KingdomScreen
         Disp.Enabled = False
 
     End Sub
-    Private Sub DispOpen(RefStr As String) Handles cmdLoad.MessageRaised
+    Private Sub DispLoad(RefStr As String) Handles cmdLoad.MessageRaised
 
         If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
 
@@ -1144,7 +1144,7 @@ Partial Public Class KingdomScreen
                         Next areaIdx
                 End Select
 
-                Me.RenderArea(dtArea)
+                Me.RenderArea(currentArea)
                 Me.Disp.Refresh()
 
                 AddReport(GameState3.Display.UnlockItemsForRecipe(techId))
@@ -1181,7 +1181,7 @@ Partial Public Class KingdomScreen
 
                     Case 1
 
-                        If GameState3.Profile.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, False, dtArea, foundArea, returned) Then
+                        If GameState3.Profile.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, False, currentArea, foundArea, returned) Then
                             Me.cMap.SetEntryShown(foundArea, True)
                             Me.cMap.RenderEntries()
                             AddReport("<color=#ffd700>" & GameState3.Profile.GetTileDescription(foundArea) & GameState3.Profile.GetTerrainName(foundArea) & "</color>を発見しました")
@@ -1195,7 +1195,7 @@ Partial Public Class KingdomScreen
 
                     Case 2
 
-                        If GameState3.Profile.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, True, dtArea, foundArea, returned) Then
+                        If GameState3.Profile.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, True, currentArea, foundArea, returned) Then
                             Me.cMap.SetEntryShown(foundArea, True)
                             Me.cMap.RenderEntries()
                             AddReport(GameState3.Profile.GetTileDescription(foundArea) & GameState3.Profile.GetTerrainName(foundArea) & "を発見しました")
@@ -1278,7 +1278,7 @@ Partial Public Class KingdomScreen
 
             Next
 
-            If GameState3.Profile.CompleteImprovements(dtArea, wString) Then xFile(dtArea) = True
+            If GameState3.Profile.CompleteImprovements(currentArea, wString) Then xFile(currentArea) = True
             AddReport(wString)
             AddReport(GameState3.Display.AdvanceCrafting())
 
@@ -1469,9 +1469,9 @@ Partial Public Class KingdomScreen
             Next areaNo
 
             wdGraphics = Graphics.FromImage(Disp.Image)
-            Me.DrawBackMainS(wdGraphics)
-            Me.DrawMainTech(wdGraphics)
-            wdGraphics.DrawImage(areaBitmaps(dtArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+            Me.DrawKingdomStatus(wdGraphics)
+            Me.DrawTechProgress(wdGraphics)
+            wdGraphics.DrawImage(areaBitmaps(currentArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
             wdGraphics.Dispose()
 
             Me.Disp.Refresh()

@@ -66,7 +66,7 @@ Public Class MapView
 	'Widget用イベント
 	Public Event AreaHovered As AreaNameHandler
 	Public Event AreaClicked As AreaIdHandler
-	Public Event BackgroundClicked As BackgroundHandler
+	Public Event BackgroundHovered As BackgroundHandler
 
 	'オブジェクト名称(義務)
 	Public Function GetMapClassName() As String
@@ -181,7 +181,7 @@ Public Class MapView
 
 		PrevPointColor = ""
 		' Also raised when the pointer leaves, so listeners can clear their hover state.
-		RaiseEvent BackgroundClicked()
+		RaiseEvent BackgroundHovered()
 	End Sub
 
 	'マウスの動き
@@ -203,7 +203,7 @@ Public Class MapView
 				Call RenderEntries()
 				PrevPointColor = ""
 			End If
-			RaiseEvent BackgroundClicked()
+			RaiseEvent BackgroundHovered()
 			Exit Sub
 		End If
 

@@ -111,7 +111,7 @@ Friend Module Play
         Cursor.Position = CType(Field(Kingdom(), "Disp"), Control).PointToScreen(New Point(x, y))
         For i As Integer = 1 To 100
             Application.DoEvents()
-            If CInt(Field(Kingdom(), "dtYIndex")) = row AndAlso CInt(Field(Kingdom(), "dtXIndex")) = col Then Exit For
+            If CInt(Field(Kingdom(), "hoverTileRow")) = row AndAlso CInt(Field(Kingdom(), "hoverTileCol")) = col Then Exit For
             Threading.Thread.Sleep(10)
         Next
         Run(Kingdom(), "DispMouseMove", Nothing, Mouse(x, y))

@@ -37,7 +37,7 @@ Public Class ScreenTests
         Dim watch As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
         Play.Run(Play.Field(Play.Window, "cTitle"), "lblStart_Click", Nothing, EventArgs.Empty)
         Assert.InRange(watch.ElapsedMilliseconds, 2000, 6000)
-        Assert.Equal(1, Play.Field(Play.Kingdom(), "dtArea"))
+        Assert.Equal(1, Play.Field(Play.Kingdom(), "currentArea"))
         Assert.True(CType(Play.Field(Play.Kingdom(), "Disp"), PictureBox).Visible)
         Assert.Equal(6, GameState3.Profile.GetCellBonus(1, 3, 4, StatusRecord.StatusField.Delay))
     End Sub
@@ -88,7 +88,7 @@ Public Class ScreenTests
         Dim map As Object = Minimap()
         Play.Run(map, "Disp_MouseMove", Nothing, New MouseEventArgs(MouseButtons.None, 0, 45, 12, 0))
         Play.Run(map, "Disp_Click", Nothing, EventArgs.Empty)
-        Assert.Equal(2, Play.Field(Play.Kingdom(), "dtArea"))
+        Assert.Equal(2, Play.Field(Play.Kingdom(), "currentArea"))
         Dim shown As Integer
         Play.Answer(Sub(f) shown += 1)
         Play.ClickCell(1, 1)
@@ -111,7 +111,7 @@ Public Class ScreenTests
         Finally
             mask.SetPixel(46, 12, edge)
         End Try
-        Assert.Equal(1, Play.Field(Play.Kingdom(), "dtArea"))
+        Assert.Equal(1, Play.Field(Play.Kingdom(), "currentArea"))
         Play.Run(map, "Disp_MouseMove", Nothing, New MouseEventArgs(MouseButtons.Left, 0, 200, 150, 0))
         ' The hover highlight is drawn over the fog; RedrawCanvas puts the fog back.
         Play.Run(map, "Disp_MouseMove", Nothing, New MouseEventArgs(MouseButtons.None, 0, 45, 12, 0))
