@@ -44,26 +44,26 @@ Partial Public Class KingdomScreen
     Private Sub DrawTile(ByRef g As Graphics, ArIndex As Integer, YIndex As Integer, XIndex As Integer, Optional NoInfo As Boolean = False)
         Dim px As Integer
         Dim py As Integer
-        Dim tType As Integer
-        Dim tStr As Integer
-        Dim tUnt As Integer
-        Dim tStrU As Integer
-        Dim tItm As Integer
-        Dim iiMax As Integer
-        Dim iiNow As Integer
+        Dim terrain As Integer
+        Dim resource As Integer
+        Dim unitImage As Integer
+        Dim unitId As Integer
+        Dim building As Integer
+        Dim foodYield As Integer
+        Dim resourceYield As Integer
         Dim SR As SolidBrush
         Dim FT As Font
         Dim rcf As RectangleF = Nothing
         Dim sf As StringFormat
-        Dim aType As Integer
-        Dim aStr As Integer
-        Dim aArms As Integer
+        Dim sheetRow As Integer
+        Dim sheetCol As Integer
+        Dim tradeYield As Integer
 
         '座標作成
-        tType = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Shield)
-        tStr = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Energy)
-        tItm = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Ammo)
-        tStrU = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Armor)
+        terrain = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Shield)
+        resource = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Energy)
+        building = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Ammo)
+        unitId = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Armor)
         px = (XIndex - 1) * 80
         py = (YIndex - 1) * 80
 
@@ -74,8 +74,8 @@ Partial Public Class KingdomScreen
 
                 '背景描画
 
-                GameState3.Effects.TryFindEvent("タイル", tType, aType, aStr)
-                g.DrawImage(GameState3.Images.GetImage("半透明地形一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
+                GameState3.Effects.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
+                g.DrawImage(GameState3.Images.GetImage("半透明地形一覧"), px, py, New Rectangle(sheetCol * 80, sheetRow * 80, 80, 80), GraphicsUnit.Pixel)
 
                 '探索進捗バー描画
 
@@ -96,17 +96,17 @@ Partial Public Class KingdomScreen
 
                 'ユニットがいる場合
 
-                If tStrU > 0 Then
+                If unitId > 0 Then
 
                     'ユニット描画
 
-                    tUnt = GameState3.Display.GetAdventurerDropTableId(tStrU)
-                    GameState3.Effects.TryFindEvent("ユニット", tUnt, aType, aStr)
-                    g.DrawImage(GameState3.Images.GetImage("ユニット一覧"), px + 5, py + 5, New Rectangle(aStr * 70, aType * 70, 70, 70), GraphicsUnit.Pixel)
+                    unitImage = GameState3.Display.GetAdventurerDropTableId(unitId)
+                    GameState3.Effects.TryFindEvent("ユニット", unitImage, sheetRow, sheetCol)
+                    g.DrawImage(GameState3.Images.GetImage("ユニット一覧"), px + 5, py + 5, New Rectangle(sheetCol * 70, sheetRow * 70, 70, 70), GraphicsUnit.Pixel)
 
                     'HPバー描画
 
-                    iPoint = GameState3.Display.GetAdventurerRank(tStrU)
+                    iPoint = GameState3.Display.GetAdventurerRank(unitId)
                     g.DrawImage(GameState3.Images.GetImage("タイル耐久"), px + 73, py + 70 - iPoint, New Rectangle(0, 60 - iPoint, 5, iPoint), GraphicsUnit.Pixel)
 
                 End If
@@ -115,21 +115,21 @@ Partial Public Class KingdomScreen
 
                 '背景描画
 
-                GameState3.Effects.TryFindEvent("タイル", tType, aType, aStr)
-                g.DrawImage(GameState3.Images.GetImage("地形一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
+                GameState3.Effects.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
+                g.DrawImage(GameState3.Images.GetImage("地形一覧"), px, py, New Rectangle(sheetCol * 80, sheetRow * 80, 80, 80), GraphicsUnit.Pixel)
 
                 '建物描画
 
-                GameState3.Effects.TryFindEvent("改善", tItm, aType, aStr)
-                If tItm > 0 Then
-                    g.DrawImage(GameState3.Images.GetImage("建物一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
+                GameState3.Effects.TryFindEvent("改善", building, sheetRow, sheetCol)
+                If building > 0 Then
+                    g.DrawImage(GameState3.Images.GetImage("建物一覧"), px, py, New Rectangle(sheetCol * 80, sheetRow * 80, 80, 80), GraphicsUnit.Pixel)
                 End If
 
                 '資源描画
 
-                If tStr > 0 Then
-                    GameState3.Effects.TryFindEvent("資源", tStr, aType, aStr)
-                    g.DrawImage(GameState3.Images.GetImage("資源一覧"), px, py, New Rectangle(aStr * 80, aType * 80, 80, 80), GraphicsUnit.Pixel)
+                If resource > 0 Then
+                    GameState3.Effects.TryFindEvent("資源", resource, sheetRow, sheetCol)
+                    g.DrawImage(GameState3.Images.GetImage("資源一覧"), px, py, New Rectangle(sheetCol * 80, sheetRow * 80, 80, 80), GraphicsUnit.Pixel)
                 End If
 
                 '背景描画
@@ -137,7 +137,7 @@ Partial Public Class KingdomScreen
 
                 '生産値描画
 
-                GameState3.Profile.ComputeCellYield(ArIndex, YIndex, XIndex, iiMax, iiNow, aArms)
+                GameState3.Profile.ComputeCellYield(ArIndex, YIndex, XIndex, foodYield, resourceYield, tradeYield)
                 FT = New Font("MS UI Gothic", 14)
                 SR = New SolidBrush(Color.Gold)
                 sf = New StringFormat()
@@ -148,11 +148,11 @@ Partial Public Class KingdomScreen
                 rcf.Y = py + 15
                 rcf.Width = 28
                 rcf.Height = 20
-                g.DrawString(iiMax.ToString(), FT, SR, rcf, sf)
+                g.DrawString(foodYield.ToString(), FT, SR, rcf, sf)
                 rcf.Y += 20
-                g.DrawString(iiNow.ToString(), FT, SR, rcf, sf)
+                g.DrawString(resourceYield.ToString(), FT, SR, rcf, sf)
                 rcf.Y += 20
-                g.DrawString(aArms.ToString(), FT, SR, rcf, sf)
+                g.DrawString(tradeYield.ToString(), FT, SR, rcf, sf)
 
                 FT.Dispose()
                 SR.Dispose()
@@ -171,7 +171,7 @@ Partial Public Class KingdomScreen
     Private Sub DrawTileStatus(ByRef g As Graphics, YIndex As Integer, XIndex As Integer)
         Dim rcf As New RectangleF(600, 155, 180, 20)
         Dim s As String
-        Dim pf As Integer
+        Dim tileState As Integer
         Dim SR As SolidBrush
         Dim FT As Font
         Dim sf As StringFormat
@@ -183,7 +183,7 @@ Partial Public Class KingdomScreen
         '描画
 
         s = ""
-        pf = GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Delay)
+        tileState = GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Delay)
 
         FT = New Font("MS UI Gothic", 13)
         SR = New SolidBrush(Color.White)
@@ -191,16 +191,16 @@ Partial Public Class KingdomScreen
         sf.Alignment = StringAlignment.Center
         sf.LineAlignment = StringAlignment.Far
 
-        Select Case pf
+        Select Case tileState
 
             Case 0 '未探索
                 s = "探索できません"
             Case 1
                 s = "探索できます"
             Case 2
-                Dim cCls As Integer
-                cCls = GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Armor)
-                s = "探索中(" & GameState3.Display.GetAdventurerName(cCls) & ")"
+                Dim explorer As Integer
+                explorer = GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Armor)
+                s = "探索中(" & GameState3.Display.GetAdventurerName(explorer) & ")"
             Case 3
                 s = "改善を建設できます"
             Case 4
@@ -218,12 +218,12 @@ Partial Public Class KingdomScreen
         sf.Dispose()
 
     End Sub
-    Private Sub DrawTileLine(ByRef g As Graphics, YIndex As Integer, XIndex As Integer, ck As Boolean)
+    Private Sub DrawTileLine(ByRef g As Graphics, YIndex As Integer, XIndex As Integer, highlighted As Boolean)
         Dim px As Integer = 400 + (XIndex - 1) * 80
         Dim py As Integer = 180 + YIndex * 80 - 3
         Dim d As Integer
 
-        If ck Then
+        If highlighted Then
             d = 3
         Else
             d = 0
@@ -249,10 +249,10 @@ Partial Public Class KingdomScreen
         SR2 = New SolidBrush(Color.Red)
 
         Dim p1 As Integer
-        Dim pt As Integer
-        Dim p2 As Integer
-        Dim p3 As Integer
-        Dim p4 As Integer
+        Dim upkeep As Integer
+        Dim foodYield As Integer
+        Dim resourceYield As Integer
+        Dim fundsYield As Integer
 
         Dim sfRT As StringFormat
         sfRT = New StringFormat()
@@ -265,13 +265,13 @@ Partial Public Class KingdomScreen
 
         '値取得
 
-        pt = 0
+        upkeep = 0
         p1 = 0
-        p2 = 0
-        p3 = 0
-        p4 = 0
+        foodYield = 0
+        resourceYield = 0
+        fundsYield = 0
 
-        GameState3.Profile.AddCellYields(p2, p3, p4)
+        GameState3.Profile.AddCellYields(foodYield, resourceYield, fundsYield)
 
         '背景描画
 
@@ -283,17 +283,17 @@ Partial Public Class KingdomScreen
         g.DrawString(CStr(GameState3.Effects.GetMonth()), FT, SR, New RectangleF(220, 52, 35, 32), sfRT)
         g.DrawString(CStr(GameState3.Effects.Population), FT, SR, New RectangleF(62, 76, 36, 19), sfRT)
         g.DrawString(CStr(GameState3.Effects.GetLevelThreshold(GameState3.Effects.Population + 1)), FT, SR, New RectangleF(110, 76, 65, 19), sfLT)
-        g.DrawString(p2.ToString, FT, SR, New RectangleF(226, 76, 45, 19), sfRT)
+        g.DrawString(foodYield.ToString, FT, SR, New RectangleF(226, 76, 45, 19), sfRT)
         g.DrawString(CStr(GameState3.Effects.Food), FT, SR, New RectangleF(280, 76, 64, 65), sfLT)
-        g.DrawString(p4.ToString, FT, SR, New RectangleF(62, 101, 45, 19), sfRT)
+        g.DrawString(fundsYield.ToString, FT, SR, New RectangleF(62, 101, 45, 19), sfRT)
         g.DrawString(CStr(GameState3.Effects.Funds), FT, SR, New RectangleF(114, 101, 65, 19), sfLT)
-        pt = GetConsumption()
-        If pt > p4 Then
-            g.DrawString(pt.ToString, FT, SR2, New RectangleF(226, 101, 66, 19), sfRT)
+        upkeep = GetConsumption()
+        If upkeep > fundsYield Then
+            g.DrawString(upkeep.ToString, FT, SR2, New RectangleF(226, 101, 66, 19), sfRT)
         Else
-            g.DrawString(pt.ToString, FT, SR, New RectangleF(226, 101, 66, 19), sfRT)
+            g.DrawString(upkeep.ToString, FT, SR, New RectangleF(226, 101, 66, 19), sfRT)
         End If
-        g.DrawString(p3.ToString, FT, SR, New RectangleF(62, 126, 45, 19), sfRT)
+        g.DrawString(resourceYield.ToString, FT, SR, New RectangleF(62, 126, 45, 19), sfRT)
         g.DrawString(CStr(GameState3.Effects.Resources), FT, SR, New RectangleF(114, 126, 65, 19), sfLT)
         g.DrawString(CStr(GameState3.Effects.BuildSlots - GameState3.Profile.CountBuildingCells()), FT, SR, New RectangleF(226, 126, 42, 19), sfRT)
         g.DrawString(CStr(GameState3.Effects.BuildSlots), FT, SR, New RectangleF(282, 126, 58, 19), sfLT)
@@ -368,49 +368,49 @@ Partial Public Class KingdomScreen
 
         '描画
 
-        Dim pf As Integer
+        Dim techId As Integer
         Dim sr As SolidBrush
         Dim ft As Font
         Dim rcf As RectangleF = Nothing
         Dim sf As StringFormat
         Dim s As String
 
-        pf = GameState3.Profile.GetFirstQueuedTech()
+        techId = GameState3.Profile.GetFirstQueuedTech()
 
         s = "技術:"
 
-        If pf = 0 Then
+        If techId = 0 Then
             s += "選択なし"
         Else
 
             'パーセント描画
 
-            Dim standy As Integer
-            Dim standy2 As Integer
-            Dim standh As Integer
-            Dim kou As Integer
+            Dim cost As Integer
+            Dim progress As Integer
+            Dim nextPercent As Integer
+            Dim perTurn As Integer
 
-            standy2 = GameState3.Profile.GetTechEffect(pf, LimitedSession.LimitedField.Slot10)
-            standy = GameState3.Profile.GetTechEffect(pf, LimitedSession.LimitedField.Slot3)
-            kou = GameState3.Effects.Population
-            standh = CInt(Fix((standy2 + kou) / standy * 100.0))
-            If standh > 100 Then
-                standh = 100
+            progress = GameState3.Profile.GetTechEffect(techId, LimitedSession.LimitedField.Slot10)
+            cost = GameState3.Profile.GetTechEffect(techId, LimitedSession.LimitedField.Slot3)
+            perTurn = GameState3.Effects.Population
+            nextPercent = CInt(Fix((progress + perTurn) / cost * 100.0))
+            If nextPercent > 100 Then
+                nextPercent = 100
             End If
 
-            If standh > 0 Then
+            If nextPercent > 0 Then
 
-                g.DrawImage(GameState3.Images.GetImage("技術バーnext"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (standh / 100.0)), 30), GraphicsUnit.Pixel)
-
-            End If
-
-            If standy2 > 0 Then
-
-                g.DrawImage(GameState3.Images.GetImage("技術バーnow"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (standy2 / standy)), 30), GraphicsUnit.Pixel)
+                g.DrawImage(GameState3.Images.GetImage("技術バーnext"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (nextPercent / 100.0)), 30), GraphicsUnit.Pixel)
 
             End If
 
-            s = s + GameState3.Profile.GetTechName(pf) + " (" + CStr(Math.Ceiling((standy - standy2) / kou)) + "turn)"
+            If progress > 0 Then
+
+                g.DrawImage(GameState3.Images.GetImage("技術バーnow"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (progress / cost)), 30), GraphicsUnit.Pixel)
+
+            End If
+
+            s = s + GameState3.Profile.GetTechName(techId) + " (" + CStr(Math.Ceiling((cost - progress) / perTurn)) + "turn)"
 
         End If
 
@@ -709,24 +709,24 @@ Partial Public Class KingdomScreen
 
         If e.X >= 400 AndAlso e.X < 1040 AndAlso e.Y >= 180 AndAlso e.Y < 580 Then
 
-            Dim pfX As Integer
-            Dim pfY As Integer = (e.Y - 180) \ 80 + 1
-            pfX = (e.X - 400) \ 80 + 1
+            Dim col As Integer
+            Dim row As Integer = (e.Y - 180) \ 80 + 1
+            col = (e.X - 400) \ 80 + 1
 
-            If pfY = hoverTileRow AndAlso pfX = hoverTileCol Then ThisMap.Dispose() : Exit Sub
+            If row = hoverTileRow AndAlso col = hoverTileCol Then ThisMap.Dispose() : Exit Sub
 
             If hoverTileRow <> 0 AndAlso hoverTileCol <> 0 Then
                 DrawTileLine(ThisMap, hoverTileRow, hoverTileCol, False)
                 ClearTileStatus(ThisMap)
             End If
 
-            DrawTileLine(ThisMap, pfY, pfX, True)
-            DrawTileStatus(ThisMap, pfY, pfX)
+            DrawTileLine(ThisMap, row, col, True)
+            DrawTileStatus(ThisMap, row, col)
 
             GameState3.Sounds.Play("mousemove")
 
-            hoverTileRow = pfY
-            hoverTileCol = pfX
+            hoverTileRow = row
+            hoverTileCol = col
 
             Me.Disp.Refresh()
 
@@ -1063,16 +1063,16 @@ Partial Public Class KingdomScreen
         End If
     End Sub
     Private Sub NextTurn() Handles cmdNextTurn.Pressed
-        Dim iY As Integer
-        Dim p1NowDate As Integer
-        Dim iX As Integer
+        Dim foodYield As Integer
+        Dim fundsYield As Integer
+        Dim resourceYield As Integer
         Dim prizeRank As Integer
 
         If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
 
-        Dim xFile() As Boolean
+        Dim redrawArea() As Boolean
         Dim wdGraphics As Graphics
-        Dim wString As String
+        Dim message As String
         Dim returned As Boolean
         Dim colList As Collection
         Dim foundArea As Integer
@@ -1081,7 +1081,7 @@ Partial Public Class KingdomScreen
         Dim moveIdx As Integer
         Dim rec As Helpers.SortRecord
         Dim resultCode As Integer
-        Dim uic As Combat
+        Dim battle As Combat
         Dim enemy As Unit
         Dim ally As Unit
         Dim p1Point As Point
@@ -1100,9 +1100,9 @@ Partial Public Class KingdomScreen
 
         'ターンリセット
 
-        xFile = New Boolean(20) {}
+        redrawArea = New Boolean(20) {}
         For p1 As Integer = 0 To 20
-            xFile(p1) = False
+            redrawArea(p1) = False
         Next p1
 
         sThisTurn = ""
@@ -1114,14 +1114,14 @@ Partial Public Class KingdomScreen
 
         'ターンスタートレポート
 
-        wString = ""
-        GameState3.Profile.AddCellYields(iY, iX, p1NowDate)
+        message = ""
+        GameState3.Profile.AddCellYields(foodYield, resourceYield, fundsYield)
 
-        GameState3.Effects.AdvanceTurn(iY, iX, p1NowDate, GameState3.Profile.IsTechResearched(27), GameState3.Profile.IsTechResearched(28))
+        GameState3.Effects.AdvanceTurn(foodYield, resourceYield, fundsYield, GameState3.Profile.IsTechResearched(27), GameState3.Profile.IsTechResearched(28))
 
-        If GameState3.Effects.TrySpendFunds(GetConsumption(), wString) Then
+        If GameState3.Effects.TrySpendFunds(GetConsumption(), message) Then
 
-            AddReport(wString)
+            AddReport(message)
 
             '技術獲得
 
@@ -1135,12 +1135,12 @@ Partial Public Class KingdomScreen
 
                 Select Case techId
                     Case 49, 51
-                        xFile(2) = True
-                        xFile(11) = True
-                        xFile(12) = True
+                        redrawArea(2) = True
+                        redrawArea(11) = True
+                        redrawArea(12) = True
                     Case 1, 2, 3, 4, 5, 9, 12, 22, 32
                         For areaIdx As Integer = 1 To 20
-                            xFile(areaIdx) = True
+                            redrawArea(areaIdx) = True
                         Next areaIdx
                 End Select
 
@@ -1171,11 +1171,11 @@ Partial Public Class KingdomScreen
 
             For Each rec In colList
 
-                If Not xFile(CInt(rec.GetCell(1))) Then
-                    xFile(CInt(rec.GetCell(1))) = True
+                If Not redrawArea(CInt(rec.GetCell(1))) Then
+                    redrawArea(CInt(rec.GetCell(1))) = True
                 End If
 
-                resultCode = GameState3.Display.RunExpedition(CInt(rec.GetCell(0)), CInt(rec.GetCell(1)), CInt(rec.GetCell(2)), moveIdx, wString)
+                resultCode = GameState3.Display.RunExpedition(CInt(rec.GetCell(0)), CInt(rec.GetCell(1)), CInt(rec.GetCell(2)), moveIdx, message)
 
                 Select Case resultCode
 
@@ -1189,8 +1189,8 @@ Partial Public Class KingdomScreen
                             AddReport(GameState3.Display.GetAdventurerName(CInt(rec.GetCell(0))) & "が帰還しました")
                         End If
 
-                        If foundArea > 0 AndAlso Not xFile(foundArea) Then
-                            xFile(foundArea) = True
+                        If foundArea > 0 AndAlso Not redrawArea(foundArea) Then
+                            redrawArea(foundArea) = True
                         End If
 
                     Case 2
@@ -1203,13 +1203,13 @@ Partial Public Class KingdomScreen
 
                         AddReport(GameState3.Display.GetAdventurerName(CInt(rec.GetCell(0))) & "が帰還しました")
 
-                        If foundArea > 0 AndAlso Not xFile(foundArea) Then
-                            xFile(foundArea) = True
+                        If foundArea > 0 AndAlso Not redrawArea(foundArea) Then
+                            redrawArea(foundArea) = True
                         End If
 
                     Case 3
 
-                        AddReport(wString)
+                        AddReport(message)
                         Application.DoEvents()
 
                         ally = GameState3.Display.GetAdventurer(CInt(rec.GetCell(0)))
@@ -1217,9 +1217,9 @@ Partial Public Class KingdomScreen
 
                         If CBool(GameState3.Saves("battleshow")) Then
                             p1Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
-                            uic = New Combat(New Point(CInt(p1Point.X + (GameState3.Player.ClientSize.Width - 400) / 2), CInt(p1Point.Y + (GameState3.Player.ClientSize.Height - 200) / 2)), ally, enemy, CInt(rec.GetCell(1)))
+                            battle = New Combat(New Point(CInt(p1Point.X + (GameState3.Player.ClientSize.Width - 400) / 2), CInt(p1Point.Y + (GameState3.Player.ClientSize.Height - 200) / 2)), ally, enemy, CInt(rec.GetCell(1)))
                         Else
-                            uic = New Combat(ally, enemy)
+                            battle = New Combat(ally, enemy)
                         End If
 
                         If ally.GetMorale() = 0 Then
@@ -1266,20 +1266,20 @@ Partial Public Class KingdomScreen
 
                         End If
 
-                        uic.CloseDisplay()
-                        uic = Nothing
+                        battle.CloseDisplay()
+                        battle = Nothing
                         enemy = Nothing
 
                     Case 4
 
-                        AddReport(wString)
+                        AddReport(message)
 
                 End Select
 
             Next
 
-            If GameState3.Profile.CompleteImprovements(currentArea, wString) Then xFile(currentArea) = True
-            AddReport(wString)
+            If GameState3.Profile.CompleteImprovements(currentArea, message) Then redrawArea(currentArea) = True
+            AddReport(message)
             AddReport(GameState3.Display.AdvanceCrafting())
 
             '取引イベント
@@ -1302,8 +1302,8 @@ Partial Public Class KingdomScreen
                         price = CInt(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate)
 
                         If price <= GameState3.Effects.Funds Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>" & GameState3.Display.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & GameState3.Display.GetItemName(itemId) & " 所持" & CStr(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
-                            If ShowMessage(wString, True) Then
+                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>" & GameState3.Display.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & GameState3.Display.GetItemName(itemId) & " 所持" & CStr(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
+                            If ShowMessage(message, True) Then
                                 GameState3.Sounds.Play("coin")
                                 GameState3.Display.StockItem(itemId)
                                 GameState3.Effects.RemoveFunds(price)
@@ -1317,8 +1317,8 @@ Partial Public Class KingdomScreen
                         If itemId > 0 Then
                             rate += GameState3.Profile.GetNationMultiplier(townId)
                             price = CInt(Fix(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate))
-                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>" & GameState3.Display.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & GameState3.Display.GetItemName(itemId) & " 所持" & CStr(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds + price)
-                            If ShowMessage(wString, True) Then
+                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>" & GameState3.Display.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & GameState3.Display.GetItemName(itemId) & " 所持" & CStr(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds + price)
+                            If ShowMessage(message, True) Then
                                 GameState3.Sounds.Play("coin")
                                 GameState3.Display.UnstockItem(itemId)
                                 GameState3.Effects.AddFunds(price)
@@ -1336,8 +1336,8 @@ Partial Public Class KingdomScreen
                         price = CInt(itemId * rate)
 
                         If GameState3.Effects.Funds >= price Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.Resources) & "⇒" & CStr(GameState3.Effects.Resources + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
-                            If ShowMessage(wString, True) Then
+                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.Resources) & "⇒" & CStr(GameState3.Effects.Resources + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
+                            If ShowMessage(message, True) Then
                                 GameState3.Sounds.Play("coin")
                                 GameState3.Effects.RemoveFunds(price)
                                 GameState3.Effects.AddResources(itemId)
@@ -1351,8 +1351,8 @@ Partial Public Class KingdomScreen
                         price = CInt(itemId * rate)
 
                         If GameState3.Effects.Resources >= itemId Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.Resources) & "⇒" & CStr(GameState3.Effects.Resources - itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds + price)
-                            If ShowMessage(wString, True) Then
+                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.Resources) & "⇒" & CStr(GameState3.Effects.Resources - itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds + price)
+                            If ShowMessage(message, True) Then
                                 GameState3.Sounds.Play("coin")
                                 GameState3.Effects.RemoveResources(itemId)
                                 GameState3.Effects.AddFunds(price)
@@ -1366,8 +1366,8 @@ Partial Public Class KingdomScreen
                         price = CInt(itemId * rate)
 
                         If GameState3.Effects.Funds >= price Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>食料</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "食料 " & CStr(GameState3.Effects.Food) & "⇒" & CStr(GameState3.Effects.Food + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
-                            If ShowMessage(wString, True) Then
+                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>食料</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "食料 " & CStr(GameState3.Effects.Food) & "⇒" & CStr(GameState3.Effects.Food + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
+                            If ShowMessage(message, True) Then
                                 GameState3.Sounds.Play("coin")
                                 GameState3.Effects.RemoveFunds(price)
                                 GameState3.Effects.AddFood(itemId)
@@ -1381,8 +1381,8 @@ Partial Public Class KingdomScreen
                         price = CInt(GameState3.Display.GetRecipeStat(itemId, MovieRecord.MovieAttribute.Duration) * rate)
 
                         If GameState3.Effects.Funds >= price Then
-                            wString = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>からユニット<color=#ffd700>" & GameState3.Display.GetRecipeName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
-                            If ShowMessage(wString, True) Then
+                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>からユニット<color=#ffd700>" & GameState3.Display.GetRecipeName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
+                            If ShowMessage(message, True) Then
                                 GameState3.Sounds.Play("coin")
                                 newUnit = GameState3.Display.CreateAdventurerFromRecipe(itemId)
                                 With newUnit
@@ -1426,7 +1426,7 @@ Partial Public Class KingdomScreen
 
                 GameState3.Display.FindStrongestAdventurer(prizeText, prizeRank)
 
-                wString = GameState3.Profile.BuildRankingMessage(GameState3.Effects.GetYear(), GameState3.Effects.Population, GameState3.Effects.Funds, iX, GameState3.Effects.Resources, p1NowDate, GameState3.Display.GetAdventurerCount(), GameState3.Display.GetTurn(), prizeText, prizeRank, iY, prizeItem, prizeCount)
+                message = GameState3.Profile.BuildRankingMessage(GameState3.Effects.GetYear(), GameState3.Effects.Population, GameState3.Effects.Funds, resourceYield, GameState3.Effects.Resources, fundsYield, GameState3.Display.GetAdventurerCount(), GameState3.Display.GetTurn(), prizeText, prizeRank, foodYield, prizeItem, prizeCount)
                 prizeMsg = ""
 
                 If prizeCount > 0 Then
@@ -1439,9 +1439,9 @@ Partial Public Class KingdomScreen
 
                 End If
 
-                wString = wString & vbNullChar & prizeMsg
+                message = message & vbNullChar & prizeMsg
 
-                ShowMessage(wString, False)
+                ShowMessage(message, False)
 
             End If
 
@@ -1463,7 +1463,7 @@ Partial Public Class KingdomScreen
             'マップ更新
 
             For areaNo As Integer = 1 To 20
-                If xFile(areaNo) Then
+                If redrawArea(areaNo) Then
                     Me.RenderArea(areaNo)
                 End If
             Next areaNo
