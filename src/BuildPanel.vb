@@ -4,9 +4,9 @@ Partial Public Class BuildPanel
     Private WithEvents cList As GraphicalGrid
 
     'メンバ
-    Dim cLocalX As Integer
-    Dim cLocalY As Integer
-    Dim cMapNo As Integer
+    Dim cArea As Integer
+    Dim cRow As Integer
+    Dim cCol As Integer
     Dim cKind As Integer
 
     ''' <summary>
@@ -17,16 +17,16 @@ Partial Public Class BuildPanel
     Private Const cBSize As Integer = 80
 
     Public Sub New(ByVal pLocationOnWindow As Point, ByVal pSizeOfBg As Size, _
-                    ByVal tempLocalX As Integer, ByVal tempLocalY As Integer, ByVal tempMapNo As Integer)
+                    ByVal area As Integer, ByVal row As Integer, ByVal col As Integer)
         MyBase.New(pLocationOnWindow, pSizeOfBg, "建設")
 
-        cLocalX = tempLocalX
-        cLocalY = tempLocalY
-        cMapNo = tempMapNo
+        cArea = area
+        cRow = row
+        cCol = col
 
         ' Column 4 of the tile record picks the terrain image and is passed with the current
         ' resources to filter the list rows.
-        cKind = Profile.GetCellBonus(cLocalX, cLocalY, cMapNo, 4)
+        cKind = Profile.GetCellBonus(cArea, cRow, cCol, 4)
 
         cList = New GraphicalGrid(New Point(50, 50), Display.Image)
         With cList
@@ -41,7 +41,7 @@ Partial Public Class BuildPanel
         Display.Controls.Add(cList)
     End Sub
 
-    Private Sub update_tileInformation(tempSelectedIndex As Integer)
+    Private Sub DrawBuildPreview(tempSelectedIndex As Integer)
         ' Each hover redraws the whole right-hand area, so the old preview is cleared first.
         DrawBackgroundPart(520, 50, 290, 430)
         '背景をやきなおす
@@ -63,7 +63,7 @@ Partial Public Class BuildPanel
                 New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                               cBSize, cBSize), GraphicsUnit.Pixel)
 
-            Dim img_resource As Integer = Profile.GetCellBonus(cLocalX, cLocalY, cMapNo, 5)
+            Dim img_resource As Integer = Profile.GetCellBonus(cArea, cRow, cCol, 5)
             ' Zero means the tile has no resource, so that layer is skipped.
             If img_resource > 0 Then
                 Effects.TryFindEvent("資源", img_resource, img_tileY, img_tileX)
@@ -74,7 +74,7 @@ Partial Public Class BuildPanel
 
             'マップデータをもとに計算
             Dim pro_food, pro_industry, pro_trade As Integer
-            Profile.ComputeCellYield(cLocalX, cLocalY, cMapNo, _
+            Profile.ComputeCellYield(cArea, cRow, cCol, _
                 pro_food, pro_industry, pro_trade)
             'タイル履歴
             pro_food = pro_food + _
@@ -86,15 +86,15 @@ Partial Public Class BuildPanel
             ' The +1 bonuses apply only to yields already above zero, so an improvement does not
             ' create a yield the tile lacks.
             If pro_food > 0 AndAlso _
-               Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 10) = True Then
+               Profile.HasAdjacentBuilding(cArea, cRow, cCol, 10) = True Then
                 pro_food = pro_food + 1
             End If
             If pro_industry > 0 AndAlso _
-               Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 11) = True Then
+               Profile.HasAdjacentBuilding(cArea, cRow, cCol, 11) = True Then
                 pro_industry = pro_industry + 1
             End If
             If pro_trade > 0 AndAlso _
-               Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 12) = True Then
+               Profile.HasAdjacentBuilding(cArea, cRow, cCol, 12) = True Then
                 pro_trade = pro_trade + 1
             End If
 
@@ -132,15 +132,15 @@ Partial Public Class BuildPanel
             ' Doubling comes after the flat bonuses, so they are doubled too. Because of ElseIf,
             ' at most one of these branches applies.
             If tempSelectedIndex = 2 AndAlso _
-               Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 8) = True Then
+               Profile.HasAdjacentBuilding(cArea, cRow, cCol, 8) = True Then
                 pro_food = pro_food * 2
             ElseIf tempSelectedIndex = 5 AndAlso _
-                   Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 9) = True Then
+                   Profile.HasAdjacentBuilding(cArea, cRow, cCol, 9) = True Then
                 pro_industry = pro_industry * 2
             ElseIf tempSelectedIndex = 10 Then
-                pro_trade = pro_trade + Profile.CountAdjacentBonuses(cLocalX, cLocalY, cMapNo, 1)
+                pro_trade = pro_trade + Profile.CountAdjacentBonuses(cArea, cRow, cCol, 1)
             ElseIf tempSelectedIndex = 11 Then
-                pro_trade = pro_trade + Profile.CountAdjacentBonuses(cLocalX, cLocalY, cMapNo, 2)
+                pro_trade = pro_trade + Profile.CountAdjacentBonuses(cArea, cRow, cCol, 2)
             End If
 
             'growUnit 技術効果
@@ -151,7 +151,7 @@ Partial Public Class BuildPanel
             oFood = 1.0
             oIndustry = 1.0
             oTrade = 1.0
-            If Profile.HasAdjacentBuilding(cLocalX, cLocalY, cMapNo, 13) = True Then
+            If Profile.HasAdjacentBuilding(cArea, cRow, cCol, 13) = True Then
                 oFood = oFood + 0.5
                 oIndustry = oIndustry + 0.5
                 oTrade = oTrade + 0.5
@@ -272,21 +272,21 @@ Partial Public Class BuildPanel
 
     Private Sub click_build() Handles MyBase.Confirmed
         Call Sounds.Play("build")
-        Call Profile.AssignBuilding(cLocalX, cLocalY, cMapNo, cTarget)
-        ' Column 7 is the same cost checked in cListClickBox and previewed in
-        ' update_tileInformation.
+        Call Profile.AssignBuilding(cArea, cRow, cCol, cTarget)
+        ' Column 7 is the same cost checked in cList_RowSelected and previewed in
+        ' DrawBuildPreview.
         Call Effects.RemoveResources(Profile.GetBuildingValue(cTarget, 7))
     End Sub
 
-    Private Sub addIcon(ByVal windowLocalX As Integer, ByVal windowLocalY As Integer) Handles cList.RowHovered
-        Call update_tileInformation(cList.GetCellText(windowLocalX, "ID"))
+    Private Sub cList_RowHovered(ByVal rowIndex As Integer, ByVal subIndex As Integer) Handles cList.RowHovered
+        Call DrawBuildPreview(cList.GetCellText(rowIndex, "ID"))
     End Sub
 
-    Private Sub cListClickBox(ByVal windowLocalX As Integer, ByVal windowLocalY As Integer) Handles cList.RowSelected
-        If cList.IsRowChecked(windowLocalX) = True Then
+    Private Sub cList_RowSelected(ByVal rowIndex As Integer, ByVal subIndex As Integer) Handles cList.RowSelected
+        If cList.IsRowChecked(rowIndex) = True Then
             ' The same cost check as the preview runs again here. OK stays enabled only if the
             ' player can pay column 7 of the chosen row.
-            cTarget = cList.GetCellText(windowLocalX, "ID")
+            cTarget = cList.GetCellText(rowIndex, "ID")
             OkEnabled = True
 
             If Effects.Resources < Profile.GetBuildingValue(cTarget, 7) Then
@@ -301,7 +301,7 @@ Partial Public Class BuildPanel
         End If
     End Sub
 
-    Private Sub clickIcon(ByVal curerntButtonType As String) Handles cList.SoundRequested
-        Call Sounds.Play(curerntButtonType)
+    Private Sub cList_SoundRequested(ByVal soundName As String) Handles cList.SoundRequested
+        Call Sounds.Play(soundName)
     End Sub
 End Class
