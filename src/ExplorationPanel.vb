@@ -25,7 +25,7 @@ Public Class ExplorationPanel
     ''' Edge length in pixels of one portrait cell in the unit icon sheet. An icon at column 2,
     ''' row 1 is read from (140, 70).
     ''' </summary>
-    Private Const cMax As Integer = 70
+    Private Const cIconSize As Integer = 70
 
     ''' <summary>
     ''' Zero means no adventurer is selected.
@@ -248,7 +248,7 @@ Public Class ExplorationPanel
         Dim x As Integer, y As Integer
         ' The row is passed before the column. The sheet is read as column x and row y.
         GameState3.Effects.TryFindEvent("ユニット", ユニットID, y, x)
-        Call Me.DrawImageLayer(GameState3.Images.GetImage("ユニット一覧"), 540, 50, x * cMax, y * cMax, cMax, cMax, True)
+        Call Me.DrawImageLayer(GameState3.Images.GetImage("ユニット一覧"), 540, 50, x * cIconSize, y * cIconSize, cIconSize, cIconSize, True)
         ' Six pixels per point of the stat. A value of 10 fills the full 60-pixel strip and 5
         ' fills half.
         Dim rctSrc As New Rectangle(0, 0, GameState3.Display.GetAdventurerConditionValue(iNum, Unit.UnitStat.Charge) * 6, pImage.Height)

@@ -18,7 +18,7 @@ Public Class MessageDialog
 
     Public Event Confirmed As ConfirmAction
 
-    Private Sub Form2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Display.Click
+    Private Sub Display_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Display.Click
     End Sub
 
     Private Sub CmdClose_Click() Handles cmdClose.LeftClicked
@@ -117,13 +117,13 @@ Public Class MessageDialog
         _background.SetResolution(96.012, 96) '横幅、縦幅
         myGr = Graphics.FromImage(_background)
 
-        Dim Red As System.Drawing.Color = System.Drawing.Color.FromArgb(0, &H8B, &H8B)
-        Dim Blue As System.Drawing.Color = System.Drawing.Color.FromArgb(&H41, &H59, &HE1)
+        Dim startColor As System.Drawing.Color = System.Drawing.Color.FromArgb(0, &H8B, &H8B)
+        Dim endColor As System.Drawing.Color = System.Drawing.Color.FromArgb(&H41, &H59, &HE1)
 
         myBR = New Drawing2D.LinearGradientBrush(
             New System.Drawing.Point(0, 0),
             New System.Drawing.Point(フォームのサイズ.Width, フォームのサイズ.Height),
-            Red, Blue
+            startColor, endColor
         )
         ' A very wide pen along the diagonal paints the gradient over the whole bitmap in one
         ' stroke.

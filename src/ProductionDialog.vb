@@ -4,12 +4,12 @@ Partial Public Class ProductionDialog
     Private WithEvents cList As GraphicalGrid
     Private WithEvents cForceCraft As GraphicalLabel
     Private Const cItem_W As Integer = 50
-    Private zemuProductPrice As Integer
+    Private cDetailLeft As Integer
     Private cItemID As Integer
 
     Public Sub New(ByVal location As Point, ByVal size As Size, Optional ByVal Text As String = "閉じる")
         MyBase.New(location, size, Text)
-        Me.zemuProductPrice = 560
+        Me.cDetailLeft = 560
         Me.cItemID = 0
 
         Me.cList = New GraphicalGrid(New Point(50, 50), Me.Display.Image)
@@ -34,13 +34,13 @@ Partial Public Class ProductionDialog
         End With
         Me.Display.Controls.Add(Me.cForceCraft)
 
-        ' zemuProductPrice is used only as the left x of the detail area, 560 px.
-        Me.DrawText(GameState3.Display.DescribeCrafting(), Me.zemuProductPrice, 200, 230, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        ' cDetailLeft is used only as the left x of the detail area, 560 px.
+        Me.DrawText(GameState3.Display.DescribeCrafting(), Me.cDetailLeft, 200, 230, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
         AddHandler Me.cForceCraft.LeftClicked, AddressOf Me.cForceCraft_LeftClicked
     End Sub
 
-    Private Sub push() Handles MyBase.Confirmed
-        Dim pars As Integer
+    Private Sub StartCraft() Handles MyBase.Confirmed
+        Dim cost As Integer
         Dim w As Integer = 400
         GameState3.Sounds.Play("craft")
         ' Sleep runs on the UI thread, so the dialog neither repaints nor takes input for about
@@ -51,8 +51,8 @@ Partial Public Class ProductionDialog
         GameState3.Sounds.Play("craft")
 
         ' The cost is passed to brj before bhe receives the item.
-        pars = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
-        GameState3.Effects.RemoveResources(pars)
+        cost = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
+        GameState3.Effects.RemoveResources(cost)
         GameState3.Display.StartCrafting(Me.cItemID)
     End Sub
 
@@ -61,18 +61,18 @@ Partial Public Class ProductionDialog
     ''' dialog then closes with OK without Confirmed, so no normal order is placed.
     ''' </summary>
     Private Sub cForceCraft_LeftClicked()
-        Dim pars As Integer = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
+        Dim cost As Integer = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
         GameState3.Sounds.Play("craft")
-        GameState3.Effects.RemoveResources(pars * 4)
-        GameState3.Effects.RemoveFunds(pars)
+        GameState3.Effects.RemoveResources(cost * 4)
+        GameState3.Effects.RemoveFunds(cost)
         GameState3.Display.StockItem(Me.cItemID)
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub
 
-    Private Sub arrangement() Handles cList.MouseLeft
+    Private Sub cList_MouseLeft() Handles cList.MouseLeft
         ' The 200x110 area covers the 50 px icon at y 50 and both text lines at y 110 and y 135.
-        Me.DrawBackgroundPart(Me.zemuProductPrice, 50, 200, 110)
+        Me.DrawBackgroundPart(Me.cDetailLeft, 50, 200, 110)
         If Me.cItemID > 0 Then Me.drawItemDetail(Me.cItemID)
         Me.Display.Refresh()
     End Sub
@@ -84,19 +84,19 @@ Partial Public Class ProductionDialog
         CraftPoint = GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot5)
         Dim chip_x, chip_y As Integer
         GameState3.Effects.TryFindEvent("アイテム", ItemImage, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), Me.zemuProductPrice, 50, cItem_W * chip_x, cItem_W * chip_y, cItem_W, cItem_W, True)
+        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), Me.cDetailLeft, 50, cItem_W * chip_x, cItem_W * chip_y, cItem_W, cItem_W, True)
 
-        Me.DrawBackgroundPart(Me.zemuProductPrice, 110, 200, 50)
+        Me.DrawBackgroundPart(Me.cDetailLeft, 110, 200, 50)
         ' Resources equal to the cost count as affordable, matching the check in
         ' cList_RowSelected.
         If CraftPoint <= GameState3.Effects.Resources Then
-            Me.DrawText("資源 " & GameState3.Effects.Resources & "⇒" & GameState3.Effects.Resources - CraftPoint, Me.zemuProductPrice, 110, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText("資源 " & GameState3.Effects.Resources & "⇒" & GameState3.Effects.Resources - CraftPoint, Me.cDetailLeft, 110, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         Else
-            Me.DrawText("資源 " & GameState3.Effects.Resources, Me.zemuProductPrice, 110, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText("資源 " & GameState3.Effects.Resources, Me.cDetailLeft, 110, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
         End If
         ' A ProductId of 0 or less means no yield line is drawn.
         If GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7) > 0 Then
-            Me.DrawText(GameState3.Display.GetStatName(GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7)), Me.zemuProductPrice, 135, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText(GameState3.Display.GetStatName(GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7)), Me.cDetailLeft, 135, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         End If
         g.Dispose()
         Me.Display.Refresh()
@@ -110,13 +110,13 @@ Partial Public Class ProductionDialog
     Private Sub cList_RowSelected(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowSelected
         If Me.cList.IsRowChecked(Index) Then
             Me.cItemID = CInt(Me.cList.GetCellText(Index, "ID"))
-            Dim pars As Integer = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
-            If pars <= GameState3.Effects.Resources Then
+            Dim cost As Integer = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
+            If cost <= GameState3.Effects.Resources Then
                 Me.OkEnabled = True
                 ' Offered only when normal production is allowed. It needs resources of at least
                 ' four times the cost and funds of at least the cost; for a cost of 30, that is
                 ' resources ≥ 120 and funds ≥ 30.
-                Me.cForceCraft.IsActive = If(pars * 4 <= GameState3.Effects.Resources AndAlso pars <= GameState3.Effects.Funds, True, False)
+                Me.cForceCraft.IsActive = If(cost * 4 <= GameState3.Effects.Resources AndAlso cost <= GameState3.Effects.Funds, True, False)
             Else
                 Me.OkEnabled = False
                 Me.cForceCraft.IsActive = False

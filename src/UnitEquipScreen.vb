@@ -115,12 +115,12 @@ Public Class UnitEquipScreen
     ''' 盾, 兜, 装飾品), the same pairing as the class flags in UnitShopDialog and ExplorationPanel.
     ''' </summary>
     Private Function slotKind(ByVal slot As Integer) As Integer
-        Dim cBig As ModeSettings = GameState3.Display.GetArea(GameState3.Display.GetAdventurerDropTableId(Me.cUnitID))
+        Dim unitClass As ModeSettings = GameState3.Display.GetArea(GameState3.Display.GetAdventurerDropTableId(Me.cUnitID))
         Select Case slot
             Case 0
-                Return cBig.Height
+                Return unitClass.Height
             Case 1
-                Return cBig.Depth
+                Return unitClass.Depth
             Case Else
                 Return slot + 7
         End Select
@@ -151,13 +151,13 @@ Public Class UnitEquipScreen
             Me.DrawText(GameState3.Display.GetAdventurerName(Me.cUnitID), 580, 40, 210, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
             ' Rows in the order ExplorationPanel draws them: 武器, 防具, 兜, 篭手, 盾, 靴, 装飾品.
-            Dim cBig As ModeSettings = GameState3.Display.GetArea(dropId)
+            Dim unitClass As ModeSettings = GameState3.Display.GetArea(dropId)
             Me.cSlots.Add(0)
             Me.cSlots.Add(1)
-            If cBig.IsActive Then Me.cSlots.Add(5)
-            If cBig.IsEnabled Then Me.cSlots.Add(2)
-            If cBig.IsLocked Then Me.cSlots.Add(4)
-            If cBig.IsVisible Then Me.cSlots.Add(3)
+            If unitClass.IsActive Then Me.cSlots.Add(5)
+            If unitClass.IsEnabled Then Me.cSlots.Add(2)
+            If unitClass.IsLocked Then Me.cSlots.Add(4)
+            If unitClass.IsVisible Then Me.cSlots.Add(3)
             Me.cSlots.Add(6)
         End If
 

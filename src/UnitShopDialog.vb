@@ -8,7 +8,7 @@ Public Class UnitShopDialog
     Private WithEvents cList As GraphicalGrid
     Private WithEvents cUnitName As TextBox
     Private Const cUnit_W As Integer = 70
-    Private Const cUnit_H As Integer = 50
+    Private Const cItem_W As Integer = 50
     ''' <summary>
     ''' 0 means no row is checked. The detail panel is redrawn only for IDs above 0.
     ''' </summary>
@@ -41,7 +41,7 @@ Public Class UnitShopDialog
         Me.DrawText("資金" & GameState3.Effects.Funds & "エニス", Me.Size.Width - 155, Me.Size.Height - 55, 150, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
     End Sub
 
-    Private Sub arrangement() Handles cList.MouseLeft
+    Private Sub cList_MouseLeft() Handles cList.MouseLeft
         Me.DrawBackgroundPart(600, 50, 250, 500)
         ' Clears the panel a hover drew, then shows the checked unit again, or leaves it blank if
         ' none is checked.
@@ -51,51 +51,51 @@ Public Class UnitShopDialog
 
     Private Sub drawUnitDetail(ByVal UnitID As Integer)
         Dim n, ItemY, chip_x, Value As Integer
-        Dim cBig As ModeSettings = GameState3.Display.GetArea(UnitID)
+        Dim unitClass As ModeSettings = GameState3.Display.GetArea(UnitID)
         Me.DrawBackgroundPart(600, 50, 250, 500)
         Dim chip_y As Integer
         GameState3.Effects.TryFindEvent("ユニット", UnitID, chip_y, chip_x)
         ' The unit chip is a 70x70 square, so cUnit_W is used for both axes. For example, chip_x 2
         ' and chip_y 1 read the source at (140,70).
         Me.DrawImageLayer(GameState3.Images.GetImage("ユニット一覧"), 600, 50, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
-        GameState3.Effects.TryFindEvent("アイテム", cBig.Height, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
-        GameState3.Effects.TryFindEvent("アイテム", cBig.Depth, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 650, 130, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+        GameState3.Effects.TryFindEvent("アイテム", unitClass.Height, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600, 130, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
+        GameState3.Effects.TryFindEvent("アイテム", unitClass.Depth, chip_y, chip_x)
+        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 650, 130, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
 
         ' Flag icons go in a two-column grid under the equipment row at y 130. A new row starts 50
         ' px lower whenever n is even. With two flags set, they land at (600,180) and (650,180),
         ' and the next icon at (600,230).
         ItemY = 130
         n = 0
-        If cBig.IsActive Then
+        If unitClass.IsActive Then
             If n Mod 2 = 0 Then ItemY += 50
             GameState3.Effects.TryFindEvent("アイテム", 12, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
-        If cBig.IsEnabled Then
+        If unitClass.IsEnabled Then
             If n Mod 2 = 0 Then ItemY += 50
             GameState3.Effects.TryFindEvent("アイテム", 9, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
-        If cBig.IsLocked Then
+        If unitClass.IsLocked Then
             If n Mod 2 = 0 Then ItemY += 50
             GameState3.Effects.TryFindEvent("アイテム", 11, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
-        If cBig.IsVisible Then
+        If unitClass.IsVisible Then
             If n Mod 2 = 0 Then ItemY += 50
             GameState3.Effects.TryFindEvent("アイテム", 10, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
         ' Icon 13 is always drawn, in the next free grid cell after the flag icons.
         If n Mod 2 = 0 Then ItemY += 50
         GameState3.Effects.TryFindEvent("アイテム", 13, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cUnit_H, ItemY, chip_x * cUnit_H, chip_y * cUnit_H, cUnit_H, cUnit_H, True)
+        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
 
         Value = GameState3.Display.GetRecipeStat(UnitID, MovieRecord.MovieAttribute.Duration)
         ItemY += 70
