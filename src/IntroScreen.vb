@@ -75,7 +75,7 @@ Partial Public Class IntroScreen
         cMovie.AnimateText(Str, 100, 2000)
     End Sub
 
-    Private Function Kakunin(ByVal Str As String, Optional ByVal OnlyMessage As Boolean = False) As Boolean
+    Private Function Confirm(ByVal Str As String, Optional ByVal OnlyMessage As Boolean = False) As Boolean
         Dim EscImg As Bitmap
         Dim BackImg As Bitmap
         Dim FW As MessageForm
@@ -98,9 +98,9 @@ Partial Public Class IntroScreen
         FW = New MessageForm(New Point(288 + Disp.PointToScreen(Disp.Bounds.Location).X, 137 + Disp.PointToScreen(Disp.Bounds.Location).Y), EscImg, "はい", "いいえ")
         FW.ShowTextInput(Str, OnlyMessage, False, 10)
         If FW.ShowDialog = Windows.Forms.DialogResult.OK Then
-            Kakunin = True
+            Confirm = True
         Else
-            Kakunin = False
+            Confirm = False
         End If
 
         FW.Dispose()
@@ -111,7 +111,7 @@ Partial Public Class IntroScreen
         Disp.Enabled = True
         Disp.Visible = True
         Disp.BringToFront()
-        If Kakunin("", True) Then
+        If Confirm("", True) Then
             Application.DoEvents()
             StartMovie()
         End If

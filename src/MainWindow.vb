@@ -20,7 +20,7 @@ Public Class MainWindow
     ''' While True, FormClosing cancels every close request, so the window cannot be closed from
     ''' TurnBegan until TurnEnded clears it.
     ''' </summary>
-    Private end_OK As Boolean = False
+    Private closeBlocked As Boolean = False
 
 
     Public Sub New()
@@ -50,7 +50,7 @@ Public Class MainWindow
 
     Private Sub MainWindow_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
-        If end_OK Then
+        If closeBlocked Then
             e.Cancel = True
         End If
 
@@ -190,7 +190,7 @@ Public Class MainWindow
     End Sub
 
     Private Sub AddHandler_main_system_end_ivent() Handles cMain.TurnEnded
-        end_OK = False
+        closeBlocked = False
         MinimizeBox = True
     End Sub
 
@@ -212,7 +212,7 @@ Public Class MainWindow
     ''' </summary>
     Private Sub AddHandler_goNext() Handles cMain.TurnBegan
 
-        end_OK = True
+        closeBlocked = True
         MinimizeBox = False
 
     End Sub

@@ -52,16 +52,16 @@ End Class
 Public Class MapView
 	''' <summary>
 	''' Draws the fog and hover highlights into its own PictureBox. Area images come from Images
-	''' under AreaWindowName &amp; Id and AreaMonoWindowName &amp; Id, plus the single mask
-	''' AreaMaskWindowName.
+	''' under AreaImageName &amp; Id and AreaMonoImageName &amp; Id, plus the single mask
+	''' AreaMaskImageName.
 	''' </summary>
 	Private ListLookedMap As Collection 'WidgetのLookedMap一覧
 	Private WithEvents Disp As PictureBox '表示させるPictureBoxオブジェクト
-	Private AreaWindowName As String, AreaMaskWindowName As String, AreaMonoWindowName As String '作成したウィンドウ名称
+	Private AreaImageName As String, AreaMaskImageName As String, AreaMonoImageName As String '作成したウィンドウ名称
 	Private AreaBaseImage As Bitmap 'ベースのマップ
 	Private MapWidth As Integer, MapHeight As Integer 'マップサイズ
 	Private PrevPointColor As String 'マウス移動をした時の色
-	Private ClickID As Integer 'マウスクリックしたときのID
+	Private HoveredAreaId As Integer 'マウスクリックしたときのID
 
 	'Widget用イベント
 	Public Event AreaHovered As AreaNameHandler
@@ -90,7 +90,7 @@ Public Class MapView
 		For Each LookMap As MapEntry In ListLookedMap
 			With LookMap
 				If .IsShown = True Then
-					g.DrawImage(Images.GetImage(AreaWindowName & .Id), 0, 0, MapWidth, MapHeight)
+					g.DrawImage(Images.GetImage(AreaImageName & .Id), 0, 0, MapWidth, MapHeight)
 				End If
 			End With
 		Next
@@ -148,7 +148,7 @@ Public Class MapView
 
 	'ウィジェットコンストラクタ
 	Public Sub New(ByRef Parent As PictureBox, ByVal X As Integer, ByVal Y As Integer, _
-	ByVal Width As Integer, ByVal Height As Integer, ByVal AreaWinName As String, ByVal AreaMaskWinName As String, ByVal AreaMonoWinName As String)
+	ByVal Width As Integer, ByVal Height As Integer, ByVal areaImage As String, ByVal maskImage As String, ByVal monoImage As String)
 		ListLookedMap = New Collection
 
 		MapWidth = Width : MapHeight = Height
@@ -163,15 +163,15 @@ Public Class MapView
 
 		'マップを設定
 		AreaBaseImage = New Bitmap(Width, Height)
-		AreaWindowName = AreaWinName
-		AreaMaskWindowName = AreaMaskWinName
-		AreaMonoWindowName = AreaMonoWinName
+		AreaImageName = areaImage
+		AreaMaskImageName = maskImage
+		AreaMonoImageName = monoImage
 	End Sub
 
 	'マウスクリックイベント
 	Private Sub Disp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Disp.Click
 		If PrevPointColor <> "" Then
-			RaiseEvent AreaClicked(ClickID)
+			RaiseEvent AreaClicked(HoveredAreaId)
 		End If
 	End Sub
 
@@ -187,7 +187,7 @@ Public Class MapView
 	'マウスの動き
 	Private Sub Disp_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Disp.MouseMove
 		Dim Bmp As Bitmap
-		Dim Mono As Bitmap
+		Dim Mask As Bitmap
 		Dim pColor As Color 'Pointされた座標の色
 		Dim pRGB As String
 		Dim g As Graphics
@@ -208,9 +208,9 @@ Public Class MapView
 		End If
 
 		'マスク(同色)を取得
-		Mono = Images.GetImage(AreaMaskWindowName)
+		Mask = Images.GetImage(AreaMaskImageName)
 		' The mask is sampled at the same point, so it must be at least the map size.
-		pColor = Mono.GetPixel(e.X, e.Y)
+		pColor = Mask.GetPixel(e.X, e.Y)
 
 		'以前と同じなら何もしない
 		pRGB = String.Format("{0:X2}{1:X2}{2:X2}", pColor.R, pColor.G, pColor.B)
@@ -221,23 +221,23 @@ Public Class MapView
 
 		'エリアを非表示として再作成
 		Call RenderEntries()
-		ClickID = 0
+		HoveredAreaId = 0
 		'一致するエリアを表示
 		For Each LookMap As MapEntry In ListLookedMap
 			With LookMap
 				If .Code = LCase(pRGB) Then
 					g = Graphics.FromImage(Disp.Image)
-					g.DrawImage(Images.GetImage(AreaMonoWindowName & .Id), 0, 0, New Rectangle(0, 0, MapWidth, MapHeight), GraphicsUnit.Pixel)
+					g.DrawImage(Images.GetImage(AreaMonoImageName & .Id), 0, 0, New Rectangle(0, 0, MapWidth, MapHeight), GraphicsUnit.Pixel)
 					g.Dispose()
 					Disp.Refresh()
-					ClickID = .Id
+					HoveredAreaId = .Id
 					RaiseEvent AreaHovered(.Name)
 					Exit For
 				End If
 			End With
 		Next
 		' A colour that matches no area counts as no area, so a click there raises nothing.
-		If ClickID <> 0 Then PrevPointColor = pRGB Else PrevPointColor = ""
+		If HoveredAreaId <> 0 Then PrevPointColor = pRGB Else PrevPointColor = ""
 	End Sub
 
 	Public Delegate Sub AreaNameHandler(ByVal AreaName As String)

@@ -69,7 +69,7 @@ End Sub
     Private WithEvents cBack As GraphicalLabel
     Private WithEvents cCmd As GraphicalLabel
 
-    Private SaveType As String = ""
+    Private Mode As String = ""
     Private SelectNum As Integer
 
     Public Delegate Sub SaveCallback()
@@ -84,27 +84,27 @@ End Sub
 
 #Region "イベント処理"
     Public Sub OpenMode(ByVal Parm As String)
-        SaveType = Parm
-        If SaveType = "title" Then
+        Mode = Parm
+        If Mode = "title" Then
             cBack.IsActive = False
             cCmd.Caption = "ロード"
         Else
             cBack.IsActive = True
-            If SaveType = "load" Then
+            If Mode = "load" Then
                 cCmd.Caption = "ロード"
             Else
                 cCmd.Caption = "セーブ"
             End If
         End If
 
-        RedefSaveData()
+        ListSaveSlots()
         cCmd.IsActive = False
         Disp.Enabled = True
         Disp.Visible = True
         Disp.BringToFront()
     End Sub
 
-    Private Function Kakunin(ByVal Str As String, Optional ByVal OnlyMessage As Boolean = False) As Boolean
+    Private Function Confirm(ByVal Str As String, Optional ByVal OnlyMessage As Boolean = False) As Boolean
         Dim EscImg As Bitmap
         Dim BackImg As Bitmap
         Dim FW As MessageForm
@@ -127,9 +127,9 @@ End Sub
         FW = New MessageForm(New Point(288 + Disp.PointToScreen(Disp.Bounds.Location).X, 137 + Disp.PointToScreen(Disp.Bounds.Location).Y), EscImg, "はい", "いいえ")
         FW.ShowTextInput(Str, OnlyMessage, False, 10)
         If FW.ShowDialog = Windows.Forms.DialogResult.OK Then
-            Kakunin = True
+            Confirm = True
         Else
-            Kakunin = False
+            Confirm = False
         End If
 
         FW.Dispose()
@@ -142,7 +142,7 @@ End Sub
     End Sub
 
     Private Sub BtnTitleClickEvent() Handles cTitle.LeftClicked
-        If Kakunin("", True) Then
+        If Confirm("", True) Then
             Disp.Enabled = False
             RaiseEvent SaveConfirmed()
         End If
@@ -150,7 +150,7 @@ End Sub
 
     Private Sub SelectThis(ByVal Index As Integer, ByVal Tag As Integer) Handles cList.RowSelected
         If cList.IsRowChecked(Index) Then
-            If SaveType = "load" OrElse SaveType = "title" Then
+            If Mode = "load" OrElse Mode = "title" Then
                 If cList(Index, 2) <> "No DATA" Then
                     SelectNum = Index + 1
                     cCmd.IsActive = True
@@ -168,28 +168,28 @@ End Sub
         End If
     End Sub
 
-    Private Sub ScrollClick(ByVal Str As String) Handles cList.SoundRequested
+    Private Sub cList_SoundRequested(ByVal Str As String) Handles cList.SoundRequested
         GameState3.Sounds.Play(Str)
     End Sub
 
-    Private Sub ScrollToBackClick(ByVal Str As String) Handles cBack.SoundRequested
+    Private Sub cBack_SoundRequested(ByVal Str As String) Handles cBack.SoundRequested
         GameState3.Sounds.Play(Str)
     End Sub
 
-    Private Sub ChangeSortScroll(ByVal Str As String) Handles cTitle.SoundRequested
+    Private Sub cTitle_SoundRequested(ByVal Str As String) Handles cTitle.SoundRequested
         GameState3.Sounds.Play(Str)
     End Sub
 
     Private Sub BtnCommand() Handles cCmd.LeftClicked
         Disp.Enabled = False
-        If SaveType = "save" Then
-            If Kakunin(SelectNum & "番にデータを記録します", True) Then
+        If Mode = "save" Then
+            If Confirm(SelectNum & "番にデータを記録します", True) Then
                 SaveData(SelectNum)
-                RedefSaveData()
+                ListSaveSlots()
             End If
             Disp.Enabled = True
         Else
-            If Kakunin(SelectNum & "番のデータを読み込みます", True) Then
+            If Confirm(SelectNum & "番のデータを読み込みます", True) Then
                 LoadData(SelectNum)
                 RaiseEvent LoadCompleted()
             Else
@@ -253,7 +253,7 @@ End Sub
     End Sub
 #End Region
 
-    Private Sub RedefSaveData()
+    Private Sub ListSaveSlots()
         Dim Rec As Helpers.SortRecord
         Dim MyList As New ArrayList
         Dim PathSTR As String

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Technology-tree screen. Items are numbered 1 to 52, and 0 in mCurrenctItemID means no item is
+''' Technology-tree screen. Items are numbered 1 to 52, and 0 in mHoveredItemID means no item is
 ''' hovered.
 ''' </summary>
 Public Class TechTreePanel
@@ -12,8 +12,8 @@ Public Class TechTreePanel
     Private Const cTips幅 As Integer = 200
     Private Const cTips高さ As Integer = 100
 
-    Private Const cTipsOffsetY As Integer = 34
-    Private Const cTipsOffsetX As Integer = 70
+    Private Const cGridTop As Integer = 34
+    Private Const cGridLeft As Integer = 70
 
     Private Const cIconサイズ幅 As Integer = 200
     Private Const cIconサイズ高 As Integer = 35
@@ -21,7 +21,7 @@ Public Class TechTreePanel
     Private Const cIconBitMap幅 As Integer = 100
     Private Const cIconBitMap高 As Integer = 25
 
-    Private mCurrenctItemID As Integer
+    Private mHoveredItemID As Integer
 
     ''' <summary>
     ''' Clears the 950x44 strip at (5, 550) by copying the same area of the tree image back, then
@@ -97,9 +97,9 @@ Public Class TechTreePanel
 
         GameState3.Profile.GetTechCost(itemId, lcd_pos_y, lcd_pos_x)
 
-        g.DrawImage(GameState3.Images.GetImage("技術ツリー用イメージ"), cTipsOffsetX + lcd_pos_x * cIconサイズ幅, cTipsOffsetY + lcd_pos_y * cIconサイズ高, lcIcopRect, GraphicsUnit.Pixel)
+        g.DrawImage(GameState3.Images.GetImage("技術ツリー用イメージ"), cGridLeft + lcd_pos_x * cIconサイズ幅, cGridTop + lcd_pos_y * cIconサイズ高, lcIcopRect, GraphicsUnit.Pixel)
 
-        lcrectSenkei.Location = New PointF(cTipsOffsetX + lcd_pos_x * cIconサイズ幅, cTipsOffsetY + lcd_pos_y * cIconサイズ高)
+        lcrectSenkei.Location = New PointF(cGridLeft + lcd_pos_x * cIconサイズ幅, cGridTop + lcd_pos_y * cIconサイズ高)
         g.DrawString(GameState3.Profile.GetTechName(itemId), lcyFont, lcsbrs, lcrectSenkei, lcsfm)
 
         lcyFont.Dispose()
@@ -124,7 +124,7 @@ Public Class TechTreePanel
         Disp.Refresh()
         Me.Disp.Enabled = True
         Me.Disp.BringToFront()
-        mCurrenctItemID = 0
+        mHoveredItemID = 0
     End Sub
 
     Public Sub New(ByVal ownerForm As Form)
@@ -209,18 +209,18 @@ Public Class TechTreePanel
             End If
         Next liIndex
         ' Moving inside the same item, or over empty space with nothing hovered, redraws nothing.
-        If mCurrenctItemID = liSelectItem Then
+        If mHoveredItemID = liSelectItem Then
             Exit Sub
         End If
         Dim lcGrap As Graphics = Graphics.FromImage(Disp.Image)
 
         If liSelectItem = 0 Then
-            ' mCurrenctItemID is above 0 here, because equal zeros already exited above.
-            extsubDrawTechItemName(lcGrap, mCurrenctItemID, GameState3.Profile.GetTechStatus(mCurrenctItemID))
+            ' mHoveredItemID is above 0 here, because equal zeros already exited above.
+            extsubDrawTechItemName(lcGrap, mHoveredItemID, GameState3.Profile.GetTechStatus(mHoveredItemID))
             pbTips.Visible = False
         Else
-            If mCurrenctItemID > 0 Then
-                extsubDrawTechItemName(lcGrap, mCurrenctItemID, GameState3.Profile.GetTechStatus(mCurrenctItemID))
+            If mHoveredItemID > 0 Then
+                extsubDrawTechItemName(lcGrap, mHoveredItemID, GameState3.Profile.GetTechStatus(mHoveredItemID))
             End If
             ' Restore the old item's real state first, then show the hover as state 2.
             extsubDrawTechItemName(lcGrap, liSelectItem, 2)
@@ -262,7 +262,7 @@ Public Class TechTreePanel
             Me.pbTips.Visible = True
         End If
         ' Updated only after drawing, so the previous item was restored by its old ID.
-        mCurrenctItemID = liSelectItem
+        mHoveredItemID = liSelectItem
         lcGrap.Dispose()
         Disp.Refresh()
     End Sub
@@ -270,17 +270,17 @@ Public Class TechTreePanel
     Private Sub Disp_MouseUp(sender As Object, e As MouseEventArgs) Handles Disp.MouseUp
         ' Acts on the item hovered at the last mouse move, not on the release point. Locked items
         ' ignore both buttons.
-        If mCurrenctItemID <= 0 Then Exit Sub
-        If GameState3.Profile.IsTechResearched(mCurrenctItemID) Then Exit Sub
+        If mHoveredItemID <= 0 Then Exit Sub
+        If GameState3.Profile.IsTechResearched(mHoveredItemID) Then Exit Sub
 
         If e.Button = MouseButtons.Left Then
-            GameState3.Profile.QueueTech(mCurrenctItemID)
+            GameState3.Profile.QueueTech(mHoveredItemID)
         ElseIf e.Button = MouseButtons.Right Then
-            GameState3.Profile.DequeueTech(mCurrenctItemID)
+            GameState3.Profile.DequeueTech(mHoveredItemID)
         End If
 
         ' Every item is drawn with its real state, which removes the hover highlight. Because
-        ' mCurrenctItemID is kept, the highlight returns only after the pointer moves to another
+        ' mHoveredItemID is kept, the highlight returns only after the pointer moves to another
         ' item or off the items.
         Dim lcGrap As Graphics = Graphics.FromImage(Disp.Image)
 
