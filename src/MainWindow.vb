@@ -163,7 +163,7 @@ Public Class MainWindow
 
 #Region " Title "
 
-    Private Sub title_click() Handles cTitle.ContinueRequested
+    Private Sub cTitle_ContinueRequested() Handles cTitle.ContinueRequested
         cSaveLoad.OpenMode("title")
     End Sub
 
@@ -171,7 +171,7 @@ Public Class MainWindow
     ''' A new game resets state and plays the opening; the map is built only when MovieFinished
     ''' fires.
     ''' </summary>
-    Private Sub title_exec() Handles cTitle.StartRequested
+    Private Sub cTitle_StartRequested() Handles cTitle.StartRequested
 
         GameState3.Profile.AdvanceTurn()
         GameState3.Display.ResetGame()
@@ -185,24 +185,24 @@ Public Class MainWindow
 
 #Region " Main "
 
-    Private Sub AddHandler_autosave() Handles cMain.AutoSaveNeeded
+    Private Sub cMain_AutoSaveNeeded() Handles cMain.AutoSaveNeeded
         cSaveLoad.SaveAutoSlot()
     End Sub
 
-    Private Sub AddHandler_main_system_end_ivent() Handles cMain.TurnEnded
+    Private Sub cMain_TurnEnded() Handles cMain.TurnEnded
         closeBlocked = False
         MinimizeBox = True
     End Sub
 
-    Private Sub AddHandler_info(ByVal mode As String) Handles cMain.SaveLoadPicked
+    Private Sub cMain_SaveLoadPicked(ByVal mode As String) Handles cMain.SaveLoadPicked
         cSaveLoad.OpenMode(mode)
     End Sub
 
-    Private Sub AddHandler_exec() Handles cMain.TechPicked
+    Private Sub cMain_TechPicked() Handles cMain.TechPicked
         cTech.RedrawTree()
     End Sub
 
-    Private Sub AddHandler_blocked() Handles cMain.BlockedTurn
+    Private Sub cMain_BlockedTurn() Handles cMain.BlockedTurn
         cTitle.ShowMenu()
         GameState3.Sounds.StopPlaying()
     End Sub
@@ -210,7 +210,7 @@ Public Class MainWindow
     ''' <summary>
     ''' Blocks closing and hides the minimize box while a turn runs; TurnEnded undoes both.
     ''' </summary>
-    Private Sub AddHandler_goNext() Handles cMain.TurnBegan
+    Private Sub cMain_TurnBegan() Handles cMain.TurnBegan
 
         closeBlocked = True
         MinimizeBox = False
@@ -221,7 +221,7 @@ Public Class MainWindow
 
 #Region " Tech "
 
-    Private Sub AddHandler_tech_exec() Handles cTech.ReturnRequested
+    Private Sub cTech_ReturnRequested() Handles cTech.ReturnRequested
 
         cMain.RefreshDisplay()
 
@@ -231,7 +231,7 @@ Public Class MainWindow
 
 #Region " SaveLoad "
 
-    Private Sub AddHandler_saveload_exec_cancel() Handles cSaveLoad.Cancelled
+    Private Sub cSaveLoad_Cancelled() Handles cSaveLoad.Cancelled
 
         cMain.RefreshDisplay()
 
@@ -240,7 +240,7 @@ Public Class MainWindow
     ''' <summary>
     ''' The map is generated again before redrawing, because a different game was just loaded.
     ''' </summary>
-    Private Sub AddHandler_saveload_click() Handles cSaveLoad.LoadCompleted
+    Private Sub cSaveLoad_LoadCompleted() Handles cSaveLoad.LoadCompleted
 
         cMain.GenerateMap()
         GameState3.Sounds.Play("bgm")
@@ -248,7 +248,7 @@ Public Class MainWindow
 
     End Sub
 
-    Private Sub AddHandler_saveload_exec_title() Handles cSaveLoad.SaveConfirmed
+    Private Sub cSaveLoad_SaveConfirmed() Handles cSaveLoad.SaveConfirmed
         cTitle.ShowMenu()
         GameState3.Sounds.StopPlaying()
     End Sub
@@ -257,7 +257,7 @@ Public Class MainWindow
 
 #Region " Opening "
 
-    Private Sub AddHandler_opning_end_event() Handles cOpening.MovieFinished
+    Private Sub cOpening_MovieFinished() Handles cOpening.MovieFinished
         cMain.GenerateMap()
         cMain.RefreshDisplay()
     End Sub

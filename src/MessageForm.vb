@@ -7,7 +7,7 @@ Public Class MessageForm
     Private picMain As PictureBox
     Private Const FormWidth As Integer = 480
     Private Const FormHeight As Integer = 320
-    Private backgroundImage As Bitmap
+    Private blankCanvas As Bitmap
     Private quantityFormat As String = ""
     Private unitPrice As Integer = 0
     Private valueColumn As String = CStr(0)
@@ -53,8 +53,8 @@ Public Class MessageForm
         Controls.Add(Me.picMain)
         ' Snapshot of the canvas before any text is drawn. DrawQuantityText pastes from it to
         ' erase the previous quantity line, so it must be taken before any Show call.
-        Me.backgroundImage = New Bitmap(480, 320)
-        Dim backGraphics As Graphics = Graphics.FromImage(Me.backgroundImage)
+        Me.blankCanvas = New Bitmap(480, 320)
+        Dim backGraphics As Graphics = Graphics.FromImage(Me.blankCanvas)
         backGraphics.DrawImage(Me.picMain.Image, 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
         backGraphics.Dispose()
         '＊本体の追加
@@ -190,7 +190,7 @@ Public Class MessageForm
         Dim area = New Rectangle(50, 250, 410, 25)
         ' Repaints the 410x25 strip at (50, 250) from the clean snapshot so the old text does not
         ' show through.
-        g.DrawImage(Me.backgroundImage, 50, 250, area, GraphicsUnit.Pixel)
+        g.DrawImage(Me.blankCanvas, 50, 250, area, GraphicsUnit.Pixel)
         Dim areaF = CType(area, RectangleF)
         Dim textFont = New Font("MS UI Gothic", 14.0F)
         ' Right-aligned and vertically centred in the strip.
