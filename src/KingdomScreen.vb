@@ -64,8 +64,8 @@ Partial Public Class KingdomScreen
         resource = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Energy)
         building = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Ammo)
         unitId = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Armor)
-        px = (XIndex - 1) * 80
-        py = (YIndex - 1) * 80
+        px = (XIndex - 1) * TileSize
+        py = (YIndex - 1) * TileSize
 
         '地形描画
         Select Case GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Delay)
@@ -75,7 +75,7 @@ Partial Public Class KingdomScreen
                 '背景描画
 
                 GameState3.Effects.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
-                g.DrawImage(GameState3.Images.GetImage("半透明地形一覧"), px, py, New Rectangle(sheetCol * 80, sheetRow * 80, 80, 80), GraphicsUnit.Pixel)
+                g.DrawImage(GameState3.Images.GetImage("半透明地形一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
 
                 '探索進捗バー描画
 
@@ -116,24 +116,24 @@ Partial Public Class KingdomScreen
                 '背景描画
 
                 GameState3.Effects.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
-                g.DrawImage(GameState3.Images.GetImage("地形一覧"), px, py, New Rectangle(sheetCol * 80, sheetRow * 80, 80, 80), GraphicsUnit.Pixel)
+                g.DrawImage(GameState3.Images.GetImage("地形一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
 
                 '建物描画
 
                 GameState3.Effects.TryFindEvent("改善", building, sheetRow, sheetCol)
                 If building > 0 Then
-                    g.DrawImage(GameState3.Images.GetImage("建物一覧"), px, py, New Rectangle(sheetCol * 80, sheetRow * 80, 80, 80), GraphicsUnit.Pixel)
+                    g.DrawImage(GameState3.Images.GetImage("建物一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
                 End If
 
                 '資源描画
 
                 If resource > 0 Then
                     GameState3.Effects.TryFindEvent("資源", resource, sheetRow, sheetCol)
-                    g.DrawImage(GameState3.Images.GetImage("資源一覧"), px, py, New Rectangle(sheetCol * 80, sheetRow * 80, 80, 80), GraphicsUnit.Pixel)
+                    g.DrawImage(GameState3.Images.GetImage("資源一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
                 End If
 
                 '背景描画
-                g.DrawImage(GameState3.Images.GetImage("タイル情報"), px, py, New Rectangle(0, 0, 80, 80), GraphicsUnit.Pixel)
+                g.DrawImage(GameState3.Images.GetImage("タイル情報"), px, py, New Rectangle(0, 0, TileSize, TileSize), GraphicsUnit.Pixel)
 
                 '生産値描画
 
@@ -162,7 +162,7 @@ Partial Public Class KingdomScreen
 
         'タイルライン描画
 
-        g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py + 80 - 3, New Rectangle(0, 0, 80, 3), GraphicsUnit.Pixel)
+        g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py + TileSize - 3, New Rectangle(0, 0, TileSize, 3), GraphicsUnit.Pixel)
 
     End Sub
     Private Sub ClearTileStatus(ByRef g As Graphics)
@@ -219,8 +219,8 @@ Partial Public Class KingdomScreen
 
     End Sub
     Private Sub DrawTileLine(ByRef g As Graphics, YIndex As Integer, XIndex As Integer, highlighted As Boolean)
-        Dim px As Integer = 400 + (XIndex - 1) * 80
-        Dim py As Integer = 180 + YIndex * 80 - 3
+        Dim px As Integer = MapLeft + (XIndex - 1) * TileSize
+        Dim py As Integer = MapTop + YIndex * TileSize - 3
         Dim d As Integer
 
         If highlighted Then
@@ -229,7 +229,7 @@ Partial Public Class KingdomScreen
             d = 0
         End If
 
-        g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py, New Rectangle(0, d, 80, 3), GraphicsUnit.Pixel)
+        g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py, New Rectangle(0, d, TileSize, 3), GraphicsUnit.Pixel)
 
     End Sub
     ''' <summary>
@@ -248,7 +248,6 @@ Partial Public Class KingdomScreen
         SR = New SolidBrush(Color.White)
         SR2 = New SolidBrush(Color.Red)
 
-        Dim p1 As Integer
         Dim upkeep As Integer
         Dim foodYield As Integer
         Dim resourceYield As Integer
@@ -266,7 +265,6 @@ Partial Public Class KingdomScreen
         '値取得
 
         upkeep = 0
-        p1 = 0
         foodYield = 0
         resourceYield = 0
         fundsYield = 0
@@ -325,7 +323,6 @@ Partial Public Class KingdomScreen
 
         BoxRect = New Rectangle(600, 125, 180, 20)
         g.DrawImage(GameState3.Images.GetImage("王国風景"), 600, 125, BoxRect, GraphicsUnit.Pixel)
-        rcf = Nothing
         rcf = BoxRect
         g.DrawString(GameState3.Profile.GetTileDescription(currentArea) + GameState3.Profile.GetTerrainName(currentArea), FT, SR, rcf, sf)
 
@@ -351,7 +348,6 @@ Partial Public Class KingdomScreen
         BoxRect = New Rectangle(890, 120, 150, 25)
         g.DrawImage(GameState3.Images.GetImage("王国風景"), 890, 120, BoxRect, GraphicsUnit.Pixel)
 
-        rcf = Nothing
         rcf = BoxRect
         g.DrawString(s, FT, SR, rcf, sf)
 
@@ -490,7 +486,7 @@ Partial Public Class KingdomScreen
         currentArea = 1
 
         pAreaNow = Graphics.FromImage(Me.Disp.Image)
-        pAreaNow.DrawImage(areaBitmaps(Me.currentArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+        pAreaNow.DrawImage(areaBitmaps(Me.currentArea), MapLeft, MapTop, New Rectangle(0, 0, MapWidth, MapHeight), GraphicsUnit.Pixel)
 
         Me.DrawTechProgress(pAreaNow)
         pAreaNow.Dispose()
@@ -548,7 +544,7 @@ Partial Public Class KingdomScreen
 
             If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Area作成" & CStr(ip))
 
-            areaBitmaps(ip) = New Bitmap(640, 400)
+            areaBitmaps(ip) = New Bitmap(MapWidth, MapHeight)
 
             If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "AreaのResolution処理" & CStr(ip))
 
@@ -574,25 +570,25 @@ Partial Public Class KingdomScreen
 
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Tech)")
 
-        Me.cmdTech = New GraphicalButton(New Point(10, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        Me.cmdTech = New GraphicalButton(New Point(10, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Unit)")
 
-        Me.cmdUnit = New GraphicalButton(New Point(65, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        Me.cmdUnit = New GraphicalButton(New Point(65, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Item)")
 
-        Me.cmdItem = New GraphicalButton(New Point(120, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        Me.cmdItem = New GraphicalButton(New Point(120, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Organize)")
 
-        Me.cmdOrganize = New GraphicalButton(New Point(175, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        Me.cmdOrganize = New GraphicalButton(New Point(175, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Save)")
 
-        Me.cmdSave = New GraphicalButton(New Point(230, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        Me.cmdSave = New GraphicalButton(New Point(230, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Load)")
 
-        Me.cmdLoad = New GraphicalButton(New Point(285, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        Me.cmdLoad = New GraphicalButton(New Point(285, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(System)")
 
-        Me.cmdSystem = New GraphicalButton(New Point(340, 230), New Size(50, 50), GraphicalButton.DisplayMode.PixelMask)
+        Me.cmdSystem = New GraphicalButton(New Point(340, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(NextTurn)")
 
         Me.cmdNextTurn = New GraphicalButton(New Point(120, 300), New Size(150, 40), GraphicalButton.DisplayMode.Animated)
@@ -633,7 +629,7 @@ Partial Public Class KingdomScreen
 
         'コントロール登録(Tech)
         With Me.cmdTech
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 0, 0, "")
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 0, "")
             .Visible = True
             .Enabled = True
         End With
@@ -643,7 +639,7 @@ Partial Public Class KingdomScreen
 
         'コントロール登録(Unit)
         With Me.cmdUnit
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 0, 1, "")
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 1, "")
             .Visible = True
             .Enabled = True
         End With
@@ -653,7 +649,7 @@ Partial Public Class KingdomScreen
 
         'コントロール登録(Item)
         With Me.cmdItem
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 0, 2, "")
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 2, "")
             .Visible = True
             .Enabled = True
         End With
@@ -663,7 +659,7 @@ Partial Public Class KingdomScreen
 
         'コントロール登録(Organize)
         With Me.cmdOrganize
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 0, 3, "")
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 3, "")
             .Visible = True
             .Enabled = True
         End With
@@ -673,7 +669,7 @@ Partial Public Class KingdomScreen
 
         'コントロール登録(Save)
         With Me.cmdSave
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 1, 2, "")
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 1, 2, "")
             .Visible = True
             .Enabled = True
         End With
@@ -683,7 +679,7 @@ Partial Public Class KingdomScreen
 
         'コントロール登録(Load)
         With Me.cmdLoad
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 1, 1, "")
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 1, 1, "")
             .Visible = True
             .Enabled = True
         End With
@@ -693,7 +689,7 @@ Partial Public Class KingdomScreen
 
         'コントロール登録(System)
         With Me.cmdSystem
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), 50, 50, 1, 0, "")
+            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 1, 0, "")
             .Visible = True
             .Enabled = True
         End With
@@ -707,11 +703,11 @@ Partial Public Class KingdomScreen
 
         ThisMap = Graphics.FromImage(Me.Disp.Image)
 
-        If e.X >= 400 AndAlso e.X < 1040 AndAlso e.Y >= 180 AndAlso e.Y < 580 Then
+        If e.X >= MapLeft AndAlso e.X < MapLeft + MapWidth AndAlso e.Y >= MapTop AndAlso e.Y < MapTop + MapHeight Then
 
             Dim col As Integer
-            Dim row As Integer = (e.Y - 180) \ 80 + 1
-            col = (e.X - 400) \ 80 + 1
+            Dim row As Integer = (e.Y - MapTop) \ TileSize + 1
+            col = (e.X - MapLeft) \ TileSize + 1
 
             If row = hoverTileRow AndAlso col = hoverTileCol Then ThisMap.Dispose() : Exit Sub
 
@@ -755,7 +751,7 @@ Partial Public Class KingdomScreen
         wdGraphics = Graphics.FromImage(Disp.Image)
         currentArea = nxArea
         Me.DrawAreaName(wdGraphics)
-        wdGraphics.DrawImage(areaBitmaps(nxArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+        wdGraphics.DrawImage(areaBitmaps(nxArea), MapLeft, MapTop, New Rectangle(0, 0, MapWidth, MapHeight), GraphicsUnit.Pixel)
         wdGraphics.Dispose()
         Me.Disp.Refresh()
 
@@ -990,7 +986,7 @@ Partial Public Class KingdomScreen
             Call Me.RenderArea(currentArea)
 
             pGraphics = Graphics.FromImage(Disp.Image)
-            pGraphics.DrawImage(areaBitmaps(currentArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+            pGraphics.DrawImage(areaBitmaps(currentArea), MapLeft, MapTop, New Rectangle(0, 0, MapWidth, MapHeight), GraphicsUnit.Pixel)
 
             Me.DrawKingdomStatus(pGraphics)
 
@@ -1471,7 +1467,7 @@ Partial Public Class KingdomScreen
             wdGraphics = Graphics.FromImage(Disp.Image)
             Me.DrawKingdomStatus(wdGraphics)
             Me.DrawTechProgress(wdGraphics)
-            wdGraphics.DrawImage(areaBitmaps(currentArea), 400, 180, New Rectangle(0, 0, 640, 400), GraphicsUnit.Pixel)
+            wdGraphics.DrawImage(areaBitmaps(currentArea), MapLeft, MapTop, New Rectangle(0, 0, MapWidth, MapHeight), GraphicsUnit.Pixel)
             wdGraphics.Dispose()
 
             Me.Disp.Refresh()
