@@ -147,7 +147,7 @@ Partial Public Class BuildPanel
             '料理、集会、政治体制
             Dim oFood, oIndustry, oTrade As Single
             ' Bonuses add to a base of 1.0 instead of multiplying each other. For example, flag 13
-            ' with bpw(10) and bpw(11) gives industry 1.0+0.5+0.5+1.0 = 3.0.
+            ' with techs 10 and 11 researched gives industry 1.0+0.5+0.5+1.0 = 3.0.
             oFood = 1.0
             oIndustry = 1.0
             oTrade = 1.0

@@ -57,7 +57,7 @@ Public Class MapView
 	''' </summary>
 	Private ListLookedMap As Collection 'WidgetのLookedMap一覧
 	Private WithEvents Disp As PictureBox '表示させるPictureBoxオブジェクト
-	Private AreaImageName As String, AreaMaskImageName As String, AreaMonoImageName As String '作成したウィンドウ名称
+	Private AreaImageName As String, AreaMaskImageName As String, AreaMonoImageName As String 'エリア画像のキー
 	Private AreaBaseImage As Bitmap 'ベースのマップ
 	Private MapWidth As Integer, MapHeight As Integer 'マップサイズ
 	Private PrevPointColor As String 'マウス移動をした時の色

@@ -10,7 +10,7 @@ Public Class MessageForm
     Private blankCanvas As Bitmap
     Private quantityFormat As String = ""
     Private unitPrice As Integer = 0
-    Private valueColumn As String = CStr(0)
+    Private valueColumn As String = "0"
     Private maxTextLength As Integer = 10
 
     ''' <summary>
@@ -27,14 +27,14 @@ Public Class MessageForm
         Me.InitializeComponent()
         '裏の生成pic作成
         Me.Location = location
-        Me.Size = New Size(480, 320)
+        Me.Size = New Size(FormWidth, FormHeight)
         Me.picMain = New PictureBox
         '描画先とするImageオブジェクトを作成する
-        Dim canvas As Bitmap = New Bitmap(480, 320)
+        Dim canvas As Bitmap = New Bitmap(FormWidth, FormHeight)
         'ImageオブジェクトのGraphicsオブジェクトを作成する
         Dim g As Graphics = Graphics.FromImage(canvas)
         '画像を拡大縮小して描画する
-        g.DrawImage(sourceImage, 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+        g.DrawImage(sourceImage, 0, 0, New Rectangle(0, 0, FormWidth, FormHeight), GraphicsUnit.Pixel)
         'リソースを解放する
         g.Dispose()
 
@@ -43,7 +43,7 @@ Public Class MessageForm
             'Picture1 の位置
             .Location = New System.Drawing.Point(0, 0)
             'Picture1 の大きさ
-            .Size = New Size(480, 320)
+            .Size = New Size(FormWidth, FormHeight)
             '表示する画像を指定する
             .Image = canvas
             '表示する
@@ -53,9 +53,9 @@ Public Class MessageForm
         Controls.Add(Me.picMain)
         ' Snapshot of the canvas before any text is drawn. DrawQuantityText pastes from it to
         ' erase the previous quantity line, so it must be taken before any Show call.
-        Me.blankCanvas = New Bitmap(480, 320)
+        Me.blankCanvas = New Bitmap(FormWidth, FormHeight)
         Dim backGraphics As Graphics = Graphics.FromImage(Me.blankCanvas)
-        backGraphics.DrawImage(Me.picMain.Image, 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+        backGraphics.DrawImage(Me.picMain.Image, 0, 0, New Rectangle(0, 0, FormWidth, FormHeight), GraphicsUnit.Pixel)
         backGraphics.Dispose()
         '＊本体の追加
 

@@ -50,7 +50,7 @@ Partial Public Class ProductionDialog
         Threading.Thread.Sleep(w)
         GameState3.Sounds.Play("craft")
 
-        ' The cost is passed to brj before bhe receives the item.
+        ' The cost is taken from the resources before the item goes into production.
         cost = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
         GameState3.Effects.RemoveResources(cost)
         GameState3.Display.StartCrafting(Me.cItemID)
@@ -116,7 +116,7 @@ Partial Public Class ProductionDialog
                 ' Offered only when normal production is allowed. It needs resources of at least
                 ' four times the cost and funds of at least the cost; for a cost of 30, that is
                 ' resources ≥ 120 and funds ≥ 30.
-                Me.cForceCraft.IsActive = If(cost * 4 <= GameState3.Effects.Resources AndAlso cost <= GameState3.Effects.Funds, True, False)
+                Me.cForceCraft.IsActive = cost * 4 <= GameState3.Effects.Resources AndAlso cost <= GameState3.Effects.Funds
             Else
                 Me.OkEnabled = False
                 Me.cForceCraft.IsActive = False

@@ -153,7 +153,7 @@ Partial Public Class SettingsForm
     ''' <param name="P_cChange">値が変わったかを返す変数(true:変わった、false:変わっていない)</param>
     ''' <remarks></remarks>
     Private Sub cSEChange(ByRef P_cCnt As Integer, ByRef P_cChange As Boolean) Handles cSE.ValueChanging
-        ' This is the same pattern as BGM, on the SE row at y 150. Changing SeVolume here
+        ' This is the same pattern as BGM, on the SE row at y 150. Changing the SE volume here
         ' means the ♪ test button plays at the unconfirmed value.
         DrawText(CStr(P_cCnt), 300, 150, 50, 20, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         Display.Refresh()

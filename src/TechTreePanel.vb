@@ -139,7 +139,7 @@ Public Class TechTreePanel
         lcIn.SetResolution(96.012, 96.012)
 
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Tip用BitMap作成")
-        Dim lcTips As New Bitmap(200, 100)
+        Dim lcTips As New Bitmap(cTips幅, cTips高さ)
 
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
         Dim lcGrap As Graphics = Graphics.FromImage(lcIn)
@@ -203,7 +203,7 @@ Public Class TechTreePanel
             GameState3.Profile.GetTechCost(liIndex, lca_pos_y, lca_pos_x)
             ' These are the same offsets and sizes as the drawing constants. Edges do not count.
             ' For example, row 2, column 1 is hit for x 271..369 and y 105..128.
-            If (e.X > 70 + lca_pos_x * 200) AndAlso (e.X < 70 + lca_pos_x * 200 + 100) AndAlso (e.Y > 34 + lca_pos_y * 35) AndAlso (e.Y < 34 + lca_pos_y * 35 + 25) Then
+            If (e.X > cGridLeft + lca_pos_x * cIconサイズ幅) AndAlso (e.X < cGridLeft + lca_pos_x * cIconサイズ幅 + cIconBitMap幅) AndAlso (e.Y > cGridTop + lca_pos_y * cIconサイズ高) AndAlso (e.Y < cGridTop + lca_pos_y * cIconサイズ高 + cIconBitMap高) Then
                 liSelectItem = liIndex
                 Exit For
             End If
@@ -229,18 +229,18 @@ Public Class TechTreePanel
             ' Columns 0-3 put the tip to the right, so column 0 gives x 190. Higher columns put it
             ' 20 px left of the icon, so column 4 gives x 650.
             If lca_pos_x < 4 Then
-                liTipsX = 70 + lca_pos_x * 200 + 100 + 20
+                liTipsX = cGridLeft + lca_pos_x * cIconサイズ幅 + cIconBitMap幅 + 20
             Else
-                liTipsX = 70 + lca_pos_x * 200 - 200 - 20
+                liTipsX = cGridLeft + lca_pos_x * cIconサイズ幅 - cTips幅 - 20
             End If
-            Dim liTipsY As Integer = 34 + lca_pos_y * 35
+            Dim liTipsY As Integer = cGridTop + lca_pos_y * cIconサイズ高
             ' This caps y at 450, so the 100 px tip ends at 550, where the information strip
             ' starts.
             If liTipsY > 450 Then
                 liTipsY = 450
             End If
             Me.pbTips.Location = New Point(liTipsX, liTipsY)
-            Helpers.ApplyAlphaMatrix(Disp.Image, pbTips.Image, New Point(liTipsX, liTipsY), New Size(200, 100), Color.Black, 50)
+            Helpers.ApplyAlphaMatrix(Disp.Image, pbTips.Image, New Point(liTipsX, liTipsY), New Size(cTips幅, cTips高さ), Color.Black, 50)
 
             Dim Tips_Graphics As Graphics = Graphics.FromImage(pbTips.Image)
             Dim lcFont As New Font("MS UI Gothic", 14)
@@ -249,9 +249,9 @@ Public Class TechTreePanel
             lcsfm.Alignment = StringAlignment.Near
             lcsfm.LineAlignment = StringAlignment.Near
             ' A 20 px header line plus an 80 px text area fill the 100 px tip.
-            Dim lcrSenkei As New RectangleF(0, 0, 200, 20)
+            Dim lcrSenkei As New RectangleF(0, 0, cTips幅, 20)
             Tips_Graphics.DrawString(GameState3.Profile.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot10) & " / " & GameState3.Profile.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot3), lcFont, lcbrs, lcrSenkei, lcsfm)
-            lcrSenkei = New RectangleF(0, 20, 200, 80)
+            lcrSenkei = New RectangleF(0, 20, cTips幅, 80)
             Tips_Graphics.DrawString(GameState3.Effects.FindChoiceText(1, liSelectItem), lcFont, lcbrs, lcrSenkei, lcsfm)
 
             Tips_Graphics.Dispose()

@@ -115,7 +115,7 @@ Public Class UnitShopDialog
         GameState3.Sounds.Play("coin")
         With cUnit
             .Name = Me.cUnitName.Text
-            ' Name and new Id are set before bib receives the unit.
+            ' Name and new Id are set before the unit is added.
             .Id = GameState3.Display.NextFreeAdventurerId()
         End With
         GameState3.Display.AddAdventurer(cUnit)
