@@ -1,5 +1,3 @@
-Imports System.Threading
-
 Partial Public Class KingdomScreen
 
     Public Event TechPicked As TechRequested

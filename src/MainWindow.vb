@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' Main form: loads settings and game data in order, then relays events between the title, kingdom,
 ''' technology, save/load and intro screens.
