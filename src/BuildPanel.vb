@@ -41,7 +41,7 @@ Partial Public Class BuildPanel
         Display.Controls.Add(cList)
     End Sub
 
-    Private Sub DrawBuildPreview(tempSelectedIndex As Integer)
+    Private Sub DrawBuildPreview(buildingId As Integer)
         ' Each hover redraws the whole right-hand area, so the old preview is cleared first.
         DrawBackgroundPart(520, 50, 290, 430)
         '背景をやきなおす
@@ -58,7 +58,7 @@ Partial Public Class BuildPanel
                               cBSize, cBSize), GraphicsUnit.Pixel)
 
             '産出
-            Effects.TryFindEvent("改善", tempSelectedIndex, img_tileY, img_tileX)
+            Effects.TryFindEvent("改善", buildingId, img_tileY, img_tileX)
             g.DrawImage(Images.GetImage("建物一覧"), 0, 0, _
                 New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                               cBSize, cBSize), GraphicsUnit.Pixel)
@@ -78,11 +78,11 @@ Partial Public Class BuildPanel
                 pro_food, pro_industry, pro_trade)
             'タイル履歴
             pro_food = pro_food + _
-                       Profile.GetBuildingValue(tempSelectedIndex, 3)
+                       Profile.GetBuildingValue(buildingId, 3)
             pro_industry = pro_industry + _
-                           Profile.GetBuildingValue(tempSelectedIndex, 4)
+                           Profile.GetBuildingValue(buildingId, 4)
             pro_trade = pro_trade + _
-                        Profile.GetBuildingValue(tempSelectedIndex, 5)
+                        Profile.GetBuildingValue(buildingId, 5)
             ' The +1 bonuses apply only to yields already above zero, so an improvement does not
             ' create a yield the tile lacks.
             If pro_food > 0 AndAlso _
@@ -100,7 +100,7 @@ Partial Public Class BuildPanel
 
             '建物
             '博物館がある
-            If tempSelectedIndex = 5 AndAlso _
+            If buildingId = 5 AndAlso _
                img_resource = 7 Then
                 If Profile.IsTechResearched(6) = True Then
                     pro_trade = pro_trade + 1
@@ -116,30 +116,30 @@ Partial Public Class BuildPanel
                 End If
             End If
             '万里の長城を保有に
-            If tempSelectedIndex = 2 Then
+            If buildingId = 2 Then
                 If Profile.IsTechResearched(19) = True Then
                     pro_food = pro_food + 2
                 End If
-            ElseIf tempSelectedIndex = 3 Then
+            ElseIf buildingId = 3 Then
                 If Profile.IsTechResearched(26) = True Then
                     pro_food = pro_food + 2
                 End If
-            ElseIf tempSelectedIndex = 6 Then
+            ElseIf buildingId = 6 Then
                 If Profile.IsTechResearched(52) = True Then
                     pro_trade = pro_trade + 2
                 End If
             End If
             ' Doubling comes after the flat bonuses, so they are doubled too. Because of ElseIf,
             ' at most one of these branches applies.
-            If tempSelectedIndex = 2 AndAlso _
+            If buildingId = 2 AndAlso _
                Profile.HasAdjacentBuilding(cArea, cRow, cCol, 8) = True Then
                 pro_food = pro_food * 2
-            ElseIf tempSelectedIndex = 5 AndAlso _
+            ElseIf buildingId = 5 AndAlso _
                    Profile.HasAdjacentBuilding(cArea, cRow, cCol, 9) = True Then
                 pro_industry = pro_industry * 2
-            ElseIf tempSelectedIndex = 10 Then
+            ElseIf buildingId = 10 Then
                 pro_trade = pro_trade + Profile.CountAdjacentBonuses(cArea, cRow, cCol, 1)
-            ElseIf tempSelectedIndex = 11 Then
+            ElseIf buildingId = 11 Then
                 pro_trade = pro_trade + Profile.CountAdjacentBonuses(cArea, cRow, cCol, 2)
             End If
 
@@ -217,7 +217,7 @@ Partial Public Class BuildPanel
 
         '建設の選択肢表示
         Dim need_trade_resource As Integer
-        need_trade_resource = Profile.GetBuildingValue(tempSelectedIndex, 7)
+        need_trade_resource = Profile.GetBuildingValue(buildingId, 7)
         ' If the cost is affordable, this shows current ⇒ remaining. Otherwise it shows only the
         ' current amount, in red.
         If need_trade_resource <= Effects.Resources Then
@@ -234,7 +234,7 @@ Partial Public Class BuildPanel
         ' Only allowed terrains advance i, so the grid has no gaps. It has 3 columns of 80 px
         ' cells. For example, i = 4 lands at x = 600, y = 320.
         For tmp_tile As Integer = 1 To 8
-            If Profile.HasPrerequisite(tempSelectedIndex, tmp_tile) = True Then
+            If Profile.HasPrerequisite(buildingId, tmp_tile) = True Then
                 Dim img_tileX, img_tileY As Integer
                 Effects.TryFindEvent("タイル", tmp_tile, img_tileY, img_tileX)
                 DrawImageLayer(Images.GetImage("地形一覧"), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80, _
@@ -247,7 +247,7 @@ Partial Public Class BuildPanel
         Dim str_kousetsu As String = ""
 
         ' Indices not listed here leave the description empty.
-        Select Case tempSelectedIndex
+        Select Case buildingId
             Case 2
                 str_kousetsu = "周囲8タイルに風車があると、食料2倍"
             Case 5

@@ -7,16 +7,16 @@ Partial Public Class IntroScreen
     Private WithEvents Disp As PictureBox
 
     Public Sub New(ByVal FM As MainWindow)
-        Dim Img2 As Bitmap
+        Dim Backdrop As Bitmap
         Dim Gr As Graphics
 
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMap作成")
-        Img2 = New Bitmap(1056, 594)
+        Backdrop = New Bitmap(1056, 594)
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMapのResolution処理")
-        Img2.SetResolution(96.012F, 96.012F)
+        Backdrop.SetResolution(96.012F, 96.012F)
 
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
-        Gr = Graphics.FromImage(Img2)
+        Gr = Graphics.FromImage(Backdrop)
         If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像をDraw")
         Gr.DrawImage(GameState3.Images.GetImage("base王国風景画像"), 0, 0, New Rectangle(0, 0, 1056, 594), GraphicsUnit.Pixel)
         Gr.Dispose()
@@ -26,7 +26,7 @@ Partial Public Class IntroScreen
         With Disp
             .Location = New Point(0, 0)
             .Size = New Size(1056, 594)
-            .Image = Img2
+            .Image = Backdrop
             .Visible = False
             .Enabled = False
         End With
@@ -80,18 +80,18 @@ Partial Public Class IntroScreen
         Dim BackImg As Bitmap
         Dim FW As MessageForm
         Dim Gr As Graphics
-        Dim Side As Integer
+        Dim Style As Integer
 
-        Side = CInt(GameState3.Saves("messageform"))
+        Style = CInt(GameState3.Saves("messageform"))
         EscImg = New Bitmap(480, 320)
         Gr = Graphics.FromImage(EscImg)
-        If Side < 1 OrElse Side > 5 Then
+        If Style < 1 OrElse Style > 5 Then
             BackImg = Helpers.CaptureControl(Disp)
             Helpers.ApplyAlphaMatrix(BackImg, EscImg, New Point(288, 137), New Size(480, 320), Color.Black, 50)
             Helpers.DrawBorder(Gr, EscImg.Width, EscImg.Height, 1, Color.Gold)
             BackImg.Dispose()
         Else
-            Gr.DrawImage(GameState3.Images.GetImage("メッセージ画面" & Side), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+            Gr.DrawImage(GameState3.Images.GetImage("メッセージ画面" & Style), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
         End If
         Gr.Dispose()
 
