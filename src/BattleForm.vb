@@ -174,11 +174,11 @@ Public Class BattleForm
         '
         '   画像
         '
-        GameState3.Effects.TryFindEvent("ユニット", unitLevel, row, col)
+        Globals.Economy.TryFindEvent("ユニット", unitLevel, row, col)
         ' Example: row 1 and col 2 give a source origin of (140, 70) in the 70-pixel sheet.
         mUnitX = UnitImageSize * col
         mUnitY = UnitImageSize * row
-        GameState3.Effects.TryFindEvent("モンスター", monsterLevel, row, col)
+        Globals.Economy.TryFindEvent("モンスター", monsterLevel, row, col)
         ' Monster sheet cells are 160 pixels wide and 128 high.
         mMonsterX = MonsterImageWidth * col
         mMonsterY = MonsterImageHeight * row
@@ -193,15 +193,15 @@ Public Class BattleForm
             ' Terrains 2, 11 and 12 use the 背景海 image, and every other value uses 背景陸.
             Case 2, 11, 12
                 ' 背景
-                g.DrawImage(GameState3.Images.GetImage("背景海"), 0, 0, New Rectangle(0, 0, 400, 200), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage("背景海"), 0, 0, New Rectangle(0, 0, 400, 200), GraphicsUnit.Pixel)
             Case Else
                 ' 背景
-                g.DrawImage(GameState3.Images.GetImage("背景陸"), 0, 0, New Rectangle(0, 0, 400, 200), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage("背景陸"), 0, 0, New Rectangle(0, 0, 400, 200), GraphicsUnit.Pixel)
         End Select
         ' 敵
-        g.DrawImage(GameState3.Images.GetImage("モンスター一覧"), 0, 50, New Rectangle(mMonsterX, mMonsterY, MonsterImageWidth, MonsterImageHeight), GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("モンスター一覧"), 0, 50, New Rectangle(mMonsterX, mMonsterY, MonsterImageWidth, MonsterImageHeight), GraphicsUnit.Pixel)
         ' ユニット
-        g.DrawImage(GameState3.Images.GetImage("ユニット一覧"), 230, 108, New Rectangle(mUnitX, mUnitY, UnitImageSize, UnitImageSize), GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("ユニット一覧"), 230, 108, New Rectangle(mUnitX, mUnitY, UnitImageSize, UnitImageSize), GraphicsUnit.Pixel)
         ' mBackground is final at this point and is kept as the erase source for all later frames.
         g.Dispose()
         '

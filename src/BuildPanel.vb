@@ -26,14 +26,14 @@ Partial Public Class BuildPanel
 
         ' Column 4 of the tile record picks the terrain image and is passed with the current
         ' resources to filter the list rows.
-        cKind = Profile.GetCellBonus(cArea, cRow, cCol, 4)
+        cKind = World.GetCellBonus(cArea, cRow, cCol, 4)
 
         cList = New GraphicalGrid(New Point(50, 50), Display.Image)
         With cList
             .CheckMode = False
             .MaxDisplayRows = 21
             .SetScrollBarImage(Images.GetImage("スクロール"))
-            .LoadData(Table.FindHeaders("建設"), Profile.GetBuildingOptions(cKind, Effects.Resources))
+            .LoadData(Table.FindHeaders("建設"), World.GetBuildingOptions(cKind, Economy.Resources))
             .Enabled = True
             .Visible = True
         End With
@@ -52,21 +52,21 @@ Partial Public Class BuildPanel
 
             '地形画像
             Dim img_tileX, img_tileY As Integer
-            Effects.TryFindEvent("タイル", cKind, img_tileY, img_tileX)
+            Economy.TryFindEvent("タイル", cKind, img_tileY, img_tileX)
             g.DrawImage(Images.GetImage("地形一覧"), 0, 0, _
                 New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                               cBSize, cBSize), GraphicsUnit.Pixel)
 
             '産出
-            Effects.TryFindEvent("改善", buildingId, img_tileY, img_tileX)
+            Economy.TryFindEvent("改善", buildingId, img_tileY, img_tileX)
             g.DrawImage(Images.GetImage("建物一覧"), 0, 0, _
                 New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                               cBSize, cBSize), GraphicsUnit.Pixel)
 
-            Dim img_resource As Integer = Profile.GetCellBonus(cArea, cRow, cCol, 5)
+            Dim img_resource As Integer = World.GetCellBonus(cArea, cRow, cCol, 5)
             ' Zero means the tile has no resource, so that layer is skipped.
             If img_resource > 0 Then
-                Effects.TryFindEvent("資源", img_resource, img_tileY, img_tileX)
+                Economy.TryFindEvent("資源", img_resource, img_tileY, img_tileX)
                 g.DrawImage(Images.GetImage("資源一覧"), 0, 0, _
                     New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                                   cBSize, cBSize), GraphicsUnit.Pixel)
@@ -74,27 +74,27 @@ Partial Public Class BuildPanel
 
             'マップデータをもとに計算
             Dim pro_food, pro_industry, pro_trade As Integer
-            Profile.ComputeCellYield(cArea, cRow, cCol, _
+            World.ComputeCellYield(cArea, cRow, cCol, _
                 pro_food, pro_industry, pro_trade)
             'タイル履歴
             pro_food = pro_food + _
-                       Profile.GetBuildingValue(buildingId, 3)
+                       World.GetBuildingValue(buildingId, 3)
             pro_industry = pro_industry + _
-                           Profile.GetBuildingValue(buildingId, 4)
+                           World.GetBuildingValue(buildingId, 4)
             pro_trade = pro_trade + _
-                        Profile.GetBuildingValue(buildingId, 5)
+                        World.GetBuildingValue(buildingId, 5)
             ' The +1 bonuses apply only to yields already above zero, so an improvement does not
             ' create a yield the tile lacks.
             If pro_food > 0 AndAlso _
-               Profile.HasAdjacentBuilding(cArea, cRow, cCol, 10) = True Then
+               World.HasAdjacentBuilding(cArea, cRow, cCol, 10) = True Then
                 pro_food = pro_food + 1
             End If
             If pro_industry > 0 AndAlso _
-               Profile.HasAdjacentBuilding(cArea, cRow, cCol, 11) = True Then
+               World.HasAdjacentBuilding(cArea, cRow, cCol, 11) = True Then
                 pro_industry = pro_industry + 1
             End If
             If pro_trade > 0 AndAlso _
-               Profile.HasAdjacentBuilding(cArea, cRow, cCol, 12) = True Then
+               World.HasAdjacentBuilding(cArea, cRow, cCol, 12) = True Then
                 pro_trade = pro_trade + 1
             End If
 
@@ -102,45 +102,45 @@ Partial Public Class BuildPanel
             '博物館がある
             If buildingId = 5 AndAlso _
                img_resource = 7 Then
-                If Profile.IsTechResearched(6) = True Then
+                If World.IsTechResearched(6) = True Then
                     pro_trade = pro_trade + 1
                 End If
-                If Profile.IsTechResearched(7) = True Then
+                If World.IsTechResearched(7) = True Then
                     pro_trade = pro_trade + 3
                 End If
             End If
             If img_resource = 5 Then
                 '石炭火力発電を保有に
-                If Profile.IsTechResearched(23) = True Then
+                If World.IsTechResearched(23) = True Then
                     pro_industry = pro_industry + 2
                 End If
             End If
             '万里の長城を保有に
             If buildingId = 2 Then
-                If Profile.IsTechResearched(19) = True Then
+                If World.IsTechResearched(19) = True Then
                     pro_food = pro_food + 2
                 End If
             ElseIf buildingId = 3 Then
-                If Profile.IsTechResearched(26) = True Then
+                If World.IsTechResearched(26) = True Then
                     pro_food = pro_food + 2
                 End If
             ElseIf buildingId = 6 Then
-                If Profile.IsTechResearched(52) = True Then
+                If World.IsTechResearched(52) = True Then
                     pro_trade = pro_trade + 2
                 End If
             End If
             ' Doubling comes after the flat bonuses, so they are doubled too. Because of ElseIf,
             ' at most one of these branches applies.
             If buildingId = 2 AndAlso _
-               Profile.HasAdjacentBuilding(cArea, cRow, cCol, 8) = True Then
+               World.HasAdjacentBuilding(cArea, cRow, cCol, 8) = True Then
                 pro_food = pro_food * 2
             ElseIf buildingId = 5 AndAlso _
-                   Profile.HasAdjacentBuilding(cArea, cRow, cCol, 9) = True Then
+                   World.HasAdjacentBuilding(cArea, cRow, cCol, 9) = True Then
                 pro_industry = pro_industry * 2
             ElseIf buildingId = 10 Then
-                pro_trade = pro_trade + Profile.CountAdjacentBonuses(cArea, cRow, cCol, 1)
+                pro_trade = pro_trade + World.CountAdjacentBonuses(cArea, cRow, cCol, 1)
             ElseIf buildingId = 11 Then
-                pro_trade = pro_trade + Profile.CountAdjacentBonuses(cArea, cRow, cCol, 2)
+                pro_trade = pro_trade + World.CountAdjacentBonuses(cArea, cRow, cCol, 2)
             End If
 
             'growUnit 技術効果
@@ -151,31 +151,31 @@ Partial Public Class BuildPanel
             oFood = 1.0
             oIndustry = 1.0
             oTrade = 1.0
-            If Profile.HasAdjacentBuilding(cArea, cRow, cCol, 13) = True Then
+            If World.HasAdjacentBuilding(cArea, cRow, cCol, 13) = True Then
                 oFood = oFood + 0.5
                 oIndustry = oIndustry + 0.5
                 oTrade = oTrade + 0.5
             End If
             '清掃
-            If Profile.IsTechResearched(10) = True Then
+            If World.IsTechResearched(10) = True Then
                 oIndustry = oIndustry + 0.5
             End If
             '財政
-            If Profile.IsTechResearched(11) = True Then
+            If World.IsTechResearched(11) = True Then
                 oIndustry = oIndustry + 1.0
             End If
             '農業、記録
-            If Profile.IsTechResearched(20) = True Then
+            If World.IsTechResearched(20) = True Then
                 oFood = oFood + 0.5
             End If
-            If Profile.IsTechResearched(21) = True Then
+            If World.IsTechResearched(21) = True Then
                 oFood = oFood + 1.0
             End If
             '立法、国際貿易
-            If Profile.IsTechResearched(37) = True Then
+            If World.IsTechResearched(37) = True Then
                 oTrade = oTrade + 0.5
             End If
-            If Profile.IsTechResearched(38) = True Then
+            If World.IsTechResearched(38) = True Then
                 oTrade = oTrade + 0.5
             End If
             '小数点非表示
@@ -217,14 +217,14 @@ Partial Public Class BuildPanel
 
         '建設の選択肢表示
         Dim need_trade_resource As Integer
-        need_trade_resource = Profile.GetBuildingValue(buildingId, 7)
+        need_trade_resource = World.GetBuildingValue(buildingId, 7)
         ' If the cost is affordable, this shows current ⇒ remaining. Otherwise it shows only the
         ' current amount, in red.
-        If need_trade_resource <= Effects.Resources Then
-            DrawText("資源 " & CStr(Effects.Resources) & "⇒" & CStr(Effects.Resources - _
+        If need_trade_resource <= Economy.Resources Then
+            DrawText("資源 " & CStr(Economy.Resources) & "⇒" & CStr(Economy.Resources - _
                             need_trade_resource), 600, 130, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         Else
-            DrawText("資源 " & CStr(Effects.Resources), 600, 130, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
+            DrawText("資源 " & CStr(Economy.Resources), 600, 130, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
         End If
 
 
@@ -234,12 +234,12 @@ Partial Public Class BuildPanel
         ' Only allowed terrains advance i, so the grid has no gaps. It has 3 columns of 80 px
         ' cells. For example, i = 4 lands at x = 600, y = 320.
         For tmp_tile As Integer = 1 To 8
-            If Profile.HasPrerequisite(buildingId, tmp_tile) = True Then
+            If World.HasPrerequisite(buildingId, tmp_tile) = True Then
                 Dim img_tileX, img_tileY As Integer
-                Effects.TryFindEvent("タイル", tmp_tile, img_tileY, img_tileX)
+                Economy.TryFindEvent("タイル", tmp_tile, img_tileY, img_tileX)
                 DrawImageLayer(Images.GetImage("地形一覧"), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80, _
                                  img_tileX * cBSize, img_tileY * cBSize, cBSize, cBSize, True)
-                DrawText(Profile.GetUnitTypeName(tmp_tile), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80 + 60, 80, 20, Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                DrawText(World.GetUnitTypeName(tmp_tile), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80 + 60, 80, 20, Color.White, StringAlignment.Center, StringAlignment.Center, False)
                 i = i + 1
             End If
         Next
@@ -272,10 +272,10 @@ Partial Public Class BuildPanel
 
     Private Sub click_build() Handles MyBase.Confirmed
         Call Sounds.Play("build")
-        Call Profile.AssignBuilding(cArea, cRow, cCol, cTarget)
+        Call World.AssignBuilding(cArea, cRow, cCol, cTarget)
         ' Column 7 is the same cost checked in cList_RowSelected and previewed in
         ' DrawBuildPreview.
-        Call Effects.RemoveResources(Profile.GetBuildingValue(cTarget, 7))
+        Call Economy.RemoveResources(World.GetBuildingValue(cTarget, 7))
     End Sub
 
     Private Sub cList_RowHovered(ByVal rowIndex As Integer, ByVal subIndex As Integer) Handles cList.RowHovered
@@ -289,7 +289,7 @@ Partial Public Class BuildPanel
             cTarget = cList.GetCellText(rowIndex, "ID")
             OkEnabled = True
 
-            If Effects.Resources < Profile.GetBuildingValue(cTarget, 7) Then
+            If Economy.Resources < World.GetBuildingValue(cTarget, 7) Then
                 cTarget = 0
                 OkEnabled = False
             End If

@@ -137,7 +137,7 @@ Partial Public Class Combat
             text = CStr(damage)
         End If
         If mShowDisplay = True Then
-            GameState3.Sounds.Play("damage")
+            Globals.Sounds.Play("damage")
             If isAttacker Then
                 mForm.ShowUnitDamage(text, mWaitTime)
             Else

@@ -61,8 +61,8 @@ Public Class ExplorationPanel
         With cList
             .CheckMode = False
             .MaxDisplayRows = 21
-            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
-            .LoadData(GameState3.Table.FindHeaders("探索"), GameState3.Display.ListIdleAdventurers(GameState3.Profile.GetAssignedCells()))
+            .SetScrollBarImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.FindHeaders("探索"), Globals.Party.ListIdleAdventurers(Globals.World.GetAssignedCells()))
             .Enabled = True
             .Visible = True
         End With
@@ -73,7 +73,7 @@ Public Class ExplorationPanel
         cSearch1 = New GraphicalButton(New Point(540, 360), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cSearch1
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "慎重", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "慎重", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -82,7 +82,7 @@ Public Class ExplorationPanel
         cSearch2 = New GraphicalButton(New Point(620, 360), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cSearch2
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "普通", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "普通", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -91,7 +91,7 @@ Public Class ExplorationPanel
         cSearch3 = New GraphicalButton(New Point(700, 360), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cSearch3
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "大胆", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "大胆", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -102,7 +102,7 @@ Public Class ExplorationPanel
         cBattle1 = New GraphicalButton(New Point(540, 430), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle1
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "攻撃的", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "攻撃的", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -111,7 +111,7 @@ Public Class ExplorationPanel
         cBattle2 = New GraphicalButton(New Point(620, 430), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle2
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "バランス", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "バランス", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -120,7 +120,7 @@ Public Class ExplorationPanel
         cBattle3 = New GraphicalButton(New Point(700, 430), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle3
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "守備的", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "守備的", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -131,7 +131,7 @@ Public Class ExplorationPanel
         cRetreat1 = New GraphicalButton(New Point(540, 500), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cRetreat1
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "早め", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "早め", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -140,7 +140,7 @@ Public Class ExplorationPanel
         cRetreat2 = New GraphicalButton(New Point(620, 500), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cRetreat2
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "普通", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "普通", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -149,7 +149,7 @@ Public Class ExplorationPanel
         cRetreat3 = New GraphicalButton(New Point(700, 500), New Size(145, 25), GraphicalButton.DisplayMode.Highlight)
         With cRetreat3
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "遅め", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "遅め", False, True)
             .Visible = True
             .Enabled = True
         End With
@@ -242,63 +242,63 @@ Public Class ExplorationPanel
     ''' buttons to the stored values, so unsaved presses are replaced.
     ''' </summary>
     Private Sub p本尊一覧表示(ByVal iNum As Integer)
-        Dim ユニットID As Integer = GameState3.Display.GetAdventurerDropTableId(iNum)
+        Dim ユニットID As Integer = Globals.Party.GetAdventurerDropTableId(iNum)
         ' Erases the previous adventurer's panel before drawing over it.
         Call Me.DrawBackgroundPart(540, 50, 250, 280)
         Dim x As Integer, y As Integer
         ' The row is passed before the column. The sheet is read as column x and row y.
-        GameState3.Effects.TryFindEvent("ユニット", ユニットID, y, x)
-        Call Me.DrawImageLayer(GameState3.Images.GetImage("ユニット一覧"), 540, 50, x * cIconSize, y * cIconSize, cIconSize, cIconSize, True)
+        Globals.Economy.TryFindEvent("ユニット", ユニットID, y, x)
+        Call Me.DrawImageLayer(Globals.Images.GetImage("ユニット一覧"), 540, 50, x * cIconSize, y * cIconSize, cIconSize, cIconSize, True)
         ' Six pixels per point of the stat. A value of 10 fills the full 60-pixel strip and 5
         ' fills half.
-        Dim rctSrc As New Rectangle(0, 0, GameState3.Display.GetAdventurerConditionValue(iNum, Unit.UnitStat.Charge) * 6, pImage.Height)
+        Dim rctSrc As New Rectangle(0, 0, Globals.Party.GetAdventurerConditionValue(iNum, Unit.UnitStat.Charge) * 6, pImage.Height)
         Dim G As Graphics = Graphics.FromImage(Display.Image)
         G.DrawImage(pImage, 545, 122, rctSrc, GraphicsUnit.Pixel)
         G.Dispose()
 
-        Dim ユニット資料 As ModeSettings = GameState3.Display.GetArea(ユニットID)
+        Dim ユニット資料 As ModeSettings = Globals.Party.GetArea(ユニットID)
 
 
         ' Equipment slot numbers do not follow the display order. Weapon 0, armour 1,
         ' gauntlets 2, boots 3, shield 4, helmet 5, accessory 6.
         Me.DrawText("武器", 540, 130, 100, 25, Color.White, StringAlignment.Center, StringAlignment.Center, True)
-        Me.DrawText(GameState3.Display.DescribeEquipment(iNum, 0, False), 640, 130, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        Me.DrawText(Globals.Party.DescribeEquipment(iNum, 0, False), 640, 130, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         Me.DrawText("防具", 540, 160, 100, 25, Color.White, StringAlignment.Center, StringAlignment.Center, True)
-        Me.DrawText(GameState3.Display.DescribeEquipment(iNum, 1, False), 640, 160, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        Me.DrawText(Globals.Party.DescribeEquipment(iNum, 1, False), 640, 160, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         Dim iCnt As Integer = 0
         Dim y1 As Integer = 190
         ' Each optional slot takes a row only when its flag is set and pushes later rows down
         ' by 30. The accessory row therefore sits between 190 and 310.
         If ユニット資料.IsActive Then
             Me.DrawText("兜", 540, y1, 100, 25, Color.White, StringAlignment.Center, StringAlignment.Center, True)
-            Me.DrawText(GameState3.Display.DescribeEquipment(iNum, 5, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText(Globals.Party.DescribeEquipment(iNum, 5, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
             y1 += 30
         End If
         If ユニット資料.IsEnabled Then
             Me.DrawText("篭手", 540, y1, 100, 25, Color.White, StringAlignment.Center, StringAlignment.Center, True)
-            Me.DrawText(GameState3.Display.DescribeEquipment(iNum, 2, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText(Globals.Party.DescribeEquipment(iNum, 2, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
             y1 += 30
         End If
         If ユニット資料.IsLocked Then
             Me.DrawText("盾", 540, y1, 100, 25, Color.White, StringAlignment.Center, StringAlignment.Center, True)
-            Me.DrawText(GameState3.Display.DescribeEquipment(iNum, 4, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText(Globals.Party.DescribeEquipment(iNum, 4, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
             y1 += 30
         End If
         If ユニット資料.IsVisible Then
             Me.DrawText("靴", 540, y1, 100, 25, Color.White, StringAlignment.Center, StringAlignment.Center, True)
-            Me.DrawText(GameState3.Display.DescribeEquipment(iNum, 3, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText(Globals.Party.DescribeEquipment(iNum, 3, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
             y1 += 30
         End If
         Me.DrawText("装飾品", 540, y1, 100, 25, Color.White, StringAlignment.Center, StringAlignment.Center, True)
-        Me.DrawText(GameState3.Display.DescribeEquipment(iNum, 6, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        Me.DrawText(Globals.Party.DescribeEquipment(iNum, 6, False), 640, y1, 150, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         y1 += 30
         Me.Display.Refresh()
 
         ' Exploration, battle and return policies are read through Type, Skill and Tier.
         ' Saving uses the same pairing.
-        Call p方針_探索(GameState3.Display.GetAdventurerType(iNum))
-        Call p方針_戦闘(GameState3.Display.GetAdventurerSkill(iNum))
-        Call p方針_帰還(GameState3.Display.GetAdventurerTier(iNum))
+        Call p方針_探索(Globals.Party.GetAdventurerType(iNum))
+        Call p方針_戦闘(Globals.Party.GetAdventurerSkill(iNum))
+        Call p方針_帰還(Globals.Party.GetAdventurerTier(iNum))
     End Sub
 
     ''' <summary>
@@ -386,12 +386,12 @@ Public Class ExplorationPanel
     ''' Skill and Tier pairing used when loading.
     ''' </summary>
     Private Sub p方針保存() Handles MyBase.Confirmed
-        GameState3.Display.SetAdventurerType(pSelectedID, f方針_探索())
-        GameState3.Display.SetAdventurerSkill(pSelectedID, f方針_戦闘())
-        GameState3.Display.SetAdventurerTier(pSelectedID, f方針_帰還())
+        Globals.Party.SetAdventurerType(pSelectedID, f方針_探索())
+        Globals.Party.SetAdventurerSkill(pSelectedID, f方針_戦闘())
+        Globals.Party.SetAdventurerTier(pSelectedID, f方針_帰還())
     End Sub
 
     Private Sub pサウンド再生(ByVal soundName As String) Handles cList.SoundRequested
-        GameState3.Sounds.Play(soundName)
+        Globals.Sounds.Play(soundName)
     End Sub
 End Class

@@ -464,8 +464,8 @@ Partial Public Class TitleScreen
     Public Function LoadTitleScreen(ByRef target As Form) As Boolean
         Dim result As Boolean
         Dim path As String = Application.StartupPath & "\Data\title.yrt"
-        If GameState3.Game.FileExists(path) Then
-            Dim data() As Byte = GameState3.Game.ReadAllBytes(path)
+        If Globals.Files.FileExists(path) Then
+            Dim data() As Byte = Globals.Files.ReadAllBytes(path)
             Dim image As Bitmap = Helpers.BytesToBitmap(Helpers.DecodeSegment(data, 0, data.Length - 1))
             ' The form is sized to the image, so the label positions below are pixel positions on
             ' the title image.

@@ -4,16 +4,16 @@ Imports System.Text.Encoding
 ''' Shared game objects. They start as Nothing, so Images must be set before any MapView draws, and
 ''' Table before BuildTableLayouts runs.
 ''' </summary>
-Module GameState3
+Module Globals
     Public Images As ImageCache
     Public Sounds As SoundManager
-    Public Game As FileHelper
-    Public Profile As GameState2
-    Public Display As GameState
-    Public Effects As SaveData
+    Public Files As FileHelper
+    Public World As GameState2
+    Public Party As GameState
+    Public Economy As SaveData
     Public Table As Helpers.HeaderCollection
-    Public Player As MainWindow
-    Public Saves As SettingsStore
+    Public MainForm As MainWindow
+    Public Settings As SettingsStore
     Public AppTitle As String = "王国を作ろうⅡ"
     Public IsReady As Boolean = False
     Public LogPath As String = Application.StartupPath & "\log.txt" 'ログファイル

@@ -10,18 +10,18 @@ Partial Public Class IntroScreen
         Dim Backdrop As Bitmap
         Dim Gr As Graphics
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMap作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "BitMap作成")
         Backdrop = New Bitmap(1056, 594)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMapのResolution処理")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "BitMapのResolution処理")
         Backdrop.SetResolution(96.012F, 96.012F)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Graphics作成")
         Gr = Graphics.FromImage(Backdrop)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像をDraw")
-        Gr.DrawImage(GameState3.Images.GetImage("base王国風景画像"), 0, 0, New Rectangle(0, 0, 1056, 594), GraphicsUnit.Pixel)
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "画像をDraw")
+        Gr.DrawImage(Globals.Images.GetImage("base王国風景画像"), 0, 0, New Rectangle(0, 0, 1056, 594), GraphicsUnit.Pixel)
         Gr.Dispose()
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Disp作成")
         Disp = New PictureBox
         With Disp
             .Location = New Point(0, 0)
@@ -31,10 +31,10 @@ Partial Public Class IntroScreen
             .Enabled = False
         End With
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp登録")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Disp登録")
         FM.Controls.Add(Disp)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Movie)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(Movie)")
         cMovie = New GraphicalMovieControl(New Point(178, 37), New Size(700, 500))
         With cMovie
             .FontSize = 12
@@ -44,7 +44,7 @@ Partial Public Class IntroScreen
             .SetImage(Disp.Image)
             .Visible = True
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Movie登録")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Movie登録")
         Disp.Controls.Add(cMovie)
 
         AddHandler Disp.Click, AddressOf DispClick
@@ -82,7 +82,7 @@ Partial Public Class IntroScreen
         Dim Gr As Graphics
         Dim Style As Integer
 
-        Style = CInt(GameState3.Saves("messageform"))
+        Style = CInt(Globals.Settings("messageform"))
         EscImg = New Bitmap(480, 320)
         Gr = Graphics.FromImage(EscImg)
         If Style < 1 OrElse Style > 5 Then
@@ -91,7 +91,7 @@ Partial Public Class IntroScreen
             Helpers.DrawBorder(Gr, EscImg.Width, EscImg.Height, 1, Color.Gold)
             BackImg.Dispose()
         Else
-            Gr.DrawImage(GameState3.Images.GetImage("メッセージ画面" & Style), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+            Gr.DrawImage(Globals.Images.GetImage("メッセージ画面" & Style), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
         End If
         Gr.Dispose()
 

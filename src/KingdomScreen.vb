@@ -58,22 +58,22 @@ Partial Public Class KingdomScreen
         Dim tradeYield As Integer
 
         '座標作成
-        terrain = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Shield)
-        resource = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Energy)
-        building = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Ammo)
-        unitId = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Armor)
+        terrain = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Shield)
+        resource = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Energy)
+        building = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Ammo)
+        unitId = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Armor)
         px = (XIndex - 1) * TileSize
         py = (YIndex - 1) * TileSize
 
         '地形描画
-        Select Case GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Delay)
+        Select Case Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Delay)
             Case 0 '未探索
             Case 1, 2 '探索可能，探索中
 
                 '背景描画
 
-                GameState3.Effects.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
-                g.DrawImage(GameState3.Images.GetImage("半透明地形一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
+                Globals.Economy.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
+                g.DrawImage(Globals.Images.GetImage("半透明地形一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
 
                 '探索進捗バー描画
 
@@ -81,14 +81,14 @@ Partial Public Class KingdomScreen
                 Dim iNow As Integer
                 Dim iPoint As Integer
 
-                iMax = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.MaxCharge)
-                iNow = GameState3.Profile.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Charge)
+                iMax = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.MaxCharge)
+                iNow = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Charge)
 
                 iPoint = CInt(iNow / iMax * 60)
 
                 If iPoint > 0 Then
 
-                    g.DrawImage(GameState3.Images.GetImage("タイル探索"), px + 2, py + 70 - iPoint, New Rectangle(0, 60 - iPoint, 5, iPoint), GraphicsUnit.Pixel)
+                    g.DrawImage(Globals.Images.GetImage("タイル探索"), px + 2, py + 70 - iPoint, New Rectangle(0, 60 - iPoint, 5, iPoint), GraphicsUnit.Pixel)
 
                 End If
 
@@ -98,14 +98,14 @@ Partial Public Class KingdomScreen
 
                     'ユニット描画
 
-                    unitImage = GameState3.Display.GetAdventurerDropTableId(unitId)
-                    GameState3.Effects.TryFindEvent("ユニット", unitImage, sheetRow, sheetCol)
-                    g.DrawImage(GameState3.Images.GetImage("ユニット一覧"), px + 5, py + 5, New Rectangle(sheetCol * 70, sheetRow * 70, 70, 70), GraphicsUnit.Pixel)
+                    unitImage = Globals.Party.GetAdventurerDropTableId(unitId)
+                    Globals.Economy.TryFindEvent("ユニット", unitImage, sheetRow, sheetCol)
+                    g.DrawImage(Globals.Images.GetImage("ユニット一覧"), px + 5, py + 5, New Rectangle(sheetCol * 70, sheetRow * 70, 70, 70), GraphicsUnit.Pixel)
 
                     'HPバー描画
 
-                    iPoint = GameState3.Display.GetAdventurerRank(unitId)
-                    g.DrawImage(GameState3.Images.GetImage("タイル耐久"), px + 73, py + 70 - iPoint, New Rectangle(0, 60 - iPoint, 5, iPoint), GraphicsUnit.Pixel)
+                    iPoint = Globals.Party.GetAdventurerRank(unitId)
+                    g.DrawImage(Globals.Images.GetImage("タイル耐久"), px + 73, py + 70 - iPoint, New Rectangle(0, 60 - iPoint, 5, iPoint), GraphicsUnit.Pixel)
 
                 End If
 
@@ -113,29 +113,29 @@ Partial Public Class KingdomScreen
 
                 '背景描画
 
-                GameState3.Effects.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
-                g.DrawImage(GameState3.Images.GetImage("地形一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
+                Globals.Economy.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
+                g.DrawImage(Globals.Images.GetImage("地形一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
 
                 '建物描画
 
-                GameState3.Effects.TryFindEvent("改善", building, sheetRow, sheetCol)
+                Globals.Economy.TryFindEvent("改善", building, sheetRow, sheetCol)
                 If building > 0 Then
-                    g.DrawImage(GameState3.Images.GetImage("建物一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
+                    g.DrawImage(Globals.Images.GetImage("建物一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
                 End If
 
                 '資源描画
 
                 If resource > 0 Then
-                    GameState3.Effects.TryFindEvent("資源", resource, sheetRow, sheetCol)
-                    g.DrawImage(GameState3.Images.GetImage("資源一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
+                    Globals.Economy.TryFindEvent("資源", resource, sheetRow, sheetCol)
+                    g.DrawImage(Globals.Images.GetImage("資源一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
                 End If
 
                 '背景描画
-                g.DrawImage(GameState3.Images.GetImage("タイル情報"), px, py, New Rectangle(0, 0, TileSize, TileSize), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage("タイル情報"), px, py, New Rectangle(0, 0, TileSize, TileSize), GraphicsUnit.Pixel)
 
                 '生産値描画
 
-                GameState3.Profile.ComputeCellYield(ArIndex, YIndex, XIndex, foodYield, resourceYield, tradeYield)
+                Globals.World.ComputeCellYield(ArIndex, YIndex, XIndex, foodYield, resourceYield, tradeYield)
                 FT = New Font("MS UI Gothic", 14)
                 SR = New SolidBrush(Color.Gold)
                 sf = New StringFormat()
@@ -160,11 +160,11 @@ Partial Public Class KingdomScreen
 
         'タイルライン描画
 
-        g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py + TileSize - 3, New Rectangle(0, 0, TileSize, 3), GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("タイルライン"), px, py + TileSize - 3, New Rectangle(0, 0, TileSize, 3), GraphicsUnit.Pixel)
 
     End Sub
     Private Sub ClearTileStatus(ByRef g As Graphics)
-        g.DrawImage(GameState3.Images.GetImage("王国風景"), 600, 150, New Rectangle(600, 150, 180, 22), GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("王国風景"), 600, 150, New Rectangle(600, 150, 180, 22), GraphicsUnit.Pixel)
     End Sub
     Private Sub DrawTileStatus(ByRef g As Graphics, YIndex As Integer, XIndex As Integer)
         Dim rcf As New RectangleF(600, 155, 180, 20)
@@ -181,7 +181,7 @@ Partial Public Class KingdomScreen
         '描画
 
         s = ""
-        tileState = GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Delay)
+        tileState = Globals.World.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Delay)
 
         FT = New Font("MS UI Gothic", 13)
         SR = New SolidBrush(Color.White)
@@ -197,12 +197,12 @@ Partial Public Class KingdomScreen
                 s = "探索できます"
             Case 2
                 Dim explorer As Integer
-                explorer = GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Armor)
-                s = "探索中(" & GameState3.Display.GetAdventurerName(explorer) & ")"
+                explorer = Globals.World.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Armor)
+                s = "探索中(" & Globals.Party.GetAdventurerName(explorer) & ")"
             Case 3
                 s = "改善を建設できます"
             Case 4
-                s = "改善を建設中(" & CStr(GameState3.Profile.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Cooldown)) & "ヶ月)"
+                s = "改善を建設中(" & CStr(Globals.World.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Cooldown)) & "ヶ月)"
             Case 5
                 s = "改善を解体できます"
             Case 6
@@ -227,14 +227,14 @@ Partial Public Class KingdomScreen
             d = 0
         End If
 
-        g.DrawImage(GameState3.Images.GetImage("タイルライン"), px, py, New Rectangle(0, d, TileSize, 3), GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("タイルライン"), px, py, New Rectangle(0, d, TileSize, 3), GraphicsUnit.Pixel)
 
     End Sub
     ''' <summary>
     ''' 毎ターンの維持費: 3 funds for each unit the kingdom keeps.
     ''' </summary>
     Private Function GetConsumption() As Integer
-        Return GameState3.Display.GetAdventurerCount() * 3
+        Return Globals.Party.GetAdventurerCount() * 3
     End Function
     Private Sub DrawKingdomStatus(ByRef g As Graphics)
 
@@ -267,22 +267,22 @@ Partial Public Class KingdomScreen
         resourceYield = 0
         fundsYield = 0
 
-        GameState3.Profile.AddCellYields(foodYield, resourceYield, fundsYield)
+        Globals.World.AddCellYields(foodYield, resourceYield, fundsYield)
 
         '背景描画
 
-        g.DrawImage(GameState3.Images.GetImage("王国風景"), 62, 52, New Rectangle(62, 52, 300, 122), GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("王国風景"), 62, 52, New Rectangle(62, 52, 300, 122), GraphicsUnit.Pixel)
 
         '描画
 
-        g.DrawString(CStr(GameState3.Effects.GetYear()), FT, SR, New RectangleF(170, 52, 38, 32), sfRT)
-        g.DrawString(CStr(GameState3.Effects.GetMonth()), FT, SR, New RectangleF(220, 52, 35, 32), sfRT)
-        g.DrawString(CStr(GameState3.Effects.Population), FT, SR, New RectangleF(62, 76, 36, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.GetLevelThreshold(GameState3.Effects.Population + 1)), FT, SR, New RectangleF(110, 76, 65, 19), sfLT)
+        g.DrawString(CStr(Globals.Economy.GetYear()), FT, SR, New RectangleF(170, 52, 38, 32), sfRT)
+        g.DrawString(CStr(Globals.Economy.GetMonth()), FT, SR, New RectangleF(220, 52, 35, 32), sfRT)
+        g.DrawString(CStr(Globals.Economy.Population), FT, SR, New RectangleF(62, 76, 36, 19), sfRT)
+        g.DrawString(CStr(Globals.Economy.GetLevelThreshold(Globals.Economy.Population + 1)), FT, SR, New RectangleF(110, 76, 65, 19), sfLT)
         g.DrawString(foodYield.ToString, FT, SR, New RectangleF(226, 76, 45, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.Food), FT, SR, New RectangleF(280, 76, 64, 65), sfLT)
+        g.DrawString(CStr(Globals.Economy.Food), FT, SR, New RectangleF(280, 76, 64, 65), sfLT)
         g.DrawString(fundsYield.ToString, FT, SR, New RectangleF(62, 101, 45, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.Funds), FT, SR, New RectangleF(114, 101, 65, 19), sfLT)
+        g.DrawString(CStr(Globals.Economy.Funds), FT, SR, New RectangleF(114, 101, 65, 19), sfLT)
         upkeep = GetConsumption()
         If upkeep > fundsYield Then
             g.DrawString(upkeep.ToString, FT, SR2, New RectangleF(226, 101, 66, 19), sfRT)
@@ -290,13 +290,13 @@ Partial Public Class KingdomScreen
             g.DrawString(upkeep.ToString, FT, SR, New RectangleF(226, 101, 66, 19), sfRT)
         End If
         g.DrawString(resourceYield.ToString, FT, SR, New RectangleF(62, 126, 45, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.Resources), FT, SR, New RectangleF(114, 126, 65, 19), sfLT)
-        g.DrawString(CStr(GameState3.Effects.BuildSlots - GameState3.Profile.CountBuildingCells()), FT, SR, New RectangleF(226, 126, 42, 19), sfRT)
-        g.DrawString(CStr(GameState3.Effects.BuildSlots), FT, SR, New RectangleF(282, 126, 58, 19), sfLT)
-        g.DrawString(CStr(GameState3.Display.GetAdventurerCount() - GameState3.Profile.CountPendingCells()), FT, SR, New RectangleF(62, 152, 45, 18), sfRT)
-        g.DrawString(CStr(GameState3.Display.GetAdventurerCount()), FT, SR, New RectangleF(116, 152, 59, 18), sfLT)
-        g.DrawString(CStr(GameState3.Effects.CraftSlots - GameState3.Display.GetCraftingCount()), FT, SR, New RectangleF(247, 152, 22, 18), sfRT)
-        g.DrawString(CStr(GameState3.Effects.CraftSlots), FT, SR, New RectangleF(283, 152, 57, 18), sfLT)
+        g.DrawString(CStr(Globals.Economy.Resources), FT, SR, New RectangleF(114, 126, 65, 19), sfLT)
+        g.DrawString(CStr(Globals.Economy.BuildSlots - Globals.World.CountBuildingCells()), FT, SR, New RectangleF(226, 126, 42, 19), sfRT)
+        g.DrawString(CStr(Globals.Economy.BuildSlots), FT, SR, New RectangleF(282, 126, 58, 19), sfLT)
+        g.DrawString(CStr(Globals.Party.GetAdventurerCount() - Globals.World.CountPendingCells()), FT, SR, New RectangleF(62, 152, 45, 18), sfRT)
+        g.DrawString(CStr(Globals.Party.GetAdventurerCount()), FT, SR, New RectangleF(116, 152, 59, 18), sfLT)
+        g.DrawString(CStr(Globals.Economy.CraftSlots - Globals.Party.GetCraftingCount()), FT, SR, New RectangleF(247, 152, 22, 18), sfRT)
+        g.DrawString(CStr(Globals.Economy.CraftSlots), FT, SR, New RectangleF(283, 152, 57, 18), sfLT)
 
         FT.Dispose()
         SR.Dispose()
@@ -320,9 +320,9 @@ Partial Public Class KingdomScreen
         SR = New SolidBrush(Color.White)
 
         BoxRect = New Rectangle(600, 125, 180, 20)
-        g.DrawImage(GameState3.Images.GetImage("王国風景"), 600, 125, BoxRect, GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("王国風景"), 600, 125, BoxRect, GraphicsUnit.Pixel)
         rcf = BoxRect
-        g.DrawString(GameState3.Profile.GetTileDescription(currentArea) + GameState3.Profile.GetTerrainName(currentArea), FT, SR, rcf, sf)
+        g.DrawString(Globals.World.GetTileDescription(currentArea) + Globals.World.GetTerrainName(currentArea), FT, SR, rcf, sf)
 
         FT.Dispose()
         SR.Dispose()
@@ -344,7 +344,7 @@ Partial Public Class KingdomScreen
         SR = New SolidBrush(Color.White)
 
         BoxRect = New Rectangle(890, 120, 150, 25)
-        g.DrawImage(GameState3.Images.GetImage("王国風景"), 890, 120, BoxRect, GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("王国風景"), 890, 120, BoxRect, GraphicsUnit.Pixel)
 
         rcf = BoxRect
         g.DrawString(s, FT, SR, rcf, sf)
@@ -358,7 +358,7 @@ Partial Public Class KingdomScreen
 
         '背景
 
-        g.DrawImage(GameState3.Images.GetImage("技術バーbase"), 10, 190, New Rectangle(0, 0, 350, 30), GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("技術バーbase"), 10, 190, New Rectangle(0, 0, 350, 30), GraphicsUnit.Pixel)
 
         '描画
 
@@ -369,7 +369,7 @@ Partial Public Class KingdomScreen
         Dim sf As StringFormat
         Dim s As String
 
-        techId = GameState3.Profile.GetFirstQueuedTech()
+        techId = Globals.World.GetFirstQueuedTech()
 
         s = "技術:"
 
@@ -384,9 +384,9 @@ Partial Public Class KingdomScreen
             Dim nextPercent As Integer
             Dim perTurn As Integer
 
-            progress = GameState3.Profile.GetTechEffect(techId, LimitedSession.LimitedField.Slot10)
-            cost = GameState3.Profile.GetTechEffect(techId, LimitedSession.LimitedField.Slot3)
-            perTurn = GameState3.Effects.Population
+            progress = Globals.World.GetTechEffect(techId, LimitedSession.LimitedField.Slot10)
+            cost = Globals.World.GetTechEffect(techId, LimitedSession.LimitedField.Slot3)
+            perTurn = Globals.Economy.Population
             nextPercent = CInt(Fix((progress + perTurn) / cost * 100.0))
             If nextPercent > 100 Then
                 nextPercent = 100
@@ -394,17 +394,17 @@ Partial Public Class KingdomScreen
 
             If nextPercent > 0 Then
 
-                g.DrawImage(GameState3.Images.GetImage("技術バーnext"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (nextPercent / 100.0)), 30), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage("技術バーnext"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (nextPercent / 100.0)), 30), GraphicsUnit.Pixel)
 
             End If
 
             If progress > 0 Then
 
-                g.DrawImage(GameState3.Images.GetImage("技術バーnow"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (progress / cost)), 30), GraphicsUnit.Pixel)
+                g.DrawImage(Globals.Images.GetImage("技術バーnow"), 10, 190, New Rectangle(0, 0, CInt(350.0 * (progress / cost)), 30), GraphicsUnit.Pixel)
 
             End If
 
-            s = s + GameState3.Profile.GetTechName(techId) + " (" + CStr(Math.Ceiling((cost - progress) / perTurn)) + "turn)"
+            s = s + Globals.World.GetTechName(techId) + " (" + CStr(Math.Ceiling((cost - progress) / perTurn)) + "turn)"
 
         End If
 
@@ -431,7 +431,7 @@ Partial Public Class KingdomScreen
 
         'Area地形マップを描画
 
-        pAreaNow.DrawImage(GameState3.Images.GetImage("王国風景"), 0, 0, New Rectangle(MapLeft, MapTop, MapWidth, MapHeight), GraphicsUnit.Pixel)
+        pAreaNow.DrawImage(Globals.Images.GetImage("王国風景"), 0, 0, New Rectangle(MapLeft, MapTop, MapWidth, MapHeight), GraphicsUnit.Pixel)
 
         For sDIndexY = 1 To 5
             For sDIndexX = 1 To 8
@@ -473,7 +473,7 @@ Partial Public Class KingdomScreen
         For p1 As Integer = 1 To 20
 
             Me.RenderArea(p1)
-            Me.cMap.SetEntryShown(p1, GameState3.Profile.IsTileRevealed(p1))
+            Me.cMap.SetEntryShown(p1, Globals.World.IsTileRevealed(p1))
 
         Next p1
 
@@ -501,29 +501,29 @@ Partial Public Class KingdomScreen
 
         '【処理】
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像Size取得")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "画像Size取得")
 
-        BackSize = GameState3.Images.GetImageSize("王国風景")
+        BackSize = Globals.Images.GetImageSize("王国風景")
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "MainBitmap作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "MainBitmap作成")
 
         WorkBmp = New Bitmap(BackSize.Width, BackSize.Height)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像のResolution処理")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "画像のResolution処理")
 
         WorkBmp.SetResolution(96.012F, 96.012F)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Graphics作成")
 
         pAreaNow = Graphics.FromImage(WorkBmp)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Main画面Draw")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Main画面Draw")
 
-        pAreaNow.DrawImage(GameState3.Images.GetImage("王国風景"), 0, 0, New Rectangle(0, 0, BackSize.Width, BackSize.Height), GraphicsUnit.Pixel)
+        pAreaNow.DrawImage(Globals.Images.GetImage("王国風景"), 0, 0, New Rectangle(0, 0, BackSize.Width, BackSize.Height), GraphicsUnit.Pixel)
 
         pAreaNow.Dispose()
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Disp作成")
 
         Me.Disp = New PictureBox()
         With Me.Disp
@@ -534,23 +534,23 @@ Partial Public Class KingdomScreen
             .Enabled = False
         End With
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp登録")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Disp登録")
 
         owner.Controls.Add(Me.Disp)
 
         For ip As Integer = 0 To 20
 
-            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Area作成" & CStr(ip))
+            If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Area作成" & CStr(ip))
 
             areaBitmaps(ip) = New Bitmap(MapWidth, MapHeight)
 
-            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "AreaのResolution処理" & CStr(ip))
+            If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "AreaのResolution処理" & CStr(ip))
 
             areaBitmaps(ip).SetResolution(Me.Disp.Image.HorizontalResolution, Me.Disp.Image.VerticalResolution)
 
         Next
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Map作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Map作成")
 
         Me.cMap = New MapView(Me.Disp, 890, 20, 150, 100, "ミニマップbase", "ミニマップmask", "ミニマップmove")
 
@@ -558,43 +558,43 @@ Partial Public Class KingdomScreen
 
             For p1 As Integer = 1 To 20
 
-                If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "マップ登録" & CStr(p1))
+                If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "マップ登録" & CStr(p1))
 
-                .AddEntry(p1, GameState3.Profile.GetTileDescription(p1) + GameState3.Profile.GetTerrainName(p1), GameState3.Profile.GetTileCategory(p1), False)
+                .AddEntry(p1, Globals.World.GetTileDescription(p1) + Globals.World.GetTerrainName(p1), Globals.World.GetTileCategory(p1), False)
 
             Next p1
 
         End With
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Tech)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(Tech)")
 
         Me.cmdTech = New GraphicalButton(New Point(10, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Unit)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(Unit)")
 
         Me.cmdUnit = New GraphicalButton(New Point(65, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Item)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(Item)")
 
         Me.cmdItem = New GraphicalButton(New Point(120, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Organize)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(Organize)")
 
         Me.cmdOrganize = New GraphicalButton(New Point(175, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Save)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(Save)")
 
         Me.cmdSave = New GraphicalButton(New Point(230, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Load)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(Load)")
 
         Me.cmdLoad = New GraphicalButton(New Point(285, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(System)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(System)")
 
         Me.cmdSystem = New GraphicalButton(New Point(340, 230), New Size(MenuButtonSize, MenuButtonSize), GraphicalButton.DisplayMode.PixelMask)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(NextTurn)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(NextTurn)")
 
         Me.cmdNextTurn = New GraphicalButton(New Point(120, 300), New Size(150, 40), GraphicalButton.DisplayMode.Animated)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Log)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(Log)")
 
         Me.txLog = New GraphicalReportControl(New Point(10, 360), New Size(350, 216), GraphicalReportControl.ReportMode.Paged)
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(Report)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(Report)")
 
         Me.txReport = New GraphicalReportControl(New Point(10, 360), New Size(350, 216), GraphicalReportControl.ReportMode.Scrolling)
 
@@ -602,7 +602,7 @@ Partial Public Class KingdomScreen
         With Me.txLog
             .RenderImage(Me.Disp.Image)
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Log)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(Log)")
 
         Me.Disp.Controls.Add(Me.txLog)
 
@@ -611,87 +611,87 @@ Partial Public Class KingdomScreen
             .RenderImage(Me.Disp.Image)
             .Visible = False
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Report)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(Report)")
 
         Me.Disp.Controls.Add(Me.txReport)
 
         'コントロール登録(NextTurn)
         With Me.cmdNextTurn
-            .BuildFadeFrames(Me.Disp.Image, GameState3.Images.GetImage("NextTurn"), 6, 70, GameState3.IsReady)
+            .BuildFadeFrames(Me.Disp.Image, Globals.Images.GetImage("NextTurn"), 6, 70, Globals.IsReady)
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(NextTurn)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(NextTurn)")
 
         Me.Disp.Controls.Add(Me.cmdNextTurn)
 
         'コントロール登録(Tech)
         With Me.cmdTech
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 0, "")
+            .SetImagePair(Me.Disp.Image, Globals.Images.GetImage("メニュbase"), Globals.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 0, "")
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Tech)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(Tech)")
 
         Me.Disp.Controls.Add(Me.cmdTech)
 
         'コントロール登録(Unit)
         With Me.cmdUnit
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 1, "")
+            .SetImagePair(Me.Disp.Image, Globals.Images.GetImage("メニュbase"), Globals.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 1, "")
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Unit)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(Unit)")
 
         Me.Disp.Controls.Add(Me.cmdUnit)
 
         'コントロール登録(Item)
         With Me.cmdItem
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 2, "")
+            .SetImagePair(Me.Disp.Image, Globals.Images.GetImage("メニュbase"), Globals.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 2, "")
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Item)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(Item)")
 
         Me.Disp.Controls.Add(Me.cmdItem)
 
         'コントロール登録(Organize)
         With Me.cmdOrganize
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 3, "")
+            .SetImagePair(Me.Disp.Image, Globals.Images.GetImage("メニュbase"), Globals.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 0, 3, "")
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Organize)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(Organize)")
 
         Me.Disp.Controls.Add(Me.cmdOrganize)
 
         'コントロール登録(Save)
         With Me.cmdSave
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 1, 2, "")
+            .SetImagePair(Me.Disp.Image, Globals.Images.GetImage("メニュbase"), Globals.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 1, 2, "")
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Save)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(Save)")
 
         Me.Disp.Controls.Add(Me.cmdSave)
 
         'コントロール登録(Load)
         With Me.cmdLoad
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 1, 1, "")
+            .SetImagePair(Me.Disp.Image, Globals.Images.GetImage("メニュbase"), Globals.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 1, 1, "")
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(Load)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(Load)")
 
         Me.Disp.Controls.Add(Me.cmdLoad)
 
         'コントロール登録(System)
         With Me.cmdSystem
-            .SetImagePair(Me.Disp.Image, GameState3.Images.GetImage("メニュbase"), GameState3.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 1, 0, "")
+            .SetImagePair(Me.Disp.Image, Globals.Images.GetImage("メニュbase"), Globals.Images.GetImage("メニュover"), MenuButtonSize, MenuButtonSize, 1, 0, "")
             .Visible = True
             .Enabled = True
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール登録(System)")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール登録(System)")
 
         Me.Disp.Controls.Add(Me.cmdSystem)
 
@@ -717,7 +717,7 @@ Partial Public Class KingdomScreen
             DrawTileLine(ThisMap, row, col, True)
             DrawTileStatus(ThisMap, row, col)
 
-            GameState3.Sounds.Play("mousemove")
+            Globals.Sounds.Play("mousemove")
 
             hoverTileRow = row
             hoverTileCol = col
@@ -778,14 +778,14 @@ Partial Public Class KingdomScreen
 
         If Disp.Visible = False OrElse Disp.Enabled = False Then Exit Sub
 
-        If GameState3.Effects.Population > 1 Then
+        If Globals.Economy.Population > 1 Then
 
             Dim locFrame As UnitShopDialog
             Dim locGraphics As Graphics
             Dim locPoint As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
             Dim locSize As New Size(800, 560)
 
-            locFrame = New UnitShopDialog(New Point(CInt(locPoint.X + (GameState3.Player.ClientSize.Width - locSize.Width) / 2), CInt(locPoint.Y + (GameState3.Player.ClientSize.Height - locSize.Height) / 2)), locSize, "募兵")
+            locFrame = New UnitShopDialog(New Point(CInt(locPoint.X + (Globals.MainForm.ClientSize.Width - locSize.Width) / 2), CInt(locPoint.Y + (Globals.MainForm.ClientSize.Height - locSize.Height) / 2)), locSize, "募兵")
             locFrame.ShowDialog()
             locFrame.Dispose()
 
@@ -804,7 +804,7 @@ Partial Public Class KingdomScreen
         Dim frm As MessageForm
         Dim g As Graphics
         Dim ret As Boolean
-        Dim style As Integer = CInt(GameState3.Saves("messageform"))
+        Dim style As Integer = CInt(Globals.Settings("messageform"))
 
         workBmp = New Bitmap(480, 320)
         g = Graphics.FromImage(workBmp)
@@ -818,7 +818,7 @@ Partial Public Class KingdomScreen
             Helpers.DrawBorder(g, workBmp.Width, workBmp.Height, 1, Color.Gold)
             backBmp.Dispose()
         Else
-            g.DrawImage(GameState3.Images.GetImage("メッセージ画面" & CStr(style)), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+            g.DrawImage(Globals.Images.GetImage("メッセージ画面" & CStr(style)), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
         End If
 
         g.Dispose()
@@ -855,11 +855,11 @@ Partial Public Class KingdomScreen
         Dim s1size As Size
         Dim Num As String
 
-        If GameState3.Effects.CraftSlots > GameState3.Display.GetCraftingCount() Then
+        If Globals.Economy.CraftSlots > Globals.Party.GetCraftingCount() Then
 
             p1point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
             s1size = New Size(800, 560)
-            Frame = New ProductionDialog(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, "作成")
+            Frame = New ProductionDialog(New Point(CInt(p1point.X + (Globals.MainForm.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (Globals.MainForm.ClientSize.Height - s1size.Height) / 2)), s1size, "作成")
 
             Frame.ShowDialog()
             Frame.Close()
@@ -872,8 +872,8 @@ Partial Public Class KingdomScreen
         Else
 
             Num = ""
-            If GameState3.Display.GetCraftingCount() > 0 Then
-                Num = GameState3.Display.DescribeCrafting()
+            If Globals.Party.GetCraftingCount() > 0 Then
+                Num = Globals.Party.DescribeCrafting()
             End If
             ShowMessage("アイテム作成枠がありません" & vbCrLf & Num, False)
 
@@ -895,7 +895,7 @@ Partial Public Class KingdomScreen
         Dim iTipItem As Integer = 0 'タイルの改善
         s = ""
 
-        iTipType = GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Delay)
+        iTipType = Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Delay)
 
         Dim pGraphics As Graphics
         Dim Act As Boolean = False
@@ -908,16 +908,16 @@ Partial Public Class KingdomScreen
 
             Case 1 '探索可能
 
-                If GameState3.Display.GetAdventurerCount() > GameState3.Profile.CountPendingCells() Then
+                If Globals.Party.GetAdventurerCount() > Globals.World.CountPendingCells() Then
 
                     Dim p1point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
                     Dim s1size As New Size(800, 560)
                     Dim fr As ExplorationPanel
-                    fr = New ExplorationPanel(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, "探索")
+                    fr = New ExplorationPanel(New Point(CInt(p1point.X + (Globals.MainForm.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (Globals.MainForm.ClientSize.Height - s1size.Height) / 2)), s1size, "探索")
 
                     If fr.ShowDialog = DialogResult.OK Then
-                        GameState3.Profile.MarkCellAssigned(currentArea, hoverTileRow, hoverTileCol, fr.GetSelectedUnitId())
-                        GameState3.Display.ResetAdventurerStamina(fr.GetSelectedUnitId())
+                        Globals.World.MarkCellAssigned(currentArea, hoverTileRow, hoverTileCol, fr.GetSelectedUnitId())
+                        Globals.Party.ResetAdventurerStamina(fr.GetSelectedUnitId())
                         Act = True
                     End If
 
@@ -933,14 +933,14 @@ Partial Public Class KingdomScreen
 
             Case 3 '改善建設
 
-                If GameState3.Effects.BuildSlots > GameState3.Profile.CountBuildingCells() Then
+                If Globals.Economy.BuildSlots > Globals.World.CountBuildingCells() Then
 
-                    If GameState3.Profile.CanBuildAnywhere(GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Shield)) Then
+                    If Globals.World.CanBuildAnywhere(Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Shield)) Then
 
                         Dim p1point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
                         Dim s1size As New Size(800, 560)
                         Dim fr As BuildPanel
-                        fr = New BuildPanel(New Point(CInt(p1point.X + (GameState3.Player.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (GameState3.Player.ClientSize.Height - s1size.Height) / 2)), s1size, currentArea, hoverTileRow, hoverTileCol)
+                        fr = New BuildPanel(New Point(CInt(p1point.X + (Globals.MainForm.ClientSize.Width - s1size.Width) / 2), CInt(p1point.Y + (Globals.MainForm.ClientSize.Height - s1size.Height) / 2)), s1size, currentArea, hoverTileRow, hoverTileCol)
 
                         If fr.ShowDialog = DialogResult.OK Then
                             Act = True
@@ -958,16 +958,16 @@ Partial Public Class KingdomScreen
 
             Case 4 '建設中
 
-                iTipItem = GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Ammo)
-                s = GameState3.Profile.GetBuildingName(iTipItem)
-                ShowMessage(s & "を建設しています (" & CStr(GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Cooldown)) & "ヶ月)", False)
+                iTipItem = Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Ammo)
+                s = Globals.World.GetBuildingName(iTipItem)
+                ShowMessage(s & "を建設しています (" & CStr(Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Cooldown)) & "ヶ月)", False)
 
             Case 5 '解体
 
-                iTipItem = GameState3.Profile.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Ammo)
-                s = GameState3.Profile.GetBuildingName(iTipItem)
+                iTipItem = Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Ammo)
+                s = Globals.World.GetBuildingName(iTipItem)
                 If ShowMessage(s & "を解体しますか？", True) Then
-                    GameState3.Profile.ClearCellBuilding(currentArea, hoverTileRow, hoverTileCol)
+                    Globals.World.ClearCellBuilding(currentArea, hoverTileRow, hoverTileCol)
                     Act = True
                 End If
 
@@ -999,13 +999,13 @@ Partial Public Class KingdomScreen
 
         If Me.Disp.Visible = False OrElse Me.Disp.Enabled = False Then Exit Sub
 
-        If GameState3.Display.GetAdventurerCount() > GameState3.Profile.CountPendingCells() Then
+        If Globals.Party.GetAdventurerCount() > Globals.World.CountPendingCells() Then
 
             Dim Frame As UnitEquipScreen
 
             Dim p1Point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
             Dim p1size As New Size(800, 560)
-            Dim p2Point As New Point(CInt(p1Point.X + (GameState3.Player.ClientSize.Width - p1size.Width) / 2), CInt(p1Point.Y + (GameState3.Player.ClientSize.Height - p1size.Height) / 2))
+            Dim p2Point As New Point(CInt(p1Point.X + (Globals.MainForm.ClientSize.Width - p1size.Width) / 2), CInt(p1Point.Y + (Globals.MainForm.ClientSize.Height - p1size.Height) / 2))
 
             Frame = New UnitEquipScreen(p2Point, p1size)
 
@@ -1028,7 +1028,7 @@ Partial Public Class KingdomScreen
         Dim p1Point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
         Dim p1Size As New Size(800, 560)
 
-        Frame = New SettingsForm(New Point(CInt(p1Point.X + (GameState3.Player.ClientSize.Width - p1Size.Width) / 2), CInt(p1Point.Y + (GameState3.Player.ClientSize.Height - p1Size.Height) / 2)), p1Size, "閉じる")
+        Frame = New SettingsForm(New Point(CInt(p1Point.X + (Globals.MainForm.ClientSize.Width - p1Size.Width) / 2), CInt(p1Point.Y + (Globals.MainForm.ClientSize.Height - p1Size.Height) / 2)), p1Size, "閉じる")
         Frame.ShowDialog()
         Frame.Dispose()
 
@@ -1109,23 +1109,23 @@ Partial Public Class KingdomScreen
         'ターンスタートレポート
 
         message = ""
-        GameState3.Profile.AddCellYields(foodYield, resourceYield, fundsYield)
+        Globals.World.AddCellYields(foodYield, resourceYield, fundsYield)
 
-        GameState3.Effects.AdvanceTurn(foodYield, resourceYield, fundsYield, GameState3.Profile.IsTechResearched(27), GameState3.Profile.IsTechResearched(28))
+        Globals.Economy.AdvanceTurn(foodYield, resourceYield, fundsYield, Globals.World.IsTechResearched(27), Globals.World.IsTechResearched(28))
 
-        If GameState3.Effects.TrySpendFunds(GetConsumption(), message) Then
+        If Globals.Economy.TrySpendFunds(GetConsumption(), message) Then
 
             AddReport(message)
 
             '技術獲得
 
-            techId = GameState3.Profile.ConsumeQueuedTech(GameState3.Effects.Population)
+            techId = Globals.World.ConsumeQueuedTech(Globals.Economy.Population)
 
             If techId > 0 Then
 
-                AddReport("<color=#ffd700>" & GameState3.Profile.GetTechName(techId) & "</color>の技術を獲得しました")
-                AddReport(GameState3.Profile.UnlockBuilding(techId))
-                AddReport(GameState3.Profile.RevealWonder(techId))
+                AddReport("<color=#ffd700>" & Globals.World.GetTechName(techId) & "</color>の技術を獲得しました")
+                AddReport(Globals.World.UnlockBuilding(techId))
+                AddReport(Globals.World.RevealWonder(techId))
 
                 Select Case techId
                     Case 49, 51
@@ -1141,24 +1141,24 @@ Partial Public Class KingdomScreen
                 Me.RenderArea(currentArea)
                 Me.Disp.Refresh()
 
-                AddReport(GameState3.Display.UnlockItemsForRecipe(techId))
-                AddReport(GameState3.Display.UnlockRecipe(techId))
+                AddReport(Globals.Party.UnlockItemsForRecipe(techId))
+                AddReport(Globals.Party.UnlockRecipe(techId))
 
-                If GameState3.Profile.IsTechAvailable(techId) Then
+                If Globals.World.IsTechAvailable(techId) Then
                     AddReport("建設枠が増えました")
-                    GameState3.Effects.AddBuildSlots()
+                    Globals.Economy.AddBuildSlots()
                 End If
 
-                If GameState3.Profile.IsTechMarked(techId) Then
+                If Globals.World.IsTechMarked(techId) Then
                     AddReport("アイテム作成枠が増えました")
-                    GameState3.Effects.AddCraftSlots()
+                    Globals.Economy.AddCraftSlots()
                 End If
 
             End If
 
             'ユニット行動
 
-            colList = GameState3.Profile.GetPendingCells()
+            colList = Globals.World.GetPendingCells()
             moveIdx = 0
             foundArea = 0
             returned = False
@@ -1169,18 +1169,18 @@ Partial Public Class KingdomScreen
                     redrawArea(CInt(rec.GetCell(1))) = True
                 End If
 
-                resultCode = GameState3.Display.RunExpedition(CInt(rec.GetCell(0)), CInt(rec.GetCell(1)), CInt(rec.GetCell(2)), moveIdx, message)
+                resultCode = Globals.Party.RunExpedition(CInt(rec.GetCell(0)), CInt(rec.GetCell(1)), CInt(rec.GetCell(2)), moveIdx, message)
 
                 Select Case resultCode
 
                     Case 1
 
-                        If GameState3.Profile.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, False, currentArea, foundArea, returned) Then
+                        If Globals.World.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, False, currentArea, foundArea, returned) Then
                             Me.cMap.SetEntryShown(foundArea, True)
                             Me.cMap.RenderEntries()
-                            AddReport("<color=#ffd700>" & GameState3.Profile.GetTileDescription(foundArea) & GameState3.Profile.GetTerrainName(foundArea) & "</color>を発見しました")
+                            AddReport("<color=#ffd700>" & Globals.World.GetTileDescription(foundArea) & Globals.World.GetTerrainName(foundArea) & "</color>を発見しました")
                         ElseIf returned Then
-                            AddReport(GameState3.Display.GetAdventurerName(CInt(rec.GetCell(0))) & "が帰還しました")
+                            AddReport(Globals.Party.GetAdventurerName(CInt(rec.GetCell(0))) & "が帰還しました")
                         End If
 
                         If foundArea > 0 AndAlso Not redrawArea(foundArea) Then
@@ -1189,13 +1189,13 @@ Partial Public Class KingdomScreen
 
                     Case 2
 
-                        If GameState3.Profile.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, True, currentArea, foundArea, returned) Then
+                        If Globals.World.AdvanceCellProgress(CInt(rec.GetCell(0)), moveIdx, True, currentArea, foundArea, returned) Then
                             Me.cMap.SetEntryShown(foundArea, True)
                             Me.cMap.RenderEntries()
-                            AddReport(GameState3.Profile.GetTileDescription(foundArea) & GameState3.Profile.GetTerrainName(foundArea) & "を発見しました")
+                            AddReport(Globals.World.GetTileDescription(foundArea) & Globals.World.GetTerrainName(foundArea) & "を発見しました")
                         End If
 
-                        AddReport(GameState3.Display.GetAdventurerName(CInt(rec.GetCell(0))) & "が帰還しました")
+                        AddReport(Globals.Party.GetAdventurerName(CInt(rec.GetCell(0))) & "が帰還しました")
 
                         If foundArea > 0 AndAlso Not redrawArea(foundArea) Then
                             redrawArea(foundArea) = True
@@ -1206,19 +1206,19 @@ Partial Public Class KingdomScreen
                         AddReport(message)
                         Application.DoEvents()
 
-                        ally = GameState3.Display.GetAdventurer(CInt(rec.GetCell(0)))
-                        enemy = GameState3.Display.CreateAdventurerFromMaterial(CInt(rec.GetCell(1)))
+                        ally = Globals.Party.GetAdventurer(CInt(rec.GetCell(0)))
+                        enemy = Globals.Party.CreateAdventurerFromMaterial(CInt(rec.GetCell(1)))
 
-                        If CBool(GameState3.Saves("battleshow")) Then
+                        If CBool(Globals.Settings("battleshow")) Then
                             p1Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
-                            battle = New Combat(New Point(CInt(p1Point.X + (GameState3.Player.ClientSize.Width - 400) / 2), CInt(p1Point.Y + (GameState3.Player.ClientSize.Height - 200) / 2)), ally, enemy, CInt(rec.GetCell(1)))
+                            battle = New Combat(New Point(CInt(p1Point.X + (Globals.MainForm.ClientSize.Width - 400) / 2), CInt(p1Point.Y + (Globals.MainForm.ClientSize.Height - 200) / 2)), ally, enemy, CInt(rec.GetCell(1)))
                         Else
                             battle = New Combat(ally, enemy)
                         End If
 
                         If ally.GetMorale() = 0 Then
 
-                            GameState3.Profile.ReleaseCellAssignment(ally.Id)
+                            Globals.World.ReleaseCellAssignment(ally.Id)
                             lost = True
 
                             If ally.GetSpecialCode() = 11 Then
@@ -1231,8 +1231,8 @@ Partial Public Class KingdomScreen
 
                             If lost Then
                                 AddReport("<color=#ff0000>" & ally.Name & "</color>の連絡が途絶えました")
-                                GameState3.Profile.ReleaseCellAssignment(ally.Id)
-                                GameState3.Display.RemoveAdventurer(ally.Id)
+                                Globals.World.ReleaseCellAssignment(ally.Id)
+                                Globals.Party.RemoveAdventurer(ally.Id)
                             Else
                                 If ally.GetSpecialCode() <> 11 AndAlso Helpers.NextRandom(1, 100) Mod 6 <> 0 Then
                                     For slot As Integer = 0 To 6
@@ -1247,15 +1247,15 @@ Partial Public Class KingdomScreen
 
                         ElseIf enemy.GetMorale() = 0 Then
 
-                            GameState3.Display.RollEncounterOutcome(ally.Id, 3)
+                            Globals.Party.RollEncounterOutcome(ally.Id, 3)
                             If ally.GetSpecialCode() = 8 Then
-                                GameState3.Display.RollEncounterOutcome(ally.Id, ally.GetSpecialPower())
+                                Globals.Party.RollEncounterOutcome(ally.Id, ally.GetSpecialPower())
                             End If
                             ally.TakeDamage((100 - ally.GetMorale()) \ 2)
 
                         Else
 
-                            GameState3.Display.RollEncounterOutcome(ally.Id, 1)
+                            Globals.Party.RollEncounterOutcome(ally.Id, 1)
                             ally.TakeDamage((100 - ally.GetMorale()) \ 2)
 
                         End If
@@ -1272,13 +1272,13 @@ Partial Public Class KingdomScreen
 
             Next
 
-            If GameState3.Profile.CompleteImprovements(currentArea, message) Then redrawArea(currentArea) = True
+            If Globals.World.CompleteImprovements(currentArea, message) Then redrawArea(currentArea) = True
             AddReport(message)
-            AddReport(GameState3.Display.AdvanceCrafting())
+            AddReport(Globals.Party.AdvanceCrafting())
 
             '取引イベント
 
-            eventType = GameState3.Profile.RollEventOutcome(GameState3.Effects.Population, GameState3.Effects.Funds, GameState3.Effects.Resources, GameState3.Effects.Food)
+            eventType = Globals.World.RollEventOutcome(Globals.Economy.Population, Globals.Economy.Funds, Globals.Economy.Resources, Globals.Economy.Food)
 
             If eventType > 0 Then
 
@@ -1292,96 +1292,96 @@ Partial Public Class KingdomScreen
                     Case 1
 
                         itemId = Helpers.NextRandom(1, 146)
-                        rate += GameState3.Profile.GetNationMultiplier(townId)
-                        price = CInt(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate)
+                        rate += Globals.World.GetNationMultiplier(townId)
+                        price = CInt(Globals.Party.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate)
 
-                        If price <= GameState3.Effects.Funds Then
-                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>" & GameState3.Display.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & GameState3.Display.GetItemName(itemId) & " 所持" & CStr(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
+                        If price <= Globals.Economy.Funds Then
+                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>から<color=#ffd700>" & Globals.Party.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & Globals.Party.GetItemName(itemId) & " 所持" & CStr(Globals.Party.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds - price)
                             If ShowMessage(message, True) Then
-                                GameState3.Sounds.Play("coin")
-                                GameState3.Display.StockItem(itemId)
-                                GameState3.Effects.RemoveFunds(price)
+                                Globals.Sounds.Play("coin")
+                                Globals.Party.StockItem(itemId)
+                                Globals.Economy.RemoveFunds(price)
                             End If
                         End If
 
                     Case 2
 
-                        itemId = GameState3.Display.PickRandomItemId()
+                        itemId = Globals.Party.PickRandomItemId()
 
                         If itemId > 0 Then
-                            rate += GameState3.Profile.GetNationMultiplier(townId)
-                            price = CInt(Fix(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate))
-                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>" & GameState3.Display.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & GameState3.Display.GetItemName(itemId) & " 所持" & CStr(GameState3.Display.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds + price)
+                            rate += Globals.World.GetNationMultiplier(townId)
+                            price = CInt(Fix(Globals.Party.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate))
+                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>から<color=#ffd700>" & Globals.Party.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & Globals.Party.GetItemName(itemId) & " 所持" & CStr(Globals.Party.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds + price)
                             If ShowMessage(message, True) Then
-                                GameState3.Sounds.Play("coin")
-                                GameState3.Display.UnstockItem(itemId)
-                                GameState3.Effects.AddFunds(price)
+                                Globals.Sounds.Play("coin")
+                                Globals.Party.UnstockItem(itemId)
+                                Globals.Economy.AddFunds(price)
                             End If
                         End If
 
                     Case 3
 
                         If Helpers.NextRandom(1, 100) Mod 2 = 0 Then
-                            itemId = GameState3.Profile.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 4)
+                            itemId = Globals.World.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 4)
                         Else
-                            itemId = GameState3.Profile.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) * Helpers.NextRandom(1, 4)
+                            itemId = Globals.World.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) * Helpers.NextRandom(1, 4)
                         End If
-                        rate += GameState3.Profile.GetNationMultiplier(townId)
+                        rate += Globals.World.GetNationMultiplier(townId)
                         price = CInt(itemId * rate)
 
-                        If GameState3.Effects.Funds >= price Then
-                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.Resources) & "⇒" & CStr(GameState3.Effects.Resources + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
+                        If Globals.Economy.Funds >= price Then
+                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(Globals.Economy.Resources) & "⇒" & CStr(Globals.Economy.Resources + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds - price)
                             If ShowMessage(message, True) Then
-                                GameState3.Sounds.Play("coin")
-                                GameState3.Effects.RemoveFunds(price)
-                                GameState3.Effects.AddResources(itemId)
+                                Globals.Sounds.Play("coin")
+                                Globals.Economy.RemoveFunds(price)
+                                Globals.Economy.AddResources(itemId)
                             End If
                         End If
 
                     Case 4
 
-                        itemId = GameState3.Profile.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 5)
-                        rate += GameState3.Profile.GetNationMultiplier(townId)
+                        itemId = Globals.World.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 5)
+                        rate += Globals.World.GetNationMultiplier(townId)
                         price = CInt(itemId * rate)
 
-                        If GameState3.Effects.Resources >= itemId Then
-                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(GameState3.Effects.Resources) & "⇒" & CStr(GameState3.Effects.Resources - itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds + price)
+                        If Globals.Economy.Resources >= itemId Then
+                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>から<color=#ffd700>資源</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & "資源 " & CStr(Globals.Economy.Resources) & "⇒" & CStr(Globals.Economy.Resources - itemId) & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds + price)
                             If ShowMessage(message, True) Then
-                                GameState3.Sounds.Play("coin")
-                                GameState3.Effects.RemoveResources(itemId)
-                                GameState3.Effects.AddFunds(price)
+                                Globals.Sounds.Play("coin")
+                                Globals.Economy.RemoveResources(itemId)
+                                Globals.Economy.AddFunds(price)
                             End If
                         End If
 
                     Case 5
 
-                        itemId = GameState3.Profile.GetNationStat(townId, LabeledRecord.LabeledField.Slot10) * Helpers.NextRandom(1, 5)
-                        rate += GameState3.Profile.GetNationMultiplier(townId)
+                        itemId = Globals.World.GetNationStat(townId, LabeledRecord.LabeledField.Slot10) * Helpers.NextRandom(1, 5)
+                        rate += Globals.World.GetNationMultiplier(townId)
                         price = CInt(itemId * rate)
 
-                        If GameState3.Effects.Funds >= price Then
-                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>から<color=#ffd700>食料</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "食料 " & CStr(GameState3.Effects.Food) & "⇒" & CStr(GameState3.Effects.Food + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
+                        If Globals.Economy.Funds >= price Then
+                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>から<color=#ffd700>食料</color>" & CStr(itemId) & "を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "食料 " & CStr(Globals.Economy.Food) & "⇒" & CStr(Globals.Economy.Food + itemId) & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds - price)
                             If ShowMessage(message, True) Then
-                                GameState3.Sounds.Play("coin")
-                                GameState3.Effects.RemoveFunds(price)
-                                GameState3.Effects.AddFood(itemId)
+                                Globals.Sounds.Play("coin")
+                                Globals.Economy.RemoveFunds(price)
+                                Globals.Economy.AddFood(itemId)
                             End If
                         End If
 
                     Case 6
 
                         itemId = Helpers.NextRandom(1, 10)
-                        rate = 10.0 + GameState3.Profile.GetNationMultiplier(townId)
-                        price = CInt(GameState3.Display.GetRecipeStat(itemId, MovieRecord.MovieAttribute.Duration) * rate)
+                        rate = 10.0 + Globals.World.GetNationMultiplier(townId)
+                        price = CInt(Globals.Party.GetRecipeStat(itemId, MovieRecord.MovieAttribute.Duration) * rate)
 
-                        If GameState3.Effects.Funds >= price Then
-                            message = "<color=#00ffff>" & GameState3.Profile.GetNationName(townId) & "</color>からユニット<color=#ffd700>" & GameState3.Display.GetRecipeName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資金 " & CStr(GameState3.Effects.Funds) & "⇒" & CStr(GameState3.Effects.Funds - price)
+                        If Globals.Economy.Funds >= price Then
+                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>からユニット<color=#ffd700>" & Globals.Party.GetRecipeName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds - price)
                             If ShowMessage(message, True) Then
-                                GameState3.Sounds.Play("coin")
-                                newUnit = GameState3.Display.CreateAdventurerFromRecipe(itemId)
+                                Globals.Sounds.Play("coin")
+                                newUnit = Globals.Party.CreateAdventurerFromRecipe(itemId)
                                 With newUnit
-                                    .Name = "ロンデール兵" & CStr(GameState3.Display.GetRecruitedCount())
-                                    .Id = GameState3.Display.NextFreeAdventurerId()
+                                    .Name = "ロンデール兵" & CStr(Globals.Party.GetRecruitedCount())
+                                    .Id = Globals.Party.NextFreeAdventurerId()
                                     For train As Integer = 1 To 10
                                         Select Case Helpers.NextRandom(1, 6)
                                             Case 1
@@ -1399,8 +1399,8 @@ Partial Public Class KingdomScreen
                                         End Select
                                     Next train
                                 End With
-                                GameState3.Display.AddAdventurer(newUnit)
-                                GameState3.Effects.RemoveFunds(price)
+                                Globals.Party.AddAdventurer(newUnit)
+                                Globals.Economy.RemoveFunds(price)
                             End If
                         End If
 
@@ -1410,7 +1410,7 @@ Partial Public Class KingdomScreen
 
             '月初レポート
 
-            If GameState3.Effects.GetMonth() = 1 Then
+            If Globals.Economy.GetMonth() = 1 Then
 
                 Application.DoEvents()
 
@@ -1418,18 +1418,18 @@ Partial Public Class KingdomScreen
                 prizeItem = 0
                 prizeCount = 0
 
-                GameState3.Display.FindStrongestAdventurer(prizeText, prizeRank)
+                Globals.Party.FindStrongestAdventurer(prizeText, prizeRank)
 
-                message = GameState3.Profile.BuildRankingMessage(GameState3.Effects.GetYear(), GameState3.Effects.Population, GameState3.Effects.Funds, resourceYield, GameState3.Effects.Resources, fundsYield, GameState3.Display.GetAdventurerCount(), GameState3.Display.GetTurn(), prizeText, prizeRank, foodYield, prizeItem, prizeCount)
+                message = Globals.World.BuildRankingMessage(Globals.Economy.GetYear(), Globals.Economy.Population, Globals.Economy.Funds, resourceYield, Globals.Economy.Resources, fundsYield, Globals.Party.GetAdventurerCount(), Globals.Party.GetTurn(), prizeText, prizeRank, foodYield, prizeItem, prizeCount)
                 prizeMsg = ""
 
                 If prizeCount > 0 Then
 
                     For cnt As Integer = 1 To prizeCount
-                        GameState3.Display.StockItem(prizeItem)
+                        Globals.Party.StockItem(prizeItem)
                     Next cnt
 
-                    prizeMsg = "賞品として<color=#ffa500>" & GameState3.Display.GetItemName(prizeItem) & "</color>を" & CStr(prizeCount) & "個貰いました"
+                    prizeMsg = "賞品として<color=#ffa500>" & Globals.Party.GetItemName(prizeItem) & "</color>を" & CStr(prizeCount) & "個貰いました"
 
                 End If
 
@@ -1439,17 +1439,17 @@ Partial Public Class KingdomScreen
 
             End If
 
-            If GameState3.Profile.AllTilesRevealed() AndAlso Not GameState3.Effects.FirstFlag Then
-                Me.ShowMessage("おめでとうございます。全てのエリアが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(GameState3.Effects.GetYear()) & "年" & CStr(GameState3.Effects.GetMonth()) & "月", False)
-                GameState3.Effects.FirstFlag = True
+            If Globals.World.AllTilesRevealed() AndAlso Not Globals.Economy.FirstFlag Then
+                Me.ShowMessage("おめでとうございます。全てのエリアが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(Globals.Economy.GetYear()) & "年" & CStr(Globals.Economy.GetMonth()) & "月", False)
+                Globals.Economy.FirstFlag = True
             End If
 
-            If Not GameState3.Effects.SecondFlag AndAlso GameState3.Profile.AllCellsReady() Then
-                Me.ShowMessage("おめでとうございます。全てのタイルが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(GameState3.Effects.GetYear()) & "年" & CStr(GameState3.Effects.GetMonth()) & "月", False)
-                GameState3.Effects.SecondFlag = True
+            If Not Globals.Economy.SecondFlag AndAlso Globals.World.AllCellsReady() Then
+                Me.ShowMessage("おめでとうございます。全てのタイルが判明しました" & vbCrLf & vbCrLf & "王国暦" & CStr(Globals.Economy.GetYear()) & "年" & CStr(Globals.Economy.GetMonth()) & "月", False)
+                Globals.Economy.SecondFlag = True
             End If
 
-            If CBool(GameState3.Saves("autosave")) Then
+            If CBool(Globals.Settings("autosave")) Then
                 RaiseEvent AutoSaveNeeded()
                 AddReport("オートセーブしました")
             End If
@@ -1489,25 +1489,25 @@ Partial Public Class KingdomScreen
 
     End Sub
     Private Sub ItemSound(RefStr As String) Handles cmdItem.SoundRequested
-        GameState3.Sounds.Play(RefStr)
+        Globals.Sounds.Play(RefStr)
     End Sub
     Private Sub LoadSound(RefStr As String) Handles cmdLoad.SoundRequested
-        GameState3.Sounds.Play(RefStr)
+        Globals.Sounds.Play(RefStr)
     End Sub
     Private Sub OrganizeSound(RefStr As String) Handles cmdOrganize.SoundRequested
-        GameState3.Sounds.Play(RefStr)
+        Globals.Sounds.Play(RefStr)
     End Sub
     Private Sub SaveSound(RefStr As String) Handles cmdSave.SoundRequested
-        GameState3.Sounds.Play(RefStr)
+        Globals.Sounds.Play(RefStr)
     End Sub
     Private Sub SystemSound(RefStr As String) Handles cmdSystem.SoundRequested
-        GameState3.Sounds.Play(RefStr)
+        Globals.Sounds.Play(RefStr)
     End Sub
     Private Sub TechSound(RefStr As String) Handles cmdTech.SoundRequested
-        GameState3.Sounds.Play(RefStr)
+        Globals.Sounds.Play(RefStr)
     End Sub
     Private Sub UnitSound(RefStr As String) Handles cmdUnit.SoundRequested
-        GameState3.Sounds.Play(RefStr)
+        Globals.Sounds.Play(RefStr)
     End Sub
 
     Public Delegate Sub TechRequested()

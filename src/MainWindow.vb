@@ -37,10 +37,10 @@ Public Class MainWindow
     ''' </summary>
     Private Sub MainWindow_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
 
-        GameState3.Images = Nothing
-        GameState3.Saves("left") = CStr(If(Me.WindowState = FormWindowState.Normal, Me.Left, Me.RestoreBounds.Left))
-        GameState3.Saves("top") = CStr(If(Me.WindowState = FormWindowState.Normal, Me.Top, Me.RestoreBounds.Top))
-        GameState3.Saves.Save()
+        Globals.Images = Nothing
+        Globals.Settings("left") = CStr(If(Me.WindowState = FormWindowState.Normal, Me.Left, Me.RestoreBounds.Left))
+        Globals.Settings("top") = CStr(If(Me.WindowState = FormWindowState.Normal, Me.Top, Me.RestoreBounds.Top))
+        Globals.Settings.Save()
 
         StoolsInterop.STEnd()
 
@@ -60,23 +60,23 @@ Public Class MainWindow
         Dim ver As Version = asm.GetName().Version
         Me.Text = "王国を作ろうⅡ ver" & ver.Major & "." & ver.Minor
 
-        GameState3.Player = Me
+        Globals.MainForm = Me
 
         'グローバル変数の実体生成
-        GameState3.Images = New ImageCache()
-        GameState3.Sounds = New SoundManager()
-        GameState3.Game = New FileHelper()   'エラーロクの生成
-        GameState3.Saves = New SettingsStore()
+        Globals.Images = New ImageCache()
+        Globals.Sounds = New SoundManager()
+        Globals.Files = New FileHelper()   'エラーロクの生成
+        Globals.Settings = New SettingsStore()
         StoolsInterop.STInit(CInt(Me.Handle), 0)
 
 #Region " ウィンドウの初期位置を決める "
         ' A readable setting.xml restores the last window position. Otherwise defaults are filled
         ' in; they must include bgm and se, because step three converts those with CInt.
-        If GameState3.Saves.Load(Application.StartupPath & "\setting.xml") Then
-            Me.Left = CInt(GameState3.Saves("left"))
-            Me.Top = CInt(GameState3.Saves("top"))
+        If Globals.Settings.Load(Application.StartupPath & "\setting.xml") Then
+            Me.Left = CInt(Globals.Settings("left"))
+            Me.Top = CInt(Globals.Settings("top"))
         Else
-            With GameState3.Saves
+            With Globals.Settings
                 !left = "100"
                 !top = "100"
                 !bgm = CStr(50)
@@ -90,10 +90,10 @@ Public Class MainWindow
 
 
         'その他
-        GameState3.Profile = New GameState2()
-        GameState3.Display = New GameState()
-        GameState3.Effects = New SaveData(GameState3.AppTitle)
-        GameState3.Table = New Helpers.HeaderCollection()
+        Globals.World = New GameState2()
+        Globals.Party = New GameState()
+        Globals.Economy = New SaveData(Globals.AppTitle)
+        Globals.Table = New Helpers.HeaderCollection()
 
         ' Each later step runs only while proc_fl is True; step one sets it from LoadTitleScreen
         ' alone.
@@ -105,7 +105,7 @@ Public Class MainWindow
         If proc_fl Then
             cTitle.SetProgressText("ゲームデータ読み込み")
             Dim staticdat As New SpareScreenA()
-            staticdat.LoadGameData(GameState3.AppTitle)
+            staticdat.LoadGameData(Globals.AppTitle)
         End If
         'ステップ２：画像データの読込
         If proc_fl Then
@@ -119,28 +119,28 @@ Public Class MainWindow
             Dim setkey As New SoundLoader()
             proc_fl = setkey.LoadSounds()
             ' A non-numeric value in the settings makes CInt throw here.
-            GameState3.Sounds.Volume = CInt(GameState3.Saves("bgm"))
-            GameState3.Sounds.DefaultVolume = CInt(GameState3.Saves("se"))
+            Globals.Sounds.Volume = CInt(Globals.Settings("bgm"))
+            Globals.Sounds.DefaultVolume = CInt(Globals.Settings("se"))
         End If
         'ステップ４：画面構築
         If proc_fl Then
-            GameState3.IsReady = False
+            Globals.IsReady = False
             cTitle.SetProgressText("画面構築")
-            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, Now.ToString("yyyy\/MM\/dd HH\:mm\:ss") & " Start")
-            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Main")
+            If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, Now.ToString("yyyy\/MM\/dd HH\:mm\:ss") & " Start")
+            If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Main")
             ' Assigning a WithEvents field attaches its Handles methods, so no screen event
             ' reaches this form before the screen is built here.
             cMain = New KingdomScreen(Me)
-            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Tech")
+            If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Tech")
             cTech = New TechTreePanel(Me)
-            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "SaveLoad")
+            If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "SaveLoad")
             cSaveLoad = New SaveMenu(Me)
-            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Opening")
+            If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Opening")
             cOpening = New IntroScreen(Me)
-            If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "LoadHeader")
-            GameState3.BuildTableLayouts()
+            If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "LoadHeader")
+            Globals.BuildTableLayouts()
 
-            If GameState3.IsReady Then Me.Text &= " DEBUGMODE"
+            If Globals.IsReady Then Me.Text &= " DEBUGMODE"
         End If
 
         'それ以外
@@ -171,10 +171,10 @@ Public Class MainWindow
     ''' </summary>
     Private Sub cTitle_StartRequested() Handles cTitle.StartRequested
 
-        GameState3.Profile.AdvanceTurn()
-        GameState3.Display.ResetGame()
-        GameState3.Effects.ResetState()
-        GameState3.Sounds.Play("bgm")
+        Globals.World.AdvanceTurn()
+        Globals.Party.ResetGame()
+        Globals.Economy.ResetState()
+        Globals.Sounds.Play("bgm")
         cOpening.Play()
 
     End Sub
@@ -202,7 +202,7 @@ Public Class MainWindow
 
     Private Sub cMain_BlockedTurn() Handles cMain.BlockedTurn
         cTitle.ShowMenu()
-        GameState3.Sounds.StopPlaying()
+        Globals.Sounds.StopPlaying()
     End Sub
 
     ''' <summary>
@@ -241,14 +241,14 @@ Public Class MainWindow
     Private Sub cSaveLoad_LoadCompleted() Handles cSaveLoad.LoadCompleted
 
         cMain.GenerateMap()
-        GameState3.Sounds.Play("bgm")
+        Globals.Sounds.Play("bgm")
         cMain.RefreshDisplay()
 
     End Sub
 
     Private Sub cSaveLoad_SaveConfirmed() Handles cSaveLoad.SaveConfirmed
         cTitle.ShowMenu()
-        GameState3.Sounds.StopPlaying()
+        Globals.Sounds.StopPlaying()
     End Sub
 
 #End Region

@@ -164,10 +164,10 @@ Public Class MessageForm
                                                   Me.picMain.Image)
         AddHandler Me.cList.RowHovered, AddressOf Me.cList_RowHovered
         With Me.cList
-            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
+            .SetScrollBarImage(Globals.Images.GetImage("スクロール"))
             .CheckMode = multiSelect
             .MaxDisplayRows = 10
-            .LoadData(GameState3.Table.FindHeaders(tableName), items)
+            .LoadData(Globals.Table.FindHeaders(tableName), items)
             .Visible = True
             .Enabled = True
         End With

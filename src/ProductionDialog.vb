@@ -17,8 +17,8 @@ Partial Public Class ProductionDialog
             .CheckMode = False
             ' At most 21 rows are visible at once.
             .MaxDisplayRows = 21
-            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
-            .LoadData(GameState3.Table.FindHeaders("Item"), GameState3.Display.ListEquippedItems(GameState3.Effects.Resources))
+            .SetScrollBarImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.FindHeaders("Item"), Globals.Party.ListEquippedItems(Globals.Economy.Resources))
             .Enabled = True
             .Visible = True
         End With
@@ -35,25 +35,25 @@ Partial Public Class ProductionDialog
         Me.Display.Controls.Add(Me.cForceCraft)
 
         ' cDetailLeft is used only as the left x of the detail area, 560 px.
-        Me.DrawText(GameState3.Display.DescribeCrafting(), Me.cDetailLeft, 200, 230, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
+        Me.DrawText(Globals.Party.DescribeCrafting(), Me.cDetailLeft, 200, 230, 200, Color.White, StringAlignment.Near, StringAlignment.Near, True)
         AddHandler Me.cForceCraft.LeftClicked, AddressOf Me.cForceCraft_LeftClicked
     End Sub
 
     Private Sub StartCraft() Handles MyBase.Confirmed
         Dim cost As Integer
         Dim w As Integer = 400
-        GameState3.Sounds.Play("craft")
+        Globals.Sounds.Play("craft")
         ' Sleep runs on the UI thread, so the dialog neither repaints nor takes input for about
         ' 800 ms across the three sounds.
         Threading.Thread.Sleep(w)
-        GameState3.Sounds.Play("craft")
+        Globals.Sounds.Play("craft")
         Threading.Thread.Sleep(w)
-        GameState3.Sounds.Play("craft")
+        Globals.Sounds.Play("craft")
 
         ' The cost is taken from the resources before the item goes into production.
-        cost = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
-        GameState3.Effects.RemoveResources(cost)
-        GameState3.Display.StartCrafting(Me.cItemID)
+        cost = Globals.Party.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
+        Globals.Economy.RemoveResources(cost)
+        Globals.Party.StartCrafting(Me.cItemID)
     End Sub
 
     ''' <summary>
@@ -61,11 +61,11 @@ Partial Public Class ProductionDialog
     ''' dialog then closes with OK without Confirmed, so no normal order is placed.
     ''' </summary>
     Private Sub cForceCraft_LeftClicked()
-        Dim cost As Integer = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
-        GameState3.Sounds.Play("craft")
-        GameState3.Effects.RemoveResources(cost * 4)
-        GameState3.Effects.RemoveFunds(cost)
-        GameState3.Display.StockItem(Me.cItemID)
+        Dim cost As Integer = Globals.Party.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
+        Globals.Sounds.Play("craft")
+        Globals.Economy.RemoveResources(cost * 4)
+        Globals.Economy.RemoveFunds(cost)
+        Globals.Party.StockItem(Me.cItemID)
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub
@@ -80,23 +80,23 @@ Partial Public Class ProductionDialog
     Private Sub drawItemDetail(ByVal ItemID As Integer)
         Dim CraftPoint As Integer
         Dim g As Graphics = Graphics.FromImage(Me.Display.Image)
-        Dim ItemImage As Integer = GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot2)
-        CraftPoint = GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot5)
+        Dim ItemImage As Integer = Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot2)
+        CraftPoint = Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot5)
         Dim chip_x, chip_y As Integer
-        GameState3.Effects.TryFindEvent("アイテム", ItemImage, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), Me.cDetailLeft, 50, cItem_W * chip_x, cItem_W * chip_y, cItem_W, cItem_W, True)
+        Globals.Economy.TryFindEvent("アイテム", ItemImage, chip_y, chip_x)
+        Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), Me.cDetailLeft, 50, cItem_W * chip_x, cItem_W * chip_y, cItem_W, cItem_W, True)
 
         Me.DrawBackgroundPart(Me.cDetailLeft, 110, 200, 50)
         ' Resources equal to the cost count as affordable, matching the check in
         ' cList_RowSelected.
-        If CraftPoint <= GameState3.Effects.Resources Then
-            Me.DrawText("資源 " & GameState3.Effects.Resources & "⇒" & GameState3.Effects.Resources - CraftPoint, Me.cDetailLeft, 110, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        If CraftPoint <= Globals.Economy.Resources Then
+            Me.DrawText("資源 " & Globals.Economy.Resources & "⇒" & Globals.Economy.Resources - CraftPoint, Me.cDetailLeft, 110, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         Else
-            Me.DrawText("資源 " & GameState3.Effects.Resources, Me.cDetailLeft, 110, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText("資源 " & Globals.Economy.Resources, Me.cDetailLeft, 110, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
         End If
         ' A ProductId of 0 or less means no yield line is drawn.
-        If GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7) > 0 Then
-            Me.DrawText(GameState3.Display.GetStatName(GameState3.Display.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7)), Me.cDetailLeft, 135, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        If Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7) > 0 Then
+            Me.DrawText(Globals.Party.GetStatName(Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7)), Me.cDetailLeft, 135, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         End If
         g.Dispose()
         Me.Display.Refresh()
@@ -110,13 +110,13 @@ Partial Public Class ProductionDialog
     Private Sub cList_RowSelected(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowSelected
         If Me.cList.IsRowChecked(Index) Then
             Me.cItemID = CInt(Me.cList.GetCellText(Index, "ID"))
-            Dim cost As Integer = GameState3.Display.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
-            If cost <= GameState3.Effects.Resources Then
+            Dim cost As Integer = Globals.Party.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
+            If cost <= Globals.Economy.Resources Then
                 Me.OkEnabled = True
                 ' Offered only when normal production is allowed. It needs resources of at least
                 ' four times the cost and funds of at least the cost; for a cost of 30, that is
                 ' resources ≥ 120 and funds ≥ 30.
-                Me.cForceCraft.IsActive = cost * 4 <= GameState3.Effects.Resources AndAlso cost <= GameState3.Effects.Funds
+                Me.cForceCraft.IsActive = cost * 4 <= Globals.Economy.Resources AndAlso cost <= Globals.Economy.Funds
             Else
                 Me.OkEnabled = False
                 Me.cForceCraft.IsActive = False
@@ -129,7 +129,7 @@ Partial Public Class ProductionDialog
     End Sub
 
     Private Sub cList_SoundRequested(ByVal n As String) Handles cList.SoundRequested
-        GameState3.Sounds.Play(n)
+        Globals.Sounds.Play(n)
     End Sub
 
 End Class

@@ -3,14 +3,14 @@ Sub New(ByVal FM As Form)
     Dim Backdrop As Bitmap
     Dim Gr As Graphics
 
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp作成")
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Disp作成")
     Disp = New PictureBox
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMap作成")
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "BitMap作成")
     Backdrop = New Bitmap(FM.Width, FM.Height)
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Graphics作成")
     Gr = Graphics.FromImage(Backdrop)
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像Draw")
-    Gr.DrawImage(GameState3.Images.GetImage("base王国風景画像"), 0, 0, New Rectangle(0, 0, Backdrop.Width, Backdrop.Height), GraphicsUnit.Pixel)
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "画像Draw")
+    Gr.DrawImage(Globals.Images.GetImage("base王国風景画像"), 0, 0, New Rectangle(0, 0, Backdrop.Width, Backdrop.Height), GraphicsUnit.Pixel)
     Gr.Dispose()
 
     With Disp
@@ -21,18 +21,18 @@ Sub New(ByVal FM As Form)
         .Visible = True
     End With
 
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp登録")
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Disp登録")
     FM.Controls.Add(Disp)
 
 
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "コントロール作成(List)")
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "コントロール作成(List)")
     cList = New GraphicalGrid(New Point(50, 50), Disp.Image)
     With cList
         .CheckMode = False
         .MaxDisplayRows = 21
-        .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
+        .SetScrollBarImage(Globals.Images.GetImage("スクロール"))
     End With
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "List登録")
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "List登録")
     Disp.Controls.Add(cList)
 
     cBack = New GraphicalLabel(New Point(850, 550), New Size(150, 25))
@@ -41,7 +41,7 @@ Sub New(ByVal FM As Form)
         .SetImage(Disp.Image)
         .Caption = "戻る"
     End With
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Back登録")
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Back登録")
     Disp.Controls.Add(cBack)
 
     cTitle = New GraphicalLabel(New Point(50, 550), New Size(150, 25))
@@ -50,7 +50,7 @@ Sub New(ByVal FM As Form)
         .SetImage(Disp.Image)
         .Caption = "タイトルへ"
     End With
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Title登録")
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Title登録")
     Disp.Controls.Add(cTitle)
 
     cCmd = New GraphicalLabel(New Point(425, 550), New Size(200, 25))
@@ -58,7 +58,7 @@ Sub New(ByVal FM As Form)
         .FontSize = 14
         .SetImage(Disp.Image)
     End With
-    If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Cmd登録")
+    If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Cmd登録")
     Disp.Controls.Add(cCmd)
 End Sub
 
@@ -111,7 +111,7 @@ End Sub
         Dim Gr As Graphics
         Dim Style As Integer
 
-        Style = CInt(GameState3.Saves("messageform"))
+        Style = CInt(Globals.Settings("messageform"))
         EscImg = New Bitmap(480, 320)
         Gr = Graphics.FromImage(EscImg)
         If Style < 1 OrElse Style > 5 Then
@@ -120,7 +120,7 @@ End Sub
             Helpers.DrawBorder(Gr, EscImg.Width, EscImg.Height, 1, Color.Gold)
             BackImg.Dispose()
         Else
-            Gr.DrawImage(GameState3.Images.GetImage("メッセージ画面" & Style), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
+            Gr.DrawImage(Globals.Images.GetImage("メッセージ画面" & Style), 0, 0, New Rectangle(0, 0, 480, 320), GraphicsUnit.Pixel)
         End If
         Gr.Dispose()
 
@@ -169,15 +169,15 @@ End Sub
     End Sub
 
     Private Sub cList_SoundRequested(ByVal Str As String) Handles cList.SoundRequested
-        GameState3.Sounds.Play(Str)
+        Globals.Sounds.Play(Str)
     End Sub
 
     Private Sub cBack_SoundRequested(ByVal Str As String) Handles cBack.SoundRequested
-        GameState3.Sounds.Play(Str)
+        Globals.Sounds.Play(Str)
     End Sub
 
     Private Sub cTitle_SoundRequested(ByVal Str As String) Handles cTitle.SoundRequested
-        GameState3.Sounds.Play(Str)
+        Globals.Sounds.Play(Str)
     End Sub
 
     Private Sub BtnCommand() Handles cCmd.LeftClicked
@@ -213,19 +213,19 @@ End Sub
         Dim Line As String
         Dim FilePath As String = Application.StartupPath & "\Save\letk2_" & Index & ".sav"
 
-        NameBin = System.Text.Encoding.Unicode.GetBytes(GameState3.Effects.BuildStatusReport())
+        NameBin = System.Text.Encoding.Unicode.GetBytes(Globals.Economy.BuildStatusReport())
 
-        Str = {GameState3.Effects.ToSaveString(), GameState3.Profile.SaveGameState(), GameState3.Display.SaveState()}
+        Str = {Globals.Economy.ToSaveString(), Globals.World.SaveGameState(), Globals.Party.SaveState()}
         Line = String.Join(",", Str)
         Bin2 = System.Text.Encoding.Unicode.GetBytes(Line)
 
-        Bin3 = Helpers.EncodeBytes(Bin2, GameState3.AppTitle)
+        Bin3 = Helpers.EncodeBytes(Bin2, Globals.AppTitle)
         ReDim Bin(150 + UBound(Bin3))
         Helpers.MoveMemory(Bin(0), NameBin(0), NameBin.Length)
         Helpers.MoveMemory(Bin(150), Bin3(0), UBound(Bin3) + 1)
 
-        GameState3.Game.CreateFolder(FilePath)
-        GameState3.Game.WriteFile(FilePath, Bin)
+        Globals.Files.CreateFolder(FilePath)
+        Globals.Files.WriteFile(FilePath, Bin)
     End Sub
 
     Private Sub LoadData(ByVal Index As Integer)
@@ -236,19 +236,19 @@ End Sub
         Dim Text As String
         Dim FilePath As String = Application.StartupPath & "\Save\letk2_" & Index & ".sav"
 
-        Bin = GameState3.Game.ReadAllBytes(FilePath)
+        Bin = Globals.Files.ReadAllBytes(FilePath)
 
         ReDim Bin2(Bin.Length - 151)
         Helpers.MoveMemory(Bin2(0), Bin(150), Bin.Length - 150)
 
-        Bin3 = Helpers.DecodeBytes(Bin2, GameState3.AppTitle)
+        Bin3 = Helpers.DecodeBytes(Bin2, Globals.AppTitle)
 
         Text = System.Text.Encoding.Unicode.GetString(Bin3)
         Str = Text.Split(","c)
         If UBound(Str) = 2 Then
-            GameState3.Effects.LoadSaveString(Str(0))
-            GameState3.Profile.LoadGameState(Str(1))
-            GameState3.Display.LoadState(Str(2))
+            Globals.Economy.LoadSaveString(Str(0))
+            Globals.World.LoadGameState(Str(1))
+            Globals.Party.LoadState(Str(2))
         End If
     End Sub
 #End Region
@@ -268,8 +268,8 @@ End Sub
             With Rec
                 .SetCell(0, 0)
                 .SetCell(1, Ind)
-                If GameState3.Game.FileExists(PathSTR) Then
-                    Bin = GameState3.Game.ReadBytesRange(PathSTR, 150)
+                If Globals.Files.FileExists(PathSTR) Then
+                    Bin = Globals.Files.ReadBytesRange(PathSTR, 150)
                     Str = System.Text.Encoding.Unicode.GetString(Bin, 0, Bin.Length).Split("\"c)
                     If UBound(Str) = 7 Then
                         .SetCell(2, 1 + CLng(Str(0)) \ 12 & "年" & 1 + CLng(Str(0)) Mod 12 & "月")
@@ -294,7 +294,7 @@ End Sub
 
         With cList
             .SortEnabled = False
-            .LoadData(GameState3.Table.FindHeaders("ゲームデータ"), MyList)
+            .LoadData(Globals.Table.FindHeaders("ゲームデータ"), MyList)
         End With
     End Sub
 End Class

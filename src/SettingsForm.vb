@@ -7,9 +7,9 @@ Partial Public Class SettingsForm
     ''' <remarks></remarks>
     Private Sub Closed_Event() Handles MyBase.Confirmed
         ' This runs on Confirmed. The volumes were already sent to Sounds while the sliders
-        ' moved, so this step only stores them in Saves. Every value is stored as a string,
+        ' moved, so this step only stores them in Settings. Every value is stored as a string,
         ' and the constructor reads it back with CInt or CBool.
-        With GameState3.Saves
+        With Globals.Settings
             .Item("bgm") = CStr(cBGM.Value)
             .Item("se") = CStr(cSE.Value)
             ' WhatMessageform always returns 1 to 6, so the saved value always falls inside
@@ -143,7 +143,7 @@ Partial Public Class SettingsForm
         DrawText(CStr(P_cCnt), 300, 80, 50, 20, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         Display.Refresh()
         'サウンドデバイスインスタンスのボリュームを変更
-        GameState3.Sounds.Volume = P_cCnt
+        Globals.Sounds.Volume = P_cCnt
     End Sub
 
     ''' <summary>
@@ -158,7 +158,7 @@ Partial Public Class SettingsForm
         DrawText(CStr(P_cCnt), 300, 150, 50, 20, Color.White, StringAlignment.Far, StringAlignment.Center, True)
         Display.Refresh()
         'サウンドデバイスインスタンスのボリュームを変更
-        GameState3.Sounds.DefaultVolume = P_cCnt
+        Globals.Sounds.DefaultVolume = P_cCnt
     End Sub
 
 
@@ -186,7 +186,7 @@ Partial Public Class SettingsForm
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub cPlay_Click() Handles cPlay.LeftClicked
-        GameState3.Sounds.Play("coin")
+        Globals.Sounds.Play("coin")
     End Sub
 
 
@@ -239,10 +239,10 @@ Partial Public Class SettingsForm
         cBGM = New GraphicalSlider(New Point(50, 80), New Size(250, 20))
         With cBGM
             .ShowThumbs = True
-            .SetTrackImage(GameState3.Images.GetImage("スクロール"))
+            .SetTrackImage(Globals.Images.GetImage("スクロール"))
             ' The starting position comes from the saved "bgm" text. CInt throws if that text
             ' is not numeric.
-            .csPaint(Display.Image, CInt(GameState3.Saves("bgm")))
+            .csPaint(Display.Image, CInt(Globals.Settings("bgm")))
         End With
         Me.Display.Controls.Add(cBGM)
 
@@ -253,10 +253,10 @@ Partial Public Class SettingsForm
         cSE = New GraphicalSlider(New Point(50, 150), New Size(250, 20))
         With cSE
             .ShowThumbs = True
-            .SetTrackImage(GameState3.Images.GetImage("スクロール"))
+            .SetTrackImage(Globals.Images.GetImage("スクロール"))
             ' The starting position comes from the saved "se" text, with the same CInt rule as
             ' BGM.
-            .csPaint(Display.Image, CInt(GameState3.Saves("se")))
+            .csPaint(Display.Image, CInt(Globals.Settings("se")))
         End With
         Me.Display.Controls.Add(cSE)
 
@@ -282,7 +282,7 @@ Partial Public Class SettingsForm
         cMSG1 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG1
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "無地", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "無地", False, True)
         End With
         Me.Display.Controls.Add(cMSG1)
 
@@ -292,7 +292,7 @@ Partial Public Class SettingsForm
         cMSG2 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG2
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "柄物", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "柄物", False, True)
         End With
         Me.Display.Controls.Add(cMSG2)
 
@@ -301,7 +301,7 @@ Partial Public Class SettingsForm
         cMSG3 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG3
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "キルト", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "キルト", False, True)
         End With
         Me.Display.Controls.Add(cMSG3)
 
@@ -309,7 +309,7 @@ Partial Public Class SettingsForm
         cMSG4 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG4
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "木目", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "木目", False, True)
         End With
         Me.Display.Controls.Add(cMSG4)
 
@@ -317,7 +317,7 @@ Partial Public Class SettingsForm
         cMSG5 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG5
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "アート", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "アート", False, True)
         End With
         Me.Display.Controls.Add(cMSG5)
 
@@ -325,12 +325,12 @@ Partial Public Class SettingsForm
         cMSG6 = New GraphicalButton(New Point(pos_x, 230), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cMSG6
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "半透明", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "半透明", False, True)
         End With
         Me.Display.Controls.Add(cMSG6)
 
         '初期フォームのチェックを入れる
-        Select Case CInt(GameState3.Saves("messageform"))
+        Select Case CInt(Globals.Settings("messageform"))
             Case 1
                 cMSG1.LowerHalfImage = True
             Case 2
@@ -351,7 +351,7 @@ Partial Public Class SettingsForm
         cBattle1 = New GraphicalButton(New Point(50, 310), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle1
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "見る", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "見る", False, True)
         End With
         Me.Display.Controls.Add(cBattle1)
 
@@ -359,12 +359,12 @@ Partial Public Class SettingsForm
         cBattle2 = New GraphicalButton(New Point(130, 310), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cBattle2
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "見ない", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "見ない", False, True)
         End With
         Me.Display.Controls.Add(cBattle2)
         ' CBool accepts the "True" or "False" text written by Closed_Event. Any other
         ' non-numeric text throws.
-        If CBool(GameState3.Saves("battleshow")) Then
+        If CBool(Globals.Settings("battleshow")) Then
             cBattle1.LowerHalfImage = True
         Else
             cBattle2.LowerHalfImage = True
@@ -375,7 +375,7 @@ Partial Public Class SettingsForm
         cAutoSave1 = New GraphicalButton(New Point(50, 390), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cAutoSave1
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "する", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "する", False, True)
         End With
         Me.Display.Controls.Add(cAutoSave1)
 
@@ -383,12 +383,12 @@ Partial Public Class SettingsForm
         cAutoSave2 = New GraphicalButton(New Point(130, 390), New Size(w, 25), GraphicalButton.DisplayMode.Highlight)
         With cAutoSave2
             .FontSize = 14
-            .SetCaption(Display.Image, GameState3.Images.GetImage("チェック"), "しない", False, True)
+            .SetCaption(Display.Image, Globals.Images.GetImage("チェック"), "しない", False, True)
         End With
         Me.Display.Controls.Add(cAutoSave2)
         ' The text is read the same way as battleshow. Exactly one of the two autosave boxes
         ' starts checked.
-        If CBool(GameState3.Saves("autosave")) Then
+        If CBool(Globals.Settings("autosave")) Then
             cAutoSave1.LowerHalfImage = True
         Else
             cAutoSave2.LowerHalfImage = True

@@ -13,9 +13,9 @@ Public Class SpareScreenA
             If i > 0 Then
                 Dim n As Integer = CInt(section.Substring(0, i))
                 Dim body As String = section.Substring(i + 1)
-                GameState3.Profile.ApplySaveSection(n, body)
-                GameState3.Display.LoadDataSection(n, body)
-                GameState3.Effects.LoadRecords(n, body)
+                Globals.World.ApplySaveSection(n, body)
+                Globals.Party.LoadDataSection(n, body)
+                Globals.Economy.LoadRecords(n, body)
             End If
         Next
     End Sub

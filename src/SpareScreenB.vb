@@ -5,10 +5,10 @@ Public Class SpareScreenB
     ''' </summary>
     Public Function LoadImages() As Boolean
         Dim folder As String = Application.StartupPath & "\Data\Images"
-        If Not GameState3.Game.DirectoryExists(folder) Then Return False
+        If Not Globals.Files.DirectoryExists(folder) Then Return False
         Dim files() As String = IO.Directory.GetFiles(folder, "*.png")
         For Each png As String In files
-            GameState3.Images.AddImage(IO.Path.GetFileNameWithoutExtension(png), Helpers.BytesToBitmap(GameState3.Game.ReadAllBytes(png)))
+            Globals.Images.AddImage(IO.Path.GetFileNameWithoutExtension(png), Helpers.BytesToBitmap(Globals.Files.ReadAllBytes(png)))
         Next
         Return files.Length > 0
     End Function

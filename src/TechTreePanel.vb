@@ -41,9 +41,9 @@ Public Class TechTreePanel
         lcrSenkei.Size = New Size(950, 44)
         lcrSenkei.Location = New PointF(5, 550)
 
-        lcsInfo = GameState3.Profile.GetQueueSummary()
+        lcsInfo = Globals.World.GetQueueSummary()
 
-        g.DrawImage(GameState3.Images.GetImage("技術ツリー"), 5, 550, New Rectangle(5, 550, 950, 44), GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("技術ツリー"), 5, 550, New Rectangle(5, 550, 950, 44), GraphicsUnit.Pixel)
 
         g.DrawString(lcsInfo, lcyFont, lcsbrs, lcrSenkei, lcsfm)
 
@@ -95,12 +95,12 @@ Public Class TechTreePanel
                 lcIcopRect.Location = New Point(0, 0)
         End Select
 
-        GameState3.Profile.GetTechCost(itemId, lcd_pos_y, lcd_pos_x)
+        Globals.World.GetTechCost(itemId, lcd_pos_y, lcd_pos_x)
 
-        g.DrawImage(GameState3.Images.GetImage("技術ツリー用イメージ"), cGridLeft + lcd_pos_x * cIconサイズ幅, cGridTop + lcd_pos_y * cIconサイズ高, lcIcopRect, GraphicsUnit.Pixel)
+        g.DrawImage(Globals.Images.GetImage("技術ツリー用イメージ"), cGridLeft + lcd_pos_x * cIconサイズ幅, cGridTop + lcd_pos_y * cIconサイズ高, lcIcopRect, GraphicsUnit.Pixel)
 
         lcrectSenkei.Location = New PointF(cGridLeft + lcd_pos_x * cIconサイズ幅, cGridTop + lcd_pos_y * cIconサイズ高)
-        g.DrawString(GameState3.Profile.GetTechName(itemId), lcyFont, lcsbrs, lcrectSenkei, lcsfm)
+        g.DrawString(Globals.World.GetTechName(itemId), lcyFont, lcsbrs, lcrectSenkei, lcsfm)
 
         lcyFont.Dispose()
         lcsbrs.Dispose()
@@ -117,7 +117,7 @@ Public Class TechTreePanel
         Dim lcGrap As Graphics
         lcGrap = Graphics.FromImage(Disp.Image)
         For liIndex As Integer = 1 To 52
-            extsubDrawTechItemName(lcGrap, liIndex, GameState3.Profile.GetTechStatus(liIndex))
+            extsubDrawTechItemName(lcGrap, liIndex, Globals.World.GetTechStatus(liIndex))
         Next liIndex
         extsubSetInformation(lcGrap)
         lcGrap.Dispose()
@@ -129,23 +129,23 @@ Public Class TechTreePanel
 
     Public Sub New(ByVal ownerForm As Form)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Disp作成")
         Disp = New PictureBox
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "BitMap作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "BitMap作成")
         Dim lcIn As New Bitmap(ownerForm.Width, ownerForm.Height)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "画像のResolution処理")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "画像のResolution処理")
         lcIn.SetResolution(96.012, 96.012)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Tip用BitMap作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Tip用BitMap作成")
         Dim lcTips As New Bitmap(cTips幅, cTips高さ)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Graphics作成")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Graphics作成")
         Dim lcGrap As Graphics = Graphics.FromImage(lcIn)
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "技術ツリーDraw")
-        lcGrap.DrawImage(GameState3.Images.GetImage("技術ツリー"), 0, 0, New Rectangle(0, 0, lcIn.Width, lcIn.Height), GraphicsUnit.Pixel)
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "技術ツリーDraw")
+        lcGrap.DrawImage(Globals.Images.GetImage("技術ツリー"), 0, 0, New Rectangle(0, 0, lcIn.Width, lcIn.Height), GraphicsUnit.Pixel)
 
         lcGrap.Dispose()
 
@@ -158,7 +158,7 @@ Public Class TechTreePanel
         End With
 
 
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Disp登録")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Disp登録")
         ownerForm.Controls.Add(Me.Disp)
 
         Me.pbTips = New PictureBox
@@ -168,7 +168,7 @@ Public Class TechTreePanel
             .Enabled = False
             .Visible = False
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Tip登録")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Tip登録")
 
         Me.Disp.Controls.Add(Me.pbTips)
 
@@ -179,7 +179,7 @@ Public Class TechTreePanel
             .Caption = "戻る"
             .ToggleEnabled = False
         End With
-        If GameState3.IsReady Then GameState3.Game.AppendLine(GameState3.LogPath, "Return登録")
+        If Globals.IsReady Then Globals.Files.AppendLine(Globals.LogPath, "Return登録")
 
         Me.Disp.Controls.Add(Me.cmdReturn)
 
@@ -200,7 +200,7 @@ Public Class TechTreePanel
         liSelectItem = 0
 
         For liIndex As Integer = 1 To 52
-            GameState3.Profile.GetTechCost(liIndex, lca_pos_y, lca_pos_x)
+            Globals.World.GetTechCost(liIndex, lca_pos_y, lca_pos_x)
             ' These are the same offsets and sizes as the drawing constants. Edges do not count.
             ' For example, row 2, column 1 is hit for x 271..369 and y 105..128.
             If (e.X > cGridLeft + lca_pos_x * cIconサイズ幅) AndAlso (e.X < cGridLeft + lca_pos_x * cIconサイズ幅 + cIconBitMap幅) AndAlso (e.Y > cGridTop + lca_pos_y * cIconサイズ高) AndAlso (e.Y < cGridTop + lca_pos_y * cIconサイズ高 + cIconBitMap高) Then
@@ -216,11 +216,11 @@ Public Class TechTreePanel
 
         If liSelectItem = 0 Then
             ' mHoveredItemID is above 0 here, because equal zeros already exited above.
-            extsubDrawTechItemName(lcGrap, mHoveredItemID, GameState3.Profile.GetTechStatus(mHoveredItemID))
+            extsubDrawTechItemName(lcGrap, mHoveredItemID, Globals.World.GetTechStatus(mHoveredItemID))
             pbTips.Visible = False
         Else
             If mHoveredItemID > 0 Then
-                extsubDrawTechItemName(lcGrap, mHoveredItemID, GameState3.Profile.GetTechStatus(mHoveredItemID))
+                extsubDrawTechItemName(lcGrap, mHoveredItemID, Globals.World.GetTechStatus(mHoveredItemID))
             End If
             ' Restore the old item's real state first, then show the hover as state 2.
             extsubDrawTechItemName(lcGrap, liSelectItem, 2)
@@ -250,9 +250,9 @@ Public Class TechTreePanel
             lcsfm.LineAlignment = StringAlignment.Near
             ' A 20 px header line plus an 80 px text area fill the 100 px tip.
             Dim lcrSenkei As New RectangleF(0, 0, cTips幅, 20)
-            Tips_Graphics.DrawString(GameState3.Profile.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot10) & " / " & GameState3.Profile.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot3), lcFont, lcbrs, lcrSenkei, lcsfm)
+            Tips_Graphics.DrawString(Globals.World.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot10) & " / " & Globals.World.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot3), lcFont, lcbrs, lcrSenkei, lcsfm)
             lcrSenkei = New RectangleF(0, 20, cTips幅, 80)
-            Tips_Graphics.DrawString(GameState3.Effects.FindChoiceText(1, liSelectItem), lcFont, lcbrs, lcrSenkei, lcsfm)
+            Tips_Graphics.DrawString(Globals.Economy.FindChoiceText(1, liSelectItem), lcFont, lcbrs, lcrSenkei, lcsfm)
 
             Tips_Graphics.Dispose()
             lcsfm.Dispose()
@@ -271,12 +271,12 @@ Public Class TechTreePanel
         ' Acts on the item hovered at the last mouse move, not on the release point. Locked items
         ' ignore both buttons.
         If mHoveredItemID <= 0 Then Exit Sub
-        If GameState3.Profile.IsTechResearched(mHoveredItemID) Then Exit Sub
+        If Globals.World.IsTechResearched(mHoveredItemID) Then Exit Sub
 
         If e.Button = MouseButtons.Left Then
-            GameState3.Profile.QueueTech(mHoveredItemID)
+            Globals.World.QueueTech(mHoveredItemID)
         ElseIf e.Button = MouseButtons.Right Then
-            GameState3.Profile.DequeueTech(mHoveredItemID)
+            Globals.World.DequeueTech(mHoveredItemID)
         End If
 
         ' Every item is drawn with its real state, which removes the hover highlight. Because
@@ -285,7 +285,7 @@ Public Class TechTreePanel
         Dim lcGrap As Graphics = Graphics.FromImage(Disp.Image)
 
         For liIndex As Integer = 1 To 52
-            extsubDrawTechItemName(lcGrap, liIndex, GameState3.Profile.GetTechStatus(liIndex))
+            extsubDrawTechItemName(lcGrap, liIndex, Globals.World.GetTechStatus(liIndex))
         Next liIndex
         extsubSetInformation(lcGrap)
         lcGrap.Dispose()
@@ -293,7 +293,7 @@ Public Class TechTreePanel
     End Sub
 
     Private Sub cmdReturn_SoundRequested(ByVal szname As String) Handles cmdReturn.SoundRequested
-        GameState3.Sounds.Play(szname)
+        Globals.Sounds.Play(szname)
     End Sub
 
     Public Delegate Sub ReturnHandler()

@@ -31,8 +31,8 @@ Public Class UnitEquipScreen
         With Me.cUnits
             .CheckMode = False
             .MaxDisplayRows = 11
-            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
-            .LoadData(GameState3.Table.FindHeaders("探索"), GameState3.Display.ListIdleAdventurers(GameState3.Profile.GetAssignedCells()))
+            .SetScrollBarImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.FindHeaders("探索"), Globals.Party.ListIdleAdventurers(Globals.World.GetAssignedCells()))
             .Enabled = True
             .Visible = True
         End With
@@ -43,7 +43,7 @@ Public Class UnitEquipScreen
         With Me.cItems
             .CheckMode = False
             .MaxDisplayRows = 12
-            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
+            .SetScrollBarImage(Globals.Images.GetImage("スクロール"))
             .Visible = False
         End With
         Me.Display.Controls.Add(Me.cItems)
@@ -91,7 +91,7 @@ Public Class UnitEquipScreen
     Friend Sub SelectSlot(ByVal slot As Integer)
         If Me.cUnitID = 0 Then Exit Sub
         Me.cSlot = slot
-        Me.cItems.LoadData(GameState3.Table.FindHeaders(If(slot = 6, "装飾品", "装備")), GameState3.Display.ListItemsByCategory(Me.slotKind(slot)))
+        Me.cItems.LoadData(Globals.Table.FindHeaders(If(slot = 6, "装飾品", "装備")), Globals.Party.ListItemsByCategory(Me.slotKind(slot)))
         Me.drawUnitDetail()
     End Sub
 
@@ -100,13 +100,13 @@ Public Class UnitEquipScreen
     ''' </summary>
     Friend Sub EquipSelected(ByVal itemId As Integer)
         If Me.cUnitID = 0 OrElse Me.cSlot < 0 Then Exit Sub
-        GameState3.Display.EquipItem(Me.cUnitID, Me.cSlot, itemId)
+        Globals.Party.EquipItem(Me.cUnitID, Me.cSlot, itemId)
         Me.refreshLists()
     End Sub
 
     Friend Sub UnequipSelected() Handles cUnequip.LeftClicked
         If Me.cUnitID = 0 OrElse Me.cSlot < 0 Then Exit Sub
-        GameState3.Display.EquipItem(Me.cUnitID, Me.cSlot, 0)
+        Globals.Party.EquipItem(Me.cUnitID, Me.cSlot, 0)
         Me.refreshLists()
     End Sub
 
@@ -115,7 +115,7 @@ Public Class UnitEquipScreen
     ''' 盾, 兜, 装飾品), the same pairing as the class flags in UnitShopDialog and ExplorationPanel.
     ''' </summary>
     Private Function slotKind(ByVal slot As Integer) As Integer
-        Dim unitClass As ModeSettings = GameState3.Display.GetArea(GameState3.Display.GetAdventurerDropTableId(Me.cUnitID))
+        Dim unitClass As ModeSettings = Globals.Party.GetArea(Globals.Party.GetAdventurerDropTableId(Me.cUnitID))
         Select Case slot
             Case 0
                 Return unitClass.Height
@@ -132,7 +132,7 @@ Public Class UnitEquipScreen
         For row As Integer = 0 To Me.cUnits.LastRowIndex
             If CInt(Me.cUnits.GetCellText(row, "ID")) = Me.cUnitID Then
                 For stat As Integer = Unit.UnitStat.Strike To Unit.UnitStat.Rally
-                    Me.cUnits(row, stat + 1) = GameState3.Display.GetAdventurerConditionValue(Me.cUnitID, stat).ToString()
+                    Me.cUnits(row, stat + 1) = Globals.Party.GetAdventurerConditionValue(Me.cUnitID, stat).ToString()
                 Next
             End If
         Next
@@ -145,13 +145,13 @@ Public Class UnitEquipScreen
         Me.DrawBackgroundPart(500, 40, 290, 360)
         Me.cSlots.Clear()
         If Me.cUnitID > 0 Then
-            Dim dropId As Integer = GameState3.Display.GetAdventurerDropTableId(Me.cUnitID)
-            GameState3.Effects.TryFindEvent("ユニット", dropId, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("ユニット一覧"), 500, 40, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
-            Me.DrawText(GameState3.Display.GetAdventurerName(Me.cUnitID), 580, 40, 210, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+            Dim dropId As Integer = Globals.Party.GetAdventurerDropTableId(Me.cUnitID)
+            Globals.Economy.TryFindEvent("ユニット", dropId, chip_y, chip_x)
+            Me.DrawImageLayer(Globals.Images.GetImage("ユニット一覧"), 500, 40, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
+            Me.DrawText(Globals.Party.GetAdventurerName(Me.cUnitID), 580, 40, 210, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
             ' Rows in the order ExplorationPanel draws them: 武器, 防具, 兜, 篭手, 盾, 靴, 装飾品.
-            Dim unitClass As ModeSettings = GameState3.Display.GetArea(dropId)
+            Dim unitClass As ModeSettings = Globals.Party.GetArea(dropId)
             Me.cSlots.Add(0)
             Me.cSlots.Add(1)
             If unitClass.IsActive Then Me.cSlots.Add(5)
@@ -167,22 +167,22 @@ Public Class UnitEquipScreen
                 Dim kind As Integer = Me.slotKind(slot)
                 y = 120 + row * 30
                 With Me.cSlotButtons(row)
-                    .Caption = GameState3.Display.GetEquipmentKind(kind)
+                    .Caption = Globals.Party.GetEquipmentKind(kind)
                     .IsToggled = (slot = Me.cSlot)
                     .Visible = True
                 End With
                 ' GetCategoryName names the 探索 column that the slot's total feeds.
-                Me.DrawText(GameState3.Display.GetCategoryName(kind), 565, y, 60, 25, Color.White, StringAlignment.Center, StringAlignment.Center, True)
-                Me.DrawText(GameState3.Display.DescribeEquipment(Me.cUnitID, slot, True), 630, y, 160, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+                Me.DrawText(Globals.Party.GetCategoryName(kind), 565, y, 60, 25, Color.White, StringAlignment.Center, StringAlignment.Center, True)
+                Me.DrawText(Globals.Party.DescribeEquipment(Me.cUnitID, slot, True), 630, y, 160, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
             Else
                 Me.cSlotButtons(row).Visible = False
             End If
         Next
 
         If Me.cSlot >= 0 Then
-            GameState3.Effects.TryFindEvent("アイテム", Me.slotKind(Me.cSlot), chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 500, 345, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
-            Me.cUnequip.IsActive = CInt(GameState3.Display.GetAdventurer(Me.cUnitID).GetSlotValue(Me.cSlot)) > 0
+            Globals.Economy.TryFindEvent("アイテム", Me.slotKind(Me.cSlot), chip_y, chip_x)
+            Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 500, 345, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
+            Me.cUnequip.IsActive = CInt(Globals.Party.GetAdventurer(Me.cUnitID).GetSlotValue(Me.cSlot)) > 0
         Else
             Me.cUnequip.IsActive = False
         End If
@@ -205,7 +205,7 @@ Public Class UnitEquipScreen
     End Sub
 
     Private Sub cList_SoundRequested(ByVal n As String) Handles cUnits.SoundRequested, cItems.SoundRequested, cUnequip.SoundRequested
-        GameState3.Sounds.Play(n)
+        Globals.Sounds.Play(n)
     End Sub
 
 End Class

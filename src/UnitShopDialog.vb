@@ -21,8 +21,8 @@ Public Class UnitShopDialog
         Me.cList = New GraphicalGrid(New Point(50, 50), Me.Display.Image)
         With Me.cList
             .CheckMode = False
-            .SetScrollBarImage(GameState3.Images.GetImage("スクロール"))
-            .LoadData(GameState3.Table.FindHeaders("Unit"), GameState3.Display.ListUnlockedRecipes(GameState3.Effects.Funds))
+            .SetScrollBarImage(Globals.Images.GetImage("スクロール"))
+            .LoadData(Globals.Table.FindHeaders("Unit"), Globals.Party.ListUnlockedRecipes(Globals.Economy.Funds))
             .Enabled = True
             .Visible = True
         End With
@@ -32,13 +32,13 @@ Public Class UnitShopDialog
         With Me.cUnitName
             .Location = New Point(680, Me.Size.Height - 80)
             .Size = New Size(100, 25)
-            .Text = "ロンデール兵" & GameState3.Display.GetRecruitedCount()
+            .Text = "ロンデール兵" & Globals.Party.GetRecruitedCount()
         End With
         Me.Display.Controls.Add(Me.cUnitName)
 
         ' Drawn once when the dialog is built, so this funds label does not change while the
         ' dialog is open.
-        Me.DrawText("資金" & GameState3.Effects.Funds & "エニス", Me.Size.Width - 155, Me.Size.Height - 55, 150, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
+        Me.DrawText("資金" & Globals.Economy.Funds & "エニス", Me.Size.Width - 155, Me.Size.Height - 55, 150, 25, Color.White, StringAlignment.Far, StringAlignment.Center, True)
     End Sub
 
     Private Sub cList_MouseLeft() Handles cList.MouseLeft
@@ -51,17 +51,17 @@ Public Class UnitShopDialog
 
     Private Sub drawUnitDetail(ByVal UnitID As Integer)
         Dim n, ItemY, chip_x, Value As Integer
-        Dim unitClass As ModeSettings = GameState3.Display.GetArea(UnitID)
+        Dim unitClass As ModeSettings = Globals.Party.GetArea(UnitID)
         Me.DrawBackgroundPart(600, 50, 250, 500)
         Dim chip_y As Integer
-        GameState3.Effects.TryFindEvent("ユニット", UnitID, chip_y, chip_x)
+        Globals.Economy.TryFindEvent("ユニット", UnitID, chip_y, chip_x)
         ' The unit chip is a 70x70 square, so cUnit_W is used for both axes. For example, chip_x 2
         ' and chip_y 1 read the source at (140,70).
-        Me.DrawImageLayer(GameState3.Images.GetImage("ユニット一覧"), 600, 50, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
-        GameState3.Effects.TryFindEvent("アイテム", unitClass.Height, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600, 130, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
-        GameState3.Effects.TryFindEvent("アイテム", unitClass.Depth, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 650, 130, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
+        Me.DrawImageLayer(Globals.Images.GetImage("ユニット一覧"), 600, 50, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
+        Globals.Economy.TryFindEvent("アイテム", unitClass.Height, chip_y, chip_x)
+        Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600, 130, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
+        Globals.Economy.TryFindEvent("アイテム", unitClass.Depth, chip_y, chip_x)
+        Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 650, 130, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
 
         ' Flag icons go in a two-column grid under the equipment row at y 130. A new row starts 50
         ' px lower whenever n is even. With two flags set, they land at (600,180) and (650,180),
@@ -70,63 +70,63 @@ Public Class UnitShopDialog
         n = 0
         If unitClass.IsActive Then
             If n Mod 2 = 0 Then ItemY += 50
-            GameState3.Effects.TryFindEvent("アイテム", 12, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
+            Globals.Economy.TryFindEvent("アイテム", 12, chip_y, chip_x)
+            Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
         If unitClass.IsEnabled Then
             If n Mod 2 = 0 Then ItemY += 50
-            GameState3.Effects.TryFindEvent("アイテム", 9, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
+            Globals.Economy.TryFindEvent("アイテム", 9, chip_y, chip_x)
+            Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
         If unitClass.IsLocked Then
             If n Mod 2 = 0 Then ItemY += 50
-            GameState3.Effects.TryFindEvent("アイテム", 11, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
+            Globals.Economy.TryFindEvent("アイテム", 11, chip_y, chip_x)
+            Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
         If unitClass.IsVisible Then
             If n Mod 2 = 0 Then ItemY += 50
-            GameState3.Effects.TryFindEvent("アイテム", 10, chip_y, chip_x)
-            Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
+            Globals.Economy.TryFindEvent("アイテム", 10, chip_y, chip_x)
+            Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
         ' Icon 13 is always drawn, in the next free grid cell after the flag icons.
         If n Mod 2 = 0 Then ItemY += 50
-        GameState3.Effects.TryFindEvent("アイテム", 13, chip_y, chip_x)
-        Me.DrawImageLayer(GameState3.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
+        Globals.Economy.TryFindEvent("アイテム", 13, chip_y, chip_x)
+        Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
 
-        Value = GameState3.Display.GetRecipeStat(UnitID, MovieRecord.MovieAttribute.Duration)
+        Value = Globals.Party.GetRecipeStat(UnitID, MovieRecord.MovieAttribute.Duration)
         ItemY += 70
         ' Funds equal to the price count as affordable, matching the >= check in
         ' cList_RowSelected.
-        If Value <= GameState3.Effects.Funds Then
-            Me.DrawText("資金 " & GameState3.Effects.Funds & "⇒" & GameState3.Effects.Funds - Value, 600, ItemY, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        If Value <= Globals.Economy.Funds Then
+            Me.DrawText("資金 " & Globals.Economy.Funds & "⇒" & Globals.Economy.Funds - Value, 600, ItemY, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         Else
-            Me.DrawText("資金 " & GameState3.Effects.Funds, 600, ItemY, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
+            Me.DrawText("資金 " & Globals.Economy.Funds, 600, ItemY, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
         End If
 
         Me.Display.Refresh()
     End Sub
 
     Private Sub hire() Handles MyBase.Confirmed
-        Dim cUnit As Unit = GameState3.Display.CreateAdventurerFromRecipe(Me.cUnitID)
-        GameState3.Sounds.Play("coin")
+        Dim cUnit As Unit = Globals.Party.CreateAdventurerFromRecipe(Me.cUnitID)
+        Globals.Sounds.Play("coin")
         With cUnit
             .Name = Me.cUnitName.Text
             ' Name and new Id are set before the unit is added.
-            .Id = GameState3.Display.NextFreeAdventurerId()
+            .Id = Globals.Party.NextFreeAdventurerId()
         End With
-        GameState3.Display.AddAdventurer(cUnit)
+        Globals.Party.AddAdventurer(cUnit)
         ' Price is read again from cUnitID, so it is the same value the OK check compared against.
-        GameState3.Effects.RemoveFunds(GameState3.Display.GetRecipeStat(Me.cUnitID, MovieRecord.MovieAttribute.Duration))
-        GameState3.Effects.DecrementPopulation()
+        Globals.Economy.RemoveFunds(Globals.Party.GetRecipeStat(Me.cUnitID, MovieRecord.MovieAttribute.Duration))
+        Globals.Economy.DecrementPopulation()
     End Sub
 
     Private Sub cUnitName_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles cUnitName.Leave
         ' An empty name falls back to the same default that the constructor sets.
-        If Me.cUnitName.Text = "" Then Me.cUnitName.Text = "ロンデール兵" & GameState3.Display.GetRecruitedCount()
+        If Me.cUnitName.Text = "" Then Me.cUnitName.Text = "ロンデール兵" & Globals.Party.GetRecruitedCount()
     End Sub
 
     Private Sub cUnitName_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cUnitName.TextChanged
@@ -136,7 +136,7 @@ Public Class UnitShopDialog
     End Sub
 
     Private Sub cList_SoundRequested(ByVal n As String) Handles cList.SoundRequested
-        GameState3.Sounds.Play(n)
+        Globals.Sounds.Play(n)
     End Sub
 
     Private Sub cList_RowHovered(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowHovered
@@ -149,7 +149,7 @@ Public Class UnitShopDialog
         ' Unchecking a row clears the selection and disables OK.
         If Me.cList.IsRowChecked(Index) Then
             Me.cUnitID = CInt(Me.cList.GetCellText(Index, "ID"))
-            If GameState3.Effects.Funds >= GameState3.Display.GetRecipeStat(Me.cUnitID, MovieRecord.MovieAttribute.Duration) Then
+            If Globals.Economy.Funds >= Globals.Party.GetRecipeStat(Me.cUnitID, MovieRecord.MovieAttribute.Duration) Then
                 Me.OkEnabled = True
             Else
                 Me.OkEnabled = False

@@ -5,12 +5,12 @@ Public Class KingdomMenuTests
     End Sub
 
     Private Shared Function Stock(ByVal item As Integer) As Integer
-        Return GameState3.Display.GetItemStat(item, SessionRecord.SessionStatus.Slot10)
+        Return Globals.Party.GetItemStat(item, SessionRecord.SessionStatus.Slot10)
     End Function
 
     Private Shared Sub Tree(ByVal handler As String, ByVal tech As Integer, ByVal button As MouseButtons)
         Dim row, col As Integer
-        GameState3.Profile.GetTechCost(tech, row, col)
+        Globals.World.GetTechCost(tech, row, col)
         Play.Run(Play.Field(Play.Window, "cTech"), handler, Nothing, New MouseEventArgs(button, 1, 120 + col * 200, 46 + row * 35, 0))
     End Sub
 
@@ -20,23 +20,23 @@ Public Class KingdomMenuTests
         Menu("cmdTech")
         Tree("Disp_MouseMove", 14, MouseButtons.None)
         Tree("Disp_MouseUp", 14, MouseButtons.Left)
-        Assert.Equal(1, GameState3.Profile.GetTechStatus(13))
+        Assert.Equal(1, Globals.World.GetTechStatus(13))
         Tree("Disp_MouseUp", 14, MouseButtons.Right)
-        Assert.Equal(0, GameState3.Profile.GetTechStatus(14))
+        Assert.Equal(0, Globals.World.GetTechStatus(14))
         Play.Press(CType(Play.Field(Play.Field(Play.Window, "cTech"), "cmdReturn"), GraphicalLabel))
         Play.NextTurn()
-        Assert.Equal(3, GameState3.Profile.GetTechStatus(13))
-        Assert.Equal(2, GameState3.Effects.BuildSlots)
+        Assert.Equal(3, Globals.World.GetTechStatus(13))
+        Assert.Equal(2, Globals.Economy.BuildSlots)
         Assert.Contains("建設枠が増えました", CStr(Play.Field(Play.Kingdom(), "sThisTurn")))
     End Sub
 
     <Fact>
     Public Sub CraftStocksNextTurnAndEmergencyCraftStocksAtOnce()
         Play.NewGame()
-        GameState3.Display.UnlockItemsForRecipe(9)
-        GameState3.Effects.AddCraftSlots()
-        GameState3.Effects.AddResources(20)
-        GameState3.Effects.AddFunds(10)
+        Globals.Party.UnlockItemsForRecipe(9)
+        Globals.Economy.AddCraftSlots()
+        Globals.Economy.AddResources(20)
+        Globals.Economy.AddFunds(10)
         Play.Answer(Sub(f)
                         Play.PickRow(CType(Play.Field(f, "cList"), GraphicalGrid), 0)
                         Play.Confirm(f)
@@ -48,8 +48,8 @@ Public Class KingdomMenuTests
         Menu("cmdItem")
         Menu("cmdItem")
         ' Items 1 (剣1) and 9 (腕1) cost 2 each.
-        Assert.Equal(20 - 2 - 4 * 2, GameState3.Effects.Resources)
-        Assert.Equal(10 - 2, GameState3.Effects.Funds)
+        Assert.Equal(20 - 2 - 4 * 2, Globals.Economy.Resources)
+        Assert.Equal(10 - 2, Globals.Economy.Funds)
         Assert.Equal(1, Stock(9))
         Assert.Equal(0, Stock(1))
         Play.NextTurn()
@@ -59,24 +59,24 @@ Public Class KingdomMenuTests
     <Fact>
     Public Sub RecruitHiresNamedUnitForFundsAndPopulation()
         Play.NewGame()
-        GameState3.Effects.IncrementPopulation()
-        GameState3.Effects.AddFunds(10)
+        Globals.Economy.IncrementPopulation()
+        Globals.Economy.AddFunds(10)
         Play.Answer(Sub(f)
                         Play.PickRow(CType(Play.Field(f, "cList"), GraphicalGrid), 0)
                         CType(Play.Field(f, "cUnitName"), TextBox).Text = "Aoi"
                         Play.Confirm(f)
                     End Sub)
         Menu("cmdUnit")
-        Assert.Equal("Aoi", GameState3.Display.GetAdventurerName(2))
-        Assert.Equal(0, GameState3.Effects.Funds)
-        Assert.Equal(1, GameState3.Effects.Population)
+        Assert.Equal("Aoi", Globals.Party.GetAdventurerName(2))
+        Assert.Equal(0, Globals.Economy.Funds)
+        Assert.Equal(1, Globals.Economy.Population)
     End Sub
 
     <Fact>
     Public Sub OrganizeEquipsFromStockAndUnequipsBack()
         Play.NewGame()
-        GameState3.Display.StockItem(1)
-        Dim unit As Unit = GameState3.Display.GetAdventurer(1)
+        Globals.Party.StockItem(1)
+        Dim unit As Unit = Globals.Party.GetAdventurer(1)
         Dim before As Integer = unit.GetTotalAttack()
         Dim equipped, stockEquipped As Integer
         Play.Answer(Sub(f)

@@ -4,9 +4,9 @@ Public Class KingdomTurnTests
     Public Sub UnpayableUpkeepReturnsToTitle()
         Play.NewGame()
         For i As Integer = 1 To 4
-            Dim u As Unit = GameState3.Display.CreateAdventurerFromRecipe(1)
-            u.Id = GameState3.Display.NextFreeAdventurerId()
-            GameState3.Display.AddAdventurer(u)
+            Dim u As Unit = Globals.Party.CreateAdventurerFromRecipe(1)
+            u.Id = Globals.Party.NextFreeAdventurerId()
+            Globals.Party.AddAdventurer(u)
         Next
         Dim title As PictureBox = CType(Play.Field(Play.Field(Play.Window, "cTitle"), "titlePicture"), PictureBox)
         Assert.False(title.Enabled)
@@ -19,11 +19,11 @@ Public Class KingdomTurnTests
     Public Sub ExploringAnEdgeCellFindsTheLinkedArea()
         Play.NewGame()
         Dim cell As StatusRecord = Nothing
-        For Each s As StatusRecord In CType(Play.Field(GameState3.Profile, "blockImproveList"), Collection)
+        For Each s As StatusRecord In CType(Play.Field(Globals.World, "blockImproveList"), Collection)
             If s.Level = 1 AndAlso s.Timer > 0 Then cell = s
         Next
         cell.Delay = 1
-        GameState3.Display.GetAdventurer(1).Luck = 50
+        Globals.Party.GetAdventurer(1).Luck = 50
         Play.Answer(Sub(f)
                         Play.PickRow(CType(Play.Field(f, "cList"), GraphicalGrid), 0)
                         Play.Press(CType(Play.Field(f, "cRetreat3"), GraphicalButton))
@@ -31,12 +31,12 @@ Public Class KingdomTurnTests
                     End Sub)
         Play.ClickCell(cell.Speed, cell.Health)
         Assert.Equal(2, cell.Delay)
-        Assert.Equal(3, GameState3.Display.GetAdventurerTier(1))
+        Assert.Equal(3, Globals.Party.GetAdventurerTier(1))
         For turn As Integer = 1 To 10
             If cell.Delay = 2 Then Play.NextTurn()
         Next
         Assert.Equal(3, cell.Delay)
-        Assert.True(GameState3.Profile.IsTileRevealed(cell.Timer))
+        Assert.True(Globals.World.IsTileRevealed(cell.Timer))
         For Each m As MapEntry In CType(Play.Field(Play.Field(Play.Kingdom(), "cMap"), "ListLookedMap"), Collection)
             If m.Id = cell.Timer Then Assert.True(m.IsShown)
         Next
@@ -45,10 +45,10 @@ Public Class KingdomTurnTests
     <Fact>
     Public Sub StrongUnitBeatsWeakMonster()
         Play.Start()
-        Dim ally As Unit = GameState3.Display.CreateAdventurerFromRecipe(10)
+        Dim ally As Unit = Globals.Party.CreateAdventurerFromRecipe(10)
         ally.Attack = 200
         ally.Accuracy = 1000
-        Dim enemy As Unit = GameState3.Display.CreateAdventurerFromMaterial(1)
+        Dim enemy As Unit = Globals.Party.CreateAdventurerFromMaterial(1)
         Dim fight As New Combat(Point.Empty, ally, enemy, 1)
         Assert.Equal(0, enemy.GetMorale())
         Assert.True(ally.GetMorale() > 0)
@@ -62,19 +62,19 @@ Public Class KingdomTurnTests
     <Fact>
     Public Sub FarmIsBuiltCompletedAndDemolished()
         Play.NewGame()
-        Dim p As GameState2 = GameState3.Profile
+        Dim p As GameState2 = Globals.World
         Dim found As Integer, back As Boolean
         p.MarkCellAssigned(1, 2, 4, 1)
         p.AdvanceCellProgress(1, 1000, False, 1, found, back)
         p.UnlockBuilding(1)
-        GameState3.Effects.AddResources(10)
+        Globals.Economy.AddResources(10)
         Play.Answer(Sub(f)
                         Play.PickRow(CType(Play.Field(f, "cList"), GraphicalGrid), 0)
                         Play.Confirm(f)
                     End Sub)
         Play.ClickCell(2, 4)
         Assert.Equal(4, p.GetCellBonus(1, 2, 4, StatusRecord.StatusField.Delay))
-        Assert.Equal(7, GameState3.Effects.Resources)
+        Assert.Equal(7, Globals.Economy.Resources)
         Dim before, after, none As Integer
         p.AddCellYields(before, none, none)
         Dim map As Bitmap = CType(Play.Field(Play.Kingdom(), "areaBitmaps"), Bitmap())(1)
@@ -92,11 +92,11 @@ Public Class KingdomTurnTests
     <Fact>
     Public Sub BuildingIsOfferedOnlyOnTilesItsFlagAllows()
         Play.NewGame()
-        GameState3.Profile.UnlockBuilding(1)
-        GameState3.Profile.UnlockBuilding(10)
+        Globals.World.UnlockBuilding(1)
+        Globals.World.UnlockBuilding(10)
         ' 農場 may stand on every tile, 鉱山 on tile types 3, 4 and 6 only.
-        Assert.Equal(1, GameState3.Profile.GetBuildingOptions(1, 100).Count)
-        Assert.Equal(2, GameState3.Profile.GetBuildingOptions(4, 100).Count)
+        Assert.Equal(1, Globals.World.GetBuildingOptions(1, 100).Count)
+        Assert.Equal(2, Globals.World.GetBuildingOptions(4, 100).Count)
     End Sub
 
 End Class

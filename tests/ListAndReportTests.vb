@@ -23,7 +23,7 @@ Public Class ListAndReportTests
             rows.Add(rec)
         Next
         Dim grid As New GraphicalGrid(New Point(0, 0), New Bitmap(800, 600))
-        grid.LoadData(GameState3.Table.FindHeaders("Unit"), rows)
+        grid.LoadData(Globals.Table.FindHeaders("Unit"), rows)
         Return grid
     End Function
 

@@ -4,7 +4,7 @@ Public Class MenuTests
     Public Sub SaveThenContinueFromTitleRestoresTheGame()
         Play.NewGame()
         IO.File.Delete(IO.Path.Combine(Application.StartupPath, "Save", "letk2_4.sav"))
-        GameState3.Effects.AddFunds(123)
+        Globals.Economy.AddFunds(123)
         Dim menu As Object = Play.Field(Play.Window, "cSaveLoad")
         Dim list As GraphicalGrid = CType(Play.Field(menu, "cList"), GraphicalGrid)
         Dim command As GraphicalLabel = CType(Play.Field(menu, "cCmd"), GraphicalLabel)
@@ -14,7 +14,7 @@ Public Class MenuTests
         Play.Press(command)
         Assert.True(IO.File.Exists(IO.Path.Combine(Application.StartupPath, "Save", "letk2_3.sav")))
         Play.NextTurn()
-        GameState3.Effects.AddFunds(1000)
+        Globals.Economy.AddFunds(1000)
         Play.Answer(True)
         Play.Press(CType(Play.Field(menu, "cTitle"), GraphicalLabel))
         Assert.True(CType(Play.Field(Play.Field(Play.Window, "cTitle"), "lblContinue"), Label).Visible)
@@ -24,21 +24,21 @@ Public Class MenuTests
         Play.PickRow(list, 2)
         Play.Answer(True)
         Play.Press(command)
-        Assert.Equal(123, GameState3.Effects.Funds)
-        Assert.Equal(1, GameState3.Effects.GetMonth())
+        Assert.Equal(123, Globals.Economy.Funds)
+        Assert.Equal(1, Globals.Economy.GetMonth())
     End Sub
 
     <Fact>
     Public Sub NewGameAfterLoadStartsAtTurnZero()
         Play.NewGame()
-        Dim state() As String = GameState3.Display.SaveState().Split("/"c)
+        Dim state() As String = Globals.Party.SaveState().Split("/"c)
         state(5) = "5"
-        GameState3.Display.LoadState(Join(state, "/"))
-        GameState3.Effects.LoadSaveString("1:2:3/1/0/0/0/5/0/1/False/False")
-        Assert.Equal(5, GameState3.Display.GetTurn())
+        Globals.Party.LoadState(Join(state, "/"))
+        Globals.Economy.LoadSaveString("1:2:3/1/0/0/0/5/0/1/False/False")
+        Assert.Equal(5, Globals.Party.GetTurn())
         Play.NewGame()
-        Assert.Equal(0, GameState3.Display.GetTurn())
-        Assert.StartsWith("0:0:0/", GameState3.Effects.ToSaveString())
+        Assert.Equal(0, Globals.Party.GetTurn())
+        Assert.StartsWith("0:0:0/", Globals.Economy.ToSaveString())
     End Sub
 
     <Fact>
@@ -63,7 +63,7 @@ Public Class MenuTests
     <Fact>
     Public Sub SettingsAreStoredOnClose()
         Play.NewGame()
-        Dim before As String = GameState3.Saves("bgm")
+        Dim before As String = Globals.Settings("bgm")
         Play.Answer(Sub(f)
                         Dim bgm As Object = Play.Field(f, "cBGM")
                         Play.Run(bgm, "csMouseMove_Display", Nothing, New MouseEventArgs(MouseButtons.None, 0, 200, 10, 0))
@@ -75,13 +75,13 @@ Public Class MenuTests
                         Play.Confirm(f)
                     End Sub)
         Play.Press(CType(Play.Field(Play.Kingdom(), "cmdSystem"), GraphicalButton))
-        Assert.Equal(CStr(CInt(before) + 10), GameState3.Saves("bgm"))
-        Assert.True(GameState3.Sounds.IsPlaying("coin"))
-        Assert.Equal("4", GameState3.Saves("messageform"))
-        Assert.Equal("False", GameState3.Saves("autosave"))
-        GameState3.Saves("bgm") = before
-        GameState3.Saves("messageform") = "6"
-        GameState3.Saves("autosave") = "True"
+        Assert.Equal(CStr(CInt(before) + 10), Globals.Settings("bgm"))
+        Assert.True(Globals.Sounds.IsPlaying("coin"))
+        Assert.Equal("4", Globals.Settings("messageform"))
+        Assert.Equal("False", Globals.Settings("autosave"))
+        Globals.Settings("bgm") = before
+        Globals.Settings("messageform") = "6"
+        Globals.Settings("autosave") = "True"
     End Sub
 
 End Class

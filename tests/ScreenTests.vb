@@ -3,7 +3,7 @@ Public Class ScreenTests
     <Fact>
     Public Sub CloseIsRefusedDuringTurnAndQuitStoresSettings()
         Play.NewGame()
-        For i As Integer = 1 To 11 : GameState3.Effects.AdvanceTurn(0, 0, 0, False, False) : Next
+        For i As Integer = 1 To 11 : Globals.Economy.AdvanceTurn(0, 0, 0, False, False) : Next
         Dim openDuringTurn As Boolean
         Play.Answer(Sub(f)
                         Play.Window.Close()
@@ -12,13 +12,13 @@ Public Class ScreenTests
                     End Sub)
         Play.NextTurn()
         Assert.True(openDuringTurn)
-        Dim images As ImageCache = GameState3.Images
+        Dim images As ImageCache = Globals.Images
         Play.Run(Play.Window, "MainWindow_FormClosed", Play.Window, New FormClosedEventArgs(CloseReason.UserClosing))
-        GameState3.Images = images
+        Globals.Images = images
         Dim stored As New SettingsStore()
         Assert.True(stored.Load(IO.Path.Combine(Application.StartupPath, "setting.xml")))
         Assert.Equal(CStr(Play.Window.Left), stored("left"))
-        Assert.Equal(GameState3.Saves("messageform"), stored("messageform"))
+        Assert.Equal(Globals.Settings("messageform"), stored("messageform"))
     End Sub
 
     <Fact>
@@ -39,15 +39,15 @@ Public Class ScreenTests
         Assert.InRange(watch.ElapsedMilliseconds, 2000, 6000)
         Assert.Equal(1, Play.Field(Play.Kingdom(), "currentArea"))
         Assert.True(CType(Play.Field(Play.Kingdom(), "Disp"), PictureBox).Visible)
-        Assert.Equal(6, GameState3.Profile.GetCellBonus(1, 3, 4, StatusRecord.StatusField.Delay))
+        Assert.Equal(6, Globals.World.GetCellBonus(1, 3, 4, StatusRecord.StatusField.Delay))
     End Sub
 
     <Fact>
     Public Sub TradeHouseBringsOffers()
         Play.NewGame()
-        GameState3.Effects.AddFunds(100000)
-        GameState3.Effects.AddResources(100000)
-        GameState3.Profile.AssignBuilding(1, 2, 4, 7)
+        Globals.Economy.AddFunds(100000)
+        Globals.Economy.AddResources(100000)
+        Globals.World.AssignBuilding(1, 2, 4, 7)
         Dim offers As Integer
         Play.Answer(Sub(f)
                         offers += 1
@@ -64,7 +64,7 @@ Public Class ScreenTests
     Public Sub RankingListsHigherScoreFirst()
         Play.NewGame()
         Dim prize, count As Integer
-        Dim msg As String = GameState3.Profile.BuildRankingMessage(1, 1, 0, 100000, 0, 0, 1, 0, "", 0, 0, prize, count)
+        Dim msg As String = Globals.World.BuildRankingMessage(1, 1, 0, 100000, 0, 0, 1, 0, "", 0, 0, prize, count)
         Dim scores = Text.RegularExpressions.Regex.Matches(msg, "\((\d+)p\)").Cast(Of Text.RegularExpressions.Match).Select(Function(m) CInt(m.Groups(1).Value)).ToList()
         Assert.True(scores.Count > 5)
         Assert.Equal(scores.OrderByDescending(Function(s) s), scores)
@@ -78,7 +78,7 @@ Public Class ScreenTests
     ''' </summary>
     Private Shared Function Minimap() As Object
         Play.NewGame()
-        Play.Field(GameState3.Profile, "blockList")("ID2").IsEnabled = True
+        Play.Field(Globals.World, "blockList")("ID2").IsEnabled = True
         Play.Kingdom().GenerateMap()
         Return Play.Field(Play.Kingdom(), "cMap")
     End Function
@@ -101,7 +101,7 @@ Public Class ScreenTests
         Dim shown As Bitmap = CType(CType(Play.Field(map, "Disp"), PictureBox).Image, Bitmap)
         Dim fog As Color = shown.GetPixel(45, 12)
         ' An edge pixel of the mask blends two area colours and so matches no area.
-        Dim mask As Bitmap = GameState3.Images.GetImage("ミニマップmask")
+        Dim mask As Bitmap = Globals.Images.GetImage("ミニマップmask")
         Dim edge As Color = mask.GetPixel(46, 12)
         mask.SetPixel(46, 12, Color.FromArgb(55, 192, 70))
         Try
