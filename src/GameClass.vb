@@ -1,5 +1,5 @@
 ''' <summary>シミュレーション自体を定義するクラスです</summary>
-Public Class SaveData
+Public Class EconomyState
 #Region "定数"
 
 #End Region

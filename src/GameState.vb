@@ -1,4 +1,4 @@
-Public Class GameState
+Public Class PartyState
     Dim recipes As Collection 'id,MovieRecord
     Dim areas As Collection 'id,ModeSettings
     Dim growthTables As Collection 'id,MetricRecord

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' ゲームの状態を管理するクラスです
 ''' </summary>
-Public Class GameState2
+Public Class WorldState
 
     ''' <summary>
     ''' マスのコレクションです

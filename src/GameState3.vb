@@ -8,9 +8,9 @@ Module Globals
     Public Images As ImageCache
     Public Sounds As SoundManager
     Public Files As FileHelper
-    Public World As GameState2
-    Public Party As GameState
-    Public Economy As SaveData
+    Public World As WorldState
+    Public Party As PartyState
+    Public Economy As EconomyState
     Public Table As Helpers.HeaderCollection
     Public MainForm As MainWindow
     Public Settings As SettingsStore

@@ -90,9 +90,9 @@ Public Class MainWindow
 
 
         'その他
-        Globals.World = New GameState2()
-        Globals.Party = New GameState()
-        Globals.Economy = New SaveData(Globals.AppTitle)
+        Globals.World = New WorldState()
+        Globals.Party = New PartyState()
+        Globals.Economy = New EconomyState(Globals.AppTitle)
         Globals.Table = New Helpers.HeaderCollection()
 
         ' Each later step runs only while proc_fl is True; step one sets it from LoadTitleScreen
@@ -104,13 +104,13 @@ Public Class MainWindow
         proc_fl = cTitle.LoadTitleScreen(Me)  'タイトル含む。
         If proc_fl Then
             cTitle.SetProgressText("ゲームデータ読み込み")
-            Dim staticdat As New SpareScreenA()
+            Dim staticdat As New GameDataLoader()
             staticdat.LoadGameData(Globals.AppTitle)
         End If
         'ステップ２：画像データの読込
         If proc_fl Then
             cTitle.SetProgressText("画像データ読み込み")
-            Dim setim As New SpareScreenB()
+            Dim setim As New ImageLoader()
             proc_fl = setim.LoadImages()
         End If
         'ステップ３：サウンドデータの読込

@@ -1,4 +1,4 @@
-Public Class SpareScreenA
+Public Class GameDataLoader
     ''' <summary>
     ''' ゲームデータ(Data\gamedata.txt, UTF-8)を読み込みます。"[n]" だけの行が節 n (0～13) を始め、
     ''' 各節の本文を三つの読込先へ渡します。読込先は自分の節番号以外を無視します。

@@ -1,4 +1,4 @@
-Public Class SpareScreenB
+Public Class ImageLoader
     ''' <summary>
     ''' Data\Images\ の PNG をすべて、拡張子を除いたファイル名をキーに画像キャッシュへ登録します。
     ''' フォルダがないか PNG が一枚もなければ False を返します。

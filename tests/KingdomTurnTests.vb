@@ -62,7 +62,7 @@ Public Class KingdomTurnTests
     <Fact>
     Public Sub FarmIsBuiltCompletedAndDemolished()
         Play.NewGame()
-        Dim p As GameState2 = Globals.World
+        Dim p As WorldState = Globals.World
         Dim found As Integer, back As Boolean
         p.MarkCellAssigned(1, 2, 4, 1)
         p.AdvanceCellProgress(1, 1000, False, 1, found, back)
