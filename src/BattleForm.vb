@@ -174,11 +174,11 @@ Public Class BattleForm
         '
         '   画像
         '
-        Globals.Economy.TryFindEvent("ユニット", unitLevel, row, col)
+        Globals.Economy.TryGetIconPosition("ユニット", unitLevel, row, col)
         ' Example: row 1 and col 2 give a source origin of (140, 70) in the 70-pixel sheet.
         mUnitX = UnitImageSize * col
         mUnitY = UnitImageSize * row
-        Globals.Economy.TryFindEvent("モンスター", monsterLevel, row, col)
+        Globals.Economy.TryGetIconPosition("モンスター", monsterLevel, row, col)
         ' Monster sheet cells are 160 pixels wide and 128 high.
         mMonsterX = MonsterImageWidth * col
         mMonsterY = MonsterImageHeight * row

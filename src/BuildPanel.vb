@@ -52,13 +52,13 @@ Partial Public Class BuildPanel
 
             '地形画像
             Dim img_tileX, img_tileY As Integer
-            Economy.TryFindEvent("タイル", cKind, img_tileY, img_tileX)
+            Economy.TryGetIconPosition("タイル", cKind, img_tileY, img_tileX)
             g.DrawImage(Images.GetImage("地形一覧"), 0, 0, _
                 New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                               cBSize, cBSize), GraphicsUnit.Pixel)
 
             '産出
-            Economy.TryFindEvent("改善", buildingId, img_tileY, img_tileX)
+            Economy.TryGetIconPosition("改善", buildingId, img_tileY, img_tileX)
             g.DrawImage(Images.GetImage("建物一覧"), 0, 0, _
                 New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                               cBSize, cBSize), GraphicsUnit.Pixel)
@@ -66,7 +66,7 @@ Partial Public Class BuildPanel
             Dim img_resource As Integer = World.GetCellBonus(cArea, cRow, cCol, 5)
             ' Zero means the tile has no resource, so that layer is skipped.
             If img_resource > 0 Then
-                Economy.TryFindEvent("資源", img_resource, img_tileY, img_tileX)
+                Economy.TryGetIconPosition("資源", img_resource, img_tileY, img_tileX)
                 g.DrawImage(Images.GetImage("資源一覧"), 0, 0, _
                     New Rectangle(img_tileX * cBSize, img_tileY * cBSize, _
                                   cBSize, cBSize), GraphicsUnit.Pixel)
@@ -236,7 +236,7 @@ Partial Public Class BuildPanel
         For tmp_tile As Integer = 1 To 8
             If World.HasPrerequisite(buildingId, tmp_tile) = True Then
                 Dim img_tileX, img_tileY As Integer
-                Economy.TryFindEvent("タイル", tmp_tile, img_tileY, img_tileX)
+                Economy.TryGetIconPosition("タイル", tmp_tile, img_tileY, img_tileX)
                 DrawImageLayer(Images.GetImage("地形一覧"), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80, _
                                  img_tileX * cBSize, img_tileY * cBSize, cBSize, cBSize, True)
                 DrawText(World.GetUnitTypeName(tmp_tile), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80 + 60, 80, 20, Color.White, StringAlignment.Center, StringAlignment.Center, False)

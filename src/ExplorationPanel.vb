@@ -247,7 +247,7 @@ Public Class ExplorationPanel
         Call Me.DrawBackgroundPart(540, 50, 250, 280)
         Dim x As Integer, y As Integer
         ' The row is passed before the column. The sheet is read as column x and row y.
-        Globals.Economy.TryFindEvent("ユニット", ユニットID, y, x)
+        Globals.Economy.TryGetIconPosition("ユニット", ユニットID, y, x)
         Call Me.DrawImageLayer(Globals.Images.GetImage("ユニット一覧"), 540, 50, x * cIconSize, y * cIconSize, cIconSize, cIconSize, True)
         ' Six pixels per point of the stat. A value of 10 fills the full 60-pixel strip and 5
         ' fills half.

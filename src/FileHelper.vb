@@ -79,13 +79,13 @@ Public Class FileHelper
     ''' <remarks></remarks>
     Public Function ReadBytesRange(ByVal fname As String, ByVal lenb As Long) As Byte()
 
-        Dim atasi As System.IO.FileStream
-        atasi = New IO.FileStream(fname, IO.FileMode.Open, IO.FileAccess.Read)
+        Dim stream As System.IO.FileStream
+        stream = New IO.FileStream(fname, IO.FileMode.Open, IO.FileAccess.Read)
         ' Returns the first lenb bytes; if the file is shorter, the rest of the array stays zero.
         ' An lenb of 0 gives an empty array.
         Dim dt() As Byte = New Byte(CInt(lenb - 1)) {}
-        atasi.Read(dt, 0, CInt(lenb))
-        atasi.Close()
+        stream.Read(dt, 0, CInt(lenb))
+        stream.Close()
         Return dt
 
     End Function
@@ -98,12 +98,12 @@ Public Class FileHelper
     ''' <remarks></remarks>
     Public Function ReadAllBytes(ByVal fname As String) As Byte()
 
-        Dim atasi As System.IO.FileStream
-        atasi = New IO.FileStream(fname, IO.FileMode.Open, IO.FileAccess.Read)
+        Dim stream As System.IO.FileStream
+        stream = New IO.FileStream(fname, IO.FileMode.Open, IO.FileAccess.Read)
         ' The length is converted with CInt, so files of 2 GB or more overflow.
-        Dim dt() As Byte = New Byte(CInt(atasi.Length - 1)) {}
-        atasi.Read(dt, 0, CInt(atasi.Length))
-        atasi.Close()
+        Dim dt() As Byte = New Byte(CInt(stream.Length - 1)) {}
+        stream.Read(dt, 0, CInt(stream.Length))
+        stream.Close()
         Return dt
 
     End Function

@@ -6,7 +6,7 @@ Public Class EconomyState
 
 #Region "変数"
     Private choiceRecords As Microsoft.VisualBasic.Collection
-    Private eventRecords As Microsoft.VisualBasic.Collection
+    Private iconRecords As Microsoft.VisualBasic.Collection
 
     Private populationCounter As Helpers.LongValueCodec
     Private fundsCounter As Helpers.LongValueCodec
@@ -171,7 +171,7 @@ Public Class EconomyState
 #Region "コンストラクタ"
     Public Sub New(name As String)
         choiceRecords = New Collection()
-        eventRecords = New Collection()
+        iconRecords = New Collection()
         populationCounter = New Helpers.LongValueCodec(100, name, 1, "人口")
         fundsCounter = New Helpers.LongValueCodec(100, name, 0, "資金")
         resourcesCounter = New Helpers.LongValueCodec(100, name, 0, "資源")
@@ -333,15 +333,15 @@ Public Class EconomyState
     End Function
 #End Region
 #Region "タスク名からシミュレーション名の情報取得"
-    Public Function TryFindEvent(taskName As String, x As Integer, ByRef y As Integer, ByRef z As Integer) As Boolean
+    Public Function TryGetIconPosition(category As String, id As Integer, ByRef row As Integer, ByRef column As Integer) As Boolean
         Dim found As Boolean = False
-        For Each record As TextRecord In eventRecords
+        For Each record As TextRecord In iconRecords
             With record
-                ' The first match wins. When nothing matches, y and z are left unchanged and the
+                ' The first match wins. When nothing matches, row and column are left unchanged and the
                 ' result is False.
-                If .Name = taskName AndAlso .X = x Then
-                    y = .Y
-                    z = .Z
+                If .Name = category AndAlso .X = id Then
+                    row = .Y
+                    column = .Z
                     found = True
                     Exit For
                 End If
@@ -357,19 +357,19 @@ Public Class EconomyState
     ''' <param name="kind">読み込み用変数1</param>
     ''' <param name="text">読み込み用変数2</param>
     Public Sub LoadRecords(kind As Integer, ByRef text As String)
-        ' Kind 12 loads the choice table and 13 the event table; any other kind is ignored.
+        ' Kind 12 loads the choice table and 13 the icon table; any other kind is ignored.
         ' Records are appended, so loading the same kind twice gives duplicates, and lookups keep
         ' returning the earlier one.
         Select Case kind
             Case 12
                 LoadChoiceRecords(text)
             Case 13
-                LoadEventRecords(text)
+                LoadIconRecords(text)
         End Select
     End Sub
     ''' <summary>タスク一覧用csv（正式名称は後で決める）を読み込みます</summary>
     ''' <param name="text">読み込み情報</param>
-    Private Sub LoadEventRecords(ByRef text As String)
+    Private Sub LoadIconRecords(ByRef text As String)
         ' CRLF is reduced to CR before splitting on CR. A lone LF is not a line break here. Empty
         ' lines are skipped.
         Dim normalized As String = text.Replace(vbCrLf, vbCr)
@@ -379,7 +379,7 @@ Public Class EconomyState
             If lines(i - 1) <> "" Then
                 record = New TextRecord
                 record.Parse(lines(i - 1))
-                eventRecords.Add(record)
+                iconRecords.Add(record)
                 record = Nothing
             End If
         Next

@@ -103,15 +103,15 @@ End Module
     ''' is swallowed.
     ''' </summary>
     Public Class ImageCache
-        Private MapResourcesCol As Collection
+        Private entries As Collection
         ''' <summary>
         ''' A duplicate name is ignored and the first image is kept. The cache holds the caller's
         ''' Bitmap itself, so changes made through either reference show in both.
         ''' </summary>
         Public Sub AddImage(ByVal Name As String, ByRef Image As Bitmap)
-            Dim nRes As New CachedImage(Name, Image)
+            Dim entry As New CachedImage(Name, Image)
             Try
-                MapResourcesCol.Add(nRes, Name)
+                entries.Add(entry, Name)
             Catch
 
             End Try
@@ -122,8 +122,8 @@ End Module
         ''' </summary>
         Public Function GetImage(ByVal Name As String) As Bitmap
             Try
-                Dim nRes As CachedImage = MapResourcesCol.Item(Name)
-                Return nRes.Picture
+                Dim entry As CachedImage = entries.Item(Name)
+                Return entry.Picture
             Catch ie As Exception
                 Return New Bitmap(1, 1)
             End Try
@@ -133,16 +133,16 @@ End Module
         ''' </summary>
         Public Sub MakeImageTransparent(ByVal Name As String)
             Try
-                Dim nRes As CachedImage = MapResourcesCol.Item(Name)
-                nRes.MakeTransparent()
+                Dim entry As CachedImage = entries.Item(Name)
+                entry.MakeTransparent()
             Catch ie As Exception
 
             End Try
         End Sub
         Public Sub MakeImageTransparent(ByVal Name As String, ByVal Color As Color)
             Try
-                Dim nRes As CachedImage = MapResourcesCol.Item(Name)
-                nRes.MakeTransparent(Color)
+                Dim entry As CachedImage = entries.Item(Name)
+                entry.MakeTransparent(Color)
             Catch ie As Exception
 
             End Try
@@ -152,23 +152,23 @@ End Module
         ''' </summary>
         Public Function GetImageSize(ByVal Name As String) As Size
             Try
-                Dim nRes As CachedImage = MapResourcesCol.Item(Name)
-                Return nRes.GetImageSize
+                Dim entry As CachedImage = entries.Item(Name)
+                Return entry.GetImageSize
             Catch ie As Exception
 
             End Try
         End Function
 
         Public Sub New()
-            MapResourcesCol = New Collection
+            entries = New Collection
         End Sub
     End Class
     ''' <summary>
     ''' 画素情報格納クラス
     ''' </summary>
     Public Class CachedImage
-        Private MapMemory As Bitmap
-        Private MapMemoryName As String
+        Private storedBitmap As Bitmap
+        Private storedName As String
         ''' <summary>
         ''' Takes the top-left pixel as the background colour and makes every pixel of that colour
         ''' transparent. This changes the stored bitmap in place.
@@ -176,32 +176,32 @@ End Module
         Public Sub MakeTransparent()
             Dim col1 As Color
             Dim col2 As Color
-            col1 = MapMemory.GetPixel(0, 0)
-            MapMemory.MakeTransparent(col1)
-            col2 = MapMemory.GetPixel(0, 0)
+            col1 = storedBitmap.GetPixel(0, 0)
+            storedBitmap.MakeTransparent(col1)
+            col2 = storedBitmap.GetPixel(0, 0)
         End Sub
         Public Sub MakeTransparent(ByVal Color As Color)
-            MapMemory.MakeTransparent(Color)
+            storedBitmap.MakeTransparent(Color)
         End Sub
         Public ReadOnly Property Picture() As Bitmap
             Get
-                Picture = MapMemory
+                Picture = storedBitmap
             End Get
         End Property
         Public Function GetImageSize() As Size
-            Return MapMemory.Size
+            Return storedBitmap.Size
         End Function
         ''' <summary>
         ''' 格納名称の取得
         ''' </summary>
         Public ReadOnly Property Name() As String
             Get
-                Name = MapMemoryName
+                Name = storedName
             End Get
         End Property
         Public Sub New(ByVal Name As String, ByRef Bmp As Bitmap)
-            MapMemory = Bmp
-            MapMemoryName = Name
+            storedBitmap = Bmp
+            storedName = Name
         End Sub
     End Class
     ''' <summary>
@@ -318,15 +318,15 @@ End Module
         ''' <param name="Name">呼出し名</param>
         ''' <param name="Bytes">byte[]データ</param>
         ''' <param name="Type">サウンドタイプ</param>
-        ''' <param name="nStart">再生開始位置</param>
-        Public Function LoadSound(ByVal Name As String, ByRef Bytes() As Byte, ByVal Type As SoundTrack.SoundKind, Optional ByVal nStart As Integer = 0) As Object
+        ''' <param name="OggLength">再生開始位置</param>
+        Public Function LoadSound(ByVal Name As String, ByRef Bytes() As Byte, ByVal Type As SoundTrack.SoundKind, Optional ByVal OggLength As Integer = 0) As Object
             Dim ret As Object = False
             Dim pcSound As SoundTrack
             Try
                 ' The native handle is the load position, so the first sound gets 1 and the third
                 ' gets 3. The track is loaded before the key is added, so a duplicate Name still
                 ' reaches the library and then returns False.
-                pcSound = New SoundTrack(Name, SoundContainer.Count + 1, Bytes, Type, nStart)
+                pcSound = New SoundTrack(Name, SoundContainer.Count + 1, Bytes, Type, OggLength)
                 SoundContainer.Add(pcSound, Name)
                 ret = True
             Catch ie As Exception
@@ -366,15 +366,15 @@ End Module
 
         ''' <summary>
         ''' ID becomes the native handle. Bytes(0) is passed by reference, so the library gets the
-        ''' start of the array, and an empty array throws IndexOutOfRangeException. nStart is used
+        ''' start of the array, and an empty array throws IndexOutOfRangeException. OggLength is used
         ''' only for Ogg.
         ''' </summary>
-        Public Sub New(ByVal Name As String, ByVal ID As Integer, ByRef Bytes() As Byte, ByVal Type As SoundKind, Optional ByVal nStart As Integer = 0)
+        Public Sub New(ByVal Name As String, ByVal ID As Integer, ByRef Bytes() As Byte, ByVal Type As SoundKind, Optional ByVal OggLength As Integer = 0)
             m_Name = Name
             m_Handle = ID
             m_Kind = Type
             If m_Kind = SoundKind.Ogg Then
-                STReadOggBytes(m_Handle, Bytes(0), nStart, 0)
+                STReadOggBytes(m_Handle, Bytes(0), OggLength, 0)
             Else
                 STReadBytes(m_Handle, Bytes(0), 2)
             End If

@@ -72,7 +72,7 @@ Partial Public Class KingdomScreen
 
                 '背景描画
 
-                Globals.Economy.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
+                Globals.Economy.TryGetIconPosition("タイル", terrain, sheetRow, sheetCol)
                 g.DrawImage(Globals.Images.GetImage("半透明地形一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
 
                 '探索進捗バー描画
@@ -99,7 +99,7 @@ Partial Public Class KingdomScreen
                     'ユニット描画
 
                     unitImage = Globals.Party.GetAdventurerDropTableId(unitId)
-                    Globals.Economy.TryFindEvent("ユニット", unitImage, sheetRow, sheetCol)
+                    Globals.Economy.TryGetIconPosition("ユニット", unitImage, sheetRow, sheetCol)
                     g.DrawImage(Globals.Images.GetImage("ユニット一覧"), px + 5, py + 5, New Rectangle(sheetCol * 70, sheetRow * 70, 70, 70), GraphicsUnit.Pixel)
 
                     'HPバー描画
@@ -113,12 +113,12 @@ Partial Public Class KingdomScreen
 
                 '背景描画
 
-                Globals.Economy.TryFindEvent("タイル", terrain, sheetRow, sheetCol)
+                Globals.Economy.TryGetIconPosition("タイル", terrain, sheetRow, sheetCol)
                 g.DrawImage(Globals.Images.GetImage("地形一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
 
                 '建物描画
 
-                Globals.Economy.TryFindEvent("改善", building, sheetRow, sheetCol)
+                Globals.Economy.TryGetIconPosition("改善", building, sheetRow, sheetCol)
                 If building > 0 Then
                     g.DrawImage(Globals.Images.GetImage("建物一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
                 End If
@@ -126,7 +126,7 @@ Partial Public Class KingdomScreen
                 '資源描画
 
                 If resource > 0 Then
-                    Globals.Economy.TryFindEvent("資源", resource, sheetRow, sheetCol)
+                    Globals.Economy.TryGetIconPosition("資源", resource, sheetRow, sheetCol)
                     g.DrawImage(Globals.Images.GetImage("資源一覧"), px, py, New Rectangle(sheetCol * TileSize, sheetRow * TileSize, TileSize, TileSize), GraphicsUnit.Pixel)
                 End If
 

@@ -83,7 +83,7 @@ Partial Public Class ProductionDialog
         Dim ItemImage As Integer = Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot2)
         CraftPoint = Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot5)
         Dim chip_x, chip_y As Integer
-        Globals.Economy.TryFindEvent("アイテム", ItemImage, chip_y, chip_x)
+        Globals.Economy.TryGetIconPosition("アイテム", ItemImage, chip_y, chip_x)
         Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), Me.cDetailLeft, 50, cItem_W * chip_x, cItem_W * chip_y, cItem_W, cItem_W, True)
 
         Me.DrawBackgroundPart(Me.cDetailLeft, 110, 200, 50)

@@ -146,7 +146,7 @@ Public Class UnitEquipScreen
         Me.cSlots.Clear()
         If Me.cUnitID > 0 Then
             Dim dropId As Integer = Globals.Party.GetAdventurerDropTableId(Me.cUnitID)
-            Globals.Economy.TryFindEvent("ユニット", dropId, chip_y, chip_x)
+            Globals.Economy.TryGetIconPosition("ユニット", dropId, chip_y, chip_x)
             Me.DrawImageLayer(Globals.Images.GetImage("ユニット一覧"), 500, 40, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
             Me.DrawText(Globals.Party.GetAdventurerName(Me.cUnitID), 580, 40, 210, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
 
@@ -180,7 +180,7 @@ Public Class UnitEquipScreen
         Next
 
         If Me.cSlot >= 0 Then
-            Globals.Economy.TryFindEvent("アイテム", Me.slotKind(Me.cSlot), chip_y, chip_x)
+            Globals.Economy.TryGetIconPosition("アイテム", Me.slotKind(Me.cSlot), chip_y, chip_x)
             Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 500, 345, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             Me.cUnequip.IsActive = CInt(Globals.Party.GetAdventurer(Me.cUnitID).GetSlotValue(Me.cSlot)) > 0
         Else

@@ -54,13 +54,13 @@ Public Class UnitShopDialog
         Dim unitClass As ModeSettings = Globals.Party.GetArea(UnitID)
         Me.DrawBackgroundPart(600, 50, 250, 500)
         Dim chip_y As Integer
-        Globals.Economy.TryFindEvent("ユニット", UnitID, chip_y, chip_x)
+        Globals.Economy.TryGetIconPosition("ユニット", UnitID, chip_y, chip_x)
         ' The unit chip is a 70x70 square, so cUnit_W is used for both axes. For example, chip_x 2
         ' and chip_y 1 read the source at (140,70).
         Me.DrawImageLayer(Globals.Images.GetImage("ユニット一覧"), 600, 50, chip_x * cUnit_W, chip_y * cUnit_W, cUnit_W, cUnit_W, True)
-        Globals.Economy.TryFindEvent("アイテム", unitClass.Height, chip_y, chip_x)
+        Globals.Economy.TryGetIconPosition("アイテム", unitClass.Height, chip_y, chip_x)
         Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600, 130, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
-        Globals.Economy.TryFindEvent("アイテム", unitClass.Depth, chip_y, chip_x)
+        Globals.Economy.TryGetIconPosition("アイテム", unitClass.Depth, chip_y, chip_x)
         Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 650, 130, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
 
         ' Flag icons go in a two-column grid under the equipment row at y 130. A new row starts 50
@@ -70,31 +70,31 @@ Public Class UnitShopDialog
         n = 0
         If unitClass.IsActive Then
             If n Mod 2 = 0 Then ItemY += 50
-            Globals.Economy.TryFindEvent("アイテム", 12, chip_y, chip_x)
+            Globals.Economy.TryGetIconPosition("アイテム", 12, chip_y, chip_x)
             Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
         If unitClass.IsEnabled Then
             If n Mod 2 = 0 Then ItemY += 50
-            Globals.Economy.TryFindEvent("アイテム", 9, chip_y, chip_x)
+            Globals.Economy.TryGetIconPosition("アイテム", 9, chip_y, chip_x)
             Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
         If unitClass.IsLocked Then
             If n Mod 2 = 0 Then ItemY += 50
-            Globals.Economy.TryFindEvent("アイテム", 11, chip_y, chip_x)
+            Globals.Economy.TryGetIconPosition("アイテム", 11, chip_y, chip_x)
             Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
         If unitClass.IsVisible Then
             If n Mod 2 = 0 Then ItemY += 50
-            Globals.Economy.TryFindEvent("アイテム", 10, chip_y, chip_x)
+            Globals.Economy.TryGetIconPosition("アイテム", 10, chip_y, chip_x)
             Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
             n += 1
         End If
         ' Icon 13 is always drawn, in the next free grid cell after the flag icons.
         If n Mod 2 = 0 Then ItemY += 50
-        Globals.Economy.TryFindEvent("アイテム", 13, chip_y, chip_x)
+        Globals.Economy.TryGetIconPosition("アイテム", 13, chip_y, chip_x)
         Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
 
         Value = Globals.Party.GetRecipeStat(UnitID, MovieRecord.MovieAttribute.Duration)
