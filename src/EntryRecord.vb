@@ -4,7 +4,7 @@ Imports System.Drawing.Text
 ''' Built from one seven-column comma-separated row; attributes are looked up by 1-based column
 ''' number.
 ''' </summary>
-Public Class EntryRecord
+Public Class TerrainRecord
 
     Private _id As Integer
     Private _name As String

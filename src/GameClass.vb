@@ -335,7 +335,7 @@ Public Class EconomyState
 #Region "タスク名からシミュレーション名の情報取得"
     Public Function TryGetIconPosition(category As String, id As Integer, ByRef row As Integer, ByRef column As Integer) As Boolean
         Dim found As Boolean = False
-        For Each record As TextRecord In iconRecords
+        For Each record As IconRecord In iconRecords
             With record
                 ' The first match wins. When nothing matches, row and column are left unchanged and the
                 ' result is False.
@@ -374,10 +374,10 @@ Public Class EconomyState
         ' lines are skipped.
         Dim normalized As String = text.Replace(vbCrLf, vbCr)
         Dim lines() As String = normalized.Split(vbCr)
-        Dim record As TextRecord
+        Dim record As IconRecord
         For i = 1 To lines.Count
             If lines(i - 1) <> "" Then
-                record = New TextRecord
+                record = New IconRecord
                 record.Parse(lines(i - 1))
                 iconRecords.Add(record)
                 record = Nothing

@@ -4,7 +4,7 @@ Imports System.Drawing.Text
 ''' Built from one comma-separated row. Enum values are the 1-based column numbers of the numeric
 ''' fields, so column 2, the name, has no entry.
 ''' </summary>
-Public Class ItemRecord
+Public Class BlockRecord
 
     Private _id As Integer
     Private _name As String

@@ -2,7 +2,7 @@ Imports System.Drawing.Text
 ''' <summary>
 ''' Built from one eight-column comma-separated row, plus a visibility flag set separately.
 ''' </summary>
-Public Class ShotRecord
+Public Class BuildingRecord
 
     Private _id As Integer
     Private _name As String

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Holds twelve integer stats that round-trip through a semicolon-separated string.
 ''' </summary>
-Public Class StatusRecord
+Public Class CellRecord
     Private _speed As Integer
     Private _health As Integer
     Private _level As Integer

@@ -2,7 +2,7 @@ Imports System.Drawing.Text
 ''' <summary>
 ''' Built from one six-column comma-separated row, plus an active flag set separately.
 ''' </summary>
-Public Class TrackRecord
+Public Class ResourceRecord
 
     Private _id As Integer
     Private _name As String
