@@ -239,7 +239,7 @@ Partial Public Class BuildPanel
                 Economy.TryGetIconPosition("タイル", tmp_tile, img_tileY, img_tileX)
                 DrawImageLayer(Images.GetImage("地形一覧"), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80, _
                                  img_tileX * cBSize, img_tileY * cBSize, cBSize, cBSize, True)
-                DrawText(World.GetUnitTypeName(tmp_tile), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80 + 60, 80, 20, Color.White, StringAlignment.Center, StringAlignment.Center, False)
+                DrawText(World.GetTerrainTypeName(tmp_tile), 520 + (i Mod 3) * 80, 240 + (i \ 3) * 80 + 60, 80, 20, Color.White, StringAlignment.Center, StringAlignment.Center, False)
                 i = i + 1
             End If
         Next

@@ -13,7 +13,7 @@ Public Class GameDataLoader
             If i > 0 Then
                 Dim n As Integer = CInt(section.Substring(0, i))
                 Dim body As String = section.Substring(i + 1)
-                Globals.World.ApplySaveSection(n, body)
+                Globals.World.LoadDataSection(n, body)
                 Globals.Party.LoadDataSection(n, body)
                 Globals.Economy.LoadRecords(n, body)
             End If

@@ -1125,7 +1125,7 @@ Partial Public Class KingdomScreen
 
                 AddReport("<color=#ffd700>" & Globals.World.GetTechName(techId) & "</color>の技術を獲得しました")
                 AddReport(Globals.World.UnlockBuilding(techId))
-                AddReport(Globals.World.RevealWonder(techId))
+                AddReport(Globals.World.RevealResource(techId))
 
                 Select Case techId
                     Case 49, 51
@@ -1207,7 +1207,7 @@ Partial Public Class KingdomScreen
                         Application.DoEvents()
 
                         ally = Globals.Party.GetAdventurer(CInt(rec.GetCell(0)))
-                        enemy = Globals.Party.CreateAdventurerFromMaterial(CInt(rec.GetCell(1)))
+                        enemy = Globals.Party.CreateMonster(CInt(rec.GetCell(1)))
 
                         If CBool(Globals.Settings("battleshow")) Then
                             p1Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)

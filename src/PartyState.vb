@@ -3,7 +3,7 @@ Public Class PartyState
     Dim areas As Collection 'id,ModeSettings
     Dim growthTables As Collection 'id,GrowthRecord
     Dim items As Collection 'id,ItemRecord
-    Dim materials As Collection 'id,MonsterRecord
+    Dim monsters As Collection 'id,MonsterRecord
 
     Dim adventurers As Collection 'id,Unit
     Dim recruitedCount As Integer
@@ -954,7 +954,7 @@ Public Class PartyState
 
             With adventurer
                 If .Id = adventurerId Then
-                    ' This returns the unit's Level, which is the recipe id or material Kind it
+                    ' This returns the unit's Level, which is the recipe id or monster Kind it
                     ' was made from.
                     result = .Level
                     Exit For
@@ -1086,7 +1086,7 @@ Public Class PartyState
                     ' changes.
                     If .AddCharge(amount) Then
                         ' Growth tables are keyed by the unit's Level, which holds the recipe id
-                        ' or material Kind the unit was made from. A unit whose Level has no table
+                        ' or monster Kind the unit was made from. A unit whose Level has no table
                         ' makes this lookup throw.
                         Dim growth As GrowthRecord = growthTables("ID" & .Level)
                         ' Beta to Zeta act as consecutive percent bands. Each failed band is
@@ -1174,13 +1174,13 @@ Public Class PartyState
         Return adventurer
     End Function
 
-    Public Function CreateAdventurerFromMaterial(ByVal materialId As Integer) As Unit
+    Public Function CreateMonster(ByVal monsterId As Integer) As Unit
         Dim adventurer As New Unit
-        For Each material As MonsterRecord In materials
-            With material
+        For Each monster As MonsterRecord In monsters
+            With monster
                 ' Materials are matched on Score, not on the Kind they are keyed by. With several
                 ' matches the last one wins. With none, a blank Unit is returned.
-                If .Score = materialId Then
+                If .Score = monsterId Then
                     adventurer.Attack = .Weight
                     adventurer.Defense = .Height
                     adventurer.Speed = .Cost
@@ -1413,22 +1413,22 @@ Public Class PartyState
             Case 8
                 LoadItems(data)
             Case 9
-                LoadMaterials(data)
+                LoadMonsters(data)
         End Select
 
     End Sub
-    Private Sub LoadMaterials(ByVal data As String)
+    Private Sub LoadMonsters(ByVal data As String)
         ' CRLF is folded to CR before splitting, and blank lines are skipped. Loading the same
         ' data twice throws on duplicate keys, because the collections are not cleared.
         Dim lines As String() = data.Replace(vbCrLf, vbCr).Split(CChar(vbCr))
         For i As Integer = 1 To lines.Count
             If lines(i - 1) <> "" Then
-                Dim material As New MonsterRecord
-                material.Parse(lines(i - 1))
-                ' Materials are keyed by Kind, items by Code, growth tables by Alpha, areas by
+                Dim monster As New MonsterRecord
+                monster.Parse(lines(i - 1))
+                ' Monsters are keyed by Kind, items by Code, growth tables by Alpha, areas by
                 ' Width and recipes by Id. The lookups elsewhere use those same keys.
-                materials.Add(material, "ID" & material.Kind)
-                material = Nothing
+                monsters.Add(monster, "ID" & monster.Kind)
+                monster = Nothing
             End If
         Next
 
@@ -1488,7 +1488,7 @@ Public Class PartyState
         areas = New Collection
         growthTables = New Collection
         items = New Collection
-        materials = New Collection
+        monsters = New Collection
 
         recruitedCount = 1
         turn = 0

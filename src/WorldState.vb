@@ -10,11 +10,11 @@ Public Class WorldState
     ''' <summary>
     ''' 資源のコレクションです
     ''' </summary>
-    Private resourceList As New Collection
+    Private terrainList As New Collection
     ''' <summary>
     ''' ユニットのコレクションです
     ''' </summary>
-    Private unitList As New Collection
+    Private resourceList As New Collection
     ''' <summary>
     ''' 施設のコレクションです
     ''' </summary>
@@ -555,12 +555,12 @@ Public Class WorldState
     ''' ユニットを可視化します
     ''' </summary>
     ''' <param name="item">対象ID</param>
-    Public Function RevealWonder(ByVal item As Integer) As String
+    Public Function RevealResource(ByVal item As Integer) As String
 
         Dim tList As ResourceRecord
         Dim ret As String = ""
 
-        For Each tList In Me.unitList 'リストのループ
+        For Each tList In Me.resourceList 'リストのループ
             With tList
                 If .OffsetX = item Then
                     .IsActive = True
@@ -570,7 +570,7 @@ Public Class WorldState
             End With
         Next
 
-        RevealWonder = ret
+        RevealResource = ret
 
     End Function
 
@@ -649,14 +649,14 @@ Public Class WorldState
             Next
 
             'ユニットの可視化状態を復元
-            For Each uList In Me.unitList
+            For Each uList In Me.resourceList
                 uList.Reset()
             Next
 
             If lineValue(2) <> "" Then
                 lineValSub = lineValue(2).Split(":"c)
                 For i = 0 To UBound(lineValSub)
-                    For Each uList In Me.unitList
+                    For Each uList In Me.resourceList
                         If uList.Id = CInt(lineValSub(i)) Then
                             uList.IsActive = True
                             Exit For
@@ -747,7 +747,7 @@ Public Class WorldState
 
         'すべてのユニットの可視化情報を出力
         Dim uList As ResourceRecord
-        For Each uList In Me.unitList 'リストのループ
+        For Each uList In Me.resourceList 'リストのループ
             If uList.IsActive Then
                 lineValue(2) = lineValue(2) & uList.Id & ":"
             End If
@@ -979,12 +979,12 @@ Public Class WorldState
     ''' 資源の名前を返します
     ''' </summary>
     ''' <param name="item">対象ID</param>
-    Public Function GetUnitTypeName(ByVal item As Integer) As String
+    Public Function GetTerrainTypeName(ByVal item As Integer) As String
 
         Dim tList As TerrainRecord
         Dim ret As String = ""
 
-        For Each tList In Me.resourceList 'リストのループ
+        For Each tList In Me.terrainList 'リストのループ
             With tList
                 If .Id = item Then
                     ret = .Name
@@ -993,7 +993,7 @@ Public Class WorldState
             End With
         Next
 
-        GetUnitTypeName = ret
+        GetTerrainTypeName = ret
 
     End Function
 
@@ -1012,7 +1012,7 @@ Public Class WorldState
                 If .Counter = item Then
                     For pType = 1 To 8
                         If .GetFlag(pType) Then
-                            ret = ret & Me.GetUnitTypeName(pType) & "、"
+                            ret = ret & Me.GetTerrainTypeName(pType) & "、"
                         End If
                     Next
                     Exit For
@@ -1129,8 +1129,8 @@ Public Class WorldState
         Dim i As Integer
         Dim j As Integer
         Dim tList As CellRecord
-        Dim resource As TerrainRecord
-        Dim unit As ResourceRecord
+        Dim terrain As TerrainRecord
+        Dim resource As ResourceRecord
         Dim building As BuildingRecord
         Dim resourceVal As Integer
         Dim resourceVal0Home As Integer
@@ -1146,16 +1146,16 @@ Public Class WorldState
                                     If .Delay < 5 Or .Ammo <= 0 Then
                                         Exit For
                                     End If
-                                    resource = Me.resourceList.Item("ID" & .Armor)
-                                    resourceVal = resource.Width
-                                    resourceVal0Home = resource.Height
-                                    resourceVal1Home = resource.Depth
+                                    terrain = Me.terrainList.Item("ID" & .Armor)
+                                    resourceVal = terrain.Width
+                                    resourceVal0Home = terrain.Height
+                                    resourceVal1Home = terrain.Depth
                                     If .Shield > 0 Then
-                                        unit = Me.unitList.Item("ID" & .Shield)
-                                        If unit.IsActive Then
-                                            resourceVal = resourceVal + unit.Width
-                                            resourceVal0Home = resourceVal0Home + unit.Height
-                                            resourceVal1Home = resourceVal1Home + unit.Depth
+                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                        If resource.IsActive Then
+                                            resourceVal = resourceVal + resource.Width
+                                            resourceVal0Home = resourceVal0Home + resource.Height
+                                            resourceVal1Home = resourceVal1Home + resource.Depth
                                         End If
                                     End If
                                     building = Me.buildingList.Item("ID" & .Ammo)
@@ -1163,8 +1163,8 @@ Public Class WorldState
                                     resourceVal0Home = resourceVal0Home + building.Height
                                     resourceVal1Home = resourceVal1Home + building.Depth
                                     If building.Id = 5 And .Shield = 7 Then
-                                        unit = Me.unitList.Item("ID" & .Shield)
-                                        If unit.IsActive Then
+                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                        If resource.IsActive Then
                                             If Me.IsTechResearched(6) Then
                                                 resourceVal1Home = resourceVal1Home + 1
                                             End If
@@ -1174,8 +1174,8 @@ Public Class WorldState
                                         End If
                                     End If
                                     If .Shield = 5 Then
-                                        unit = Me.unitList.Item("ID" & .Shield)
-                                        If unit.IsActive AndAlso Me.IsTechResearched(23) Then
+                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                        If resource.IsActive AndAlso Me.IsTechResearched(23) Then
                                             resourceVal0Home = resourceVal0Home + 2
                                         End If
                                     End If
@@ -1308,8 +1308,8 @@ Public Class WorldState
     Public Sub ComputeCellYield(ByVal blockId As Integer, ByVal blockX As Integer, ByVal blockY As Integer, ByRef nationPower As Integer, ByRef nation0Home As Integer, ByRef nation1Home As Integer)
 
         Dim tList As CellRecord
-        Dim resource As TerrainRecord
-        Dim unit As ResourceRecord
+        Dim terrain As TerrainRecord
+        Dim resource As ResourceRecord
         Dim building As BuildingRecord
         Dim bTmp As Boolean
 
@@ -1320,16 +1320,16 @@ Public Class WorldState
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
                 If .Level = blockId And .Speed = blockX And .Health = blockY Then
-                    resource = Me.resourceList.Item("ID" & .Armor)
-                    nationPower = resource.Width
-                    nation0Home = resource.Height
-                    nation1Home = resource.Depth
+                    terrain = Me.terrainList.Item("ID" & .Armor)
+                    nationPower = terrain.Width
+                    nation0Home = terrain.Height
+                    nation1Home = terrain.Depth
                     If .Shield > 0 Then
-                        unit = Me.unitList.Item("ID" & .Shield)
-                        If unit.IsActive Then
-                            nationPower = nationPower + unit.Width
-                            nation0Home = nation0Home + unit.Height
-                            nation1Home = nation1Home + unit.Depth
+                        resource = Me.resourceList.Item("ID" & .Shield)
+                        If resource.IsActive Then
+                            nationPower = nationPower + resource.Width
+                            nation0Home = nation0Home + resource.Height
+                            nation1Home = nation1Home + resource.Depth
                         End If
                     End If
 
@@ -1345,8 +1345,8 @@ Public Class WorldState
                                     nation0Home = nation0Home + building.Height
                                     nation1Home = nation1Home + building.Depth
                                     If building.Id = 5 And .Shield = 7 Then
-                                        unit = Me.unitList.Item("ID" & .Shield)
-                                        If unit.IsActive Then
+                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                        If resource.IsActive Then
                                             If Me.IsTechResearched(6) Then
                                                 nation1Home = nation1Home + 1
                                             End If
@@ -1356,8 +1356,8 @@ Public Class WorldState
                                         End If
                                     End If
                                     If .Shield = 5 Then
-                                        unit = Me.unitList.Item("ID" & .Shield)
-                                        If unit.IsActive AndAlso Me.IsTechResearched(23) Then
+                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                        If resource.IsActive AndAlso Me.IsTechResearched(23) Then
                                             nation0Home = nation0Home + 2
                                         End If
                                     End If
@@ -1443,7 +1443,7 @@ Public Class WorldState
     Public Function GetCellBonus(ByVal blockId As Integer, ByVal blockX As Integer, ByVal blockY As Integer, ByVal improveType As CellRecord.StatusField) As Integer
 
         Dim tList As CellRecord
-        Dim unit As ResourceRecord
+        Dim resource As ResourceRecord
         Dim returnMap As Integer = 0
 
         For Each tList In Me.blockImproveList 'リストのループ
@@ -1453,8 +1453,8 @@ Public Class WorldState
                     If improveType <> 5 Or returnMap <= 0 Then
                         Exit For
                     End If
-                    unit = Me.unitList.Item("ID" & returnMap)
-                    If unit.IsActive = False Then
+                    resource = Me.resourceList.Item("ID" & returnMap)
+                    If resource.IsActive = False Then
                         returnMap = 0
                     End If
                     Exit For
@@ -1534,7 +1534,7 @@ Public Class WorldState
 
         Dim sList As CellRecord
         Dim tile As BlockRecord
-        Dim resource As TerrainRecord
+        Dim terrain As TerrainRecord
         Dim rand As Integer
         Dim bX As Integer
         Dim bY As Integer
@@ -1609,12 +1609,12 @@ Public Class WorldState
                             .Armor = 5
                         End If
                 End Select
-                resource = Me.resourceList.Item("ID" & .Armor)
+                terrain = Me.terrainList.Item("ID" & .Armor)
                 If rand Mod 5 = 0 Then
-                    .Shield = resource.OffsetX
+                    .Shield = terrain.OffsetX
                 End If
                 If Helpers.NextRandom(1, 100) Mod 12 = 0 Then
-                    .Shield = resource.OffsetY
+                    .Shield = terrain.OffsetY
                 End If
                 If rand Mod 2 = 0 Then
                     .MaxCharge = CInt(tile.Height * (1 + rand / 200))
@@ -1677,7 +1677,7 @@ Public Class WorldState
         Dim qList As Helpers.SortRecord
         Dim bList As BuildingRecord
 
-        For Each uList In Me.unitList
+        For Each uList In Me.resourceList
             uList.Reset()
         Next
 
@@ -2167,15 +2167,15 @@ Public Class WorldState
     ''' </summary>
     ''' <param name="sectionType">データの種類</param>
     ''' <param name="item">対象文字列</param>
-    Public Sub ApplySaveSection(ByVal sectionType As Integer, ByRef item As String)
+    Public Sub LoadDataSection(ByVal sectionType As Integer, ByRef item As String)
 
         Select Case sectionType
             Case 0
                 Me.LoadTileLines(item)
             Case 1
-                Me.LoadResourceLines(item)
+                Me.LoadTerrainLines(item)
             Case 2
-                Me.LoadUnitLines(item)
+                Me.LoadResourceLines(item)
             Case 3
                 Me.LoadBuildingLines(item)
             Case 4
@@ -2296,7 +2296,7 @@ Public Class WorldState
     ''' ユニット情報を読み込みます
     ''' </summary>
     ''' <param name="item">対象文字列</param>
-    Private Sub LoadUnitLines(ByVal item As String)
+    Private Sub LoadResourceLines(ByVal item As String)
 
         Dim line As String = item.Replace(vbCrLf, vbCr)
         Dim lineValue() As String
@@ -2310,7 +2310,7 @@ Public Class WorldState
             If lineValue(i - 1) <> "" Then
                 tList3 = New ResourceRecord()
                 tList3.Parse(lineValue(i - 1))
-                Me.unitList.Add(tList3, "ID" & tList3.Id)
+                Me.resourceList.Add(tList3, "ID" & tList3.Id)
                 tList3 = Nothing
             End If
 
@@ -2322,7 +2322,7 @@ Public Class WorldState
     ''' 資源情報を読み込みます
     ''' </summary>
     ''' <param name="item">対象文字列</param>
-    Private Sub LoadResourceLines(ByVal item As String)
+    Private Sub LoadTerrainLines(ByVal item As String)
 
         Dim line As String = item.Replace(vbCrLf, vbCr)
         Dim lineValue() As String
@@ -2336,7 +2336,7 @@ Public Class WorldState
             If lineValue(i - 1) <> "" Then
                 tList3 = New TerrainRecord()
                 tList3.Parse(lineValue(i - 1))
-                Me.resourceList.Add(tList3, "ID" & tList3.Id)
+                Me.terrainList.Add(tList3, "ID" & tList3.Id)
                 tList3 = Nothing
             End If
 

@@ -48,7 +48,7 @@ Public Class KingdomTurnTests
         Dim ally As Unit = Globals.Party.CreateAdventurerFromRecipe(10)
         ally.Attack = 200
         ally.Accuracy = 1000
-        Dim enemy As Unit = Globals.Party.CreateAdventurerFromMaterial(1)
+        Dim enemy As Unit = Globals.Party.CreateMonster(1)
         Dim fight As New Combat(Point.Empty, ally, enemy, 1)
         Assert.Equal(0, enemy.GetMorale())
         Assert.True(ally.GetMorale() > 0)
