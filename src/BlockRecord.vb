@@ -1,5 +1,3 @@
-Imports System.Drawing.Text
-
 ''' <summary>
 ''' Built from one comma-separated row. Enum values are the 1-based column numbers of the numeric
 ''' fields, so column 2, the name, has no entry.

@@ -1,4 +1,3 @@
-Imports System.Drawing.Text
 ''' <summary>
 ''' Built from one eight-column comma-separated row, plus a visibility flag set separately.
 ''' </summary>

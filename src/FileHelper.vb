@@ -60,8 +60,7 @@ Public Class FileHelper
     ''' <remarks></remarks>
     Public Function FileExists(ByVal fname As String) As Boolean
 
-        Dim info As Boolean = IO.File.Exists(fname)
-        Return info
+        Return IO.File.Exists(fname)
 
     End Function
 
@@ -137,8 +136,7 @@ Public Class FileHelper
 
         ' For a missing file these time getters return a fixed placeholder time instead of
         ' throwing.
-        Dim info As Date = IO.File.GetCreationTime(fname)
-        Return info
+        Return IO.File.GetCreationTime(fname)
 
     End Function
 
@@ -150,8 +148,7 @@ Public Class FileHelper
     ''' <remarks></remarks>
     Public Function GetFileLastWriteTime(ByVal fname As String) As Date
 
-        Dim info As Date = IO.File.GetLastWriteTime(fname)
-        Return info
+        Return IO.File.GetLastWriteTime(fname)
 
     End Function
 
@@ -163,8 +160,7 @@ Public Class FileHelper
     ''' <remarks></remarks>
     Public Function GetFileLastAccessTime(ByVal fname As String) As Date
 
-        Dim info As Date = IO.File.GetLastAccessTime(fname)
-        Return info
+        Return IO.File.GetLastAccessTime(fname)
 
     End Function
 

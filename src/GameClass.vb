@@ -101,7 +101,6 @@ Public Class EconomyState
         Dim parts(7) As String
 
         Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-        Dim result As String
         Dim ver As System.Version = asm.GetName.Version
         parts(0) = turnCounter.ReadValue
         parts(1) = populationCounter.ReadValue
@@ -114,8 +113,7 @@ Public Class EconomyState
         ' Building the report resets the save clock. The elapsed time in parts(6) is counted from
         ' the previous report, load or reset, not from the game start.
         lastSaveTime = Now
-        result = Join(parts, "\")
-        Return result
+        Return Join(parts, "\")
     End Function
     Public Function ToSaveString() As String
         Dim parts(9) As String
@@ -131,12 +129,10 @@ Public Class EconomyState
         parts(9) = secondFlagValue
         ' The ten fields are separated by "/". The flags are written as Boolean text, which CBool
         ' reads back in LoadSaveString.
-        Dim result As String = Join(parts, "/")
-        Return result
+        Return Join(parts, "/")
     End Function
     Public Sub LoadSaveString(text As String)
-        Dim source As String = text
-        Dim fields As String() = source.Split("/"c)
+        Dim fields As String() = text.Split("/"c)
         ' A string with fewer than 9 fields is ignored entirely, and nothing changes, not even
         ' lastSaveTime. The field order must match ToSaveString.
         If UBound(fields) >= 8 Then
@@ -162,9 +158,7 @@ Public Class EconomyState
         ' This is the food needed to reach the given population: (population-1)^2*20. Population 1
         ' gives 0, 2 gives 20 and 5 gives 320. The ^ operator works in Double, and CInt rounds the
         ' result back.
-        Dim threshold As Integer = CInt((population - 1) ^ 2 * 20)
-
-        Return threshold
+        Return CInt((population - 1) ^ 2 * 20)
     End Function
 #End Region
 
@@ -367,7 +361,7 @@ Public Class EconomyState
                 LoadIconRecords(text)
         End Select
     End Sub
-    ''' <summary>タスク一覧用csv（正式名称は後で決める）を読み込みます</summary>
+    ''' <summary>アイコン位置表のcsvを読み込みます</summary>
     ''' <param name="text">読み込み情報</param>
     Private Sub LoadIconRecords(ByRef text As String)
         ' CRLF is reduced to CR before splitting on CR. A lone LF is not a line break here. Empty

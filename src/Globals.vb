@@ -1,5 +1,3 @@
-Imports System.Text.Encoding
-
 ''' <summary>
 ''' Shared game objects. They start as Nothing, so Images must be set before any MapView draws, and
 ''' Table before BuildTableLayouts runs.
@@ -175,10 +173,8 @@ End Module
         ''' </summary>
         Public Sub MakeTransparent()
             Dim col1 As Color
-            Dim col2 As Color
             col1 = storedBitmap.GetPixel(0, 0)
             storedBitmap.MakeTransparent(col1)
-            col2 = storedBitmap.GetPixel(0, 0)
         End Sub
         Public Sub MakeTransparent(ByVal Color As Color)
             storedBitmap.MakeTransparent(Color)
@@ -285,10 +281,8 @@ End Module
             ' An empty name plays nothing.
             If Name = "" Then Exit Sub
             Dim Sound As SoundTrack
-            Dim pcSound As SoundTrack
             For Each Sound In SoundContainer
-                pcSound = Sound
-                With pcSound
+                With Sound
                     ' A linear scan comparing with =. Only the first match plays.
                     If .Name = Name Then
                         If .Kind = SoundTrack.SoundKind.Ogg Then
@@ -318,7 +312,7 @@ End Module
         ''' <param name="Name">呼出し名</param>
         ''' <param name="Bytes">byte[]データ</param>
         ''' <param name="Type">サウンドタイプ</param>
-        ''' <param name="OggLength">再生開始位置</param>
+        ''' <param name="OggLength">Oggデータのバイト数</param>
         Public Function LoadSound(ByVal Name As String, ByRef Bytes() As Byte, ByVal Type As SoundTrack.SoundKind, Optional ByVal OggLength As Integer = 0) As Object
             Dim ret As Object = False
             Dim pcSound As SoundTrack
@@ -376,7 +370,7 @@ End Module
             If m_Kind = SoundKind.Ogg Then
                 STReadOggBytes(m_Handle, Bytes(0), OggLength, 0)
             Else
-                STReadBytes(m_Handle, Bytes(0), 2)
+                STReadBytes(m_Handle, Bytes(0), ModeBytes)
             End If
         End Sub
 

@@ -1,4 +1,3 @@
-Imports System.Drawing.Text
 ''' <summary>
 ''' Built from one six-column comma-separated row, plus an active flag set separately.
 ''' </summary>

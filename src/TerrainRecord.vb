@@ -1,5 +1,3 @@
-Imports System.Drawing.Text
-
 ''' <summary>
 ''' Built from one seven-column comma-separated row; attributes are looked up by 1-based column
 ''' number.

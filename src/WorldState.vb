@@ -8,11 +8,11 @@ Public Class WorldState
     ''' </summary>
     Private blockList As New Collection
     ''' <summary>
-    ''' 資源のコレクションです
+    ''' 地形のコレクションです
     ''' </summary>
     Private terrainList As New Collection
     ''' <summary>
-    ''' ユニットのコレクションです
+    ''' 資源のコレクションです
     ''' </summary>
     Private resourceList As New Collection
     ''' <summary>
@@ -552,7 +552,7 @@ Public Class WorldState
     End Function
 
     ''' <summary>
-    ''' ユニットを可視化します
+    ''' 資源を可視化します
     ''' </summary>
     ''' <param name="item">対象ID</param>
     Public Function RevealResource(ByVal item As Integer) As String
@@ -976,7 +976,7 @@ Public Class WorldState
     End Sub
 
     ''' <summary>
-    ''' 資源の名前を返します
+    ''' 地形の名前を返します
     ''' </summary>
     ''' <param name="item">対象ID</param>
     Public Function GetTerrainTypeName(ByVal item As Integer) As String
@@ -2293,7 +2293,7 @@ Public Class WorldState
     End Sub
 
     ''' <summary>
-    ''' ユニット情報を読み込みます
+    ''' 資源情報を読み込みます
     ''' </summary>
     ''' <param name="item">対象文字列</param>
     Private Sub LoadResourceLines(ByVal item As String)
@@ -2319,7 +2319,7 @@ Public Class WorldState
     End Sub
 
     ''' <summary>
-    ''' 資源情報を読み込みます
+    ''' 地形情報を読み込みます
     ''' </summary>
     ''' <param name="item">対象文字列</param>
     Private Sub LoadTerrainLines(ByVal item As String)

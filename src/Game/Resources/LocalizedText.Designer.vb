@@ -1,4 +1,3 @@
-Imports Kingdom
 Namespace Global.Game.Resources
     '''<summary>
     '''  ローカライズされた文字列などを検索するための、厳密に型指定されたリソース クラスです。
