@@ -10,18 +10,18 @@ Public Class FileHelper
     ''' エラーログに書き込む
     ''' </summary>
     ''' <param name="fname">ファイル名</param>
-    ''' <param name="errormsg"></param>
+    ''' <param name="text"></param>
     ''' <remarks>debug,release両対応</remarks>
-    Public Sub AppendLine(ByVal fname As String, ByVal errormsg As String)
+    Public Sub AppendLine(ByVal fname As String, ByVal text As String)
 
         ' Each entry is written after a CRLF, so entries are separated but the file never ends
         ' with a line break; the first entry of a new file gets no leading CRLF.
         If File.Exists(fname) Then
             Dim sr As New System.IO.StreamWriter(fname, True, System.Text.Encoding.GetEncoding("shift_jis"))
-            sr.Write(vbCrLf & errormsg)
+            sr.Write(vbCrLf & text)
             sr.Close()
         Else
-            WriteText(fname, errormsg)
+            WriteText(fname, text)
         End If
 
     End Sub
@@ -30,13 +30,13 @@ Public Class FileHelper
     ''' 新規に起動した時に新しくテキストを建て直す
     ''' </summary>
     ''' <param name="fname"></param>
-    ''' <param name="errormsg"></param>
+    ''' <param name="text"></param>
     ''' <remarks></remarks>
-    Public Sub WriteText(ByVal fname As String, ByVal errormsg As String)
+    Public Sub WriteText(ByVal fname As String, ByVal text As String)
 
         ' Overwrites any existing file, using Shift_JIS like AppendLine.
         Dim sr As New System.IO.StreamWriter(fname, False, Encoding.GetEncoding("shift_jis"))
-        sr.Write(errormsg)
+        sr.Write(text)
         sr.Close()
 
     End Sub

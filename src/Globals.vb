@@ -261,18 +261,18 @@ End Module
         ''' 再生中かどうかをチェック
         ''' </summary>
         Public Function IsPlaying(ByVal Name As String) As Boolean
-            Dim tmp As Boolean = False
+            Dim playing As Boolean = False
             Dim Sound As SoundTrack
             Try
                 Sound = SoundContainer.Item(Name)
                 ' An unknown name is caught and reported as not playing.
                 If STNumPlaying(Sound.Handle) = 1 Then
-                    tmp = True
+                    playing = True
                 End If
             Catch
 
             End Try
-            Return tmp
+            Return playing
         End Function
         ''' <summary>
         ''' 追加した音データの再生
