@@ -2,9 +2,9 @@
 ''' Holds twelve integer stats that round-trip through a semicolon-separated string.
 ''' </summary>
 Public Class CellRecord
-    Private _speed As Integer
-    Private _health As Integer
-    Private _level As Integer
+    Private _blockX As Integer
+    Private _blockY As Integer
+    Private _blockId As Integer
     Private _armor As Integer
     Private _shield As Integer
     Private _energy As Integer
@@ -40,10 +40,10 @@ Public Class CellRecord
     ''' <remarks></remarks>
     Public Function Serialize() As String
         Dim s As String
-        ' The order is level, speed, health, armor, shield, energy, ammo, charge, max charge,
+        ' The order is block id, block x, block y, armor, shield, energy, ammo, charge, max charge,
         ' timer, delay, cooldown. It does not follow the StatusField numbers, and Deserialize
         ' reads the same order.
-        s = _level & ";" & _speed & ";" & _health & ";" & _armor & ";" & _shield & ";" & _energy & ";" & _ammo & ";" & _charge & ";" & _maxCharge & ";" & _timer & ";" & _delay & ";" & _cooldown
+        s = _blockId & ";" & _blockX & ";" & _blockY & ";" & _armor & ";" & _shield & ";" & _energy & ";" & _ammo & ";" & _charge & ";" & _maxCharge & ";" & _timer & ";" & _delay & ";" & _cooldown
         Return s
     End Function
 
@@ -60,9 +60,9 @@ Public Class CellRecord
         ' non-numeric text fails the conversion to Integer.
         cellAry = s.Split(";"c)
         ' Charge is stored as written, without the MaxCharge limit the property applies.
-        _level = cellAry(0)
-        _speed = cellAry(1)
-        _health = cellAry(2)
+        _blockId = cellAry(0)
+        _blockX = cellAry(1)
+        _blockY = cellAry(2)
         _armor = cellAry(3)
         _shield = cellAry(4)
         _energy = cellAry(5)
@@ -80,11 +80,11 @@ Public Class CellRecord
         c = 0
         Select Case tp
             Case StatusField.Level
-                c = _level
+                c = _blockId
             Case StatusField.Speed
-                c = _speed
+                c = _blockX
             Case StatusField.Health
-                c = _health
+                c = _blockY
             Case StatusField.Shield
                 c = _armor
             Case StatusField.Delay
@@ -108,7 +108,7 @@ Public Class CellRecord
     End Function
 
     ''' <summary>
-    ''' Speed, health and level keep their values.
+    ''' BlockX, BlockY and BlockId keep their values.
     ''' </summary>
     Public Sub ResetStatus()
         _armor = 0
@@ -149,30 +149,30 @@ Public Class CellRecord
         End Set
     End Property
 
-    Public Property Speed As Integer
+    Public Property BlockX As Integer
         Get
-            Return _speed
+            Return _blockX
         End Get
         Set(value As Integer)
-            _speed = value
+            _blockX = value
         End Set
     End Property
 
-    Public Property Health As Integer
+    Public Property BlockY As Integer
         Get
-            Return _health
+            Return _blockY
         End Get
         Set(value As Integer)
-            _health = value
+            _blockY = value
         End Set
     End Property
 
-    Public Property Level As Integer
+    Public Property BlockId As Integer
         Get
-            Return _level
+            Return _blockId
         End Get
         Set(value As Integer)
-            _level = value
+            _blockId = value
         End Set
     End Property
 

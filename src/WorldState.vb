@@ -52,9 +52,9 @@ Public Class WorldState
                 For blockY = 1 To 8
                     tList = New CellRecord()
                     With tList
-                        .Level = blockId
-                        .Speed = blockX
-                        .Health = blockY
+                        .BlockId = blockId
+                        .BlockX = blockX
+                        .BlockY = blockY
                     End With
                     Me.blockImproveList.Add(tList)
                     tList = Nothing
@@ -360,7 +360,7 @@ Public Class WorldState
                 If .Delay = 2 Then
                     pList = New Helpers.SortRecord(2)
                     pList.SetCell(0, .Energy)
-                    pList.SetCell(1, .Level)
+                    pList.SetCell(1, .BlockId)
                     pList.SetCell(2, .Armor)
                     retList.Add(pList)
                 End If
@@ -418,7 +418,7 @@ Public Class WorldState
                         .Delay = 3
                         .Energy = 0
                         isComplete = True
-                        Me.ActivateNeighbors(.Level, .Speed, .Health)
+                        Me.ActivateNeighbors(.BlockId, .BlockX, .BlockY)
                         If .Timer > 0 Then
                             findBlockId = .Timer
                             If Not Me.IsTileRevealed(.Timer) Then
@@ -430,7 +430,7 @@ Public Class WorldState
                                 End Try
                             End If
                             For Each otherList In Me.blockImproveList 'リストのループ
-                                If otherList.Timer = .Level And otherList.Level = .Timer Then
+                                If otherList.Timer = .BlockId And otherList.BlockId = .Timer Then
                                     If otherList.Delay = 0 Then
                                         otherList.Delay = 1
                                     End If
@@ -470,7 +470,7 @@ Public Class WorldState
                     If .Cooldown = 0 Then
                         .Delay = 5
                         compNum = compNum + 1
-                        If found = False And .Level = nationId Then
+                        If found = False And .BlockId = nationId Then
                             found = True
                         End If
                     End If
@@ -625,7 +625,7 @@ Public Class WorldState
                 lineValSubSub = lineValSub(i).Split(";"c)
                 For Each sList In Me.blockImproveList 'リストのループ
                     With sList
-                        If .Level = CInt(lineValSubSub(0)) AndAlso .Speed = CInt(lineValSubSub(1)) AndAlso .Health = CInt(lineValSubSub(2)) Then
+                        If .BlockId = CInt(lineValSubSub(0)) AndAlso .BlockX = CInt(lineValSubSub(1)) AndAlso .BlockY = CInt(lineValSubSub(2)) Then
                             .Deserialize(lineValSub(i))
                             Exit For
                         End If
@@ -868,7 +868,7 @@ Public Class WorldState
                     nval = 0
                     nval2 = 0
                     nval3 = 0
-                    Me.ComputeCellYield(.Level, .Speed, .Health, nval, nval2, nval3)
+                    Me.ComputeCellYield(.BlockId, .BlockX, .BlockY, nval, nval2, nval3)
                     nation = nation + nval
                     nation0Home = nation0Home + nval2
                     nation1Home = nation1Home + nval3
@@ -917,7 +917,7 @@ Public Class WorldState
                     If i > 0 And i <= 5 And j > 0 And j <= 8 Then
                         For Each tList In Me.blockImproveList 'リストのループ
                             With tList
-                                If .Level = blockId And .Speed = i And .Health = j Then
+                                If .BlockId = blockId And .BlockX = i And .BlockY = j Then
                                     If .Ammo <> buildingId Or .Delay < 5 Then
                                         Exit For
                                     End If
@@ -945,7 +945,7 @@ Public Class WorldState
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
-                If .Level = blockId And .Speed = blockX And .Health = blockY Then
+                If .BlockId = blockId And .BlockX = blockX And .BlockY = blockY Then
                     .Ammo = buildingId
                     .Delay = 4
                     .Cooldown = building.OffsetX
@@ -965,7 +965,7 @@ Public Class WorldState
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
-                If .Level = blockId And .Speed = blockX And .Health = blockY Then
+                If .BlockId = blockId And .BlockX = blockX And .BlockY = blockY Then
                     .Ammo = 0
                     .Delay = 3
                     Exit For
@@ -1142,7 +1142,7 @@ Public Class WorldState
                     If i > 0 And i <= 5 And j > 0 And j <= 8 Then
                         For Each tList In Me.blockImproveList 'リストのループ
                             With tList
-                                If .Level = blockId And .Speed = i And .Health = j Then
+                                If .BlockId = blockId And .BlockX = i And .BlockY = j Then
                                     If .Delay < 5 Or .Ammo <= 0 Then
                                         Exit For
                                     End If
@@ -1215,7 +1215,7 @@ Public Class WorldState
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
-                If .Level = blockId And .Speed = blockX And .Health = blockY Then
+                If .BlockId = blockId And .BlockX = blockX And .BlockY = blockY Then
                     .Energy = assignId
                     .Delay = 2
                     Exit For
@@ -1319,7 +1319,7 @@ Public Class WorldState
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
-                If .Level = blockId And .Speed = blockX And .Health = blockY Then
+                If .BlockId = blockId And .BlockX = blockX And .BlockY = blockY Then
                     terrain = Me.terrainList.Item("ID" & .Armor)
                     nationPower = terrain.Width
                     nation0Home = terrain.Height
@@ -1448,7 +1448,7 @@ Public Class WorldState
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
-                If .Level = blockId And .Speed = blockX And .Health = blockY Then
+                If .BlockId = blockId And .BlockX = blockX And .BlockY = blockY Then
                     returnMap = .GetStatus(improveType)
                     If improveType <> 5 Or returnMap <= 0 Then
                         Exit For
@@ -1510,7 +1510,7 @@ Public Class WorldState
                         If i > 0 And i <= 5 And j > 0 And j <= 8 Then
                             For Each tList In Me.blockImproveList 'リストのループ
                                 With tList
-                                    If .Level = blockId And .Speed = i And .Health = j Then
+                                    If .BlockId = blockId And .BlockX = i And .BlockY = j Then
                                         If .Delay <> 0 Then
                                             Exit For
                                         End If
@@ -1544,7 +1544,7 @@ Public Class WorldState
             With sList
                 .ResetStatus()
                 rand = Helpers.NextRandom(1, 100)
-                tile = Me.blockList.Item("ID" & .Level)
+                tile = Me.blockList.Item("ID" & .BlockId)
                 Select Case tile.Width
                     Case 1 '平原
                         If rand <= 40 Then
@@ -1569,7 +1569,7 @@ Public Class WorldState
                             .Armor = 3
                         End If
                     Case 3 '海岸
-                        If .Speed = 1 Then
+                        If .BlockX = 1 Then
                             .Armor = 8
                         Else
                             .Armor = 7
@@ -1661,12 +1661,12 @@ Public Class WorldState
         '初期の改善を設定
         For Each sList In Me.blockImproveList 'リストのループ
             With sList
-                If .Level = 1 And .Speed = 3 And .Health = 4 Then
+                If .BlockId = 1 And .BlockX = 3 And .BlockY = 4 Then
                     .Armor = 1
                     .Shield = 0
                     .Ammo = 13
                     .Delay = 6
-                    Me.ActivateNeighbors(.Level, .Speed, .Health)
+                    Me.ActivateNeighbors(.BlockId, .BlockX, .BlockY)
                     Exit For
                 End If
             End With
@@ -1704,7 +1704,7 @@ Public Class WorldState
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
-                If .Level = blockId And .Speed = blockX And .Health = blockY Then
+                If .BlockId = blockId And .BlockX = blockX And .BlockY = blockY Then
                     .Timer = targetBlockId
                     Exit For
                 End If

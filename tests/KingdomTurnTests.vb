@@ -20,7 +20,7 @@ Public Class KingdomTurnTests
         Play.NewGame()
         Dim cell As CellRecord = Nothing
         For Each s As CellRecord In CType(Play.Field(Globals.World, "blockImproveList"), Collection)
-            If s.Level = 1 AndAlso s.Timer > 0 Then cell = s
+            If s.BlockId = 1 AndAlso s.Timer > 0 Then cell = s
         Next
         cell.Delay = 1
         Globals.Party.GetAdventurer(1).Luck = 50
@@ -29,7 +29,7 @@ Public Class KingdomTurnTests
                         Play.Press(CType(Play.Field(f, "cRetreat3"), GraphicalButton))
                         Play.Confirm(f)
                     End Sub)
-        Play.ClickCell(cell.Speed, cell.Health)
+        Play.ClickCell(cell.BlockX, cell.BlockY)
         Assert.Equal(2, cell.Delay)
         Assert.Equal(3, Globals.Party.GetAdventurerTier(1))
         For turn As Integer = 1 To 10
