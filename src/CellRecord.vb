@@ -6,14 +6,14 @@ Public Class CellRecord
     Private _blockY As Integer
     Private _blockId As Integer
     Private _armor As Integer
-    Private _shield As Integer
-    Private _energy As Integer
-    Private _ammo As Integer
+    Private _resourceId As Integer
+    Private _adventurerId As Integer
+    Private _buildingId As Integer
     Private _charge As Integer
     Private _maxCharge As Integer
     Private _timer As Integer
     Private _delay As Integer
-    Private _cooldown As Integer
+    Private _monthsLeft As Integer
 
     Public Sub New()
     End Sub
@@ -40,10 +40,10 @@ Public Class CellRecord
     ''' <remarks></remarks>
     Public Function Serialize() As String
         Dim s As String
-        ' The order is block id, block x, block y, armor, shield, energy, ammo, charge, max charge,
-        ' timer, delay, cooldown. It does not follow the StatusField numbers, and Deserialize
+        ' The order is block id, block x, block y, armor, resource id, adventurer id, building id, charge, max charge,
+        ' timer, delay, months left. It does not follow the StatusField numbers, and Deserialize
         ' reads the same order.
-        s = _blockId & ";" & _blockX & ";" & _blockY & ";" & _armor & ";" & _shield & ";" & _energy & ";" & _ammo & ";" & _charge & ";" & _maxCharge & ";" & _timer & ";" & _delay & ";" & _cooldown
+        s = _blockId & ";" & _blockX & ";" & _blockY & ";" & _armor & ";" & _resourceId & ";" & _adventurerId & ";" & _buildingId & ";" & _charge & ";" & _maxCharge & ";" & _timer & ";" & _delay & ";" & _monthsLeft
         Return s
     End Function
 
@@ -64,14 +64,14 @@ Public Class CellRecord
         _blockX = cellAry(1)
         _blockY = cellAry(2)
         _armor = cellAry(3)
-        _shield = cellAry(4)
-        _energy = cellAry(5)
-        _ammo = cellAry(6)
+        _resourceId = cellAry(4)
+        _adventurerId = cellAry(5)
+        _buildingId = cellAry(6)
         _charge = cellAry(7)
         _maxCharge = cellAry(8)
         _timer = cellAry(9)
         _delay = cellAry(10)
-        _cooldown = cellAry(11)
+        _monthsLeft = cellAry(11)
     End Sub
 
     Public Function GetStatus(ByVal tp As StatusField) As Integer
@@ -90,9 +90,9 @@ Public Class CellRecord
             Case StatusField.Delay
                 c = _delay
             Case StatusField.Ammo
-                c = _ammo
+                c = _buildingId
             Case StatusField.Energy
-                c = _shield
+                c = _resourceId
             Case StatusField.MaxCharge
                 c = _maxCharge
             Case StatusField.Timer
@@ -100,9 +100,9 @@ Public Class CellRecord
             Case StatusField.Charge
                 c = _charge
             Case StatusField.Armor
-                c = _energy
+                c = _adventurerId
             Case StatusField.Cooldown
-                c = _cooldown
+                c = _monthsLeft
         End Select
         Return c
     End Function
@@ -112,22 +112,22 @@ Public Class CellRecord
     ''' </summary>
     Public Sub ResetStatus()
         _armor = 0
-        _shield = 0
-        _energy = 0
-        _ammo = 0
+        _resourceId = 0
+        _adventurerId = 0
+        _buildingId = 0
         _delay = 0
         _charge = 0
         _maxCharge = 0
         _timer = 0
-        _cooldown = 0
+        _monthsLeft = 0
     End Sub
 
-    Public Property Cooldown As Integer
+    Public Property MonthsLeft As Integer
         Get
-            Return _cooldown
+            Return _monthsLeft
         End Get
         Set(value As Integer)
-            _cooldown = value
+            _monthsLeft = value
         End Set
     End Property
 
@@ -185,30 +185,30 @@ Public Class CellRecord
         End Set
     End Property
 
-    Public Property Shield As Integer
+    Public Property ResourceId As Integer
         Get
-            Return _shield
+            Return _resourceId
         End Get
         Set(value As Integer)
-            _shield = value
+            _resourceId = value
         End Set
     End Property
 
-    Public Property Energy As Integer
+    Public Property AdventurerId As Integer
         Get
-            Return _energy
+            Return _adventurerId
         End Get
         Set(value As Integer)
-            _energy = value
+            _adventurerId = value
         End Set
     End Property
 
-    Public Property Ammo As Integer
+    Public Property BuildingId As Integer
         Get
-            Return _ammo
+            Return _buildingId
         End Get
         Set(value As Integer)
-            _ammo = value
+            _buildingId = value
         End Set
     End Property
 

@@ -359,7 +359,7 @@ Public Class WorldState
             With sList
                 If .Delay = 2 Then
                     pList = New Helpers.SortRecord(2)
-                    pList.SetCell(0, .Energy)
+                    pList.SetCell(0, .AdventurerId)
                     pList.SetCell(1, .BlockId)
                     pList.SetCell(2, .Armor)
                     retList.Add(pList)
@@ -381,8 +381,8 @@ Public Class WorldState
 
         For Each sList In Me.blockImproveList 'リストのループ
             With sList
-                If .Energy = assignId Then
-                    .Energy = 0
+                If .AdventurerId = assignId Then
+                    .AdventurerId = 0
                     .Delay = 1
                     Exit For
                 End If
@@ -412,11 +412,11 @@ Public Class WorldState
 
         For Each sList In Me.blockImproveList 'リストのループ
             With sList
-                If .Energy = assignId Then
+                If .AdventurerId = assignId Then
                     .Charge = .Charge + addValue
                     If .Charge >= .MaxCharge Then
                         .Delay = 3
-                        .Energy = 0
+                        .AdventurerId = 0
                         isComplete = True
                         Me.ActivateNeighbors(.BlockId, .BlockX, .BlockY)
                         If .Timer > 0 Then
@@ -439,7 +439,7 @@ Public Class WorldState
                             Next
                         End If
                     ElseIf isCancel Then
-                        .Energy = 0
+                        .AdventurerId = 0
                         .Delay = 1
                     End If
                     Exit For
@@ -466,8 +466,8 @@ Public Class WorldState
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
                 If .Delay = 4 Then
-                    .Cooldown = .Cooldown - 1
-                    If .Cooldown = 0 Then
+                    .MonthsLeft = .MonthsLeft - 1
+                    If .MonthsLeft = 0 Then
                         .Delay = 5
                         compNum = compNum + 1
                         If found = False And .BlockId = nationId Then
@@ -918,7 +918,7 @@ Public Class WorldState
                         For Each tList In Me.blockImproveList 'リストのループ
                             With tList
                                 If .BlockId = blockId And .BlockX = i And .BlockY = j Then
-                                    If .Ammo <> buildingId Or .Delay < 5 Then
+                                    If .BuildingId <> buildingId Or .Delay < 5 Then
                                         Exit For
                                     End If
                                     ret = True
@@ -946,9 +946,9 @@ Public Class WorldState
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
                 If .BlockId = blockId And .BlockX = blockX And .BlockY = blockY Then
-                    .Ammo = buildingId
+                    .BuildingId = buildingId
                     .Delay = 4
-                    .Cooldown = building.OffsetX
+                    .MonthsLeft = building.OffsetX
                     Exit For
                 End If
             End With
@@ -966,7 +966,7 @@ Public Class WorldState
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
                 If .BlockId = blockId And .BlockX = blockX And .BlockY = blockY Then
-                    .Ammo = 0
+                    .BuildingId = 0
                     .Delay = 3
                     Exit For
                 End If
@@ -1109,7 +1109,7 @@ Public Class WorldState
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
-                If .Delay = 5 And .Ammo = buildingId Then
+                If .Delay = 5 And .BuildingId = buildingId Then
                     itemNum = itemNum + 1
                 End If
             End With
@@ -1143,27 +1143,27 @@ Public Class WorldState
                         For Each tList In Me.blockImproveList 'リストのループ
                             With tList
                                 If .BlockId = blockId And .BlockX = i And .BlockY = j Then
-                                    If .Delay < 5 Or .Ammo <= 0 Then
+                                    If .Delay < 5 Or .BuildingId <= 0 Then
                                         Exit For
                                     End If
                                     terrain = Me.terrainList.Item("ID" & .Armor)
                                     resourceVal = terrain.Width
                                     resourceVal0Home = terrain.Height
                                     resourceVal1Home = terrain.Depth
-                                    If .Shield > 0 Then
-                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                    If .ResourceId > 0 Then
+                                        resource = Me.resourceList.Item("ID" & .ResourceId)
                                         If resource.IsActive Then
                                             resourceVal = resourceVal + resource.Width
                                             resourceVal0Home = resourceVal0Home + resource.Height
                                             resourceVal1Home = resourceVal1Home + resource.Depth
                                         End If
                                     End If
-                                    building = Me.buildingList.Item("ID" & .Ammo)
+                                    building = Me.buildingList.Item("ID" & .BuildingId)
                                     resourceVal = resourceVal + building.Width
                                     resourceVal0Home = resourceVal0Home + building.Height
                                     resourceVal1Home = resourceVal1Home + building.Depth
-                                    If building.Id = 5 And .Shield = 7 Then
-                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                    If building.Id = 5 And .ResourceId = 7 Then
+                                        resource = Me.resourceList.Item("ID" & .ResourceId)
                                         If resource.IsActive Then
                                             If Me.IsTechResearched(6) Then
                                                 resourceVal1Home = resourceVal1Home + 1
@@ -1173,8 +1173,8 @@ Public Class WorldState
                                             End If
                                         End If
                                     End If
-                                    If .Shield = 5 Then
-                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                    If .ResourceId = 5 Then
+                                        resource = Me.resourceList.Item("ID" & .ResourceId)
                                         If resource.IsActive AndAlso Me.IsTechResearched(23) Then
                                             resourceVal0Home = resourceVal0Home + 2
                                         End If
@@ -1216,7 +1216,7 @@ Public Class WorldState
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
                 If .BlockId = blockId And .BlockX = blockX And .BlockY = blockY Then
-                    .Energy = assignId
+                    .AdventurerId = assignId
                     .Delay = 2
                     Exit For
                 End If
@@ -1236,9 +1236,9 @@ Public Class WorldState
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
-                If .Energy > 0 Then
+                If .AdventurerId > 0 Then
                     pList = New Helpers.SortRecord(0)
-                    pList.SetCell(0, .Energy)
+                    pList.SetCell(0, .AdventurerId)
                     itemLine.Add(pList)
                 End If
             End With
@@ -1324,8 +1324,8 @@ Public Class WorldState
                     nationPower = terrain.Width
                     nation0Home = terrain.Height
                     nation1Home = terrain.Depth
-                    If .Shield > 0 Then
-                        resource = Me.resourceList.Item("ID" & .Shield)
+                    If .ResourceId > 0 Then
+                        resource = Me.resourceList.Item("ID" & .ResourceId)
                         If resource.IsActive Then
                             nationPower = nationPower + resource.Width
                             nation0Home = nation0Home + resource.Height
@@ -1338,14 +1338,14 @@ Public Class WorldState
                         Case 3, 4
                         Case 5, 6
                             bTmp = True
-                            building = Me.buildingList.Item("ID" & .Ammo)
+                            building = Me.buildingList.Item("ID" & .BuildingId)
                             Select Case building.Id
                                 Case 1, 2, 3, 4, 5, 6, 7
                                     nationPower = nationPower + building.Width
                                     nation0Home = nation0Home + building.Height
                                     nation1Home = nation1Home + building.Depth
-                                    If building.Id = 5 And .Shield = 7 Then
-                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                    If building.Id = 5 And .ResourceId = 7 Then
+                                        resource = Me.resourceList.Item("ID" & .ResourceId)
                                         If resource.IsActive Then
                                             If Me.IsTechResearched(6) Then
                                                 nation1Home = nation1Home + 1
@@ -1355,8 +1355,8 @@ Public Class WorldState
                                             End If
                                         End If
                                     End If
-                                    If .Shield = 5 Then
-                                        resource = Me.resourceList.Item("ID" & .Shield)
+                                    If .ResourceId = 5 Then
+                                        resource = Me.resourceList.Item("ID" & .ResourceId)
                                         If resource.IsActive AndAlso Me.IsTechResearched(23) Then
                                             nation0Home = nation0Home + 2
                                         End If
@@ -1611,10 +1611,10 @@ Public Class WorldState
                 End Select
                 terrain = Me.terrainList.Item("ID" & .Armor)
                 If rand Mod 5 = 0 Then
-                    .Shield = terrain.OffsetX
+                    .ResourceId = terrain.OffsetX
                 End If
                 If Helpers.NextRandom(1, 100) Mod 12 = 0 Then
-                    .Shield = terrain.OffsetY
+                    .ResourceId = terrain.OffsetY
                 End If
                 If rand Mod 2 = 0 Then
                     .MaxCharge = CInt(tile.Height * (1 + rand / 200))
@@ -1663,8 +1663,8 @@ Public Class WorldState
             With sList
                 If .BlockId = 1 And .BlockX = 3 And .BlockY = 4 Then
                     .Armor = 1
-                    .Shield = 0
-                    .Ammo = 13
+                    .ResourceId = 0
+                    .BuildingId = 13
                     .Delay = 6
                     Me.ActivateNeighbors(.BlockId, .BlockX, .BlockY)
                     Exit For
