@@ -2,7 +2,7 @@
 ''' Built from one comma-separated row. Enum values are the 1-based column numbers of the numeric
 ''' fields, so column 2, the name, has no entry.
 ''' </summary>
-Public Class BlockRecord
+Public Class ItemRecord
 
     Private _id As Integer
     Private _name As String

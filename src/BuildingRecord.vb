@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Built from one eight-column comma-separated row, plus a visibility flag set separately.
 ''' </summary>
-Public Class BuildingRecord
+Public Class ShotRecord
 
     Private _id As Integer
     Private _name As String

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Holds twelve integer stats that round-trip through a semicolon-separated string.
 ''' </summary>
-Public Class CellRecord
+Public Class StatusRecord
     Private _blockX As Integer
     Private _blockY As Integer
     Private _blockId As Integer

@@ -63,7 +63,7 @@ Public Class ModeSettings
         End Get
     End Property
 End Class
-Public Class GrowthRecord
+Public Class MetricRecord
     Private _alpha As Integer, _beta As Integer, _gamma As Integer, _delta As Integer, _epsilon As Integer, _zeta As Integer, _eta As Integer
     ''' <summary>
     ''' Each member's number is the one-based position of its field in the parsed line, and GetField
@@ -148,7 +148,7 @@ End Class
 ''' Nine fields per line, the third kept as text. Progress is held in _counter, which only Parse
 ''' creates.
 ''' </summary>
-Public Class ItemRecord
+Public Class SessionRecord
     Private _code As Integer, _level As Integer, _token As String, _timeout As Integer, _retries As Integer, _delay As Integer, _limit As Integer, _maxItems As Integer, _version As Integer
     Public Enum SessionStatus
         Slot1 = 1
@@ -277,7 +277,7 @@ Public Class ItemRecord
         Return result
     End Function
 End Class
-Public Class MonsterRecord
+Public Class NamedRecord
     Private _kind As Integer, _label As String, _weight As Integer, _height As Integer, _cost As Integer, _rank As Integer, _level As Integer, _score As Integer
     ''' <summary>
     ''' The numbers follow field positions. 2 is skipped because that position is the text label,
@@ -368,7 +368,7 @@ End Class
 ''' <summary>
 ''' Ten fields: an integer index, a text title, then eight integers.
 ''' </summary>
-Public Class NationRecord
+Public Class LabeledRecord
     Private _index As Integer, _title As String, _startX As Integer, _startY As Integer, _endX As Integer, _endY As Integer, _padding As Integer, _spacing As Integer, _offset As Integer, _margin As Integer
     ''' <summary>
     ''' Position 2 is the title, so the numbering skips it.
@@ -470,7 +470,7 @@ End Class
 ''' A counter capped at _maxCount. Once the cap is reached, it stays exhausted until Reset or
 ''' Restore clears the flag.
 ''' </summary>
-Public Class TechRecord
+Public Class LimitedSession
     Private _id As Integer, _name As String, _maxCount As Integer, _minCount As Integer, _bonus As Integer, _isLocked As Boolean, _isHidden As Boolean, _priority As Integer, _weight As Integer
     ''' <summary>
     ''' The gaps at 2, 6 and 7 are the name and the two Booleans. Slot10 has no parsed column and
@@ -636,7 +636,7 @@ Public Class PairRecord
         End Get
     End Property
 End Class
-Public Class IconRecord
+Public Class TextRecord
     Private _name As String, _x As Integer, _y As Integer, _z As Integer
     ''' <summary>
     ''' Starts at 2 because position 1 is the text name; the numbers match field positions.

@@ -1,5 +1,5 @@
 ''' <summary>シミュレーション自体を定義するクラスです</summary>
-Public Class EconomyState
+Public Class SaveData
 #Region "定数"
 
 #End Region
@@ -329,7 +329,7 @@ Public Class EconomyState
 #Region "タスク名からシミュレーション名の情報取得"
     Public Function TryGetIconPosition(category As String, id As Integer, ByRef row As Integer, ByRef column As Integer) As Boolean
         Dim found As Boolean = False
-        For Each record As IconRecord In iconRecords
+        For Each record As TextRecord In iconRecords
             With record
                 ' The first match wins. When nothing matches, row and column are left unchanged and the
                 ' result is False.
@@ -368,10 +368,10 @@ Public Class EconomyState
         ' lines are skipped.
         Dim normalized As String = text.Replace(vbCrLf, vbCr)
         Dim lines() As String = normalized.Split(vbCr)
-        Dim record As IconRecord
+        Dim record As TextRecord
         For i = 1 To lines.Count
             If lines(i - 1) <> "" Then
-                record = New IconRecord
+                record = New TextRecord
                 record.Parse(lines(i - 1))
                 iconRecords.Add(record)
                 record = Nothing

@@ -7,8 +7,8 @@ Module Globals
     Public Sounds As SoundManager
     Public Files As FileHelper
     Public World As WorldState
-    Public Party As PartyState
-    Public Economy As EconomyState
+    Public Party As GameState
+    Public Economy As SaveData
     Public Table As Helpers.HeaderCollection
     Public MainForm As MainWindow
     Public Settings As SettingsStore

@@ -58,15 +58,15 @@ Partial Public Class KingdomScreen
         Dim tradeYield As Integer
 
         '座標作成
-        terrain = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, CellRecord.StatusField.Shield)
-        resource = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, CellRecord.StatusField.Energy)
-        building = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, CellRecord.StatusField.Ammo)
-        unitId = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, CellRecord.StatusField.Armor)
+        terrain = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Shield)
+        resource = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Energy)
+        building = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Ammo)
+        unitId = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Armor)
         px = (XIndex - 1) * TileSize
         py = (YIndex - 1) * TileSize
 
         '地形描画
-        Select Case Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, CellRecord.StatusField.Delay)
+        Select Case Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Delay)
             Case 0 '未探索
             Case 1, 2 '探索可能，探索中
 
@@ -81,8 +81,8 @@ Partial Public Class KingdomScreen
                 Dim iNow As Integer
                 Dim iPoint As Integer
 
-                iMax = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, CellRecord.StatusField.MaxCharge)
-                iNow = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, CellRecord.StatusField.Charge)
+                iMax = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.MaxCharge)
+                iNow = Globals.World.GetCellBonus(ArIndex, YIndex, XIndex, StatusRecord.StatusField.Charge)
 
                 iPoint = CInt(iNow / iMax * 60)
 
@@ -181,7 +181,7 @@ Partial Public Class KingdomScreen
         '描画
 
         s = ""
-        tileState = Globals.World.GetCellBonus(currentArea, YIndex, XIndex, CellRecord.StatusField.Delay)
+        tileState = Globals.World.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Delay)
 
         FT = New Font("MS UI Gothic", 13)
         SR = New SolidBrush(Color.White)
@@ -197,12 +197,12 @@ Partial Public Class KingdomScreen
                 s = "探索できます"
             Case 2
                 Dim explorer As Integer
-                explorer = Globals.World.GetCellBonus(currentArea, YIndex, XIndex, CellRecord.StatusField.Armor)
+                explorer = Globals.World.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Armor)
                 s = "探索中(" & Globals.Party.GetAdventurerName(explorer) & ")"
             Case 3
                 s = "改善を建設できます"
             Case 4
-                s = "改善を建設中(" & CStr(Globals.World.GetCellBonus(currentArea, YIndex, XIndex, CellRecord.StatusField.Cooldown)) & "ヶ月)"
+                s = "改善を建設中(" & CStr(Globals.World.GetCellBonus(currentArea, YIndex, XIndex, StatusRecord.StatusField.Cooldown)) & "ヶ月)"
             Case 5
                 s = "改善を解体できます"
             Case 6
@@ -384,8 +384,8 @@ Partial Public Class KingdomScreen
             Dim nextPercent As Integer
             Dim perTurn As Integer
 
-            progress = Globals.World.GetTechEffect(techId, TechRecord.LimitedField.Slot10)
-            cost = Globals.World.GetTechEffect(techId, TechRecord.LimitedField.Slot3)
+            progress = Globals.World.GetTechEffect(techId, LimitedSession.LimitedField.Slot10)
+            cost = Globals.World.GetTechEffect(techId, LimitedSession.LimitedField.Slot3)
             perTurn = Globals.Economy.Population
             nextPercent = CInt(Fix((progress + perTurn) / cost * 100.0))
             If nextPercent > 100 Then
@@ -895,7 +895,7 @@ Partial Public Class KingdomScreen
         Dim iTipItem As Integer = 0 'タイルの改善
         s = ""
 
-        iTipType = Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, CellRecord.StatusField.Delay)
+        iTipType = Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Delay)
 
         Dim pGraphics As Graphics
         Dim Act As Boolean = False
@@ -935,7 +935,7 @@ Partial Public Class KingdomScreen
 
                 If Globals.Economy.BuildSlots > Globals.World.CountBuildingCells() Then
 
-                    If Globals.World.CanBuildAnywhere(Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, CellRecord.StatusField.Shield)) Then
+                    If Globals.World.CanBuildAnywhere(Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Shield)) Then
 
                         Dim p1point As Point = Me.Disp.PointToScreen(Me.Disp.Bounds.Location)
                         Dim s1size As New Size(800, 560)
@@ -958,13 +958,13 @@ Partial Public Class KingdomScreen
 
             Case 4 '建設中
 
-                iTipItem = Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, CellRecord.StatusField.Ammo)
+                iTipItem = Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Ammo)
                 s = Globals.World.GetBuildingName(iTipItem)
-                ShowMessage(s & "を建設しています (" & CStr(Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, CellRecord.StatusField.Cooldown)) & "ヶ月)", False)
+                ShowMessage(s & "を建設しています (" & CStr(Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Cooldown)) & "ヶ月)", False)
 
             Case 5 '解体
 
-                iTipItem = Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, CellRecord.StatusField.Ammo)
+                iTipItem = Globals.World.GetCellBonus(currentArea, hoverTileRow, hoverTileCol, StatusRecord.StatusField.Ammo)
                 s = Globals.World.GetBuildingName(iTipItem)
                 If ShowMessage(s & "を解体しますか？", True) Then
                     Globals.World.ClearCellBuilding(currentArea, hoverTileRow, hoverTileCol)
@@ -1293,10 +1293,10 @@ Partial Public Class KingdomScreen
 
                         itemId = Helpers.NextRandom(1, 146)
                         rate += Globals.World.GetNationMultiplier(townId)
-                        price = CInt(Globals.Party.GetItemStat(itemId, ItemRecord.SessionStatus.Slot5) * rate)
+                        price = CInt(Globals.Party.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate)
 
                         If price <= Globals.Economy.Funds Then
-                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>から<color=#ffd700>" & Globals.Party.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & Globals.Party.GetItemName(itemId) & " 所持" & CStr(Globals.Party.GetItemStat(itemId, ItemRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds - price)
+                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>から<color=#ffd700>" & Globals.Party.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & Globals.Party.GetItemName(itemId) & " 所持" & CStr(Globals.Party.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds - price)
                             If ShowMessage(message, True) Then
                                 Globals.Sounds.Play("coin")
                                 Globals.Party.StockItem(itemId)
@@ -1310,8 +1310,8 @@ Partial Public Class KingdomScreen
 
                         If itemId > 0 Then
                             rate += Globals.World.GetNationMultiplier(townId)
-                            price = CInt(Fix(Globals.Party.GetItemStat(itemId, ItemRecord.SessionStatus.Slot5) * rate))
-                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>から<color=#ffd700>" & Globals.Party.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & Globals.Party.GetItemName(itemId) & " 所持" & CStr(Globals.Party.GetItemStat(itemId, ItemRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds + price)
+                            price = CInt(Fix(Globals.Party.GetItemStat(itemId, SessionRecord.SessionStatus.Slot5) * rate))
+                            message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>から<color=#ffd700>" & Globals.Party.GetItemName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで売却して欲しいと連絡がありました" & vbCrLf & vbCrLf & "売却しますか？" & vbCrLf & vbCrLf & Globals.Party.GetItemName(itemId) & " 所持" & CStr(Globals.Party.GetItemStat(itemId, SessionRecord.SessionStatus.Slot10)) & "個" & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds + price)
                             If ShowMessage(message, True) Then
                                 Globals.Sounds.Play("coin")
                                 Globals.Party.UnstockItem(itemId)
@@ -1322,9 +1322,9 @@ Partial Public Class KingdomScreen
                     Case 3
 
                         If Helpers.NextRandom(1, 100) Mod 2 = 0 Then
-                            itemId = Globals.World.GetNationStat(townId, NationRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 4)
+                            itemId = Globals.World.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 4)
                         Else
-                            itemId = Globals.World.GetNationStat(townId, NationRecord.LabeledField.Slot8) * Helpers.NextRandom(1, 4)
+                            itemId = Globals.World.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) * Helpers.NextRandom(1, 4)
                         End If
                         rate += Globals.World.GetNationMultiplier(townId)
                         price = CInt(itemId * rate)
@@ -1340,7 +1340,7 @@ Partial Public Class KingdomScreen
 
                     Case 4
 
-                        itemId = Globals.World.GetNationStat(townId, NationRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 5)
+                        itemId = Globals.World.GetNationStat(townId, LabeledRecord.LabeledField.Slot8) \ Helpers.NextRandom(1, 5)
                         rate += Globals.World.GetNationMultiplier(townId)
                         price = CInt(itemId * rate)
 
@@ -1355,7 +1355,7 @@ Partial Public Class KingdomScreen
 
                     Case 5
 
-                        itemId = Globals.World.GetNationStat(townId, NationRecord.LabeledField.Slot10) * Helpers.NextRandom(1, 5)
+                        itemId = Globals.World.GetNationStat(townId, LabeledRecord.LabeledField.Slot10) * Helpers.NextRandom(1, 5)
                         rate += Globals.World.GetNationMultiplier(townId)
                         price = CInt(itemId * rate)
 
@@ -1372,7 +1372,7 @@ Partial Public Class KingdomScreen
 
                         itemId = Helpers.NextRandom(1, 10)
                         rate = 10.0 + Globals.World.GetNationMultiplier(townId)
-                        price = CInt(Globals.Party.GetRecipeStat(itemId, RecipeRecord.MovieAttribute.Duration) * rate)
+                        price = CInt(Globals.Party.GetRecipeStat(itemId, MovieRecord.MovieAttribute.Duration) * rate)
 
                         If Globals.Economy.Funds >= price Then
                             message = "<color=#00ffff>" & Globals.World.GetNationName(townId) & "</color>からユニット<color=#ffd700>" & Globals.Party.GetRecipeName(itemId) & "</color>を" & vbCrLf & CStr(price) & "エニスで購入して欲しいと連絡がありました" & vbCrLf & vbCrLf & "購入しますか？" & vbCrLf & vbCrLf & "資金 " & CStr(Globals.Economy.Funds) & "⇒" & CStr(Globals.Economy.Funds - price)

@@ -91,8 +91,8 @@ Public Class MainWindow
 
         'その他
         Globals.World = New WorldState()
-        Globals.Party = New PartyState()
-        Globals.Economy = New EconomyState(Globals.AppTitle)
+        Globals.Party = New GameState()
+        Globals.Economy = New SaveData(Globals.AppTitle)
         Globals.Table = New Helpers.HeaderCollection()
 
         ' Each later step runs only while proc_fl is True; step one sets it from LoadTitleScreen

@@ -1,9 +1,9 @@
-Public Class PartyState
-    Dim recipes As Collection 'id,RecipeRecord
+Public Class GameState
+    Dim recipes As Collection 'id,MovieRecord
     Dim areas As Collection 'id,ModeSettings
-    Dim growthTables As Collection 'id,GrowthRecord
-    Dim items As Collection 'id,ItemRecord
-    Dim monsters As Collection 'id,MonsterRecord
+    Dim growthTables As Collection 'id,MetricRecord
+    Dim items As Collection 'id,SessionRecord
+    Dim monsters As Collection 'id,NamedRecord
 
     Dim adventurers As Collection 'id,Unit
     Dim recruitedCount As Integer
@@ -246,12 +246,12 @@ Public Class PartyState
 
         Dim record As Helpers.SortRecord
 
-        For Each item As ItemRecord In items
+        For Each item As SessionRecord In items
 
             With item
                 ' Only items with a positive HEAL status and a Level other than 14 can be picked,
                 ' each with equal chance. With none, the result is 0.
-                If .GetStatusValue(ItemRecord.SessionStatus.Slot10) > 0 AndAlso .Level <> 14 Then
+                If .GetStatusValue(SessionRecord.SessionStatus.Slot10) > 0 AndAlso .Level <> 14 Then
                     record = New Helpers.SortRecord(0)
                     record.SetCell(0, .Code)
                     candidates.Add(record)
@@ -321,7 +321,7 @@ Public Class PartyState
     End Function
     Public Function UnlockRecipe(ByVal recipeLevel As Integer) As String
         Dim ret As String = ""
-        For Each recipe As RecipeRecord In recipes
+        For Each recipe As MovieRecord In recipes
             With recipe
                 ' Only the first recipe with this Priority is enabled. With none, the result is
                 ' "".
@@ -338,7 +338,7 @@ Public Class PartyState
     Public Function UnlockItemsForRecipe(ByVal recipeId As Integer) As String
         Dim ret As String = ""
         Dim unlocked As Integer = 0
-        For Each item As ItemRecord In items
+        For Each item As SessionRecord In items
             With item
                 ' Every item whose Version matches is opened, and the message reports how many
                 ' were opened.
@@ -368,7 +368,7 @@ Public Class PartyState
         If UBound(parts) = 5 Then
 
             'アイテム作成種類
-            For Each item As ItemRecord In items
+            For Each item As SessionRecord In items
                 item.Close()
             Next
             Dim entries As String() = parts(0).Split(":")
@@ -376,7 +376,7 @@ Public Class PartyState
             For i As Integer = 0 To UBound(entries)
                 ' Item entries are code;value;value, and the values are passed to Restore.
                 Dim fields As String() = entries(i).Split(";")
-                For Each item As ItemRecord In items
+                For Each item As SessionRecord In items
                     With item
                         If .Code = CInt(fields(0)) Then
                             .Restore(fields(1), fields(2))
@@ -427,7 +427,7 @@ Public Class PartyState
             End If
 
             'unit
-            For Each recipe As RecipeRecord In recipes
+            For Each recipe As MovieRecord In recipes
                 recipe.Reset()
             Next
             If parts(3) <> "" Then
@@ -435,7 +435,7 @@ Public Class PartyState
                 For i As Integer = 0 To UBound(entries)
 
 
-                    For Each recipe As RecipeRecord In recipes
+                    For Each recipe As MovieRecord In recipes
                         If recipe.Id = CInt(entries(i)) Then
                             recipe.IsEnabled = True
                             Exit For
@@ -457,7 +457,7 @@ Public Class PartyState
         ' The part order must match LoadState: items, crafting, units, enabled recipe ids,
         ' recruited count, turn.
         Dim parts(5) As String
-        For Each item As ItemRecord In items
+        For Each item As SessionRecord In items
 
             With item
                 parts(0) &= .Serialize & ":"
@@ -484,7 +484,7 @@ Public Class PartyState
         Next
         parts(2) = Helpers.TrimLastChar(parts(2))
 
-        For Each recipe As RecipeRecord In recipes
+        For Each recipe As MovieRecord In recipes
 
 
             With recipe
@@ -503,7 +503,7 @@ Public Class PartyState
 
 
     Public Sub StockItem(ByVal itemId As Integer)
-        For Each item As ItemRecord In items
+        For Each item As SessionRecord In items
             With item
                 If .Code = itemId Then
                     .Advance()
@@ -517,7 +517,7 @@ Public Class PartyState
     End Sub
 
     Public Sub UnstockItem(ByVal itemId As Integer)
-        For Each item As ItemRecord In items
+        For Each item As SessionRecord In items
             With item
                 If .Code = itemId Then
                     .Retreat()
@@ -597,14 +597,14 @@ Public Class PartyState
 
     Public Function GetItemName(ByVal itemId As Integer) As String
         ' An unknown item id throws, because Collection lookup by a missing key fails.
-        Dim item As ItemRecord = items("ID" & itemId)
+        Dim item As SessionRecord = items("ID" & itemId)
 
         Return item.Token
 
     End Function
-    Public Function GetItemStat(ByVal itemId As Integer, ByVal stat As ItemRecord.SessionStatus) As Integer
+    Public Function GetItemStat(ByVal itemId As Integer, ByVal stat As SessionRecord.SessionStatus) As Integer
         Dim result As Integer = 0
-        For Each item As ItemRecord In items
+        For Each item As SessionRecord In items
 
             With item
                 If .Code = itemId Then
@@ -734,9 +734,9 @@ Public Class PartyState
     Public Function ListItemsByCategory(ByVal category As Integer) As ArrayList
         Dim result As New ArrayList
         Dim record As Helpers.SortRecord
-        For Each item As ItemRecord In items
+        For Each item As SessionRecord In items
             With item
-                If .Level = category AndAlso .GetStatusValue(ItemRecord.SessionStatus.Slot10) > 0 Then
+                If .Level = category AndAlso .GetStatusValue(SessionRecord.SessionStatus.Slot10) > 0 Then
                     record = New Helpers.SortRecord(4)
                     record.SetCell(0, 0)
                     record.SetCell(1, .Token)
@@ -746,7 +746,7 @@ Public Class PartyState
                     Else
                         record.SetCell(2, .Timeout)
                     End If
-                    record.SetCell(3, .GetStatusValue(ItemRecord.SessionStatus.Slot10))
+                    record.SetCell(3, .GetStatusValue(SessionRecord.SessionStatus.Slot10))
                     record.SetCell(4, .Code)
                     result.Add(record)
                 End If
@@ -758,7 +758,7 @@ Public Class PartyState
     Public Function ListEquippedItems(ByVal count As Integer) As ArrayList
         Dim list As New ArrayList
         Dim record As Helpers.SortRecord
-        For Each item As ItemRecord In items
+        For Each item As SessionRecord In items
             With item
                 If .IsOpen = True Then
                     record = New Helpers.SortRecord(7)
@@ -780,7 +780,7 @@ Public Class PartyState
                             .SetKey(4, "ff0000")
                         End If
                         .SetCell(5, item.Delay)
-                        .SetCell(6, item.GetStatusValue(ItemRecord.SessionStatus.Slot10))
+                        .SetCell(6, item.GetStatusValue(SessionRecord.SessionStatus.Slot10))
                         .SetCell(7, item.Code)
                     End With
                     list.Add(record)
@@ -811,7 +811,7 @@ Public Class PartyState
                     If itemId > 0 Then
 
                         ' An unknown item id throws here, before the slot or stock is touched.
-                        Dim item As ItemRecord = items("ID" & itemId)
+                        Dim item As SessionRecord = items("ID" & itemId)
                         .SetSlot(slot, item.Code, item.Timeout, item.Limit, item.MaxItems)
                         UnstockItem(itemId)
                     Else
@@ -841,7 +841,7 @@ Public Class PartyState
                     If .GetSlotValue(slot) <> 0 Then
                         result = GetItemName(.GetSlotValue(slot))
                         If withStat = True Then
-                            result = result & "(" & GetItemStat(.GetSlotValue(slot), ItemRecord.SessionStatus.Slot4) & ")"
+                            result = result & "(" & GetItemStat(.GetSlotValue(slot), SessionRecord.SessionStatus.Slot4) & ")"
                         End If
                     ElseIf slot <> 6 Then
                         result = "支給品"
@@ -983,7 +983,7 @@ Public Class PartyState
     Public Function ListUnlockedRecipes(ByVal level As Integer) As ArrayList
         Dim result As New ArrayList
         Dim record As Helpers.SortRecord
-        For Each recipe As RecipeRecord In recipes
+        For Each recipe As MovieRecord In recipes
             With recipe
                 If .IsEnabled = True Then
                     record = New Helpers.SortRecord(9)
@@ -1028,9 +1028,9 @@ Public Class PartyState
         End Try
     End Sub
 
-    Public Function GetRecipeStat(ByVal recipeId As Integer, ByVal attribute As RecipeRecord.MovieAttribute) As Integer
+    Public Function GetRecipeStat(ByVal recipeId As Integer, ByVal attribute As MovieRecord.MovieAttribute) As Integer
         Dim result As Integer = 0
-        For Each recipe As RecipeRecord In recipes
+        For Each recipe As MovieRecord In recipes
 
             With recipe
                 If .Id = recipeId Then
@@ -1047,7 +1047,7 @@ Public Class PartyState
 
     Public Function GetRecipeName(ByVal recipeId As Integer) As String
         Dim result As String = ""
-        For Each recipe As RecipeRecord In recipes
+        For Each recipe As MovieRecord In recipes
 
             With recipe
                 If .Id = recipeId Then
@@ -1061,9 +1061,9 @@ Public Class PartyState
         Next
         Return result
     End Function
-    Public Function GetRecipe(ByVal recipeId As Integer) As RecipeRecord
+    Public Function GetRecipe(ByVal recipeId As Integer) As MovieRecord
         ' An unknown recipe id throws.
-        Dim recipe As RecipeRecord = recipes("ID" & recipeId)
+        Dim recipe As MovieRecord = recipes("ID" & recipeId)
         Return recipe
     End Function
     Public Function GetArea(ByVal areaId As Integer) As ModeSettings
@@ -1088,7 +1088,7 @@ Public Class PartyState
                         ' Growth tables are keyed by the unit's Level, which holds the recipe id
                         ' or monster Kind the unit was made from. A unit whose Level has no table
                         ' makes this lookup throw.
-                        Dim growth As GrowthRecord = growthTables("ID" & .Level)
+                        Dim growth As MetricRecord = growthTables("ID" & .Level)
                         ' Beta to Zeta act as consecutive percent bands. Each failed band is
                         ' subtracted from the roll. For example, with Beta 30 and Gamma 20, a roll
                         ' of 45 misses Beta, drops to 15 and trains stat 2. A roll beyond all five
@@ -1153,7 +1153,7 @@ Public Class PartyState
     Public Function CreateAdventurerFromRecipe(ByVal recipeId As Integer) As Unit
         Dim adventurer As New Unit
         ' An unknown recipe id throws. Name and Id are left for the caller to set.
-        Dim recipe As RecipeRecord = recipes("ID" & recipeId)
+        Dim recipe As MovieRecord = recipes("ID" & recipeId)
         With adventurer
             .Hp = 100
             ' Recipe fields map in the same order as the stat columns in ListUnlockedRecipes and
@@ -1176,7 +1176,7 @@ Public Class PartyState
 
     Public Function CreateMonster(ByVal monsterId As Integer) As Unit
         Dim adventurer As New Unit
-        For Each monster As MonsterRecord In monsters
+        For Each monster As NamedRecord In monsters
             With monster
                 ' Materials are matched on Score, not on the Kind they are keyed by. With several
                 ' matches the last one wins. With none, a blank Unit is returned.
@@ -1361,10 +1361,10 @@ Public Class PartyState
     End Function
     Public Sub ResetGame()
 
-        Dim firstRecipe As RecipeRecord
+        Dim firstRecipe As MovieRecord
         Dim adventurer As Unit
 
-        For Each recipe As RecipeRecord In recipes
+        For Each recipe As MovieRecord In recipes
 
             recipe.Reset()
 
@@ -1379,7 +1379,7 @@ Public Class PartyState
         turn = 0
 
 
-        For Each item As ItemRecord In items
+        For Each item As SessionRecord In items
             item.Close()
         Next
 
@@ -1423,7 +1423,7 @@ Public Class PartyState
         Dim lines As String() = data.Replace(vbCrLf, vbCr).Split(CChar(vbCr))
         For i As Integer = 1 To lines.Count
             If lines(i - 1) <> "" Then
-                Dim monster As New MonsterRecord
+                Dim monster As New NamedRecord
                 monster.Parse(lines(i - 1))
                 ' Monsters are keyed by Kind, items by Code, growth tables by Alpha, areas by
                 ' Width and recipes by Id. The lookups elsewhere use those same keys.
@@ -1437,7 +1437,7 @@ Public Class PartyState
         Dim lines As String() = data.Replace(vbCrLf, vbCr).Split(CChar(vbCr))
         For i As Integer = 1 To lines.Count
             If lines(i - 1) <> "" Then
-                Dim item As New ItemRecord
+                Dim item As New SessionRecord
                 item.Parse(lines(i - 1))
                 items.Add(item, "ID" & item.Code)
                 item = Nothing
@@ -1449,7 +1449,7 @@ Public Class PartyState
         Dim lines As String() = data.Replace(vbCrLf, vbCr).Split(CChar(vbCr))
         For i As Integer = 1 To lines.Count
             If lines(i - 1) <> "" Then
-                Dim growth As New GrowthRecord
+                Dim growth As New MetricRecord
                 growth.Parse(lines(i - 1))
                 growthTables.Add(growth, "ID" & growth.Alpha)
                 growth = Nothing
@@ -1473,7 +1473,7 @@ Public Class PartyState
         Dim lines As String() = data.Replace(vbCrLf, vbCr).Split(CChar(vbCr))
         For i As Integer = 1 To lines.Count
             If lines(i - 1) <> "" Then
-                Dim recipe As New RecipeRecord
+                Dim recipe As New MovieRecord
                 recipe.Parse(lines(i - 1))
                 recipes.Add(recipe, "ID" & recipe.Id)
                 recipe = Nothing

@@ -51,7 +51,7 @@ Partial Public Class ProductionDialog
         Globals.Sounds.Play("craft")
 
         ' The cost is taken from the resources before the item goes into production.
-        cost = Globals.Party.GetItemStat(Me.cItemID, ItemRecord.SessionStatus.Slot5)
+        cost = Globals.Party.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
         Globals.Economy.RemoveResources(cost)
         Globals.Party.StartCrafting(Me.cItemID)
     End Sub
@@ -61,7 +61,7 @@ Partial Public Class ProductionDialog
     ''' dialog then closes with OK without Confirmed, so no normal order is placed.
     ''' </summary>
     Private Sub cForceCraft_LeftClicked()
-        Dim cost As Integer = Globals.Party.GetItemStat(Me.cItemID, ItemRecord.SessionStatus.Slot5)
+        Dim cost As Integer = Globals.Party.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
         Globals.Sounds.Play("craft")
         Globals.Economy.RemoveResources(cost * 4)
         Globals.Economy.RemoveFunds(cost)
@@ -80,8 +80,8 @@ Partial Public Class ProductionDialog
     Private Sub drawItemDetail(ByVal ItemID As Integer)
         Dim CraftPoint As Integer
         Dim g As Graphics = Graphics.FromImage(Me.Display.Image)
-        Dim ItemImage As Integer = Globals.Party.GetItemStat(ItemID, ItemRecord.SessionStatus.Slot2)
-        CraftPoint = Globals.Party.GetItemStat(ItemID, ItemRecord.SessionStatus.Slot5)
+        Dim ItemImage As Integer = Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot2)
+        CraftPoint = Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot5)
         Dim chip_x, chip_y As Integer
         Globals.Economy.TryGetIconPosition("アイテム", ItemImage, chip_y, chip_x)
         Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), Me.cDetailLeft, 50, cItem_W * chip_x, cItem_W * chip_y, cItem_W, cItem_W, True)
@@ -95,8 +95,8 @@ Partial Public Class ProductionDialog
             Me.DrawText("資源 " & Globals.Economy.Resources, Me.cDetailLeft, 110, 200, 25, Color.Red, StringAlignment.Near, StringAlignment.Center, True)
         End If
         ' A ProductId of 0 or less means no yield line is drawn.
-        If Globals.Party.GetItemStat(ItemID, ItemRecord.SessionStatus.Slot7) > 0 Then
-            Me.DrawText(Globals.Party.GetStatName(Globals.Party.GetItemStat(ItemID, ItemRecord.SessionStatus.Slot7)), Me.cDetailLeft, 135, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
+        If Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7) > 0 Then
+            Me.DrawText(Globals.Party.GetStatName(Globals.Party.GetItemStat(ItemID, SessionRecord.SessionStatus.Slot7)), Me.cDetailLeft, 135, 200, 25, Color.White, StringAlignment.Near, StringAlignment.Center, True)
         End If
         g.Dispose()
         Me.Display.Refresh()
@@ -110,7 +110,7 @@ Partial Public Class ProductionDialog
     Private Sub cList_RowSelected(ByVal Index As Integer, ByVal n As Integer) Handles cList.RowSelected
         If Me.cList.IsRowChecked(Index) Then
             Me.cItemID = CInt(Me.cList.GetCellText(Index, "ID"))
-            Dim cost As Integer = Globals.Party.GetItemStat(Me.cItemID, ItemRecord.SessionStatus.Slot5)
+            Dim cost As Integer = Globals.Party.GetItemStat(Me.cItemID, SessionRecord.SessionStatus.Slot5)
             If cost <= Globals.Economy.Resources Then
                 Me.OkEnabled = True
                 ' Offered only when normal production is allowed. It needs resources of at least

@@ -3,7 +3,7 @@ Imports System.Drawing.Text
 ''' <summary>
 ''' Built from one ten-column comma-separated row, plus an enabled flag set separately.
 ''' </summary>
-Public Class RecipeRecord
+Public Class MovieRecord
 
     Private _id As Integer
     Private _name As String

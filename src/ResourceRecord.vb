@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Built from one six-column comma-separated row, plus an active flag set separately.
 ''' </summary>
-Public Class ResourceRecord
+Public Class TrackRecord
 
     Private _id As Integer
     Private _name As String

@@ -250,7 +250,7 @@ Public Class TechTreePanel
             lcsfm.LineAlignment = StringAlignment.Near
             ' A 20 px header line plus an 80 px text area fill the 100 px tip.
             Dim lcrSenkei As New RectangleF(0, 0, cTips幅, 20)
-            Tips_Graphics.DrawString(Globals.World.GetTechEffect(liSelectItem, TechRecord.LimitedField.Slot10) & " / " & Globals.World.GetTechEffect(liSelectItem, TechRecord.LimitedField.Slot3), lcFont, lcbrs, lcrSenkei, lcsfm)
+            Tips_Graphics.DrawString(Globals.World.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot10) & " / " & Globals.World.GetTechEffect(liSelectItem, LimitedSession.LimitedField.Slot3), lcFont, lcbrs, lcrSenkei, lcsfm)
             lcrSenkei = New RectangleF(0, 20, cTips幅, 80)
             Tips_Graphics.DrawString(Globals.Economy.FindChoiceText(1, liSelectItem), lcFont, lcbrs, lcrSenkei, lcsfm)
 

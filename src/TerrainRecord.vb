@@ -2,7 +2,7 @@
 ''' Built from one seven-column comma-separated row; attributes are looked up by 1-based column
 ''' number.
 ''' </summary>
-Public Class TerrainRecord
+Public Class EntryRecord
 
     Private _id As Integer
     Private _name As String

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' 編成: equips and unequips items on a unit that is not exploring. Every change is applied at
-''' once through PartyState.EquipItem, so OK (閉じる) and × only close the dialog.
+''' once through GameState.EquipItem, so OK (閉じる) and × only close the dialog.
 ''' </summary>
 Public Class UnitEquipScreen
     Inherits MessageDialog

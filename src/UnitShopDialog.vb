@@ -97,7 +97,7 @@ Public Class UnitShopDialog
         Globals.Economy.TryGetIconPosition("アイテム", 13, chip_y, chip_x)
         Me.DrawImageLayer(Globals.Images.GetImage("アイテム一覧"), 600 + (n Mod 2) * cItem_W, ItemY, chip_x * cItem_W, chip_y * cItem_W, cItem_W, cItem_W, True)
 
-        Value = Globals.Party.GetRecipeStat(UnitID, RecipeRecord.MovieAttribute.Duration)
+        Value = Globals.Party.GetRecipeStat(UnitID, MovieRecord.MovieAttribute.Duration)
         ItemY += 70
         ' Funds equal to the price count as affordable, matching the >= check in
         ' cList_RowSelected.
@@ -120,7 +120,7 @@ Public Class UnitShopDialog
         End With
         Globals.Party.AddAdventurer(cUnit)
         ' Price is read again from cUnitID, so it is the same value the OK check compared against.
-        Globals.Economy.RemoveFunds(Globals.Party.GetRecipeStat(Me.cUnitID, RecipeRecord.MovieAttribute.Duration))
+        Globals.Economy.RemoveFunds(Globals.Party.GetRecipeStat(Me.cUnitID, MovieRecord.MovieAttribute.Duration))
         Globals.Economy.DecrementPopulation()
     End Sub
 
@@ -149,7 +149,7 @@ Public Class UnitShopDialog
         ' Unchecking a row clears the selection and disables OK.
         If Me.cList.IsRowChecked(Index) Then
             Me.cUnitID = CInt(Me.cList.GetCellText(Index, "ID"))
-            If Globals.Economy.Funds >= Globals.Party.GetRecipeStat(Me.cUnitID, RecipeRecord.MovieAttribute.Duration) Then
+            If Globals.Economy.Funds >= Globals.Party.GetRecipeStat(Me.cUnitID, MovieRecord.MovieAttribute.Duration) Then
                 Me.OkEnabled = True
             Else
                 Me.OkEnabled = False

@@ -42,7 +42,7 @@ Public Class WorldState
 
     Public Sub New()
 
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
         Dim blockId As Integer
         Dim blockX As Integer
         Dim blockY As Integer
@@ -50,7 +50,7 @@ Public Class WorldState
         For blockId = 1 To 20
             For blockX = 1 To 5
                 For blockY = 1 To 8
-                    tList = New CellRecord()
+                    tList = New StatusRecord()
                     With tList
                         .BlockId = blockId
                         .BlockX = blockX
@@ -70,7 +70,7 @@ Public Class WorldState
     Public Function AllTilesRevealed() As Boolean
 
         Dim allTerVis As Boolean = True
-        Dim bList As BlockRecord
+        Dim bList As ItemRecord
 
         For Each bList In Me.blockList 'マスのループ
             With bList
@@ -91,7 +91,7 @@ Public Class WorldState
     Public Function AllCellsReady() As Boolean
 
         Dim allMove As Boolean = True
-        Dim uList As CellRecord
+        Dim uList As StatusRecord
 
         For Each uList In Me.blockImproveList 'マス改善のループ
             With uList
@@ -113,7 +113,7 @@ Public Class WorldState
     Public Function GetNationName(ByVal nationId As Integer) As String
 
         Dim ret As String = ""
-        Dim nList As NationRecord
+        Dim nList As LabeledRecord
 
         For Each nList In Me.nationList 'リストのループ
             With nList
@@ -132,10 +132,10 @@ Public Class WorldState
     ''' </summary>
     ''' <param name="nationId">対象ID</param>
     ''' <param name="statType">値の種類</param>
-    Public Function GetNationStat(ByVal nationId As Integer, ByVal statType As NationRecord.LabeledField) As Integer
+    Public Function GetNationStat(ByVal nationId As Integer, ByVal statType As LabeledRecord.LabeledField) As Integer
 
         Dim kp As Integer = 0
-        Dim nList As NationRecord
+        Dim nList As LabeledRecord
 
         For Each nList In Me.nationList 'リストのループ
             With nList
@@ -156,7 +156,7 @@ Public Class WorldState
     Public Function GetNationMultiplier(ByVal nationId As Integer) As Double
 
         Dim ret As Double = 0
-        Dim nList As NationRecord
+        Dim nList As LabeledRecord
 
         For Each nList In Me.nationList 'リストのループ
             With nList
@@ -256,7 +256,7 @@ Public Class WorldState
 
         historyEventList.Add(pList)
 
-        Dim nList As NationRecord
+        Dim nList As LabeledRecord
 
         For Each nList In Me.nationList 'リストのループ
             With nList
@@ -352,7 +352,7 @@ Public Class WorldState
     Public Function GetPendingCells() As Collection
 
         Dim retList As New Collection
-        Dim sList As CellRecord
+        Dim sList As StatusRecord
         Dim pList As Helpers.SortRecord
 
         For Each sList In Me.blockImproveList 'リストのループ
@@ -377,7 +377,7 @@ Public Class WorldState
     ''' <param name="assignId">割り当てID</param>
     Public Sub ReleaseCellAssignment(ByVal assignId As Integer)
 
-        Dim sList As CellRecord
+        Dim sList As StatusRecord
 
         For Each sList In Me.blockImproveList 'リストのループ
             With sList
@@ -403,9 +403,9 @@ Public Class WorldState
     Public Function AdvanceCellProgress(ByVal assignId As Integer, ByVal addValue As Integer, ByVal isCancel As Boolean, ByVal nationId As Integer, ByRef findBlockId As Integer, ByRef isComplete As Boolean) As Boolean
 
         Dim ret As Boolean = False
-        Dim sList As CellRecord
-        Dim otherList As CellRecord
-        Dim tile As BlockRecord
+        Dim sList As StatusRecord
+        Dim otherList As StatusRecord
+        Dim tile As ItemRecord
 
         isComplete = False
         findBlockId = 0
@@ -461,7 +461,7 @@ Public Class WorldState
 
         Dim compNum As Integer = 0
         Dim found As Boolean = False
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
@@ -497,7 +497,7 @@ Public Class WorldState
 
         Dim ret As Integer = 0
         Dim pList As Helpers.SortRecord
-        Dim tech As TechRecord
+        Dim tech As LimitedSession
 
         If Me.techQueueList.Count > 0 Then
             For Each pList In Me.techQueueList 'リストのループ
@@ -524,7 +524,7 @@ Public Class WorldState
         Dim ret As Boolean = False
 
         Try
-            Dim tech As TechRecord = Me.techList.Item("ID" & techId)
+            Dim tech As LimitedSession = Me.techList.Item("ID" & techId)
             ret = tech.IsLocked
         Catch ex As Exception
         End Try
@@ -542,7 +542,7 @@ Public Class WorldState
         Dim ret As Boolean = False
 
         Try
-            Dim tech As TechRecord = Me.techList.Item("ID" & techId)
+            Dim tech As LimitedSession = Me.techList.Item("ID" & techId)
             ret = tech.IsHidden
         Catch ex As Exception
         End Try
@@ -557,7 +557,7 @@ Public Class WorldState
     ''' <param name="item">対象ID</param>
     Public Function RevealResource(ByVal item As Integer) As String
 
-        Dim tList As ResourceRecord
+        Dim tList As TrackRecord
         Dim ret As String = ""
 
         For Each tList In Me.resourceList 'リストのループ
@@ -580,7 +580,7 @@ Public Class WorldState
     ''' <param name="item">対象ID</param>
     Public Function UnlockBuilding(ByVal item As Integer) As String
 
-        Dim tList As BuildingRecord
+        Dim tList As ShotRecord
         Dim ret As String = ""
 
         For Each tList In Me.buildingList 'リストのループ
@@ -608,11 +608,11 @@ Public Class WorldState
         Dim lineValSub() As String
         Dim lineValSubSub() As String
         Dim i As Integer
-        Dim sList As CellRecord
-        Dim bList As BlockRecord
-        Dim uList As ResourceRecord
-        Dim rList As BuildingRecord
-        Dim tList As TechRecord
+        Dim sList As StatusRecord
+        Dim bList As ItemRecord
+        Dim uList As TrackRecord
+        Dim rList As ShotRecord
+        Dim tList As LimitedSession
         Dim qList As Helpers.SortRecord
 
         lineValue = line.Split("/"c)
@@ -728,7 +728,7 @@ Public Class WorldState
         Dim exportLineVal As String
 
         'すべてのマス改善を出力
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
         For Each tList In Me.blockImproveList 'リストのループ
             lineValue(0) = lineValue(0) & tList.Serialize() & ":"
         Next
@@ -736,7 +736,7 @@ Public Class WorldState
         lineValue(0) = Helpers.TrimLastChar(lineValue(0))
 
         'すべてのマスの可視化情報を出力
-        Dim tList2 As BlockRecord
+        Dim tList2 As ItemRecord
         For Each tList2 In Me.blockList 'リストのループ
             If tList2.IsEnabled Then
                 lineValue(1) = lineValue(1) & tList2.Id & ":"
@@ -746,7 +746,7 @@ Public Class WorldState
         lineValue(1) = Helpers.TrimLastChar(lineValue(1))
 
         'すべてのユニットの可視化情報を出力
-        Dim uList As ResourceRecord
+        Dim uList As TrackRecord
         For Each uList In Me.resourceList 'リストのループ
             If uList.IsActive Then
                 lineValue(2) = lineValue(2) & uList.Id & ":"
@@ -756,7 +756,7 @@ Public Class WorldState
         lineValue(2) = Helpers.TrimLastChar(lineValue(2))
 
         'すべての施設の可視化情報を出力
-        Dim bList As BuildingRecord
+        Dim bList As ShotRecord
         For Each bList In Me.buildingList 'リストのループ
             If bList.IsVisible Then
                 lineValue(3) = lineValue(3) & bList.Id & ":"
@@ -766,7 +766,7 @@ Public Class WorldState
         lineValue(3) = Helpers.TrimLastChar(lineValue(3))
 
         'すべての科学の情報を出力
-        Dim tList7 As TechRecord
+        Dim tList7 As LimitedSession
         For Each tList7 In Me.techList 'リストのループ
             With tList7
                 lineValue(4) = lineValue(4) & .Serialize() & ":"
@@ -796,7 +796,7 @@ Public Class WorldState
     Public Function GetBuildableMessage(ByVal item As Integer) As String
 
         Dim ret As String = ""
-        Dim tList As BuildingRecord
+        Dim tList As ShotRecord
 
         For Each tList In Me.buildingList 'リストのループ
             With tList
@@ -819,7 +819,7 @@ Public Class WorldState
     Public Function GetBuildingOptions(ByVal item As Integer, ByVal pSciVal As Integer) As System.Collections.ArrayList
 
         Dim itemLine As New System.Collections.ArrayList
-        Dim tList As BuildingRecord
+        Dim tList As ShotRecord
         Dim tList2 As FlagSet
         Dim pList As Helpers.SortRecord
 
@@ -860,7 +860,7 @@ Public Class WorldState
         Dim nval As Integer = 0
         Dim nval2 As Integer = 0
         Dim nval3 As Integer = 0
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
@@ -883,10 +883,10 @@ Public Class WorldState
     ''' </summary>
     ''' <param name="item">対象施設ID</param>
     ''' <param name="attr">値の種類</param>
-    Public Function GetBuildingValue(ByVal item As Integer, ByVal attr As BuildingRecord.ShotAttribute) As Integer
+    Public Function GetBuildingValue(ByVal item As Integer, ByVal attr As ShotRecord.ShotAttribute) As Integer
 
         Dim ret As Integer = 0
-        Dim tList As BuildingRecord
+        Dim tList As ShotRecord
 
         For Each tList In Me.buildingList 'リストのループ
             With tList
@@ -909,7 +909,7 @@ Public Class WorldState
         Dim ret As Boolean = False
         Dim i As Integer
         Dim j As Integer
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For i = blockX - 1 To blockX + 1
             For j = blockY - 1 To blockY + 1
@@ -940,8 +940,8 @@ Public Class WorldState
     ''' </summary>
     Public Sub AssignBuilding(ByVal blockId As Integer, ByVal blockX As Integer, ByVal blockY As Integer, ByVal buildingId As Integer)
 
-        Dim building As BuildingRecord = Me.buildingList.Item("ID" & buildingId)
-        Dim tList As CellRecord
+        Dim building As ShotRecord = Me.buildingList.Item("ID" & buildingId)
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
@@ -961,7 +961,7 @@ Public Class WorldState
     ''' </summary>
     Public Sub ClearCellBuilding(ByVal blockId As Integer, ByVal blockX As Integer, ByVal blockY As Integer)
 
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
@@ -981,7 +981,7 @@ Public Class WorldState
     ''' <param name="item">対象ID</param>
     Public Function GetTerrainTypeName(ByVal item As Integer) As String
 
-        Dim tList As TerrainRecord
+        Dim tList As EntryRecord
         Dim ret As String = ""
 
         For Each tList In Me.terrainList 'リストのループ
@@ -1055,7 +1055,7 @@ Public Class WorldState
     Public Function CanBuildAnywhere(ByVal pNumber As Integer) As Boolean
 
         Dim ret As Boolean = False
-        Dim tList As BuildingRecord
+        Dim tList As ShotRecord
         Dim tList2 As FlagSet
 
         For Each tList In Me.buildingList 'リストのループ
@@ -1085,7 +1085,7 @@ Public Class WorldState
     Public Function GetBuildingName(ByVal item As Integer) As String
 
         Dim ret As String = ""
-        Dim tList As BuildingRecord
+        Dim tList As ShotRecord
 
         For Each tList In Me.buildingList 'リストのループ
             With tList
@@ -1105,7 +1105,7 @@ Public Class WorldState
     Private Function CountCompletedBuildings(ByVal buildingId As Integer) As Integer
 
         Dim itemNum As Integer = 0
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
@@ -1128,10 +1128,10 @@ Public Class WorldState
         Dim ret As Integer = 0
         Dim i As Integer
         Dim j As Integer
-        Dim tList As CellRecord
-        Dim terrain As TerrainRecord
-        Dim resource As ResourceRecord
-        Dim building As BuildingRecord
+        Dim tList As StatusRecord
+        Dim terrain As EntryRecord
+        Dim resource As TrackRecord
+        Dim building As ShotRecord
         Dim resourceVal As Integer
         Dim resourceVal0Home As Integer
         Dim resourceVal1Home As Integer
@@ -1211,7 +1211,7 @@ Public Class WorldState
     ''' </summary>
     Public Sub MarkCellAssigned(ByVal blockId As Integer, ByVal blockX As Integer, ByVal blockY As Integer, ByVal assignId As Integer)
 
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
@@ -1231,7 +1231,7 @@ Public Class WorldState
     Public Function GetAssignedCells() As Collection
 
         Dim itemLine As New Collection
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
         Dim pList As Helpers.SortRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
@@ -1254,7 +1254,7 @@ Public Class WorldState
     Public Function CountPendingCells() As Integer
 
         Dim itemNum As Integer = 0
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             If tList.Delay = 2 Then
@@ -1272,7 +1272,7 @@ Public Class WorldState
     Public Function CountBuildingCells() As Integer
 
         Dim itemNum As Integer = 0
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             If tList.Delay = 4 Then
@@ -1290,7 +1290,7 @@ Public Class WorldState
     Public Function CountFinishedCells() As Integer
 
         Dim itemNum As Integer = 0
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             If tList.Delay >= 5 Then
@@ -1307,10 +1307,10 @@ Public Class WorldState
     ''' </summary>
     Public Sub ComputeCellYield(ByVal blockId As Integer, ByVal blockX As Integer, ByVal blockY As Integer, ByRef nationPower As Integer, ByRef nation0Home As Integer, ByRef nation1Home As Integer)
 
-        Dim tList As CellRecord
-        Dim terrain As TerrainRecord
-        Dim resource As ResourceRecord
-        Dim building As BuildingRecord
+        Dim tList As StatusRecord
+        Dim terrain As EntryRecord
+        Dim resource As TrackRecord
+        Dim building As ShotRecord
         Dim bTmp As Boolean
 
         Dim addVar As Single
@@ -1440,10 +1440,10 @@ Public Class WorldState
     ''' <summary>
     ''' 改善の指定された値を返します
     ''' </summary>
-    Public Function GetCellBonus(ByVal blockId As Integer, ByVal blockX As Integer, ByVal blockY As Integer, ByVal improveType As CellRecord.StatusField) As Integer
+    Public Function GetCellBonus(ByVal blockId As Integer, ByVal blockX As Integer, ByVal blockY As Integer, ByVal improveType As StatusRecord.StatusField) As Integer
 
-        Dim tList As CellRecord
-        Dim resource As ResourceRecord
+        Dim tList As StatusRecord
+        Dim resource As TrackRecord
         Dim returnMap As Integer = 0
 
         For Each tList In Me.blockImproveList 'リストのループ
@@ -1472,7 +1472,7 @@ Public Class WorldState
     ''' <param name="item">対象マスID</param>
     Public Function GetTerrainName(ByVal item As Integer) As String
 
-        Dim tList As BlockRecord
+        Dim tList As ItemRecord
         Dim ret As String = ""
 
         For Each tList In Me.blockList 'リストのループ
@@ -1501,7 +1501,7 @@ Public Class WorldState
 
         Dim i As Integer
         Dim j As Integer
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For i = blockX - 1 To blockX + 1
             For j = blockY - 1 To blockY + 1
@@ -1532,9 +1532,9 @@ Public Class WorldState
     ''' </summary>
     Public Sub AdvanceTurn()
 
-        Dim sList As CellRecord
-        Dim tile As BlockRecord
-        Dim terrain As TerrainRecord
+        Dim sList As StatusRecord
+        Dim tile As ItemRecord
+        Dim terrain As EntryRecord
         Dim rand As Integer
         Dim bX As Integer
         Dim bY As Integer
@@ -1624,7 +1624,7 @@ Public Class WorldState
             End With
         Next
 
-        Dim tList As BlockRecord
+        Dim tList As ItemRecord
 
         '可視化状態を初期化
         For Each tList In Me.blockList 'リストのループ
@@ -1672,10 +1672,10 @@ Public Class WorldState
             End With
         Next
 
-        Dim uList As ResourceRecord
-        Dim techItem As TechRecord
+        Dim uList As TrackRecord
+        Dim techItem As LimitedSession
         Dim qList As Helpers.SortRecord
-        Dim bList As BuildingRecord
+        Dim bList As ShotRecord
 
         For Each uList In Me.resourceList
             uList.Reset()
@@ -1700,7 +1700,7 @@ Public Class WorldState
     ''' </summary>
     Private Sub SetCellTimer(ByVal blockId As Integer, ByVal blockX As Integer, ByVal blockY As Integer, ByVal targetBlockId As Integer)
 
-        Dim tList As CellRecord
+        Dim tList As StatusRecord
 
         For Each tList In Me.blockImproveList 'リストのループ
             With tList
@@ -1719,7 +1719,7 @@ Public Class WorldState
     ''' <param name="item">対象マスID</param>
     Public Function GetTileDescription(ByVal item As Integer) As String
 
-        Dim tList As BlockRecord
+        Dim tList As ItemRecord
         Dim ret As String
 
         tList = Me.blockList.Item("ID" & item)
@@ -1735,7 +1735,7 @@ Public Class WorldState
     ''' <param name="item">対象マスID</param>
     Public Function GetTileCategory(ByVal item As Integer) As String
 
-        Dim tList As BlockRecord
+        Dim tList As ItemRecord
         Dim ret As String
 
         tList = Me.blockList.Item("ID" & item)
@@ -1751,7 +1751,7 @@ Public Class WorldState
     ''' <param name="item">対象マスID</param>
     Public Function IsTileRevealed(ByVal item As Integer) As Boolean
 
-        Dim tList As BlockRecord
+        Dim tList As ItemRecord
         Dim ret As Boolean
 
         tList = Me.blockList.Item("ID" & item)
@@ -1829,7 +1829,7 @@ Public Class WorldState
         Dim foundList As New Collection
         Dim pList As Helpers.SortRecord
         Dim qList As Helpers.SortRecord
-        Dim tech As TechRecord
+        Dim tech As LimitedSession
         Dim fList As Helpers.SortRecord
 
         For Each pList In removeList 'リストのループ
@@ -1882,7 +1882,7 @@ Public Class WorldState
 
         Dim ret As Boolean = False
         Dim found As Boolean = False
-        Dim tech As TechRecord
+        Dim tech As LimitedSession
         Dim pList As Helpers.SortRecord
 
         If techId >= 1 Then
@@ -1936,7 +1936,7 @@ Public Class WorldState
         Dim found As Boolean = False
         Dim pList As Helpers.SortRecord
         Dim oList As Helpers.SortRecord
-        Dim tech As TechRecord
+        Dim tech As LimitedSession
 
         For Each pList In pendingList 'リストのループ
             tech = Me.techList.Item("ID" & pList.GetCell(0))
@@ -1975,7 +1975,7 @@ Public Class WorldState
     Private Sub EnqueueTech(ByVal techId As Integer)
 
         Dim pList As Helpers.SortRecord
-        Dim tech As TechRecord = Me.techList.Item("ID" & techId)
+        Dim tech As LimitedSession = Me.techList.Item("ID" & techId)
 
         pList = New Helpers.SortRecord(0)
         pList.SetCell(0, techId)
@@ -2029,7 +2029,7 @@ Public Class WorldState
     ''' </summary>
     Public Function GetTechStatus(ByVal techId As Integer) As Integer
 
-        Dim tech As TechRecord
+        Dim tech As LimitedSession
         Dim ret As Integer = 0
 
         tech = Me.techList.Item("ID" & techId)
@@ -2086,7 +2086,7 @@ Public Class WorldState
     Public Function GetTechName(ByVal techId As Integer) As String
 
         Dim ret As String = ""
-        Dim tList As TechRecord
+        Dim tList As LimitedSession
 
         For Each tList In Me.techList 'リストのループ
             With tList
@@ -2106,7 +2106,7 @@ Public Class WorldState
     ''' </summary>
     Public Sub GetTechCost(ByVal techId As Integer, ByRef cost1 As Integer, ByRef cost2 As Integer)
 
-        Dim tList As TechRecord
+        Dim tList As LimitedSession
 
         For Each tList In Me.techList 'リストのループ
             With tList
@@ -2126,7 +2126,7 @@ Public Class WorldState
     Public Function IsTechResearched(ByVal techId As Integer) As Boolean
 
         Dim ret As Boolean = False
-        Dim tList As TechRecord
+        Dim tList As LimitedSession
 
         For Each tList In Me.techList 'リストのループ
             With tList
@@ -2144,10 +2144,10 @@ Public Class WorldState
     ''' <summary>
     ''' 科学の指定された値を返します
     ''' </summary>
-    Public Function GetTechEffect(ByVal techId As Integer, ByVal effectType As TechRecord.LimitedField) As Integer
+    Public Function GetTechEffect(ByVal techId As Integer, ByVal effectType As LimitedSession.LimitedField) As Integer
 
         Dim ret As Integer = 0
-        Dim tList As TechRecord
+        Dim tList As LimitedSession
 
         For Each tList In Me.techList 'リストのループ
             If tList.Id = techId Then
@@ -2197,14 +2197,14 @@ Public Class WorldState
         Dim line As String = item.Replace(vbCrLf, vbCr)
         Dim lineValue() As String
         Dim i As Integer
-        Dim tList3 As TechRecord
+        Dim tList3 As LimitedSession
 
         lineValue = line.Split(Chr(13))
 
         For i = 1 To lineValue.Count
 
             If lineValue(i - 1) <> "" Then
-                tList3 = New TechRecord()
+                tList3 = New LimitedSession()
                 tList3.Parse(lineValue(i - 1))
                 Me.techList.Add(tList3, "ID" & tList3.Id)
                 tList3 = Nothing
@@ -2223,14 +2223,14 @@ Public Class WorldState
         Dim line As String = item.Replace(vbCrLf, vbCr)
         Dim lineValue() As String
         Dim i As Integer
-        Dim tList3 As NationRecord
+        Dim tList3 As LabeledRecord
 
         lineValue = line.Split(Chr(13))
 
         For i = 1 To lineValue.Count
 
             If lineValue(i - 1) <> "" Then
-                tList3 = New NationRecord()
+                tList3 = New LabeledRecord()
                 tList3.Parse(lineValue(i - 1))
                 Me.nationList.Add(tList3, "ID" & tList3.Index)
                 tList3 = Nothing
@@ -2275,14 +2275,14 @@ Public Class WorldState
         Dim line As String = item.Replace(vbCrLf, vbCr)
         Dim lineValue() As String
         Dim i As Integer
-        Dim tList3 As BuildingRecord
+        Dim tList3 As ShotRecord
 
         lineValue = line.Split(Chr(13))
 
         For i = 1 To lineValue.Count
 
             If lineValue(i - 1) <> "" Then
-                tList3 = New BuildingRecord()
+                tList3 = New ShotRecord()
                 tList3.Parse(lineValue(i - 1))
                 Me.buildingList.Add(tList3, "ID" & tList3.Id)
                 tList3 = Nothing
@@ -2301,14 +2301,14 @@ Public Class WorldState
         Dim line As String = item.Replace(vbCrLf, vbCr)
         Dim lineValue() As String
         Dim i As Integer
-        Dim tList3 As ResourceRecord
+        Dim tList3 As TrackRecord
 
         lineValue = line.Split(Chr(13))
 
         For i = 1 To lineValue.Count
 
             If lineValue(i - 1) <> "" Then
-                tList3 = New ResourceRecord()
+                tList3 = New TrackRecord()
                 tList3.Parse(lineValue(i - 1))
                 Me.resourceList.Add(tList3, "ID" & tList3.Id)
                 tList3 = Nothing
@@ -2327,14 +2327,14 @@ Public Class WorldState
         Dim line As String = item.Replace(vbCrLf, vbCr)
         Dim lineValue() As String
         Dim i As Integer
-        Dim tList3 As TerrainRecord
+        Dim tList3 As EntryRecord
 
         lineValue = line.Split(Chr(13))
 
         For i = 1 To lineValue.Count
 
             If lineValue(i - 1) <> "" Then
-                tList3 = New TerrainRecord()
+                tList3 = New EntryRecord()
                 tList3.Parse(lineValue(i - 1))
                 Me.terrainList.Add(tList3, "ID" & tList3.Id)
                 tList3 = Nothing
@@ -2353,14 +2353,14 @@ Public Class WorldState
         Dim line As String = item.Replace(vbCrLf, vbCr)
         Dim lineValue() As String
         Dim i As Integer
-        Dim tList3 As BlockRecord
+        Dim tList3 As ItemRecord
 
         lineValue = line.Split(Chr(13))
 
         For i = 1 To lineValue.Count
 
             If lineValue(i - 1) <> "" Then
-                tList3 = New BlockRecord()
+                tList3 = New ItemRecord()
                 tList3.Parse(lineValue(i - 1))
                 Me.blockList.Add(tList3, "ID" & tList3.Id)
                 tList3 = Nothing

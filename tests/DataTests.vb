@@ -18,7 +18,7 @@ Public Class DataTests
     Public Sub NewGameHasAUnitReadyToExplore()
         Play.NewGame()
         Assert.Equal(1, Globals.Party.GetAdventurerCount() - Globals.World.CountPendingCells())
-        Assert.Equal(1, Globals.World.GetCellBonus(1, 2, 4, CellRecord.StatusField.Delay))
+        Assert.Equal(1, Globals.World.GetCellBonus(1, 2, 4, StatusRecord.StatusField.Delay))
     End Sub
 
 End Class

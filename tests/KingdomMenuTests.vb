@@ -5,7 +5,7 @@ Public Class KingdomMenuTests
     End Sub
 
     Private Shared Function Stock(ByVal item As Integer) As Integer
-        Return Globals.Party.GetItemStat(item, ItemRecord.SessionStatus.Slot10)
+        Return Globals.Party.GetItemStat(item, SessionRecord.SessionStatus.Slot10)
     End Function
 
     Private Shared Sub Tree(ByVal handler As String, ByVal tech As Integer, ByVal button As MouseButtons)

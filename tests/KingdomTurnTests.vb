@@ -18,8 +18,8 @@ Public Class KingdomTurnTests
     <Fact>
     Public Sub ExploringAnEdgeCellFindsTheLinkedArea()
         Play.NewGame()
-        Dim cell As CellRecord = Nothing
-        For Each s As CellRecord In CType(Play.Field(Globals.World, "blockImproveList"), Collection)
+        Dim cell As StatusRecord = Nothing
+        For Each s As StatusRecord In CType(Play.Field(Globals.World, "blockImproveList"), Collection)
             If s.BlockId = 1 AndAlso s.Timer > 0 Then cell = s
         Next
         cell.Delay = 1
@@ -73,7 +73,7 @@ Public Class KingdomTurnTests
                         Play.Confirm(f)
                     End Sub)
         Play.ClickCell(2, 4)
-        Assert.Equal(4, p.GetCellBonus(1, 2, 4, CellRecord.StatusField.Delay))
+        Assert.Equal(4, p.GetCellBonus(1, 2, 4, StatusRecord.StatusField.Delay))
         Assert.Equal(7, Globals.Economy.Resources)
         Dim before, after, none As Integer
         p.AddCellYields(before, none, none)
@@ -81,12 +81,12 @@ Public Class KingdomTurnTests
         Dim shown As Bitmap = map.Clone(New Rectangle(240, 80, 80, 80), map.PixelFormat)
         Play.NextTurn()
         Assert.True(Enumerable.Range(0, 6400).Any(Function(i) map.GetPixel(240 + i Mod 80, 80 + i \ 80) <> shown.GetPixel(i Mod 80, i \ 80)))
-        Assert.Equal(5, p.GetCellBonus(1, 2, 4, CellRecord.StatusField.Delay))
+        Assert.Equal(5, p.GetCellBonus(1, 2, 4, StatusRecord.StatusField.Delay))
         p.AddCellYields(after, none, none)
         Assert.True(after > before)
         Play.Answer(True)
         Play.ClickCell(2, 4)
-        Assert.Equal(3, p.GetCellBonus(1, 2, 4, CellRecord.StatusField.Delay))
+        Assert.Equal(3, p.GetCellBonus(1, 2, 4, StatusRecord.StatusField.Delay))
     End Sub
 
     <Fact>

@@ -39,7 +39,7 @@ Public Class ScreenTests
         Assert.InRange(watch.ElapsedMilliseconds, 2000, 6000)
         Assert.Equal(1, Play.Field(Play.Kingdom(), "currentArea"))
         Assert.True(CType(Play.Field(Play.Kingdom(), "Disp"), PictureBox).Visible)
-        Assert.Equal(6, Globals.World.GetCellBonus(1, 3, 4, CellRecord.StatusField.Delay))
+        Assert.Equal(6, Globals.World.GetCellBonus(1, 3, 4, StatusRecord.StatusField.Delay))
     End Sub
 
     <Fact>

@@ -3,7 +3,7 @@ Public Class TurnTests
     <Fact>
     Public Sub NewTurnAddsYieldsAndPaysUpkeep()
         Play.NewGame()
-        Assert.Equal(6, Globals.World.GetCellBonus(1, 3, 4, CellRecord.StatusField.Delay))
+        Assert.Equal(6, Globals.World.GetCellBonus(1, 3, 4, StatusRecord.StatusField.Delay))
         Dim food, resources, funds As Integer
         Globals.World.AddCellYields(food, resources, funds)
         Play.NextTurn()
