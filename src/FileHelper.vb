@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Text
-
 ''' <summary>
 ''' 追加をするとテキストファイルにエラーを流し込んでくれる
 ''' </summary>

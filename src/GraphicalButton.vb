@@ -1,5 +1,3 @@
-Imports System.Drawing.Imaging
-Imports System.Drawing.Text
 Public Class GraphicalButton
 
 

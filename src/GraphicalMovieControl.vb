@@ -1,5 +1,3 @@
-Imports System.Drawing.Text
-
 ''' <summary>
 ''' Scrolls multi-line text upward over a faded copy of a picture inside a border. It raises
 ''' AnimationFinished once the last line has come up to the bottom edge and Wait has passed, with

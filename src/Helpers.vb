@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Drawing.Imaging
-Imports System.Security.Cryptography
-
 Module Helpers
 
     ''' <summary>

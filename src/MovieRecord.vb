@@ -1,5 +1,3 @@
-Imports System.Drawing.Text
-
 ''' <summary>
 ''' Built from one ten-column comma-separated row, plus an enabled flag set separately.
 ''' </summary>

@@ -1,5 +1,3 @@
-Imports System.Xml
-
 Public Class SettingsStore
     Private settings As New Dictionary(Of String, String)
     Private filePath As String
