@@ -203,7 +203,7 @@ Public Class SaveData
     End Sub
 
 #End Region
-#Region "アイテム操作プロパティ"
+#Region "枠と保有量の増減"
     Public Sub AddCraftSlots()
         Me.craftSlotCounter.AddValue(2)
     End Sub
@@ -275,7 +275,7 @@ Public Class SaveData
             Return CInt(buildSlotCounter.ReadValue)
         End Get
     End Property
-#Region "json用プロパティ"
+#Region "保有量プロパティ"
     ''' <summary>
     '''        人口取得関数
     ''' </summary>
@@ -326,7 +326,7 @@ Public Class SaveData
         Return text
     End Function
 #End Region
-#Region "タスク名からシミュレーション名の情報取得"
+#Region "アイコン位置の取得"
     Public Function TryGetIconPosition(category As String, id As Integer, ByRef row As Integer, ByRef column As Integer) As Boolean
         Dim found As Boolean = False
         For Each record As TextRecord In iconRecords
